@@ -1,0 +1,149 @@
+using log4net;
+using Renci.SshNet;
+using Renci.SshNet.Common;
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Text;
+
+namespace HLS
+{
+    /// <summary>
+    /// Pushes segments and playlists to an SFTP server over one SftpClient that Init connects;
+    /// every call before Init throws on the null client.
+    /// </summary>
+    public class HLSSFTPOutput : IHLSOutput
+    {
+
+        public string BaseAddress { get; set; }
+        public string OutputDirectory { get; set; }
+        public string Name { get; set; }
+
+        public string UserName { get; set; }
+        public string Password { get; set; }
+        public int Port { get; set; } = 22;
+        public string Type { get => GetType().Name.ToString(); }
+        private SftpClient _client;
+        public bool Enabled { get; set; } = true;
+
+        public int Id { get; set; } = -1;
+
+        public Queue<(string, DateTime)> Queue => queue;
+
+        private Queue<(string, DateTime)> queue = new Queue<(string, DateTime)>();
+
+        public void ClearQueue()
+        {
+            queue.Clear();
+        }
+
+        /// <summary>
+        /// Keeps at most 999 entries: once full, the oldest entry is dropped before the new one
+        /// goes in. Times are local, unlike the WebDav output, which records UTC.
+        /// </summary>
+        public void AddToQueue(string item)
+        {
+            if (queue.Count >= 999)
+            {
+                queue.Dequeue();
+            }
+
+            queue.Enqueue((item, DateTime.Now));
+        }
+
+        public void RemovePlaylist(string name)
+        {
+            // A failed delete is logged and swallowed, so the caller never sees it.
+            try
+            {
+               _client.DeleteFile(OutputDirectory + "/" + name);
+                HLSPackager.Logger?.Info($"[HLSSFTPOutput] - [{Name}] - Playlist {name} Deleted from SFTP Site");
+            }
+            catch (Exception ex)
+            {
+                HLSPackager.Logger?.Error("WebDav: " + Name + " - Failed to delete playlist " + name, ex);
+            }
+        }
+
+        /// <summary>
+        /// The source must be an HLSEncoder or the cast throws; its segment name gives the remote
+        /// file name under OutputDirectory.
+        /// </summary>
+        public void SegmentChangedEventHandler(object source, SegmentChangedEventArgs args)
+        {
+            HLSEncoder Encoder = (HLSEncoder)source;
+            switch (args.ChangeType)
+            {
+                case ChangeType.Added:
+                    MemoryStream str =new MemoryStream(args.Segment.GetBytes());
+                    // The upload runs synchronously on the thread raising the event, so a slow
+                    // server holds up that thread.
+                    try
+                    { 
+                        _client.UploadFile(str, OutputDirectory + "/" + Encoder.GetSegmentName(args.Segment));
+                        HLSPackager.Logger?.Info($"[HLSSFTPOutput] - [{Name}] - Segment {Encoder.GetSegmentName(args.Segment)} uploaded to SFTP Site");
+                    }
+                    catch (Exception ex)
+                    {
+                        HLSPackager.Logger?.Error("SFTP: " + Name + " - Failed to write segment " + Encoder.GetSegmentName(args.Segment), ex);
+
+                    }
+                    break;
+
+                case ChangeType.Removed:
+                    try
+                    { 
+                        _client.DeleteFile(OutputDirectory + "/" + Encoder.GetSegmentName(args.Segment));
+                        HLSPackager.Logger?.Info($"[HLSSFTPOutput] - [{Name}] - Segment {Encoder.GetSegmentName(args.Segment)} Delete from SFTP Site");
+                    }
+                    catch (Exception ex)
+                    {
+                        HLSPackager.Logger?.Error("WebDav: " + Name + " - Failed to delete segment " + Encoder.GetSegmentName(args.Segment), ex);
+                    }
+                    break;
+            }
+        }
+
+        /// <summary>
+        /// The body is encoded as ASCII, so any non-ASCII character in it is uploaded as '?'.
+        /// </summary>
+        public void WritePlaylist(string name, string body)
+        {
+            MemoryStream str = new MemoryStream(Encoding.ASCII.GetBytes(body));
+            try
+            {
+                _client.UploadFile(str, OutputDirectory + "/" + name);
+                HLSPackager.Logger?.Info($"[HLSSFTPOutput] - [{Name}] - Playlist {name} uploaded to SFTP Site");
+            }
+            catch (Exception ex)
+            {
+                HLSPackager.Logger?.Error("WebDav: " + Name + " - Failed to write playlist " + name, ex);
+
+            }
+        }
+
+        /// <summary>
+        /// Connect throws if the server can't be reached or login fails. The error handler is
+        /// attached only after a successful connect.
+        /// </summary>
+        public void Init()
+        {
+            _client = new SftpClient(BaseAddress,Port, UserName, Password);
+            _client.Connect();
+            _client.ErrorOccurred += _client_ErrorOccurred;
+        }
+
+        /// <summary>
+        /// Reports connection errors that the client raises outside a call.
+        /// </summary>
+        private void _client_ErrorOccurred(object sender, ExceptionEventArgs e)
+        {
+            HLSPackager.Logger?.Error("SFTP Out: SSH connection exception", e.Exception);
+        }
+
+        public void Dispose()
+        {
+            _client?.Dispose();
+        }
+    }
+}

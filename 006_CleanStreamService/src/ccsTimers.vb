@@ -1,0 +1,6 @@
+''' <summary>
+''' Empty class that declares no members.
+''' </summary>
+Public Class ccsTimers
+
+End Class
