@@ -4,33 +4,44 @@ using System.Linq;
 
 namespace CleanStreamPrototypes
 {
-    public enum AACProfile
+    public enum CodecProfile
     {
         HEv1,
         HEv2,
         LC,
         /// <summary>
+        /// AAC+ (HE-AAC v1) in stereo: looked up as HEv1.
+        /// </summary>
+        AACPlusStereo,
+        // The AAC members above lie between undefined and MP3: HLSEncoder tells AAC from MP3 with
+        // < and >.
+        MP3,
+        mp3 = MP3,
+        MP3Stereo,
+        unknown,
+        /// <summary>
         /// Has no case in any switch here, so passing it to any lookup throws
-        /// ArgumentOutOfRangeException. The other members keep their implicit values 0, 1 and 2.
+        /// ArgumentOutOfRangeException. HEv1, HEv2 and LC keep their implicit values 0, 1 and 2.
         /// </summary>
         undefined = -1,
     }
 
-    public class AACProfileLookup
+    public class CodecProfileLookup
     {
         /// <summary>
         /// Translates the local profile enum into the FDKAAC encoder mode. Keep this switch in step
         /// with the other two methods when a profile is added.
         /// </summary>
-        public static AACModes ProfileToFDKMode(AACProfile profile)
+        public static AACModes ProfileToFDKMode(CodecProfile profile)
         {
             switch (profile)
             {
-                case AACProfile.HEv1:
+                case CodecProfile.HEv1:
+                case CodecProfile.AACPlusStereo:
                     return AACModes.AACModes_HEv1;
-                case AACProfile.HEv2:
+                case CodecProfile.HEv2:
                     return AACModes.AACModes_HEv2;
-                case AACProfile.LC:
+                case CodecProfile.LC:
                     return AACModes.AACModes_LC;
                 default:
                     throw new ArgumentOutOfRangeException("Invalid Profile selected");
@@ -41,15 +52,16 @@ namespace CleanStreamPrototypes
         /// Rates are in Hz and listed in ascending order. GetMinMaxBitrates accepts only these
         /// rates for the profile.
         /// </summary>
-        public static int[] GetSupportedSampleRates(AACProfile profile)
+        public static int[] GetSupportedSampleRates(CodecProfile profile)
         {
             switch (profile)
             {
-                case AACProfile.HEv1:
+                case CodecProfile.HEv1:
+                case CodecProfile.AACPlusStereo:
                     return new int[] { 32000, 44100, 48000, 96000 };
-                case AACProfile.HEv2:
+                case CodecProfile.HEv2:
                     return new int[] { 22050, 24000, 32000, 44100, 48000 };
-                case AACProfile.LC:
+                case CodecProfile.LC:
                     return new int[] { 8000, 12000, 16000, 22050, 24000, 32000, 44100, 48000, 88200, 96000 };
                 default:
                     throw new ArgumentOutOfRangeException("Invalid Profile selected");
@@ -60,7 +72,7 @@ namespace CleanStreamPrototypes
         /// Each call builds a new array, so callers may sort or change the result without affecting
         /// later lookups.
         /// </summary>
-        public static int[] GetMinMaxBitrates(AACProfile profile, int sampleRate)
+        public static int[] GetMinMaxBitrates(CodecProfile profile, int sampleRate)
         {
             //returns in COMPLETE BITRATES (not per-channel). Multiply by number of channels for custom bitrates.
             //Returns an enumeration of all available rates
@@ -70,7 +82,8 @@ namespace CleanStreamPrototypes
 
             switch (profile)
             {
-                case AACProfile.HEv1:
+                case CodecProfile.HEv1:
+                case CodecProfile.AACPlusStereo:
                     // Bitrates are in bits per second and rise in steps of 8000. For example,
                     // 32000 Hz allows 15 values from 16000 to 128000.
                     switch (sampleRate)
@@ -87,7 +100,7 @@ namespace CleanStreamPrototypes
                     }
                     // Leaving the inner switch without a return falls through to the final throw.
                     break;
-                case AACProfile.HEv2:
+                case CodecProfile.HEv2:
                     // At 22050 and 24000 Hz only 8000 and 12000 are offered.
                     switch (sampleRate)
                     {
@@ -103,7 +116,7 @@ namespace CleanStreamPrototypes
                             return new int[] { 20000, 24000, 32000, 40000, 48000, 56000, 64000 };
                     }
                     break;
-                case AACProfile.LC:
+                case CodecProfile.LC:
                     switch (sampleRate)
                     {
                         case 8000:

@@ -13,7 +13,6 @@ using HLS.SCTE35;
 
 using System;
 using CCSTimer;
-using CleanStreamPrototypes.configElement;
 
 namespace HLS
 {
@@ -698,6 +697,12 @@ namespace HLS
                 // boundary only. They are drained once and shared by every encoder, so none is
                 // sent twice.
                 SpliceRequest[] signals = DrainSignals();
+                // An announcement's offset was measured when it was queued, a segment ago. The
+                // encoders build it against the end of this segment, which is now.
+                if (signals != null)
+                    foreach (SpliceRequest signal in signals)
+                        if (!signal.Cancel)
+                            signal.OffsetSec = (signal.SpliceUtc - DateTime.UtcNow).TotalSeconds;
 
                 double markSpeed = sourceStream.WaveFormat.AverageBytesPerSecond;
 
@@ -779,7 +784,7 @@ namespace HLS
             }
             else
             {
-                AACP_PROFILE mode = CodecProfileLookup.ProfileToFDKMode(profile);
+                FDKAAC.AACModes mode = CodecProfileLookup.ProfileToFDKMode(profile);
                 ProfileName = mode.ToString();
             }
 
@@ -1439,6 +1444,11 @@ namespace HLS
             // 5s budget.
             FlushOutputs(TimeSpan.FromSeconds(5));
             foreach (HLSEncoder encoder in encoders.Values) {
+                // With the journals on, the archive comes back at the next start, so the outputs
+                // keep its segments instead of deleting them as the encoder shuts down.
+                if (_archiveRestored)
+                    foreach (IHLSOutput output in outputs.Values)
+                        encoder.SegmentExpired -= output.SegmentChangedEventHandler;
                 encoder.Dispose ();
             }
         }

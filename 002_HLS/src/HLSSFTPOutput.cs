@@ -61,7 +61,7 @@ namespace HLS
             }
             catch (Exception ex)
             {
-                HLSPackager.Logger?.Error("WebDav: " + Name + " - Failed to delete playlist " + name, ex);
+                HLSPackager.Logger?.Error("SFTP: " + Name + " - Failed to delete playlist " + name, ex);
             }
         }
 
@@ -98,7 +98,7 @@ namespace HLS
                     }
                     catch (Exception ex)
                     {
-                        HLSPackager.Logger?.Error("WebDav: " + Name + " - Failed to delete segment " + Encoder.GetSegmentName(args.Segment), ex);
+                        HLSPackager.Logger?.Error("SFTP: " + Name + " - Failed to delete segment " + Encoder.GetSegmentName(args.Segment), ex);
                     }
                     break;
             }
@@ -117,7 +117,7 @@ namespace HLS
             }
             catch (Exception ex)
             {
-                HLSPackager.Logger?.Error("WebDav: " + Name + " - Failed to write playlist " + name, ex);
+                HLSPackager.Logger?.Error("SFTP: " + Name + " - Failed to write playlist " + name, ex);
 
             }
         }

@@ -36,7 +36,7 @@ namespace PortAudioProvider
             callbackEvent = new AutoResetEvent(false);
             syncContext = SynchronizationContext.Current;
             // The sample rate set here becomes the stream rate in StartRecording.
-            WaveFormat = new WaveFormat(48000, 16, 2);
+            WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2);
 
             // 960 frames × 2 channels = 1920 floats, which is 7680 bytes per DataAvailable. At
             // 48000 Hz, 960 frames is 20 ms.
@@ -193,8 +193,12 @@ namespace PortAudioProvider
             // The null check makes repeated calls skip a second Free of the same handle.
             if (inputStream != null)
             {
-                streamHandle.Free();
+                // Cleared before the abort, so the finished callback that the abort raises finds no
+                // stream left to stop.
+                Stream stream = inputStream;
                 inputStream = null;
+                stream.Abort();
+                streamHandle.Free();
             }
             isPlaying = false;
         }

@@ -232,6 +232,8 @@ namespace PortAudioProvider
             {
                 playbackState = PlaybackState.Stopped;
                 callbackEvent.Set();
+                StopPlaying();
+                RaisePlaybackStoppedEvent(null);
             }
         }
 

@@ -145,8 +145,9 @@ namespace LuaEngine
         /// </summary>
         public void RunShutdown()
         {
-            // Unlike startup, this runs without the state lock. Dispose calls it, so it can
-            // overlap with a data callback that is still running.
+            // Like startup, this holds the state lock, so it cannot overlap with a data callback
+            // that is still running.
+            lock (state)
             if (scripts.Values.Where(s => s.Enabled && s.FunctionName.Equals("onstop", StringComparison.OrdinalIgnoreCase)).Any())
             {
                 using (LuaFunction function = state.GetFunction("onstop"))
@@ -186,8 +187,10 @@ namespace LuaEngine
                 timer?.Dispose();
             }
 
-            // The Lua state is disposed last because the steps above may still call into it.
-            state?.Dispose();
+            // The Lua state is disposed last because the steps above may still call into it, and
+            // under the lock, so that no callback is still running in it.
+            lock (state)
+                state?.Dispose();
         }
         #region public methods
         /// <summary>
@@ -1373,13 +1376,11 @@ namespace LuaEngine
                     // Because newValue is a string, DataType always becomes "String" here.
                     existingVariable.DataType = newValue.GetType().Name;
                     variables.Update(existingVariable);
-                }
-                else
-                {
-                    // Opens a second database connection while this one is still open.
-                    LoadOrCreatePersistantVariable(name, newValue);
+                    return;
                 }
             }
+            // Created once this connection is closed: the file admits one connection at a time.
+            LoadOrCreatePersistantVariable(name, newValue);
         }
 
         public void DeletePersistantVariable(string name)

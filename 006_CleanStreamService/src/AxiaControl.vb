@@ -9,6 +9,8 @@ Public Class AxiaControl
     Public _pin4 As ControlType = ControlType.none
     Public _pin5 As ControlType = ControlType.none
     Public snakeMode As String = ""
+    Public enabled As Boolean = True
+    Public pingroup As String = ""
     ''' <summary>
     ''' The constructor always replaces this with a new Guid. The id below comes from a separate
     ''' NewGuid call, so it is not guid.ToString.

@@ -34,7 +34,7 @@ Public Class udpDataClientSend
 		End Get
 	End Property
 
-	Property type As dataType
+	Property type As dataType Implements dChannelSend.type
 		Get
 			Return CleanStreamService.dataType.udp
 		End Get
@@ -255,7 +255,7 @@ Public Class tcpDataClientSend
 	End Property
 
 
-	Property type As dataType
+	Property type As dataType Implements dChannelSend.type
 		Get
 			Return dataType.tcp
 		End Get

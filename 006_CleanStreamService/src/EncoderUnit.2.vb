@@ -403,7 +403,7 @@ Partial Public Class EncoderUnit
         AddHandler packager.SocketStateChanged, Sub(packagerid As Integer, socket As RTMPSocket, e As EventArgs)
 
                                                     Dim broadcastmessage As JArray = New JArray
-                                                    broadcastmessage.Add(New JObject(New JProperty("rtmp", New JObject(New JProperty("encoderGuid", Me.EncoderUnitGuid.ToString), New JProperty("rtmpSocket", JsonConvert.SerializeObject(socket)), New JProperty("rtmpPackager", Helpers.GetJSONObjectParseErrors(RTMPPackageManagers.Find(Function(x) x.id = packagerid)))))))
+                                                    broadcastmessage.Add(New JObject(New JProperty("rtmp", New JObject(New JProperty("encoderGuid", Me.EncoderUnitGuid.ToString), New JProperty("rtmpSocket", JsonConvert.SerializeObject(socket)), New JProperty("rtmpPackager", Http.GetJSONObjectParseErrors(RTMPPackageManagers.Find(Function(x) x.id = packagerid)))))))
 
                                                     RaiseEvent BroadcastMessage(broadcastmessage.ToString)
 
@@ -512,7 +512,7 @@ Partial Public Class EncoderUnit
         AddHandler packager.SocketStateChanged, Sub(packagerid As Integer, socket As Icecast.IcecastSocket, e As EventArgs)
 
                                                     Dim broadcastmessage As JArray = New JArray
-                                                    broadcastmessage.Add(New JObject(New JProperty("icecast", New JObject(New JProperty("encoderGuid", Me.EncoderUnitGuid.ToString), New JProperty("icecastSocket", JsonConvert.SerializeObject(socket)), New JProperty("icecastPackager", Helpers.GetJSONObjectParseErrors(IcecastPackageManagers.Find(Function(x) x.id = packagerid)))))))
+                                                    broadcastmessage.Add(New JObject(New JProperty("icecast", New JObject(New JProperty("encoderGuid", Me.EncoderUnitGuid.ToString), New JProperty("icecastSocket", JsonConvert.SerializeObject(socket)), New JProperty("icecastPackager", Http.GetJSONObjectParseErrors(IcecastPackageManagers.Find(Function(x) x.id = packagerid)))))))
 
                                                     RaiseEvent BroadcastMessage(broadcastmessage.ToString)
 

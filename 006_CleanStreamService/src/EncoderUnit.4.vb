@@ -102,7 +102,7 @@ Partial Public Class EncoderUnit
 
     End Function
 
-    Public Sub setStaticGPIO(obj As AxiaControl.ControlType, type As Integer) Implements IAudioDevice.setStaticGPIO
+    Public Sub setStaticGPIO(obj As AxiaControl.ControlType, type As Integer)
         Dim t As New StaticGPIOTimer(obj, type)
         AddHandler t.Elapsed, New ElapsedEventHandler(AddressOf StaticGPIOTickHandler)
         ' The handler runs once straight away so the first state goes out now; later calls come
@@ -110,7 +110,7 @@ Partial Public Class EncoderUnit
         StaticGPIOTickHandler(t, New EventArgs)
     End Sub
 
-    Public Sub setPulseGPIO(obj As AxiaControl.ControlType) Implements IAudioDevice.setPulseGPIO
+    Public Sub setPulseGPIO(obj As AxiaControl.ControlType)
         Dim t As New PulseGPIOTimer(obj)
         AddHandler t.Elapsed, New ElapsedEventHandler(AddressOf PulseGPIOTickHandler)
         ' As with the static timer, the first pulse state is sent immediately rather than on the

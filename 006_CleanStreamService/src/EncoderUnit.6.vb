@@ -347,7 +347,7 @@ Partial Public Class EncoderUnit
         ' Returns the lowest free port from 1 to 100, or -1 when all are taken. For example,
         ' ports 1, 2 and 4 in use gives 3.
         For i As Integer = 1 To 100
-            Dim s As UDPSeverData = units.Find(Function(x) x.port = i)
+            Dim s As UDPSeverData = units.Find(Function(x) x._RXPORT = i)
             If s Is Nothing Then
                 Return i
             End If
@@ -512,7 +512,7 @@ Partial Public Class EncoderUnit
         client.Dispose()
 
     End Sub
-    Public Function GetProcessorLatency() As Integer
+    Public Function GetProcessorLatency() As Integer Implements IAudioDevice.GetProcessorLatency
         ' Latency is requested for 48000 Hz. 0 is returned when no StereoTool is loaded.
         If StereoTool IsNot Nothing Then Return StereoTool.stereotool.GetLatency(48000, False)
         Return 0

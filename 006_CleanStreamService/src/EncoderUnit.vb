@@ -25,7 +25,7 @@ Partial Public Class EncoderUnit
     <JsonIgnore()>
     Public EPLicence As Licence
 
-    Private commandtimerList As List(Of DelayedCommandTimer)
+    Private commandtimerList As New List(Of DelayedCommandTimer)
     Public mailSend As Thread
     Public smtpClient As MailKit.Net.Smtp.SmtpClient
 
@@ -63,7 +63,7 @@ Partial Public Class EncoderUnit
 
     Private _waveOutMMDevice As MMDevice
     Private _waveOutDeviceEnum As MMDeviceEnumerator
-    Private _globalWaveFormat As WaveFormat
+    Private _globalWaveFormat As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
     Public Event ClearAsioOutput As ClearAsioOutputEventHandler
     Public asiooutputoffset As Integer
     Public asiopcoutoffset As Integer
@@ -88,13 +88,13 @@ Partial Public Class EncoderUnit
     Public asioplaystate As PlaybackState
     Public asioFramesPerBuffer As Integer
     Private _asioDriverName As String
-    Private ReadOnly nameLock As Object
+    Private ReadOnly nameLock As New Object
     Public Event SaveSettings As SaveSettingsEventHandler
 
-    Public _tcpServerPort, _tcpDataServerPort As List(Of Integer)
-    Public dataPortList As List(Of dataChannel)
+    Public _tcpServerPort As New List(Of Integer), _tcpDataServerPort As New List(Of Integer)
+    Public dataPortList As New List(Of dataChannel)
     Public _tcpServerData As tcpServerData
-    Public _tcpServerDataList As List(Of tcpServerData)
+    Public _tcpServerDataList As New List(Of tcpServerData)
     Public BeginTCPServerThread As Thread
     Public BeginTCPDataServerThread As Thread
     Public defaultEncodingRate As Integer
@@ -110,10 +110,10 @@ Partial Public Class EncoderUnit
     Private Timer1 As System.Timers.Timer
     Private counter As Integer
     Dim isSilent As Boolean
-    Public WSControlPorts As List(Of WSControl)
-    Public WSStatusPorts As List(Of WSStatus)
-    Public ControlPorts As List(Of AxiaControl)
-    Public StatusPorts As List(Of AxiaStatus)
+    Public WSControlPorts As New List(Of WSControl)
+    Public WSStatusPorts As New List(Of WSStatus)
+    Public ControlPorts As New List(Of AxiaControl)
+    Public StatusPorts As New List(Of AxiaStatus)
     Public Event UpdateAxia As UpdateAxiaEventHandler
     Public Event UpdateWS As UpdateWSEventHandler
     Public Event UpdateEmber As UpdateEmberEventHandler
@@ -135,13 +135,13 @@ Partial Public Class EncoderUnit
     Public stereotoolLicence As String
     Public HLSPackageManager As HLS.HLSPackager
     Public HLSBuffer As BufferedWaveProvider
-    Public RTMPPackageManagers As List(Of RtmpBufferPackager)
+    Public RTMPPackageManagers As New List(Of RtmpBufferPackager)
     Public RTMPBuffer As BufferedWaveProvider
-    Public IcecastPackageManagers As List(Of IcecastBufferPackager)
+    Public IcecastPackageManagers As New List(Of IcecastBufferPackager)
     Public IcecastBuffer As BufferedWaveProvider
-    Public fingerprintlist As List(Of FingerPrintAsset)
+    Public fingerprintlist As New List(Of FingerPrintAsset)
     Public AudioInput As AudioInputInterface
-    Public AudioInputSettings As Dictionary(Of String, String)
+    Public AudioInputSettings As New Dictionary(Of String, String)
 
     Private _ChannelMixMode As ccsAsio.ChannelMixMode
 
@@ -154,7 +154,7 @@ Partial Public Class EncoderUnit
     Dim RTPBytesReceivedCounter As Long
     Dim RTPMetricsTimer As DateTime
 
-    Public ReadOnly UnitMutex As Mutex
+    Public ReadOnly UnitMutex As New Mutex
     Public UnitWait As Boolean
 
     Public encodeTimer As CCSTimer.EventTimer
@@ -175,7 +175,7 @@ Partial Public Class EncoderUnit
     Public DiagWaveOutDataAvailableCalls As Long
     Public DiagPostStreamingBytes As Long
 
-    Private ReadOnly _rand As Random
+    Private ReadOnly _rand As New Random
     Public Property ChannelMixMode As ccsAsio.ChannelMixMode
         Get
             Return _ChannelMixMode

@@ -22,7 +22,7 @@ Public Class HTTPLuaEngine
     End Sub
 
     Public Function GetJSONObjectParseErrors(obj As Object) As String
-        Return Helpers.GetJSONObjectParseErrors(obj)
+        Return Http.GetJSONObjectParseErrors(obj)
     End Function
 
     Public Sub BroadcastMessage(message As String)

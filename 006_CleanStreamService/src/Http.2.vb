@@ -42,9 +42,9 @@ Partial Public Class Http
             If (Not postx Is Nothing) AndAlso (Not postbdy("id") = "") AndAlso (Not postbdy("enabled") Is Nothing) Then
 
 
-                ' The = here follows Option Compare Text, which ignores case when GetId returns a
-                ' String. The first matching packager wins.
-                Dim packager = sortingoptions.luaEngine.GetPackagers().Find(Function(x) x.GetId() = postbdy("id"))
+                ' Id is a number, so the posted id text is converted to a number to compare it.
+                ' The first matching packager wins.
+                Dim packager = sortingoptions.luaEngine.GetPackagers().Find(Function(x) x.Id = postbdy("id"))
 
                 If Not packager Is Nothing Then
                     ' With Option Strict Off the text is converted to Boolean at run time: "true",
@@ -79,7 +79,7 @@ Partial Public Class Http
             End If
 
             If (Not postx Is Nothing) AndAlso (Not postbdy("id") = "") AndAlso (Not postbdy("key") Is Nothing) AndAlso (Not postbdy("value") Is Nothing) Then
-                Dim packager = sortingoptions.luaEngine.GetPackagers().Find(Function(x) x.GetId() = postbdy("id"))
+                Dim packager = sortingoptions.luaEngine.GetPackagers().Find(Function(x) x.Id = postbdy("id"))
                 If Not packager Is Nothing Then
                     packager.SetMetadata(postbdy("key"), postbdy("value"))
                     res.StatusCode = 200

@@ -129,7 +129,7 @@ Partial Public Class Http
                     If iface.OperationalStatus = OperationalStatus.Up Then
                         For Each addr In iface.GetIPProperties().UnicastAddresses
                             ' Only IPv4 addresses are listed, and only for interfaces that are up.
-                            If addr.Address.AddressFamily = Sockets.AddressFamily.InterNetwork Then
+                            If addr.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork Then
                                 netInterfaces.Add(New Newtonsoft.Json.Linq.JObject(New Newtonsoft.Json.Linq.JProperty("address", addr.Address.ToString()), New Newtonsoft.Json.Linq.JProperty("name", iface.Name)))
                             End If
                         Next

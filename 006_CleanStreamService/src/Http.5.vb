@@ -132,14 +132,18 @@ Partial Public Class Http
         If user.cookie("JSESSIONID") IsNot Nothing Then
             Dim cookieCollection As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
             cookieCollection.EnsureIndex(Function(x) x.SessionID)
-            Dim sessionCookie As IEnumerable(Of RPCookie) = cookieCollection.Find(Function(x) x.SessionID.Equals(user.cookie("JSESSIONID").Value), 0, Int32.MaxValue)
+            ' LiteDB 5 turns the lambda into a query and cannot call into captured objects, so the
+            ' values are read into locals first.
+            Dim sessionId As String = user.cookie("JSESSIONID").Value
+            Dim sessionCookie As IEnumerable(Of RPCookie) = cookieCollection.Find(Function(x) x.SessionID.Equals(sessionId), 0, Int32.MaxValue)
 
             If sessionCookie IsNot Nothing And sessionCookie.Count > 0 Then
                 Dim usercollection As LiteCollection(Of csuser) = db.GetCollection(Of csuser)("users")
                 usercollection.EnsureIndex(Function(x) x.Username)
                 ' The first stored session with this ID decides the username, and the first user
                 ' with that name is returned.
-                Dim user1 As IEnumerable(Of csuser) = usercollection.Find(Function(x) x.Username.Equals(sessionCookie(0).Username), 0, Int32.MaxValue)
+                Dim sessionUser As String = sessionCookie(0).Username
+                Dim user1 As IEnumerable(Of csuser) = usercollection.Find(Function(x) x.Username.Equals(sessionUser), 0, Int32.MaxValue)
                 If user1 IsNot Nothing And user1.Count > 0 Then
                     Return user1(0)
                 End If

@@ -90,7 +90,7 @@ Partial Public Class Http
             ' Get all presets
             '----------------------------------
             Dim directory As String = My.Application.Info.DirectoryPath & "\presets"
-            Dim EncoderUnitFiles As String() = IO.Directory.GetFiles(directory, "*.sts")
+            Dim EncoderUnitFiles As String() = System.IO.Directory.GetFiles(directory, "*.sts")
             For i = 0 To EncoderUnitFiles.Count - 1
                 Dim file As FileInfo = My.Computer.FileSystem.GetFileInfo(EncoderUnitFiles(i))
                 Dim fileName As String = file.Name
@@ -301,7 +301,7 @@ Partial Public Class Http
             settingsArray.Add(New JObject(New JProperty("webSocketPort", port)))
             settingsArray.Add(New JObject(New JProperty("webApiLogging", sortingoptions.http.LoggingEnabled)))
             settingsArray.Add(New JObject(New JProperty("luaScripts", JsonConvert.SerializeObject(sortingoptions.luaEngine.GetScripts()))))
-            settingsArray.Add(New JObject(New JProperty("luaDataReceivers", Helpers.GetJSONObjectParseErrors(sortingoptions.luaEngine.GetReceivers()))))
+            settingsArray.Add(New JObject(New JProperty("luaDataReceivers", Http.GetJSONObjectParseErrors(sortingoptions.luaEngine.GetReceivers()))))
             settingsArray.Add(New JObject(New JProperty("licence", JsonConvert.SerializeObject(EPLicence.tlli.MyLicense).ToString)))
             settingsArray.Add(New JObject(New JProperty("delayedManifestCount", EPLicence.DelayedManifestCount)))
             settingsArray.Add(New JObject(New JProperty("encodingProfiles", JsonConvert.SerializeObject([Enum].GetNames(GetType(CleanStreamPrototypes.CodecProfile))).ToString)))

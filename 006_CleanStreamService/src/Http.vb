@@ -93,7 +93,7 @@ Partial Public Class Http
             httpsv.SslConfiguration.ServerCertificate = serverCertificate
             httpsv.SslConfiguration.EnabledSslProtocols = SslProtocols.Tls12
         End If
-        httpsv.AddWebSocketService(Of cssocket)("/", Function() New cssocket)
+        httpsv.AddWebSocketService(Of cssocket)("/", Function() New cssocket(EncoderUnit))
         httpsv.AddWebSocketService(Of stsocket)("/websocket", Function() New stsocket With {
             .CookiesValidator = Function(req, res)
                                     For Each cookie As WebSocketSharp.Net.Cookie In req
@@ -194,7 +194,7 @@ Partial Public Class Http
             ' id returns every encoder.
             If data IsNot Nothing AndAlso requestParams("id") <> "" Then
                 'Return only the requested encoder
-                Dim encoder As EncoderUnit = sortingoptions.EncoderUnits.Find(Function(findid) findid.guid.ToString() = requestParams("id"))
+                Dim encoder As EncoderUnit = sortingoptions.EncoderUnits.Find(Function(findid) findid.EncoderUnitGuid.ToString() = requestParams("id"))
 
                 Dim json = JsonConvert.SerializeObject(encoder, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
                                                        .ContractResolver = New IgnoreGuidsResolver(),

@@ -53,8 +53,8 @@ Public Class cssocket
                 ' Stays all zeros when the source address is empty or doesn't parse.
                 Dim sourceIP As Byte() = {0, 0, 0, 0}
                 If Not (String.IsNullOrEmpty(EncoderUnits(i).RTPSourceAddress)) Then
-                    Dim ipAddress As Net.IPAddress = Nothing
-                    If Net.IPAddress.TryParse(EncoderUnits(i).RTPSourceAddress, ipAddress) Then
+                    Dim ipAddress As Global.System.Net.IPAddress = Nothing
+                    If Global.System.Net.IPAddress.TryParse(EncoderUnits(i).RTPSourceAddress, ipAddress) Then
                         sourceIP = ipAddress.GetAddressBytes
                     End If
                 End If
@@ -159,11 +159,11 @@ Public Class cssocket
         If (SendMeterMessage) Then
             ' The timer is paused while sending so a slow send can't overlap the next tick.
             metertimer.Stop()
-            If ConnectionState = WebSocketState.Open Then
+            If State = WebSocketState.Open Then
                 Context?.WebSocket?.Send(GetMeterData)
             Else
                 ' A tick with the socket no longer open closes this session.
-                Close()
+                Context.WebSocket.Close()
             End If
             metertimer.Start()
         End If

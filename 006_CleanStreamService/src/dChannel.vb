@@ -28,6 +28,7 @@ Public Interface dChannelSend
   Sub send(ByVal data() As Byte)
 
   ReadOnly Property isConnected As Boolean
+  ReadOnly Property type As dataType
   Property address As String
   Property port As Integer
   Property id As String

@@ -34,12 +34,12 @@ Public Class stsocket
 
     Private Sub stws_OnClose(obj As Object, e As CloseEventArgs)
         stConnected = False
-        Close()
+        Context.WebSocket.Close()
     End Sub
 
     Private Sub stws_OnError(obj As Object, e As ErrorEventArgs)
         stConnected = False
-        Close()
+        Context.WebSocket.Close()
 
     End Sub
 

@@ -238,8 +238,8 @@ Public Class webencoder
 				For i As Integer = 0 To encodelist.Count - 1
 					Try
 						' A client whose write throws is dropped from encodelist.
-						foo = TryCast(encodelist(i), WebSocketSharp.Net.ResponseStream)
-						foo.WriteMp3Stream(outBuffer, 0, len)
+						foo = encodelist(i)
+						foo.Write(outBuffer, 0, len)
 					Catch ex As Exception
 						encodelist.Remove(foo)
 					End Try
@@ -321,7 +321,7 @@ Public Class webencoder
 			For i As Integer = 0 To encodelist.Count - 1
 				Try
 					foo = encodelist(i)
-					foo.WriteMp3Stream(outBuffer, 0, len)
+					foo.Write(outBuffer, 0, len)
 				Catch ex As Exception
 					encodelist.Remove(foo)
 				End Try

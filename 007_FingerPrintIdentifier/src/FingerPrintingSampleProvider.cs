@@ -46,7 +46,7 @@ namespace FingerPrintIdentifier
             int samplesRead = 0;
             float[] arr = new float[count];
             samplesRead = Source.Read(arr, 0, count);
-            System.Buffer.BlockCopy(arr, 0, buffer, offset, samplesRead * 4);
+            System.Buffer.BlockCopy(arr, 0, buffer, offset * 4, samplesRead * 4);
 
             // WaveBuffer exposes the same memory as floats and bytes, letting the float samples be
             // queued as bytes for the resampler.
@@ -121,7 +121,7 @@ namespace FingerPrintIdentifier
         {
             Source = source;
             bufferedSampleProvider = new BufferedWaveProvider(WaveFormat);
-            resampler = new MediaFoundationResampler(bufferedSampleProvider, _FPFormat).ToSampleProvider();
+            resampler = new NAudio.Wave.SampleProviders.WdlResamplingSampleProvider(bufferedSampleProvider.ToSampleProvider().ToMono(), _FPFormat.SampleRate);
 
             tokenSource = new CancellationTokenSource();
 

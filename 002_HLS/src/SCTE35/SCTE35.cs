@@ -1,4 +1,3 @@
-using ccsTimer;
 using System;
 using System.Linq;
 using System.Text;

@@ -12,10 +12,10 @@ namespace StereoToolWrapper
         [DllImport("kernel32", EntryPoint = "GetProcAddress", ExactSpelling = true, SetLastError = true, CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
         static extern IntPtr GetProcAddress(IntPtr hModule, string procName);
 
-        [DllImport("dl", EntryPoint = "dlopen", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
+        [DllImport("libdl.so.2", EntryPoint = "dlopen", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
         static extern IntPtr dlopen(string filename, int flags);
 
-        [DllImport("dl", EntryPoint = "dlsym", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
+        [DllImport("libdl.so.2", EntryPoint = "dlsym", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
         static extern IntPtr dlsym(IntPtr handle, string symbol);
 
         internal static IntPtr Load(string fileName)

@@ -1,0 +1,172 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Text.RegularExpressions;
+using CleanStreamPrototypes;
+using HLS;
+using Xunit;
+
+namespace CleanStream.Tests.HLSTests
+{
+    public class HlsPackagerJobTests
+    {
+        private static string Unique(string job) => job + "_" + Guid.NewGuid().ToString("N").Substring(0, 8);
+
+        // Job 1: AAC and MP3 segments, variant and master playlists, expired segments deleted.
+        [Fact]
+        public void PackagesAacAndMp3IntoAFolderAndDeletesExpiredSegments()
+        {
+            using (var rig = new HlsRig(Unique("job1"), false, (CodecProfile.LC, 128000), (CodecProfile.MP3, 128000)))
+            {
+                rig.Packager.ArchiveRetention = TimeSpan.FromSeconds(2);
+                rig.Feed(5, realTime: true);
+
+                string master = rig.Read(rig.Packager.Name + ".m3u8");
+                foreach (var (profile, codec) in new[] { (CodecProfile.LC, "aac"), (CodecProfile.MP3, "mp3") })
+                {
+                    HLSEncoder encoder = rig.Encoder(profile);
+                    Assert.Contains(encoder.Name + ".m3u8", master);
+                    string[] uris = HlsRig.Uris(rig.Playlist(profile));
+                    Assert.True(uris.Length >= 4, rig.Playlist(profile));
+                    string newest = Path.Combine(rig.Dir, uris.Last());
+                    string[] probe = HlsRig.Probe(newest).Split(',');
+                    Assert.Equal(codec, probe[0]);
+                    Assert.True(int.Parse(probe[1]) > 10, "frames: " + probe[1]);
+                    // The first segment has left the 2 s archive window, so its file is gone.
+                    Assert.False(File.Exists(Path.Combine(rig.Dir, uris[0])), uris[0] + " still there");
+                }
+            }
+        }
+
+        // Job 2: CUE marks a break with OATCLS, CUE-OUT, -CONT and -IN; SPLICE announces with a
+        // DATERANGE; the SCTE-35 in both reads back to what was set.
+        [Fact]
+        public void CueAndSpliceWriteScte35MarkersIntoThePlaylist()
+        {
+            using (var rig = new HlsRig(Unique("job2"), false, (CodecProfile.LC, 64000)))
+            {
+                rig.Feed(1, realTime: false);
+                rig.Packager.SetMetadata("CUE", "3000");
+                rig.Feed(5, realTime: false);
+
+                string playlist = rig.Playlist(CodecProfile.LC);
+                Match oatcls = Regex.Match(playlist, "#EXT-OATCLS-SCTE35:(\\S+)\r\n#EXT-X-CUE-OUT: Duration=3.000");
+                Assert.True(oatcls.Success, playlist);
+                Assert.Contains("#EXT-X-CUE-OUT-CONT: ElapsedTime=1.000,Duration=3.000,SCTE35=", playlist);
+                Assert.Contains("#EXT-X-CUE-IN", playlist);
+                var cue = Scte35Reader.FromBase64(oatcls.Groups[1].Value);
+                Assert.True(cue.CrcOk);
+                Assert.Equal(0xFC, cue.TableId);
+                Assert.Equal(5, cue.CommandType);
+                Assert.Equal(1u, cue.EventId);
+                Assert.True(cue.OutOfNetwork && cue.ProgramSplice && cue.DurationFlag && cue.TimeSpecified && cue.AutoReturn);
+                Assert.Equal(270000UL, cue.BreakDuration);
+                Assert.Equal(1, cue.AvailNum);
+
+                rig.Packager.SetMetadata("SPLICE", "ACTION=OUT;ID=44012;IN=3000;DURATION=2000;ANNOUNCE=3000;AVAIL=7;PROGRAM=300");
+                rig.Feed(5, realTime: true);
+
+                playlist = rig.Playlist(CodecProfile.LC);
+                Match range = Regex.Match(playlist, "#EXT-X-DATERANGE:ID=\"44012\",START-DATE=\"[^\"]+\",PLANNED-DURATION=2.000,SCTE35-OUT=(0x[0-9A-F]+)");
+                Assert.True(range.Success, playlist);
+                var announce = Scte35Reader.FromHex(range.Groups[1].Value);
+                Assert.True(announce.CrcOk);
+                Assert.Equal(44012u, announce.EventId);
+                Assert.True(announce.OutOfNetwork && announce.TimeSpecified && !announce.Immediate);
+                Assert.Equal(180000UL, announce.BreakDuration);
+                Assert.Equal(7, announce.AvailNum);
+                Assert.Equal(300, announce.UniqueProgramId);
+                // The booking then goes to air as a break of its own.
+                Assert.Contains("#EXT-X-CUE-OUT: Duration=2.000", playlist);
+                Assert.Contains(rig.Packager.MarkerHistory, m => m.Type == "CUE-OUT" && m.EventId == 44012);
+            }
+        }
+
+        // Job 3: TITLE reaches #EXTINF from the next segment on.
+        [Fact]
+        public void TitleReachesExtinf()
+        {
+            using (var rig = new HlsRig(Unique("job3"), false, (CodecProfile.MP3, 128000)))
+            {
+                rig.Feed(2, realTime: false);
+                rig.Packager.SetMetadata("TITLE", "Artist - Song");
+                rig.Feed(2, realTime: false);
+
+                string[] extinf = rig.Playlist(CodecProfile.MP3).Split(new[] { "\r\n" }, StringSplitOptions.None)
+                    .Where(l => l.StartsWith("#EXTINF:")).ToArray();
+                Assert.EndsWith(",", extinf.First());
+                Assert.EndsWith(",Artist - Song", extinf.Last());
+                Assert.Equal("Artist - Song", rig.Packager.GetMetadata("TITLE"));
+            }
+        }
+
+        // Job 4: the delayed playlist comes from the archive; a schedule switches the offset at
+        // its time.
+        [Fact]
+        public void TimeShiftedManifestIsWrittenAndItsScheduleSwitchesTheOffset()
+        {
+            using (var rig = new HlsRig(Unique("job4"), false, (CodecProfile.LC, 64000)))
+            {
+                rig.Packager.AddTimeShiftedManifest("delay", TimeSpan.FromSeconds(3), 2);
+                rig.Feed(6, realTime: true);
+
+                HLSEncoder encoder = rig.Encoder(CodecProfile.LC);
+                Assert.Contains(encoder.Name + "_delay.m3u8", rig.Read(rig.Packager.Name + "_delay.m3u8"));
+                string delayed = rig.Read(encoder.Name + "_delay.m3u8");
+                Assert.Contains("#EXT-X-START:TIME-OFFSET=", delayed);
+                string first = HlsRig.Uris(delayed).First();
+                string newest = HlsRig.Uris(rig.Playlist(CodecProfile.LC)).Last();
+                int Index(string uri) => int.Parse(Regex.Match(uri, "(\\d{9})\\.aac").Groups[1].Value);
+                // About three segments behind live.
+                Assert.InRange(Index(newest) - Index(first), 2, 4);
+                Assert.True(File.Exists(Path.Combine(rig.Dir, first)));
+
+                TimeShiftedManifestConfig config = rig.Packager.TimeShiftedManifests.Single();
+                config.Schedules = new System.Collections.Generic.List<ManifestOffsetSchedule> {
+                    // Second Sunday of March 02:00 -> 1 h; first Sunday of November 02:00 -> 0.
+                    new ManifestOffsetSchedule { Month = 3, Week = 2, DayOfWeek = 0, Hour = 2, Minute = 0, OffsetSeconds = 3600 },
+                    new ManifestOffsetSchedule { Month = 11, Week = 1, DayOfWeek = 0, Hour = 2, Minute = 0, OffsetSeconds = 0 },
+                };
+                string detail;
+                // November 1st 2026 is a Sunday.
+                Assert.True(ManifestOffsetSchedule.ApplyMostRecent(config, new DateTime(2026, 11, 1, 1, 59, 0, DateTimeKind.Utc), TimeZoneInfo.Utc, out detail));
+                Assert.Equal(TimeSpan.FromHours(1), config.Offset);
+                Assert.False(ManifestOffsetSchedule.ApplyMostRecent(config, new DateTime(2026, 11, 1, 1, 59, 30, DateTimeKind.Utc), TimeZoneInfo.Utc, out detail));
+                Assert.True(ManifestOffsetSchedule.ApplyMostRecent(config, new DateTime(2026, 11, 1, 2, 0, 0, DateTimeKind.Utc), TimeZoneInfo.Utc, out detail));
+                Assert.Equal(TimeSpan.Zero, config.Offset);
+                Assert.Equal("20261101T0200|0", config.LastAppliedSchedule);
+            }
+        }
+
+        // Job 5: a packager started again under the same name gets its archive and markers back.
+        [Fact]
+        public void JournalsRestoreTheArchiveOnRestart()
+        {
+            string name = Unique("job5");
+            using (var rig = new HlsRig(name, true, (CodecProfile.LC, 64000)))
+            {
+                rig.Feed(2, realTime: false);
+                rig.Packager.SetMetadata("CUE", "2000");
+                rig.Feed(3, realTime: false);
+                HLSEncoder before = rig.Encoder(CodecProfile.LC);
+                var archived = before.ArchiveIndex.GetAll().Select(s => s.SegmentName).ToList();
+                int lastIndex = before.CurrentSegmentIndex;
+                Assert.True(archived.Count >= 4);
+                rig.Packager.Dispose();
+
+                rig.Packager = rig.Create(name, true, (CodecProfile.LC, 64000));
+                HLSEncoder after = rig.Encoder(CodecProfile.LC);
+                Assert.Equal(archived, after.ArchiveIndex.GetAll().Select(s => s.SegmentName).ToList());
+                Assert.Equal(lastIndex, after.CurrentSegmentIndex);
+                Assert.Contains(rig.Packager.MarkerHistory, m => m.Type == "CUE-OUT" && m.DurationSec == 2 && m.Scte35Base64 != null);
+                Assert.Contains(rig.Packager.MarkerHistory, m => m.Type == "CUE-IN");
+                // The folder still holds the restored segments.
+                Assert.True(File.Exists(Path.Combine(rig.Dir, archived.Last())));
+
+                rig.Feed(1.2, realTime: false);
+                // Numbering goes on from the restored archive.
+                Assert.Equal(lastIndex + 1, after.ArchiveIndex.Last.SegmentIndex);
+            }
+        }
+    }
+}

@@ -1,0 +1,90 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using NAudio.Wave;
+using NAudio.Wave.SampleProviders;
+using PortAudioProvider;
+using Xunit;
+
+namespace CleanStream.Tests.PortAudio
+{
+    // The machine has no sound card: ALSA is pointed, before PortAudio first starts, at a
+    // configuration whose default PCM is of type null (it takes and gives audio as fast as asked).
+    public class PortAudioProviderTests
+    {
+        static PortAudioProviderTests()
+        {
+            string config = Path.Combine(Path.GetTempPath(), "cleanstream-alsa-null.conf");
+            File.WriteAllText(config, "pcm.!default {\n    type null\n}\n");
+            Environment.SetEnvironmentVariable("ALSA_CONFIG_PATH", config);
+        }
+
+        static int DefaultDevice(System.Collections.Generic.List<DeviceItem> devices)
+        {
+            return devices.Single(d => d.DeviceName == "default").DeviceId;
+        }
+
+        [Fact]
+        public void InputAndOutputDevicesAreListed()
+        {
+            var inputs = PortAudioWaveInProvider.GetAvailableInputDevices();
+            var outputs = PortAudioWaveOutProvider.GetAvailableOutputDevices();
+
+            Assert.Contains(inputs, d => d.DeviceName == "default" && d.Device.maxInputChannels > 0);
+            Assert.Contains(outputs, d => d.DeviceName == "default" && d.Device.maxOutputChannels > 0);
+        }
+
+        [Fact]
+        public void RecordsFloatStereoUntilStopped()
+        {
+            int device = DefaultDevice(PortAudioWaveInProvider.GetAvailableInputDevices());
+            IWaveIn waveIn = new PortAudioWaveInProvider { DeviceNumber = device };
+            long bytes = 0;
+            int size = 0;
+            var received = new ManualResetEvent(false);
+            var stopped = new ManualResetEvent(false);
+            waveIn.DataAvailable += (s, e) => { size = e.BytesRecorded; Interlocked.Add(ref bytes, e.BytesRecorded); received.Set(); };
+            waveIn.RecordingStopped += (s, e) => stopped.Set();
+
+            waveIn.StartRecording();
+            Assert.True(received.WaitOne(5000));
+            waveIn.StopRecording();
+
+            Assert.True(stopped.WaitOne(5000));
+            long atStop = Interlocked.Read(ref bytes);
+            Thread.Sleep(200);
+            Assert.Equal(atStop, Interlocked.Read(ref bytes));
+            Assert.Equal(960 * 2 * 4, size);
+            Assert.Equal(WaveFormatEncoding.IeeeFloat, waveIn.WaveFormat.Encoding);
+            Assert.Equal(48000, waveIn.WaveFormat.SampleRate);
+            Assert.Equal(2, waveIn.WaveFormat.Channels);
+        }
+
+        [Fact]
+        public void PlaysAProviderUntilStopped()
+        {
+            int device = DefaultDevice(PortAudioWaveOutProvider.GetAvailableOutputDevices());
+            var tone = new NotifyingSampleProvider(new SignalGenerator(48000, 2) { Frequency = 440, Gain = 0.2 });
+            long frames = 0;
+            tone.Sample += (s, e) => Interlocked.Increment(ref frames);
+            IWavePlayer player = new PortAudioWaveOutProvider { DeviceNumber = device };
+            var stopped = new ManualResetEvent(false);
+            player.PlaybackStopped += (s, e) => stopped.Set();
+
+            player.Init(tone.ToWaveProvider());
+            player.Play();
+            Assert.Equal(PlaybackState.Playing, player.PlaybackState);
+            SpinWait.SpinUntil(() => Interlocked.Read(ref frames) >= 48000, 5000);
+            player.Stop();
+
+            Assert.True(stopped.WaitOne(5000));
+            Assert.Equal(PlaybackState.Stopped, player.PlaybackState);
+            long atStop = Interlocked.Read(ref frames);
+            Assert.True(atStop >= 48000);
+            Thread.Sleep(200);
+            Assert.Equal(atStop, Interlocked.Read(ref frames));
+            player.Dispose();
+        }
+    }
+}

@@ -1,0 +1,150 @@
+Imports System.IO
+Imports System.Net
+Imports System.Xml
+Imports CleanStreamService
+Imports Xunit
+
+''' <summary>
+''' Issue 5: the service starts from Settings.xml, stops and restarts; its settings round-trip;
+''' the licence caps the units; the scheduler purges old logs.
+''' </summary>
+Public Class ServiceStartTests
+
+    Private Shared Function ReadLog() As String
+        Using fs As New FileStream(Path.Combine(BaseDir, "logs", "cleanstream.log"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete)
+            Using reader As New StreamReader(fs)
+                Return reader.ReadToEnd()
+            End Using
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub StartsListensStopsAndRestarts()
+        Dim doc = WriteSettings()
+        Dim ports() As Integer = {CInt(Setting(doc, "webPort")), CInt(Setting(doc, "HLSwebPort")), CInt(Setting(doc, "tcpControl"))}
+        Dim svc As New TestService()
+        svc.StartService()
+        Try
+            Assert.True(WaitFor(Function() ports.All(Function(p) Listens(p))), "web, HLS and TCP control servers listen")
+            Assert.Contains("CleanStream started", ReadLog())
+
+            svc.RestartThread()
+            Assert.True(WaitFor(Function() ports.All(Function(p) Listens(p))), "all listen again after a restart")
+        Finally
+            svc.StopService()
+        End Try
+        Assert.True(WaitFor(Function() Not ports.Any(Function(p) Listens(p))), "nothing listens after stop")
+    End Sub
+
+    <Fact>
+    Public Sub GlobalSettingsComeBackFromSaveSettings()
+        Dim doc = WriteSettings(Sub(d)
+                                    Dim g = d.SelectSingleNode("/configuration/globalSettings")
+                                    g.SelectSingleNode("sortingMode").InnerText = "2"
+                                    g.SelectSingleNode("keepsLogsForDays").InnerText = "7"
+                                    g.SelectSingleNode("defaultEncodingRate").InnerText = "64"
+                                    g.SelectSingleNode("mailServer").InnerText = "127.0.0.1"
+                                    g.SelectSingleNode("mailPort").InnerText = "2525"
+                                    g.SelectSingleNode("mailAuth").InnerText = "True"
+                                    g.SelectSingleNode("mailUser").InnerText = "user"
+                                    g.SelectSingleNode("mailFrom").InnerText = "cs@localhost"
+                                    g.SelectSingleNode("password").InnerText = "secret"
+                                    g.SelectSingleNode("mailSendAudio").InnerText = "True"
+                                    g.SelectSingleNode("webTheme").InnerText = "1"
+                                    g.SelectSingleNode("webApiLogging").InnerText = "True"
+                                    g.SelectSingleNode("syslogRemotePort").InnerText = "1514"
+                                    g.SelectSingleNode("mailGroups").InnerXml = "<mailGroup><name>ops</name><guid>6f1c1a52-0000-4000-8000-000000000001</guid><addresss><address>a@localhost</address><address>b@localhost</address></addresss></mailGroup>"
+                                End Sub)
+        Dim svc As New TestService()
+        svc.StartService()
+        Try
+            svc.SaveSettings()
+        Finally
+            svc.StopService()
+        End Try
+
+        Dim saved As New XmlDocument()
+        saved.Load(SettingsPath)
+        For Each node As XmlNode In doc.SelectSingleNode("/configuration/globalSettings").ChildNodes
+            If node.NodeType <> XmlNodeType.Element OrElse node.SelectNodes("*").Count > 0 Then Continue For
+            Assert.Equal(node.Name & "=" & node.InnerText, node.Name & "=" & Setting(saved, node.Name))
+        Next
+        Assert.Equal(doc.SelectSingleNode("//mailGroups").OuterXml, saved.SelectSingleNode("//mailGroups").OuterXml)
+    End Sub
+
+    <Fact>
+    Public Sub RefusingLicenceLoadsAndAddsNoUnit()
+        Dim doc = WriteSettings(Sub(d)
+                                    d.SelectSingleNode("/configuration/Cleanstream").InnerXml =
+                                        "<EncoderUnit><FriendlyName>Studio</FriendlyName><asioDriverName /><WaveinDeviceID /><AudioInputMode>RTP</AudioInputMode>" &
+                                        "<AudioInput><FriendlyName>Studio</FriendlyName><Type>RTP</Type><BindAddress>127.0.0.1</BindAddress><MulticastAddress>239.192.0.32</MulticastAddress><MulticastPort>5004</MulticastPort></AudioInput>" &
+                                        "<WaveoutDeviceID /><Settings><PlayerID>1</PlayerID><AudioDelay>0</AudioDelay></Settings></EncoderUnit>"
+                                End Sub)
+        Dim web As Integer = CInt(Setting(doc, "webPort"))
+        Dim svc As New TestService()
+        svc.StartService()
+        Try
+            Assert.True(WaitFor(Function() Not svc.EncoderUnitThread.IsAlive), "LoadSettings ends")
+            Assert.Empty(svc.EncoderUnits)
+
+            Dim sid As String = Guid.NewGuid.ToString("N")
+            svc.db.GetCollection(Of csuser)("users").Insert(New csuser With {.Username = "admin-" & sid, .isAdmin = True})
+            svc.db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "admin-" & sid, .SessionID = sid})
+            Assert.Equal("401 Not logged in", HttpGet(web, "/add", Nothing))
+            Assert.Equal("400 Licence count exceeded", HttpGet(web, "/add", sid))
+            Assert.Empty(svc.EncoderUnits)
+
+            ' Nothing loaded, so there is nothing to delete or reload.
+            svc.DeletePlayer(Guid.NewGuid.ToString)
+            Assert.False(svc.ReloadPlayer(Guid.NewGuid.ToString))
+            Assert.Equal(1, LoadedSettings().SelectNodes("//Cleanstream/EncoderUnit").Count)
+        Finally
+            svc.StopService()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SchedulerPurgesLogsOlderThanKeepsLogsForDays()
+        WriteSettings(Sub(d) d.SelectSingleNode("/configuration/globalSettings/keepsLogsForDays").InnerText = "30")
+        Dim folder As String = Path.Combine(BaseDir, "logs", "purgetest")
+        Directory.CreateDirectory(folder)
+        Dim oldLog As String = Path.Combine(folder, "old.log")
+        Dim newLog As String = Path.Combine(folder, "new.log")
+        File.WriteAllText(oldLog, "old")
+        File.WriteAllText(newLog, "new")
+        File.SetLastWriteTime(oldLog, DateTime.Now.AddDays(-31))
+        File.SetLastWriteTime(newLog, DateTime.Now.AddDays(-29))
+        Dim svc As New TestService()
+        svc.StartService()
+        Try
+            Assert.True(WaitFor(Function() Not File.Exists(oldLog)), "the old log is purged")
+            Assert.True(File.Exists(newLog))
+            Assert.Contains("LogPurge", svc.ScheduleEngine.GetTriggers().Result)
+        Finally
+            svc.StopService()
+        End Try
+    End Sub
+
+    Private Shared Function LoadedSettings() As XmlDocument
+        Dim doc As New XmlDocument()
+        doc.Load(SettingsPath)
+        Return doc
+    End Function
+
+    Private Shared Function HttpGet(port As Integer, path As String, sessionId As String) As String
+        Dim req = CType(WebRequest.Create("http://127.0.0.1:" & port & path), HttpWebRequest)
+        req.Timeout = 10000
+        If sessionId IsNot Nothing Then req.Headers.Add("Cookie", "JSESSIONID=" & sessionId)
+        Dim res As HttpWebResponse
+        Try
+            res = CType(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            res = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using res
+            Using reader As New StreamReader(res.GetResponseStream())
+                Return CInt(res.StatusCode) & " " & reader.ReadToEnd()
+            End Using
+        End Using
+    End Function
+End Class
