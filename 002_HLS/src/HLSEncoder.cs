@@ -689,7 +689,9 @@ namespace HLS
                     {
                         try
                         {
-                            currentCueSection = cueRequest.Build(ptsClockSec);
+                            // The break starts with this segment; ptsClockSec has already moved
+                            // on to its end.
+                            currentCueSection = cueRequest.Build(ptsClockSec - segment.SegmentLength);
                             HLSPackager.Logger?.Info($"[HLSEncoder] - {Name} - cue-out for splice event {cueRequest.EventId} starting at segment {segment.SegmentIndex}");
                         }
                         catch (Exception ex)

@@ -162,14 +162,23 @@ Partial Public Class CleanStream
             myDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("syslogRemotePort", "514", myDoc))
         End If
 
-        ' A missing fingerPrintAssets element is created empty at global level. Existing asset
-        ' children are left as they are.
+        ' A missing fingerPrintAssets element is created empty at global level. Its asset
+        ' children are rewritten from the fingerprint list: the id and file name of each.
         If myDoc.SelectSingleNode("/configuration/globalSettings/fingerPrintAssets") Is Nothing Then
             myDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("fingerPrintAssets", "", myDoc))
         End If
 
         Dim assets As XmlNodeList = myDoc.SelectNodes("configuration/globalSettings/fingerPrintAssets/asset")
         Dim assetparent As XmlNode = myDoc.SelectSingleNode("configuration/globalSettings/fingerPrintAssets")
+        For i = 0 To assets.Count - 1
+            assetparent.RemoveChild(assets(i))
+        Next
+        For Each fpasset As FingerPrintAsset In fingerprint
+            Dim assetnode As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "asset", "")
+            assetnode.AppendChild(CreateSetting("id", fpasset.id.ToString, myDoc))
+            assetnode.AppendChild(CreateSetting("name", fpasset.name, myDoc))
+            assetparent.AppendChild(assetnode)
+        Next
 
         Dim mailgrouplist As XmlNodeList = myDoc.SelectNodes("configuration/globalSettings/mailGroups/mailGroup")
         Dim mailgroupparent As XmlNode = myDoc.SelectSingleNode("configuration/globalSettings/mailGroups")

@@ -113,6 +113,7 @@ Partial Public Class CleanStream
 
 		Try
 			ReadGlobalSettings(xmlDoc, glob)
+			LoadFingerPrintAssets(glob)
 		Catch ex As Exception
 			logger.Error("Settings.xml: " & ex.Message)
 			Throw
@@ -161,11 +162,15 @@ Partial Public Class CleanStream
 		End If
 
 		luaEngine = New LuaEngine.Engine()
+		AddHandler luaEngine.EmailEvent, AddressOf LuaEmail
 		AddHandler luaEngine.LuaDebugMessage, Sub(sender As Object, message As Object)
 												  If http IsNot Nothing Then
 													  http.BroadcastDebugMessage(CStr(message))
 												  End If
 											  End Sub
+
+		' The receivers SaveSettings writes come back before the web server takes the next free id.
+		LoadDataReceivers(glob)
 
 		' The web server, wrapped for the Lua engine.
 		Dim cssTheme As Http.bootstrapTheme = CType(ReadInteger(glob, "webTheme", 0), Http.bootstrapTheme)
@@ -208,7 +213,12 @@ Partial Public Class CleanStream
 													 http.BroadcastMessage(str)
 												 End If
 											 End Sub
-		AddHandler new_server.RaiseFailure, Sub(port As Integer) logger.Error("TCP control server failed on port " & port)
+		AddHandler new_server.RaiseFailure, Sub(port As Integer)
+												' OnStop aborts the listening thread, which ends Listen this way too.
+												If (Thread.CurrentThread.ThreadState And ThreadState.AbortRequested) = 0 Then
+													logger.Error("TCP control server failed on port " & port)
+												End If
+											End Sub
 		TcpControlThread = New Thread(AddressOf new_server.Listen)
 		TcpControlThread.IsBackground = True
 		TcpControlThread.Start()
@@ -290,6 +300,61 @@ Partial Public Class CleanStream
 				group.address.Add(addressnode.InnerText)
 			Next
 			mailGroups.Add(group)
+		Next
+	End Sub
+
+	''' <summary>
+	''' The Lua data receivers of globalSettings (UDP, TCP server and client, Axia, timers, file
+	''' watchers, Zetta), each added to the Lua engine with its saved id and connected. The first
+	''' Axia receiver is the node that Axia GPIO talks to.
+	''' </summary>
+	Private Sub LoadDataReceivers(ByVal glob As XmlNode)
+		Axia = Nothing
+		Dim receivers As New List(Of Global.LuaEngine.IDataChannelReceive)
+		For Each node As XmlNode In glob.SelectNodes("UDPReceivers/UDPReceiver")
+			receivers.Add(New Global.LuaEngine.UdpRxDataChannel(ReadInteger(node, "Port", 0)) With {.Name = ReadString(node, "Name", "UDP"), .Id = ReadInteger(node, "Id", -1), .Enabled = ReadBoolean(node, "Enabled", True), .LoggingEnabled = ReadBoolean(node, "LoggingEnabled", False)})
+		Next
+		For Each node As XmlNode In glob.SelectNodes("TCPReceivers/TCPReceiver")
+			receivers.Add(New Global.LuaEngine.TcpRxServerDataChannel(ReadInteger(node, "Port", 0)) With {.Name = ReadString(node, "Name", "TCP Server"), .Id = ReadInteger(node, "Id", -1), .Enabled = ReadBoolean(node, "Enabled", True), .LoggingEnabled = ReadBoolean(node, "LoggingEnabled", False)})
+		Next
+		For Each node As XmlNode In glob.SelectNodes("TCPClientReceivers/TCPClientReceiver")
+			' SaveSettings writes CR and tab as \r and \t.
+			receivers.Add(New Global.LuaEngine.TcpRxClientDataChannel(ReadString(node, "Address", ""), ReadInteger(node, "Port", 0)) With {
+				.Name = ReadString(node, "Name", "TCP Client"), .Id = ReadInteger(node, "Id", -1), .Enabled = ReadBoolean(node, "Enabled", True), .LoggingEnabled = ReadBoolean(node, "LoggingEnabled", False),
+				.InitMsg = ReadString(node, "InitMsg", "").Replace("\r", vbCr).Replace("\n", vbLf).Replace("\t", vbTab),
+				.KeepAliveEnabled = ReadBoolean(node, "KeepAliveEnabled", False),
+				.KeepAliveMsg = ReadString(node, "KeepAliveMsg", "").Replace("\r", vbCr).Replace("\n", vbLf).Replace("\t", vbTab),
+				.KeepAliveInterval = ReadInteger(node, "KeepAliveInterval", 30000)})
+		Next
+		For Each node As XmlNode In glob.SelectNodes("AxiaReceivers/AxiaReceiver")
+			Dim axiarx As New Global.LuaEngine.AxiaRxDataChannel(ReadString(node, "IpAddress", ""), ReadInteger(node, "Port", LwrpPort)) With {.Name = ReadString(node, "Name", "Axia"), .Id = ReadInteger(node, "Id", -1), .LoggingEnabled = ReadBoolean(node, "LoggingEnabled", False)}
+			If Axia Is Nothing Then Axia = axiarx
+			receivers.Add(axiarx)
+		Next
+		For Each node As XmlNode In glob.SelectNodes("EventTimers/EventTimer")
+			Dim time As TimeSpan = TimeSpan.FromMinutes(1)
+			TimeSpan.TryParse(ReadString(node, "Time", ""), time)
+			receivers.Add(New Global.LuaEngine.LuaTimer(ReadString(node, "Name", "Timer"), time) With {.Id = ReadInteger(node, "Id", -1), .Enabled = ReadBoolean(node, "Enabled", True), .LoggingEnabled = ReadBoolean(node, "LoggingEnabled", False)})
+		Next
+		For Each node As XmlNode In glob.SelectNodes("Watchers/Watcher")
+			receivers.Add(New Global.LuaEngine.FileWatcherDataChannel(ReadString(node, "Path", ""), ReadString(node, "Filter", "*.*")) With {.Name = ReadString(node, "Name", "File Watcher"), .Id = ReadInteger(node, "Id", -1), .isEnabled = ReadBoolean(node, "Enabled", True), .LoggingEnabled = ReadBoolean(node, "LoggingEnabled", False)})
+		Next
+		For Each node As XmlNode In glob.SelectNodes("ZettaReceivers/ZettaReceiver")
+			Dim zetta As New Global.LuaEngine.ZettaClientDataChannel(ReadString(node, "Address", ""), ReadInteger(node, "Port", 0), ReadString(node, "Username", ""), ReadString(node, "Password", "")) With {
+				.Name = ReadString(node, "Name", "Zetta"), .Id = ReadInteger(node, "Id", -1), .Enabled = ReadBoolean(node, "Enabled", True), .LoggingEnabled = ReadBoolean(node, "LoggingEnabled", False),
+				.AlertingEnabled = ReadBoolean(node, "AlertingEnabled", False), .ignoreQueueChanges = ReadBoolean(node, "IgnoreQueueChanges", False)}
+			For Each sitenode As XmlNode In node.SelectNodes("ZettaSites/ZettaSite")
+				zetta.myzettasites.Add(New Global.LuaEngine.ZettaSite With {.Id = ReadInteger(sitenode, "Id", 0), .Name = ReadString(sitenode, "Name", "")})
+			Next
+			receivers.Add(zetta)
+		Next
+		For Each rx As Global.LuaEngine.IDataChannelReceive In receivers
+			Try
+				luaEngine.AddReceiver(rx)
+				rx.Connect()
+			Catch ex As Exception
+				logger.Error("Data receiver " & rx.Name & " (" & rx.Type & "): " & ex.Message)
+			End Try
 		Next
 	End Sub
 
@@ -639,7 +704,7 @@ Partial Public Class CleanStream
 				axiagpio.Dispose()
 			End If
 			AxiaGpioObj.ClearStatus()
-			axiagpio = New TCPConnection(Axia.IPAddress.ToString, LwrpPort)
+			axiagpio = New TCPConnection(Axia.IPAddress.ToString, If(Axia.Port > 0, Axia.Port, LwrpPort))
 			AddHandler axiagpio.Connected, Sub(sender As TCPConnection)
 											   AxiaGpioObj.AxiaConnected = True
 											   axialogger.Info("Axia GPIO connected to " & Axia.IPAddress.ToString)

@@ -243,7 +243,7 @@ Partial Public Class CleanStream
 			Try
 				Dim certcollection As LiteDB.LiteCollection(Of sslcertificates) = db.GetCollection(Of sslcertificates)("sslcertificates")
 				certcollection.EnsureIndex(Function(x) x._guid, False)
-				Dim cert_obj As sslcertificates = certcollection.FindOne(Function(x) x._guid = sslCertPath)
+				Dim cert_obj As sslcertificates = certcollection.FindOne(Function(x) x._guid.Equals(sslCertPath))
 				If cert_obj IsNot Nothing Then
 					Dim certpath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cert", cert_obj.Filename)
 					Dim certpass As String = PasswordHash.Decode(cert_obj.Password)

@@ -6,8 +6,8 @@ Imports System.Collections.Generic
 Imports Newtonsoft.Json
 
 ''' <summary>
-''' UDP destination with no lasting connection. It always reports connected, and connect does
-''' nothing.
+''' UDP destination with no lasting connection. It always reports connected, and connect makes
+''' the socket it sends from.
 ''' </summary>
 Public Class udpDataClientSend
 	Implements dChannelSend
@@ -106,6 +106,7 @@ Public Class udpDataClientSend
 		End Set
 	End Property
 	Public Sub connect() Implements dChannelSend.connect
+		If udpClient Is Nothing Then udpClient = New Net.Sockets.UdpClient()
 	End Sub
 	Private Property ctlid As Integer Implements dChannelSend.ctlid
 		Get

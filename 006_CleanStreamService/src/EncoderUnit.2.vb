@@ -235,6 +235,12 @@ Partial Public Class EncoderUnit
             _postdelaymeter = Nothing
         End If
 
+        If FingerPrintProvider IsNot Nothing Then
+            RemoveHandler FingerPrintProvider.FingerPrintMatched, AddressOf FingerPrintMatched
+            FingerPrintProvider.Dispose()
+            FingerPrintProvider = Nothing
+        End If
+
 
         If sampleA IsNot Nothing Then
             sampleA = Nothing
@@ -307,13 +313,22 @@ Partial Public Class EncoderUnit
 
     End Sub
 
+    ''' <summary>
+    ''' The asset joins the unit's list and, while the audio path runs, is matched from now on; a
+    ''' path built without assets gets its fingerprint provider now.
+    ''' </summary>
     Public Sub AddFingerPrint(ByVal asset As FingerPrintAsset)
-
-
+        If fingerprintlist.Exists(Function(x) x.id = asset.id) Then Exit Sub
+        fingerprintlist.Add(asset)
+        If FingerPrintProvider IsNot Nothing Then
+            AddFingerPrintHash(asset)
+        ElseIf PostStreamingProvider IsNot Nothing AndAlso _postdelaymeter IsNot Nothing Then
+            If CreateFingerPrintProvider() Then CreatePostDelayMeter(FingerPrintProvider.ToWaveProvider())
+        End If
     End Sub
     Public Sub RemoveFingerPrint(ByVal id As Guid)
-
-
+        fingerprintlist.RemoveAll(Function(x) x.id = id)
+        If FingerPrintProvider IsNot Nothing Then FingerPrintProvider.RemoveFingerPrint(id)
     End Sub
 
     Public Sub RTMPPackageManager()

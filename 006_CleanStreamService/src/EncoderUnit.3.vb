@@ -218,12 +218,13 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
             If HLSPackageManager Is Nothing Then LoadPackageManager(EncoderUnitName.Replace(" ", "_"), 5, 10)
             HLSPackageManager.Init(HLSBuffer)
             ' The order matters: the processor reads the buffered provider, the post-stream
-            ' provider reads the processor, and the meter reads the post-stream provider. HLS
-            ' playback starts only when all four succeed; any failure cleans up and returns False.
+            ' provider reads the processor, and the meter reads the post-stream provider (through
+            ' the fingerprint provider when the unit has assets). HLS playback starts only when all
+            ' succeed; any failure cleans up and returns False.
             If CreateBufferedWaveProvider(_globalWaveFormat) Then
                 If CreateStereoTool() Then
-                    If CreatePostStreamingProvider() Then
-                        If CreatePostDelayMeter(PostStreamingProvider) Then
+                    If CreatePostStreamingProvider() AndAlso CreateFingerPrintProvider() Then
+                        If CreatePostDelayMeter(If(FingerPrintProvider Is Nothing, PostStreamingProvider, FingerPrintProvider.ToWaveProvider())) Then
                             HLSPackageManager.Play()
                             WaveOutPut = True
                         End If
@@ -244,7 +245,29 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         Return True
     End Function
 
+    ''' <summary>
+    ''' With fingerprint assets the unit puts a FingerPrintingSampleProvider between the
+    ''' post-stream provider and the meter, holding every asset's hash; without assets there is
+    ''' none. A provider made before is stopped first.
+    ''' </summary>
     Public Function CreateFingerPrintProvider()
+        Try
+            If FingerPrintProvider IsNot Nothing Then
+                RemoveHandler FingerPrintProvider.FingerPrintMatched, AddressOf FingerPrintMatched
+                FingerPrintProvider.Dispose()
+                FingerPrintProvider = Nothing
+            End If
+            If fingerprintlist.Count = 0 Then Return True
+            FingerPrintProvider = New FingerPrintIdentifier.FingerPrintingSampleProvider()
+            FingerPrintProvider.Init(PostStreamingProvider)
+            fingerprintlist.ForEach(Sub(asset) AddFingerPrintHash(asset))
+            AddHandler FingerPrintProvider.FingerPrintMatched, AddressOf FingerPrintMatched
+        Catch ex As Exception
+            logger.Error("Player_" & playerid & " CreateFingerPrintProvider failed - " & ex.Message)
+            Return False
+        End Try
+        logger.Debug("Player_" & playerid & " Create FingerPrintProvider")
+        Return True
     End Function
 
     Public Function CreatePostStreamingProvider()

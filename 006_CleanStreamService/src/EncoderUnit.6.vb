@@ -385,40 +385,40 @@ Partial Public Class EncoderUnit
     End Sub
     Public Function AddTcpDataPort(Port As Integer, Optional guid As String = Nothing) As Object
         ' A server is added to _tcpServerDataList only by BeginTcpDataServer, after its Listen
-        ' succeeds on the new thread. A port whose thread is still starting is not yet found
-        ' here, and True means a thread was started, not that the port is listening.
+        ' succeeds on the new thread; True is returned once it is listed, False when it could not listen.
         Dim tcpSettingsData = _tcpServerDataList.Find(Function(x) x.port = Port)
         If tcpSettingsData Is Nothing Then
-            BeginTCPDataServerThread = New Thread(New ParameterizedThreadStart(AddressOf BeginTcpDataServer))
+            Dim serverThread = New Thread(New ParameterizedThreadStart(AddressOf BeginTcpDataServer))
+            BeginTCPDataServerThread = serverThread
             ' guid is passed as given and may be Nothing, unlike in LoadTcpDataPorts, which
             ' always creates one.
             BeginTCPDataServerThread.Start(New Object() {Port, guid})
-            Return True
+            SpinWait.SpinUntil(Function() Not serverThread.IsAlive OrElse _tcpServerDataList.Exists(Function(x) x.port = Port), 5000)
+            Return _tcpServerDataList.Exists(Function(x) x.port = Port)
         Else
             Return False
         End If
     End Function
     Public Function DeleteTcpControlPort(port As Integer) As Boolean
-        Dim tcpData = _tcpServerDataList.Find(Function(x) x.port = port)
+        Dim tcpData = tcpServer.all_servers.Find(Function(x) x.port = port)
 
         If tcpData IsNot Nothing Then
             tcpData.stop_server = True
 
             tcpData.StopListening()
-            _tcpServerDataList.Remove(tcpData)
-
+            Return True
         End If
         Return False
     End Function
-    Public Function DeleteTcpDataPort(guid As String) As Boolean
+    Public Function DeleteTcpDataPort(port As Integer) As Boolean
 
-        ' Only the first server whose id matches is stopped and removed.
-        For i As Integer = _tcpServerData.all_servers.Count - 1 To 0 Step -1
-            If _tcpServerData.all_servers(i).id = guid Then
-                _tcpServerData.all_servers(i).stop_server = True
+        ' Only the first server on the port is stopped and removed.
+        For i As Integer = _tcpServerDataList.Count - 1 To 0 Step -1
+            If _tcpServerDataList(i).port = port Then
+                _tcpServerDataList(i).stop_server = True
 
-                _tcpServerData.all_servers(i).StopListening()
-                _tcpServerData.all_servers.RemoveAt(i)
+                _tcpServerDataList(i).StopListening()
+                _tcpServerDataList.RemoveAt(i)
                 Return True
             End If
         Next
@@ -490,21 +490,28 @@ Partial Public Class EncoderUnit
 
     End Sub
     Public Sub SendEmailThread(ByVal msg As Object)
+        SendEmail(msg, EmailServerSettings.Server, logger, "Player_" & playerid)
+    End Sub
+
+    ''' <summary>
+    ''' Sends one message: connects to the host and port of msg.server and logs in with the
+    ''' configured user and password when auth is on. A failure, an unreachable server too, is
+    ''' logged and ends only this send. Lua's Email sends this way too.
+    ''' </summary>
+    Public Shared Sub SendEmail(ByVal msg As EmailMessage, ByVal server As EmailServer, ByVal logger As log4net.ILog, ByVal source As String)
         Dim client = New SmtpClient()
         Try
             ' The server certificate is accepted only when there are no SSL policy errors.
             client.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(Function(se, cert, chain, sslerror) sslerror = SslPolicyErrors.None)
 
-            ' msg arrives as Object, so msg.server and msg.msg are late-bound and resolved at
-            ' run time. A wrong argument type fails here and is logged below, not caught at
-            ' compile time.
             client.Connect(msg.server)
+            If server.auth Then client.Authenticate(server.user, server.pass)
             client.Send(msg.msg)
             client.Disconnect(True)
 
 
         Catch ex As Exception
-            logger.Debug("DelayUnit_" & playerid & " " & ex.ToString)
+            logger.Error(source & " SendMail to " & msg.server.ToString & " failed: " & ex.Message)
 
         End Try
 

@@ -140,6 +140,8 @@ Partial Public Class EncoderUnit
     Public IcecastPackageManagers As New List(Of IcecastBufferPackager)
     Public IcecastBuffer As BufferedWaveProvider
     Public fingerprintlist As New List(Of FingerPrintAsset)
+    <JsonIgnore()>
+    Public FingerPrintProvider As FingerPrintIdentifier.FingerPrintingSampleProvider
     Public AudioInput As AudioInputInterface
     Public AudioInputSettings As New Dictionary(Of String, String)
 

@@ -28,7 +28,58 @@ Partial Public Class Http
         ' comparison, so "/api/setmetadata" matches but the same path with a query string or
         ' trailing slash does not.
         Dim cmd As String = req.RawUrl.Replace("/api", "")
-        If cmd.Equals("/packagercontrol") Then
+        If cmd.Equals("/token") Then
+            ' An API client of the "apiusers" collection exchanges its id and secret for a token
+            ' valid for one hour.
+            Dim postbdy As NameValueCollection = HttpUtility.ParseQueryString(If(GetRequestPostData(req), ""))
+            Dim clientid As String = If(postbdy("clientid"), "")
+            Dim client As apiuser = db.GetCollection(Of apiuser)("apiusers").FindOne(Function(x) x.ClientID.Equals(clientid))
+            If client Is Nothing OrElse Not client.Secret.Equals(postbdy("secret")) Then
+                res.StatusCode = 401
+                op = System.Text.Encoding.UTF8.GetBytes("Invalid client or secret")
+            Else
+                Dim token As New RPCookie With {.Username = client.ClientID, .SessionID = GetAccessToken(), .Expirey = DateTime.UtcNow.AddHours(1).ToString("o"), .Read = client.Read, .Write = client.Write}
+                db.GetCollection(Of RPCookie)("apitokens").Insert(token)
+                res.StatusCode = 200
+                res.ContentType = "application/json"
+                op = System.Text.Encoding.UTF8.GetBytes(New JObject(New JProperty("access_token", token.SessionID), New JProperty("token_type", "Bearer"),
+                                                                    New JProperty("expiry", 3600), New JProperty("expire_on", token.Expirey)).ToString)
+            End If
+
+        ElseIf cmd.Equals("/addclientkey") OrElse cmd.Equals("/deleteclientkey") Then
+            ' The client keys of the settings page: an administrator's session cookie, not a token.
+            Dim postbdy As NameValueCollection = HttpUtility.ParseQueryString(If(GetRequestPostData(req), ""))
+            Dim clientid As String = postbdy("clientid")
+            Dim apiusers = db.GetCollection(Of apiuser)("apiusers")
+            If Not checkIsLoggedInandAdmin(GetExtendedCookie(req)) Then
+                res.StatusCode = 401
+                op = System.Text.Encoding.UTF8.GetBytes("Not logged in as administrator")
+            ElseIf String.IsNullOrEmpty(clientid) Then
+                res.StatusCode = 400
+                op = System.Text.Encoding.UTF8.GetBytes("Missing clientid")
+            ElseIf cmd.Equals("/deleteclientkey") Then
+                apiusers.DeleteMany(Function(x) x.ClientID.Equals(clientid))
+                res.StatusCode = 200
+                op = System.Text.Encoding.UTF8.GetBytes("Client Key Deleted")
+            ElseIf apiusers.Exists(Function(x) x.ClientID.Equals(clientid)) Then
+                res.StatusCode = 400
+                op = System.Text.Encoding.UTF8.GetBytes("Client ID exists")
+            Else
+                ' A right is granted by "true" or "on" (a ticked checkbox).
+                Dim client As New apiuser With {.ClientID = clientid, .Secret = GetApiSecret(),
+                    .Read = postbdy("read") = "true" OrElse postbdy("read") = "on", .Write = postbdy("write") = "true" OrElse postbdy("write") = "on"}
+                apiusers.Insert(client)
+                res.StatusCode = 200
+                res.ContentType = "application/json"
+                op = System.Text.Encoding.UTF8.GetBytes(New JObject(New JProperty("ClientID", client.ClientID), New JProperty("Secret", client.Secret),
+                                                                    New JProperty("Read", client.Read), New JProperty("Write", client.Write)).ToString)
+            End If
+
+        ElseIf Not CheckApiToken(req, True) Then
+            res.StatusCode = 401
+            op = System.Text.Encoding.UTF8.GetBytes("Bearer token missing, expired or lacks Write")
+
+        ElseIf cmd.Equals("/packagercontrol") Then
 
             Dim postx = GetRequestPostData(req)
 

@@ -163,6 +163,20 @@ Partial Public Class Http
         randomNumberGenerator.GetBytes(randomAccessToken)
         Return Convert.ToBase64String(randomAccessToken)
     End Function
+    ''' <summary>
+    ''' The request's "Authorization: Bearer" token was issued by /api/token, has not expired, and
+    ''' its client still exists with Write (POST) or Read (GET).
+    ''' </summary>
+    Private Function CheckApiToken(ByVal req As WebSocketSharp.Net.HttpListenerRequest, ByVal write As Boolean) As Boolean
+        Dim auth As String = req.Headers("Authorization")
+        If auth Is Nothing OrElse Not auth.StartsWith("Bearer ", StringComparison.OrdinalIgnoreCase) Then Return False
+        Dim token As String = auth.Substring(7).Trim()
+        Dim issued As RPCookie = db.GetCollection(Of RPCookie)("apitokens").FindOne(Function(x) x.SessionID.Equals(token))
+        If issued Is Nothing OrElse DateTime.Parse(issued.Expirey, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.RoundtripKind) < DateTime.UtcNow Then Return False
+        Dim clientid As String = issued.Username
+        Dim client As apiuser = db.GetCollection(Of apiuser)("apiusers").FindOne(Function(x) x.ClientID.Equals(clientid))
+        Return client IsNot Nothing AndAlso If(write, client.Write, client.Read)
+    End Function
     Private Function GetRequestPostData(ByVal request As WebSocketSharp.Net.HttpListenerRequest) As String
         If (Not request.HasEntityBody) Then
             Return Nothing
@@ -178,23 +192,29 @@ Partial Public Class Http
     Public Function ProcessApiGet(ByVal req As WebSocketSharp.Net.HttpListenerRequest, ByVal res As WebSocketSharp.Net.HttpListenerResponse)
         Dim buffer As Byte() = Nothing
 
-        ' This removes every "/api" in the URL, not just a leading one.
-        Dim url = req.RawUrl.Replace("/api", "")
-        ' String.Equals is ordinal and ignores Option Compare Text, so "/encoders" and
-        ' "/packagers" match only with no query string; their id comes from the form-encoded body
-        ' instead.
-        If url.Equals("/encoders") Then
-            Dim data As String = GetRequestPostData(req)
+        ' This removes every "/api" in the path, not just a leading one.
+        Dim url = req.Url.AbsolutePath.Replace("/api", "")
+        ' String.Equals is ordinal and ignores Option Compare Text; the id of "/encoders" and
+        ' "/packagers" comes from the query string. The description needs no token.
+        If url.Equals("/openapi.json") Then
+            res.ContentType = "application/json"
+            res.StatusCode = HttpStatusCode.OK
+            buffer = System.Text.Encoding.UTF8.GetBytes(BuildOpenApiSpec())
+        ElseIf Not CheckApiToken(req, False) Then
+            res.StatusCode = HttpStatusCode.Unauthorized
+            buffer = System.Text.Encoding.UTF8.GetBytes("Bearer token missing, expired or lacks Read")
+        ElseIf url.Equals("/encoders") Then
+            Dim data As String = req.Url.Query
             Dim requestParams As NameValueCollection = Nothing
             If data IsNot Nothing Then
                 requestParams = HttpUtility.ParseQueryString(data)
             End If
             Dim EncoderUnit = Nothing
-            ' Under Option Compare Text, a missing id compares equal to "", so a body without an
+            ' Under Option Compare Text, a missing id compares equal to "", so a query without an
             ' id returns every encoder.
             If data IsNot Nothing AndAlso requestParams("id") <> "" Then
-                'Return only the requested encoder
-                Dim encoder As EncoderUnit = sortingoptions.EncoderUnits.Find(Function(findid) findid.EncoderUnitGuid.ToString() = requestParams("id"))
+                'Return only the requested encoder (its EncoderUnitGuid or playerid)
+                Dim encoder As EncoderUnit = sortingoptions.EncoderUnits.Find(Function(findid) findid.EncoderUnitGuid.ToString() = requestParams("id") OrElse findid.playerid.ToString() = requestParams("id"))
 
                 Dim json = JsonConvert.SerializeObject(encoder, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
                                                        .ContractResolver = New IgnoreGuidsResolver(),
@@ -222,7 +242,7 @@ Partial Public Class Http
             buffer = System.Text.Encoding.UTF8.GetBytes(EncoderUnit)
         ElseIf url.Equals("/packagers") Then
             Dim packagerList As New List(Of IPackager)
-            Dim data As String = GetRequestPostData(req)
+            Dim data As String = req.Url.Query
             Dim requestParams As NameValueCollection = Nothing
             If data IsNot Nothing Then
                 requestParams = HttpUtility.ParseQueryString(data)

@@ -263,7 +263,6 @@ Namespace Global.Icecast
                           "&mode=updinfo&song=" & Uri.EscapeDataString(If(title, ""))
                 Dim request = CType(WebRequest.Create(address), HttpWebRequest)
                 request.Headers(HttpRequestHeader.Authorization) = "Basic " & Credentials()
-                request.UserAgent = "CleanStream"
                 request.Timeout = 10000
                 Using response = CType(request.GetResponse(), HttpWebResponse)
                     log.Debug("Icecast " & Name & " metadata: " & CInt(response.StatusCode))
@@ -323,7 +322,6 @@ Namespace Global.Icecast
             request.Append("PUT " & Mount & " HTTP/1.1" & vbCrLf)
             request.Append("Host: " & Host & ":" & ServerPort & vbCrLf)
             request.Append("Authorization: Basic " & Credentials() & vbCrLf)
-            request.Append("User-Agent: CleanStream" & vbCrLf)
             request.Append("Content-Type: " & If(_info.IsMp3, "audio/mpeg", "audio/aac") & vbCrLf)
             request.Append("ice-public: 0" & vbCrLf)
             request.Append("ice-name: " & Header(If(String.IsNullOrEmpty(StreamName), Name, StreamName)) & vbCrLf)

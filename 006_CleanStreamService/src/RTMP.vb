@@ -416,7 +416,7 @@ Namespace Global.RTMP
             Dim meta As New Dictionary(Of String, Object) From {
                 {"audiocodecid", CDbl(_info.FlvCodecId)}, {"audiodatarate", _info.Bitrate / 1000.0},
                 {"audiosamplerate", CDbl(_info.SampleRate)}, {"audiosamplesize", 16.0},
-                {"stereo", _info.Channels = 2}, {"encoder", "CleanStream"}}
+                {"stereo", _info.Channels = 2}}
             If Not String.IsNullOrEmpty(_title) Then meta("title") = _title
             WriteMessage(5, 18, _streamId, 0, Amf0.Encode("@setDataFrame", "onMetaData", New Amf0.EcmaArray(meta)))
         End Sub

@@ -397,6 +397,7 @@ Public Class tcpControl
         Dim OKtoPerform As Boolean = False
 
         Dim theUnit As EncoderUnit = GetEncoderUnit(str)
+        If theUnit Is Nothing Then Return False
         Dim ctlstr = str.Replace("DEL ENCODER_" & theUnit.playerid & ".", "").Trim
         Dim code As String
         If ctlstr.Contains("=") Then
@@ -525,6 +526,8 @@ Public Class tcpControl
                             rb = part.Substring(6)
                         ElseIf part.StartsWith("PACKAGER=") Then
                             rc = part.Substring(9)
+                        ElseIf rb <> "" AndAlso rc = "" Then
+                            rb &= " " & part
                         End If
                     Next
 
@@ -656,7 +659,7 @@ Public Class tcpControl
 
                 Case Is = "WAVEOUTDEVICE"
                     Dim mydevices_str As String = vbCrLf & "BEGIN" & vbCrLf
-                    Dim mydevices = theUnit.GetWaveOutDevices
+                    Dim mydevices = If(theUnit.GetWaveOutDevices, New List(Of WaveOutOptions))
                     For x = 0 To mydevices.Count - 1
                         If Not mydevices Is Nothing Then
                             mydevices_str &= "ID=" & x.ToString & " NAME=" & mydevices(x).FriendlyName & vbCrLf

@@ -263,6 +263,10 @@ Public Class tcpServerData
         listener.Stop()
         listener.Stop()
         listener.Server.Close()
+        For Each client In connectedclients
+            client.stop_server()
+            tcpControlData.AllConnectedClientList.Remove(client)
+        Next
     End Sub
 End Class
 
@@ -404,7 +408,10 @@ Public Class UDPSeverData
 
     End Sub
     Public Sub SendMsg(ByVal msg() As Byte)
-
+        If Enabled AndAlso udpClient IsNot Nothing Then
+            udpClient.Send(msg, msg.Length, _SendAddress, _TXPORT)
+            log.Info("[UDP TX]:" & _SendAddress & ":" & _TXPORT & " - " & Encoding.UTF8.GetString(msg))
+        End If
     End Sub
 
     Public Sub DumpQueuedCommand()

@@ -191,10 +191,12 @@ Public Class tcpControlData
     End Sub
 
     Shared Sub broadcastmessage(ByVal msg As Byte(), ByVal sender As String, Optional subclass As String = "")
+        ' Relayed only to the other clients of the sender's own data port.
+        Dim from As tcpControlData = AllConnectedClientList.Find(Function(x) x.whoConnected = sender)
         For i = 0 To AllConnectedClientList.Count - 1 Step 1
             Try
                 Dim tcpd As tcpControlData = AllConnectedClientList.Item(i)
-                If tcpd.whoConnected <> sender Then
+                If tcpd.whoConnected <> sender AndAlso (from Is Nothing OrElse tcpd.port = from.port) Then
 
                     If subclass <> "" And Not tcpd.GetType.GetProperty(subclass) Is Nothing Then
 

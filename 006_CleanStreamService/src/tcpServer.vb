@@ -32,6 +32,7 @@ Public Class tcpServer
         CleanStreamService.Logger4net.AddAppender2(Me.log, appender)
 
         listener = New TcpListener(IPAddress.Any, port)
+        all_servers.Add(Me)
     End Sub
 
     ReadOnly Property ListenerCount As Integer
@@ -52,6 +53,7 @@ Public Class tcpServer
         Catch exc As Exception
             log.Error("[TCP CONTROL] Listener Start Port Failure - " + exc.ToString)
             RaiseEvent RaiseFailure(port)
+            Return
         End Try
         Try
             While listenbool
@@ -93,6 +95,7 @@ Public Class tcpServer
             listener.Server.Close()
             listener = Nothing
         End If
+        all_servers.Remove(Me)
     End Sub
 
 End Class

@@ -19,21 +19,46 @@ Public Class ServiceStartTests
     End Function
 
     <Fact>
-    Public Sub StartsListensStopsAndRestarts()
+    Public Sub MonoServiceStartsListensAndStopsOnSigterm()
+        Dim doc = WriteSettings()
+        Dim ports() As Integer = {CInt(Setting(doc, "webPort")), CInt(Setting(doc, "HLSwebPort")), CInt(Setting(doc, "tcpControl"))}
+        Dim lockFile As String = Path.Combine(Path.GetTempPath(), "cleanstream-test-" & Guid.NewGuid.ToString("N") & ".lock")
+        ' The start command of the README, from the build output.
+        Dim info As New ProcessStartInfo("mono-service", "-l:" & lockFile & " -d:" & BaseDir & " -m:CleanStream CleanStreamService.exe") With {
+            .WorkingDirectory = BaseDir, .UseShellExecute = False}
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using starter = Process.Start(info)
+            Assert.True(starter.WaitForExit(30000))
+        End Using
+        Assert.True(WaitFor(Function() File.Exists(lockFile) AndAlso File.ReadAllText(lockFile).Trim <> ""), "mono-service writes its pid")
+        Dim pid As Integer = CInt(File.ReadAllText(lockFile).Trim)
+        Try
+            Assert.True(WaitFor(Function() ports.All(Function(p) Listens(p)), 20000), "web, HLS and TCP control servers listen")
+            Assert.True(WaitFor(Function() ReadLog().Contains("CleanStream started")))
+        Finally
+            Using kill = Process.Start("kill", "-TERM " & pid)
+                kill.WaitForExit(5000)
+            End Using
+        End Try
+        Assert.True(WaitFor(Function() Not ports.Any(Function(p) Listens(p))), "nothing listens after SIGTERM")
+        Assert.True(WaitFor(Function() Not Process.GetProcesses().Any(Function(x) x.Id = pid), 15000), "the service process ends")
+    End Sub
+
+    <Fact>
+    Public Sub RestartBringsEverythingBack()
         Dim doc = WriteSettings()
         Dim ports() As Integer = {CInt(Setting(doc, "webPort")), CInt(Setting(doc, "HLSwebPort")), CInt(Setting(doc, "tcpControl"))}
         Dim svc As New TestService()
         svc.StartService()
         Try
-            Assert.True(WaitFor(Function() ports.All(Function(p) Listens(p))), "web, HLS and TCP control servers listen")
-            Assert.Contains("CleanStream started", ReadLog())
-
+            Dim firstWeb = svc.http
             svc.RestartThread()
+            Assert.NotSame(firstWeb, svc.http)
             Assert.True(WaitFor(Function() ports.All(Function(p) Listens(p))), "all listen again after a restart")
         Finally
             svc.StopService()
         End Try
-        Assert.True(WaitFor(Function() Not ports.Any(Function(p) Listens(p))), "nothing listens after stop")
+        Assert.True(WaitFor(Function() Not ports.Any(Function(p) Listens(p))), "nothing listens after the second stop")
     End Sub
 
     <Fact>
@@ -54,6 +79,8 @@ Public Class ServiceStartTests
                                     g.SelectSingleNode("webApiLogging").InnerText = "True"
                                     g.SelectSingleNode("syslogRemotePort").InnerText = "1514"
                                     g.SelectSingleNode("mailGroups").InnerXml = "<mailGroup><name>ops</name><guid>6f1c1a52-0000-4000-8000-000000000001</guid><addresss><address>a@localhost</address><address>b@localhost</address></addresss></mailGroup>"
+                                    g.SelectSingleNode("UDPReceivers").InnerXml = "<UDPReceiver><LoggingEnabled>True</LoggingEnabled><Enabled>True</Enabled><Name>Now playing</Name><Id>3</Id><Port>" & FreePort() & "</Port></UDPReceiver>"
+                                    g.SelectSingleNode("EventTimers").InnerXml = "<EventTimer><Time>00:05:00</Time><Enabled>False</Enabled><LoggingEnabled>False</LoggingEnabled><Name>Hourly</Name><Id>4</Id></EventTimer>"
                                 End Sub)
         Dim svc As New TestService()
         svc.StartService()
@@ -69,7 +96,9 @@ Public Class ServiceStartTests
             If node.NodeType <> XmlNodeType.Element OrElse node.SelectNodes("*").Count > 0 Then Continue For
             Assert.Equal(node.Name & "=" & node.InnerText, node.Name & "=" & Setting(saved, node.Name))
         Next
-        Assert.Equal(doc.SelectSingleNode("//mailGroups").OuterXml, saved.SelectSingleNode("//mailGroups").OuterXml)
+        For Each section As String In {"mailGroups", "UDPReceivers", "EventTimers"}
+            Assert.Equal(doc.SelectSingleNode("//" & section).OuterXml, saved.SelectSingleNode("//" & section).OuterXml)
+        Next
     End Sub
 
     <Fact>

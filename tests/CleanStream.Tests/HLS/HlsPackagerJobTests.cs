@@ -38,12 +38,12 @@ namespace CleanStream.Tests.HLSTests
             }
         }
 
-        // Job 2: CUE marks a break with OATCLS, CUE-OUT, -CONT and -IN; SPLICE announces with a
-        // DATERANGE; the SCTE-35 in both reads back to what was set.
+        // Job 2: CUE marks a break with OATCLS, CUE-OUT, -CONT and -IN, whose SCTE-35 reads back to
+        // the break that was set.
         [Fact]
-        public void CueAndSpliceWriteScte35MarkersIntoThePlaylist()
+        public void CueMarksABreakWithScte35()
         {
-            using (var rig = new HlsRig(Unique("job2"), false, (CodecProfile.LC, 64000)))
+            using (var rig = new HlsRig(Unique("job2cue"), false, (CodecProfile.LC, 64000)))
             {
                 rig.Feed(1, realTime: false);
                 rig.Packager.SetMetadata("CUE", "3000");
@@ -52,7 +52,8 @@ namespace CleanStream.Tests.HLSTests
                 string playlist = rig.Playlist(CodecProfile.LC);
                 Match oatcls = Regex.Match(playlist, "#EXT-OATCLS-SCTE35:(\\S+)\r\n#EXT-X-CUE-OUT: Duration=3.000");
                 Assert.True(oatcls.Success, playlist);
-                Assert.Contains("#EXT-X-CUE-OUT-CONT: ElapsedTime=1.000,Duration=3.000,SCTE35=", playlist);
+                Assert.Contains("#EXT-X-CUE-OUT-CONT: ElapsedTime=1.000,Duration=3.000,SCTE35=" + oatcls.Groups[1].Value, playlist);
+                Assert.Contains("#EXT-X-CUE-OUT-CONT: ElapsedTime=2.000", playlist);
                 Assert.Contains("#EXT-X-CUE-IN", playlist);
                 var cue = Scte35Reader.FromBase64(oatcls.Groups[1].Value);
                 Assert.True(cue.CrcOk);
@@ -62,21 +63,40 @@ namespace CleanStream.Tests.HLSTests
                 Assert.True(cue.OutOfNetwork && cue.ProgramSplice && cue.DurationFlag && cue.TimeSpecified && cue.AutoReturn);
                 Assert.Equal(270000UL, cue.BreakDuration);
                 Assert.Equal(1, cue.AvailNum);
+                // The splice time is the PTS at which the break's first segment starts: the
+                // length of the segments before it (its own #EXTINF stands above the cue).
+                double[] lengths = Regex.Matches(playlist.Substring(0, oatcls.Index), "#EXTINF:([0-9.]+),")
+                    .Cast<Match>().Select(m => double.Parse(m.Groups[1].Value, System.Globalization.CultureInfo.InvariantCulture)).ToArray();
+                double before = lengths.Sum() - lengths.Last();
+                Assert.InRange(cue.PtsTime / 90000.0 - before, -0.001, 0.001);
+            }
+        }
 
+        // Job 2: SPLICE announces a booking with a DATERANGE whose SCTE-35 reads back to the
+        // booking (its splice time is the booked time), then airs it as a break.
+        [Fact]
+        public void SpliceAnnouncesAndAirsABooking()
+        {
+            using (var rig = new HlsRig(Unique("job2splice"), false, (CodecProfile.LC, 64000)))
+            {
                 rig.Packager.SetMetadata("SPLICE", "ACTION=OUT;ID=44012;IN=3000;DURATION=2000;ANNOUNCE=3000;AVAIL=7;PROGRAM=300");
-                rig.Feed(5, realTime: true);
+                rig.Feed(4.5, realTime: true);
 
-                playlist = rig.Playlist(CodecProfile.LC);
-                Match range = Regex.Match(playlist, "#EXT-X-DATERANGE:ID=\"44012\",START-DATE=\"[^\"]+\",PLANNED-DURATION=2.000,SCTE35-OUT=(0x[0-9A-F]+)");
+                string playlist = rig.Playlist(CodecProfile.LC);
+                Match range = Regex.Match(playlist, "#EXT-X-DATERANGE:ID=\"44012\",START-DATE=\"([^\"]+)\",PLANNED-DURATION=2.000,SCTE35-OUT=(0x[0-9A-F]+)");
                 Assert.True(range.Success, playlist);
-                var announce = Scte35Reader.FromHex(range.Groups[1].Value);
+                var announce = Scte35Reader.FromHex(range.Groups[2].Value);
                 Assert.True(announce.CrcOk);
                 Assert.Equal(44012u, announce.EventId);
                 Assert.True(announce.OutOfNetwork && announce.TimeSpecified && !announce.Immediate);
                 Assert.Equal(180000UL, announce.BreakDuration);
                 Assert.Equal(7, announce.AvailNum);
                 Assert.Equal(300, announce.UniqueProgramId);
-                // The booking then goes to air as a break of its own.
+                // PTS 0 is the start of the first segment, so its PROGRAM-DATE-TIME plus the
+                // splice time is the booked time.
+                DateTime first = DateTime.Parse(Regex.Match(playlist, "#EXT-X-PROGRAM-DATE-TIME:(\\S+)").Groups[1].Value, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AdjustToUniversal);
+                DateTime booked = DateTime.Parse(range.Groups[1].Value, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AdjustToUniversal);
+                Assert.InRange((first.AddSeconds(announce.PtsTime / 90000.0) - booked).TotalSeconds, -0.5, 0.5);
                 Assert.Contains("#EXT-X-CUE-OUT: Duration=2.000", playlist);
                 Assert.Contains(rig.Packager.MarkerHistory, m => m.Type == "CUE-OUT" && m.EventId == 44012);
             }
