@@ -352,6 +352,22 @@ namespace LuaEngine
             // Encoders are keyed by Id but looked up by Name in GetProcessorLatency.
             encoders[packager.Id] = packager;
         }
+        /// <summary>
+        /// Removes a packager added with AddPackager, unless another one has since taken its Id.
+        /// </summary>
+        public void RemovePackager(IPackager packager)
+        {
+            if (packagers.TryGetValue(packager.Id, out IPackager known) && ReferenceEquals(known, packager))
+                packagers.Remove(packager.Id);
+        }
+        /// <summary>
+        /// Removes an encoder added with AddEncoder, unless another one has since taken its Id.
+        /// </summary>
+        public void RemoveEncoder(IAudioDevice encoder)
+        {
+            if (encoders.TryGetValue(encoder.Id, out IAudioDevice known) && ReferenceEquals(known, encoder))
+                encoders.Remove(encoder.Id);
+        }
 
         /// <summary>
         /// Lets data from outside the registered receivers reach the scripts. The sender must be an

@@ -109,6 +109,7 @@ Partial Public Class CleanStream
 		End If
 		logger.Info("CleanStream starting")
 		HLSPackager.Logger = logger
+		HLSEncoder.Logger = logger
 		Global.LuaEngine.Engine.Logger = logger
 
 		Try
@@ -163,6 +164,7 @@ Partial Public Class CleanStream
 
 		luaEngine = New LuaEngine.Engine()
 		AddHandler luaEngine.EmailEvent, AddressOf LuaEmail
+		AddHandler luaEngine.DataReceivedLogEvent, AddressOf LuaDataReceivedLog
 		AddHandler luaEngine.LuaDebugMessage, Sub(sender As Object, message As Object)
 												  If http IsNot Nothing Then
 													  http.BroadcastDebugMessage(CStr(message))
@@ -198,6 +200,7 @@ Partial Public Class CleanStream
 		AddHandler http.AddNewPlayer, AddressOf AddNewPlayer
 		AddHandler http.DeletePlayer, AddressOf DeletePlayer
 		luaEngine.AddReceiver(http)
+		LoadLuaScripts()
 		logger.Info("Web server listening on port " & WebPort)
 
 		' The HLS web server.
@@ -219,6 +222,14 @@ Partial Public Class CleanStream
 													logger.Error("TCP control server failed on port " & port)
 												End If
 											End Sub
+		Dim controlserver As tcpServer = new_server
+		AddHandler new_server.RestartService, Sub()
+												  ' Listen ended by itself (not by OnStop's abort, nor by a stop_server setting).
+												  If Not controlserver.stop_server AndAlso (Thread.CurrentThread.ThreadState And ThreadState.AbortRequested) = 0 Then
+													  logger.Warn("TCP control server on port " & controlserver.port & " ended: restarting the service")
+													  Restart()
+												  End If
+											  End Sub
 		TcpControlThread = New Thread(AddressOf new_server.Listen)
 		TcpControlThread.IsBackground = True
 		TcpControlThread.Start()
@@ -248,6 +259,7 @@ Partial Public Class CleanStream
 		End If
 		ScheduleEngine = New ScheduleEngineHost(logger)
 		ScheduleEngine.Start(Path.Combine(basedir, "logs"), keepsLogsForDays)
+		StartDelayedManifestTimer()
 
 		' The encoder units load on their own thread, as ReloadAllPlayersThreadSafe loads them.
 		EncoderUnitThread = New Thread(AddressOf LoadSettings)
@@ -396,7 +408,12 @@ Partial Public Class CleanStream
 		Try
 			Dim xmlDoc As New XmlDocument()
 			xmlDoc.Load(My.Application.Info.DirectoryPath & "\Settings.xml")
-			Dim nodes As XmlNodeList = xmlDoc.SelectNodes("configuration/Cleanstream/EncoderUnit")
+			' The licence caps the units that load: nodes past its count are left out.
+			Dim allowed As Integer = If(EPLicence Is Nothing, 0, EPLicence.PlayerCount)
+			Dim nodes As XmlNodeList = xmlDoc.SelectNodes("configuration/Cleanstream/EncoderUnit[position() <= " & allowed & "]")
+			If xmlDoc.SelectNodes("configuration/Cleanstream/EncoderUnit").Count > nodes.Count Then
+				logger.Warn("Licence count exceeded: only " & allowed & " encoder unit(s) are loaded")
+			End If
 			LoadPlayerSettings(nodes, xmlDoc, 0)
 			EnforceDelayedManifestLicence()
 			If waveMode = WaveOutputMode.ASIO AndAlso _asioout IsNot Nothing Then
@@ -422,7 +439,7 @@ Partial Public Class CleanStream
 	''' <summary>
 	''' Each node from startIndex on becomes an encoder unit, wired as AddNewPlayer wires a new
 	''' one, with the input, HLS, RTMP and Icecast settings SaveSettings wrote for it, and is
-	''' started. Loading stops once the licence's unit count is reached.
+	''' started. LoadSettings hands it only the nodes that the licence allows.
 	''' </summary>
 	Public Sub LoadPlayerSettings(ByVal nodes As XmlNodeList, ByVal xmlDoc As XmlDocument, ByVal startIndex As Integer)
 		For n As Integer = startIndex To nodes.Count - 1
@@ -430,8 +447,6 @@ Partial Public Class CleanStream
 			Dim playerid As Integer = ReadInteger(node, "Settings/PlayerID", -1)
 			If EncoderUnits.Exists(Function(x) x.playerid = playerid) OrElse playerid < 1 Then
 				playerid = GetNextID(EncoderUnits)
-			ElseIf EPLicence Is Nothing OrElse EncoderUnits.Count >= EPLicence.PlayerCount Then
-				playerid = -1
 			End If
 			If playerid = -1 Then
 				logger.Warn("Licence count exceeded: encoder unit " & ReadString(node, "FriendlyName", "") & " and those after it are not loaded")
@@ -442,8 +457,7 @@ Partial Public Class CleanStream
 				SyncLock EncoderUnits
 					EncoderUnits.Add(eu)
 				End SyncLock
-				luaEngine.AddEncoder(eu)
-				If eu.HLSPackageManager IsNot Nothing Then luaEngine.AddPackager(eu.HLSPackageManager)
+				RegisterUnitWithLua(eu)
 				eu.StartLoad()
 				' The processor exists only once the unit has started; its saved bypass is set then.
 				If eu.ProcessorEnabled AndAlso eu.bypassAudioProcessor AndAlso eu.StereoTool IsNot Nothing Then
@@ -713,6 +727,10 @@ Partial Public Class CleanStream
 			AddHandler axiagpio.Disconnected, Sub(sender As TCPConnection)
 												  AxiaGpioObj.AxiaConnected = False
 												  axialogger.Info("Axia GPIO disconnected")
+												  ' A dropped connection is made again, unless OnStop ended Axia GPIO meanwhile.
+												  Execute(Sub()
+															  If AxiaGPIOThread IsNot Nothing AndAlso sender Is axiagpio Then StartAxiaGPIO()
+														  End Sub, 5000)
 											  End Sub
 			AddHandler axiagpio.SockError, AddressOf AxiaGpioSocketError
 			AddHandler axiagpio.DataReceived, AddressOf AxiaGpioDataReceived

@@ -285,9 +285,11 @@ Partial Public Class CleanStream
 					http.BroadcastMessage(root.ToString())
 				End If
 				e_unit.StopEncoderUnit()
+				UnregisterUnitFromLua(e_unit)
 				EncoderUnits.Remove(e_unit)
 				Thread.Sleep(5000)
 				LoadPlayerSettings(matchnodes, xmlDoc, 0)
+				EnforceDelayedManifestLicence()
 				Return True
 			End If
 		End If
@@ -375,6 +377,7 @@ Partial Public Class CleanStream
 		new_server.StopListening()
 		new_server = Nothing
 		If emberplus IsNot Nothing Then emberplus.Dispose()
+		If DelayedManifestTimer IsNot Nothing Then DelayedManifestTimer.Dispose()
 		If luaEngine IsNot Nothing Then
 			luaEngine.Dispose()
 		End If
@@ -437,7 +440,7 @@ Partial Public Class CleanStream
 					_asioout.LoadEncoderUnits()
 				End If
 			End If
-			luaEngine.AddEncoder(eu)
+			RegisterUnitWithLua(eu)
 			eu.StartLoad()
 			SaveSettings()
 		End If
@@ -448,6 +451,7 @@ Partial Public Class CleanStream
 			Dim e_unit As EncoderUnit = EncoderUnits.Find(Function(x) x.EncoderUnitGuid.ToString = guid)
 			If e_unit IsNot Nothing Then
 				e_unit.StopEncoderUnit()
+				UnregisterUnitFromLua(e_unit)
 				EncoderUnits.Remove(e_unit)
 				' Settings are saved while the EncoderUnits lock is still held.
 				SaveSettings()

@@ -92,10 +92,10 @@ Public Class tcpDataReceive
     End Property
 
     Public Overrides Sub connect()
-        listener = New TcpListener(IPAddress.Any, port)
-        listener.Start()
-        running = True
         Try
+            listener = New TcpListener(IPAddress.Any, port)
+            listener.Start()
+            running = True
             While running
                 Dim client = listener.AcceptTcpClient()
                 If Not IsAllowed(DirectCast(client.Client.RemoteEndPoint, IPEndPoint).Address) Then
@@ -164,11 +164,11 @@ Public Class udpDataReceive
     End Property
 
     Public Overrides Sub connect()
-        udp = New UdpClient()
-        udp.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
-        udp.Client.Bind(New IPEndPoint(IPAddress.Any, port))
-        running = True
         Try
+            udp = New UdpClient()
+            udp.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
+            udp.Client.Bind(New IPEndPoint(IPAddress.Any, port))
+            running = True
             While running
                 Dim source As New IPEndPoint(IPAddress.Any, 0)
                 Dim data = udp.Receive(source)

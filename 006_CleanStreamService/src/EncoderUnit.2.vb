@@ -136,7 +136,7 @@ Partial Public Class EncoderUnit
                         If TypeOf _waveIn Is WaveInEvent Then
                             ' The handler is removed before recording stops, so no late buffer
                             ' reaches this unit while it is being torn down.
-                            RemoveHandler TryCast(_waveIn, WaveInEvent).DataAvailable, AddressOf Me.waveInEvent_DataAvailable
+                            RemoveHandler TryCast(_waveIn, WaveInEvent).DataAvailable, AddressOf Me.waveIn_DataAvailable
 
 
                             TryCast(_waveIn, WaveInEvent).StopRecording()
@@ -273,8 +273,9 @@ Partial Public Class EncoderUnit
         ' below.
         axiagpiotimer.Stop()
         axiagpiotimer.Dispose()
-        ' Called without the processor flag, so StereoTool is kept when the unit stops.
-        CleanupDevices()
+        ' The processor goes too: a stopped unit is dropped or reloaded, and a kept processor would go
+        ' on saving its preset over the reloaded one's.
+        CleanupDevices(True)
         CleanUpDataServer()
         CleanUpTcpServers()
 
@@ -321,7 +322,7 @@ Partial Public Class EncoderUnit
         If fingerprintlist.Exists(Function(x) x.id = asset.id) Then Exit Sub
         fingerprintlist.Add(asset)
         If FingerPrintProvider IsNot Nothing Then
-            AddFingerPrintHash(asset)
+            FingerPrintProvider.AddFingerPrint(asset.hash)
         ElseIf PostStreamingProvider IsNot Nothing AndAlso _postdelaymeter IsNot Nothing Then
             If CreateFingerPrintProvider() Then CreatePostDelayMeter(FingerPrintProvider.ToWaveProvider())
         End If
@@ -512,7 +513,7 @@ Partial Public Class EncoderUnit
 
     Public ReadOnly Property Id As Integer Implements IAudioDevice.Id
         Get
-
+            Return playerid
         End Get
     End Property
     Public ReadOnly Property Name As String Implements IAudioDevice.Name

@@ -118,7 +118,8 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     End Sub
     ''' <summary>
     ''' Converts each post-stream block to 16-bit PCM. It goes to the post-delay encoder in all
-    ''' cases, and to the 48 kHz 16-bit stereo HLS buffer only when the processor is on.
+    ''' cases, and to the 48 kHz 16-bit stereo HLS buffer and the RTMP and Icecast packagers only
+    ''' when the processor is on.
     ''' </summary>
     Private Sub waveout_DataAvailable(ByVal sender As Object, ByVal e As WaveInEventArgs)
         Dim Buffer As Byte()
@@ -158,11 +159,13 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
             End If
             RTMPPackageManagers.ForEach(
                     Sub(this)
+                        this.AddSamples(Buffer, 0, DataLen)
                     End Sub
                 )
 
             IcecastPackageManagers.ForEach(
                 Sub(this)
+                    this.AddSamples(Buffer, 0, DataLen)
                 End Sub
             )
         End If
@@ -208,7 +211,13 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
                 _globalWaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
             ElseIf WaveOutMode = WaveOutputMode.WASAPI Then
                 _globalWaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
+            ElseIf WaveOutMode = WaveOutputMode.WaveOut Then
+                ' WAVEIN records PCM16, which waveIn_DataAvailable turns into float.
+                _globalWaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
             End If
+            ' A reopen after CleanupDevices (processor switched on or off) makes the web encoders again.
+            If predelayencoder Is Nothing Then predelayencoder = New webencoder(New WaveFormat(48000, 16, 2), LAMEPreset.V9, defaultEncodingRate)
+            If postdelayencoder Is Nothing Then postdelayencoder = New webencoder(New WaveFormat(48000, 16, 2), LAMEPreset.V9, defaultEncodingRate)
             ' 16-bit, to match the PCM produced by waveout_DataAvailable. When the buffer is full,
             ' new data is dropped rather than raising an exception.
             HLSBuffer = New BufferedWaveProvider(New WaveFormat(48000, 16, 2)) With {.DiscardOnBufferOverflow = True}
@@ -260,7 +269,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
             If fingerprintlist.Count = 0 Then Return True
             FingerPrintProvider = New FingerPrintIdentifier.FingerPrintingSampleProvider()
             FingerPrintProvider.Init(PostStreamingProvider)
-            fingerprintlist.ForEach(Sub(asset) AddFingerPrintHash(asset))
+            fingerprintlist.ForEach(Sub(asset) FingerPrintProvider.AddFingerPrint(asset.hash))
             AddHandler FingerPrintProvider.FingerPrintMatched, AddressOf FingerPrintMatched
         Catch ex As Exception
             logger.Error("Player_" & playerid & " CreateFingerPrintProvider failed - " & ex.Message)
@@ -346,6 +355,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
                                                            End Sub
 
             Catch ex As Exception
+                logger.Error("Player_" & playerid & " CreateStereoTool failed - " & ex.Message)
                 Return False
             End Try
 

@@ -672,8 +672,14 @@ Partial Public Class EncoderUnit
 
 
             If GetOutput() IsNot Nothing Then
-                GetOutput.Read(outBuff, 0, inArgs.BytesRecorded) ' consume the output buffer to prevent overflows
-
+                Dim outBytes As Integer = GetOutput.Read(outBuff, 0, inArgs.BytesRecorded) ' consume the output buffer to prevent overflows
+                ' The delayed audio plays on the monitor output: float for WASAPI, PCM16 for WaveOut.
+                If _waveOutBuffered IsNot Nothing AndAlso _waveOutBuffered.WaveFormat.BitsPerSample = 16 Then
+                    Dim pcm(outBytes \ 2 - 1) As Byte
+                    _waveOutBuffered.AddSamples(pcm, 0, Convertors.FloattoWave16(outBuff, pcm, 0, outBytes))
+                ElseIf _waveOutBuffered IsNot Nothing Then
+                    _waveOutBuffered.AddSamples(outBuff, 0, outBytes)
+                End If
             End If
         End If
 

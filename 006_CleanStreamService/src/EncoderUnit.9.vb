@@ -6,20 +6,6 @@ Imports FingerPrintIdentifier
 Partial Public Class EncoderUnit
 
     ''' <summary>
-    ''' Gives the asset's hash to the fingerprint provider; an asset loaded without one is
-    ''' fingerprinted from its WAV file first and keeps the hash. A file that cannot be read is
-    ''' logged and left out.
-    ''' </summary>
-    Private Sub AddFingerPrintHash(ByVal asset As FingerPrintAsset)
-        Try
-            If asset.hash Is Nothing Then asset.hash = FingerPrint.GetFingerPrint(asset.fileinfo.FullName, asset.id).Result
-            FingerPrintProvider.AddFingerPrint(CType(asset.hash, FingerPrint))
-        Catch ex As Exception
-            logger.Error("Player_" & playerid & " Fingerprint asset " & asset.name & " could not be added - " & ex.GetBaseException.Message)
-        End Try
-    End Sub
-
-    ''' <summary>
     ''' A match is logged and sent to the web clients as {"fingerprint": {encoder, id, name, ...}}.
     ''' </summary>
     Private Sub FingerPrintMatched(ByVal sender As Object, ByVal e As FingerPrintEventArgs)

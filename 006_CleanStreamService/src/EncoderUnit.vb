@@ -117,7 +117,7 @@ Partial Public Class EncoderUnit
     Public Event UpdateAxia As UpdateAxiaEventHandler
     Public Event UpdateWS As UpdateWSEventHandler
     Public Event UpdateEmber As UpdateEmberEventHandler
-    Private axiagpiotimer As System.Timers.Timer
+    Private axiagpiotimer As New System.Timers.Timer
     Public Event BroadcastMessage As BroadcastMessageEventHandler
     Public PostStreamingProvider As PostStreamingProvider
 
@@ -132,7 +132,7 @@ Partial Public Class EncoderUnit
     Public internallyTriggered As Boolean
     Public _processorEnabled As Boolean
 
-    Public stereotoolLicence As String
+    Public stereotoolLicence As String = ""
     Public HLSPackageManager As HLS.HLSPackager
     Public HLSBuffer As BufferedWaveProvider
     Public RTMPPackageManagers As New List(Of RtmpBufferPackager)
@@ -353,7 +353,7 @@ Partial Public Class EncoderUnit
             ' is not empty and the processor is not bypassed. For example, "Voice" loads
             ' <application folder>\presets\Voice.sts.
             If StereoTool IsNot Nothing AndAlso value <> "" AndAlso StereoTool.ProcessorBypassed = False Then
-                StereoTool.PresetSelected = My.Application.Info.DirectoryPath & "\presets\" & value & ".sts"
+                StereoTool.PresetSelected = IO.Path.Combine(My.Application.Info.DirectoryPath, "presets", value & ".sts")
             End If
         End Set
     End Property

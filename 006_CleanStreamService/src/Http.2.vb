@@ -118,7 +118,9 @@ Partial Public Class Http
 
                 End If
 
-
+            Else
+                res.StatusCode = 400
+                op = System.Text.Encoding.UTF8.GetBytes("Bad PackagerControl Parameters")
             End If
 
         ElseIf cmd.Equals("/setmetadata") Then
@@ -135,6 +137,9 @@ Partial Public Class Http
                     packager.SetMetadata(postbdy("key"), postbdy("value"))
                     res.StatusCode = 200
                     op = System.Text.Encoding.UTF8.GetBytes("Meta Data Set Succesfully")
+                Else
+                    res.StatusCode = 400
+                    op = System.Text.Encoding.UTF8.GetBytes("Packager Not Found")
                 End If
             Else
                 res.StatusCode = 400
@@ -143,9 +148,8 @@ Partial Public Class Http
 
         End If
 
-        ' When the command is unknown or its parameters are missing, op stays Nothing. The same
-        ' happens in setmetadata when the packager is not found. The response then closes with an
-        ' empty body and whatever status was already set.
+        ' When the command is unknown, op stays Nothing. The response then closes with an empty
+        ' body and whatever status was already set.
         If Not op Is Nothing Then
             res.ContentLength64 = op.Length
             ' ContentLength64 is set before the body is written, and the True argument makes the

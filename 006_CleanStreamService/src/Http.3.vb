@@ -51,6 +51,7 @@ Partial Public Class Http
             ' WaveIn
             Try
                 Dim waveInDevices As New Newtonsoft.Json.Linq.JArray()
+                data("availableWaveInDevices") = waveInDevices
                 For i As Integer = 0 To NAudio.Wave.WaveIn.DeviceCount - 1
                     ' A device whose capabilities cannot be read is left out, so array positions
                     ' may no longer match WaveIn device numbers.
@@ -59,7 +60,6 @@ Partial Public Class Http
                     Catch
                     End Try
                 Next
-                data("availableWaveInDevices") = waveInDevices
             Catch ex As Exception
                 data("waveInError") = ex.Message
             End Try
@@ -67,6 +67,7 @@ Partial Public Class Http
             ' WaveOut
             Try
                 Dim waveOutDevices As New Newtonsoft.Json.Linq.JArray()
+                data("availableWaveOutDevices") = waveOutDevices
                 For i As Integer = 0 To NAudio.Wave.WaveOut.DeviceCount - 1
                     ' A device whose capabilities cannot be read is left out, so array positions
                     ' may no longer match WaveOut device numbers.
@@ -75,19 +76,24 @@ Partial Public Class Http
                     Catch
                     End Try
                 Next
-                data("availableWaveOutDevices") = waveOutDevices
             Catch ex As Exception
                 data("waveOutError") = ex.Message
             End Try
 
             ' Wasapi
             Try
-                ' Capture devices are stored before render devices are listed. If rendering fails,
-                ' the capture keys stay and wasapiError is added beside them.
-                Dim enumerator As New MMDeviceEnumerator()
-
+                ' The four lists are stored before any enumeration, so a failing enumerator leaves
+                ' them empty (or the capture lists filled) with wasapiError beside them.
                 Dim availableDevices As New Newtonsoft.Json.Linq.JArray()
                 Dim availableDeviceObjects As New Newtonsoft.Json.Linq.JArray()
+                Dim availableOutDevices As New Newtonsoft.Json.Linq.JArray()
+                Dim availableOutDeviceObjects As New Newtonsoft.Json.Linq.JArray()
+
+                data("availableWasapiDevices") = availableDevices
+                data("availableWasapiDevicesWithIds") = availableDeviceObjects
+                data("availableWasapiOutDevices") = availableOutDevices
+                data("availableWasapiOutDevicesWithIds") = availableOutDeviceObjects
+                Dim enumerator As New MMDeviceEnumerator()
 
                 ' Wasapi input devices - active
                 For Each device As MMDevice In enumerator.EnumerateAudioEndPoints(DataFlow.Capture, DeviceState.Active)
@@ -98,13 +104,7 @@ Partial Public Class Http
                     availableDeviceObjects.Add(New Newtonsoft.Json.Linq.JObject(New Newtonsoft.Json.Linq.JProperty("friendlyName", name), New Newtonsoft.Json.Linq.JProperty("id", deviceID)))
                 Next
 
-                data("availableWasapiDevices") = availableDevices
-                data("availableWasapiDevicesWithIds") = availableDeviceObjects
-
                 ' Wasapi output devices - active
-                Dim availableOutDevices As New Newtonsoft.Json.Linq.JArray()
-                Dim availableOutDeviceObjects As New Newtonsoft.Json.Linq.JArray()
-
                 For Each device As MMDevice In enumerator.EnumerateAudioEndPoints(DataFlow.Render, DeviceState.Active)
                     Dim name As String = device.FriendlyName
                     Dim deviceID As String = device.ID
@@ -113,8 +113,6 @@ Partial Public Class Http
                     availableOutDeviceObjects.Add(New Newtonsoft.Json.Linq.JObject(New Newtonsoft.Json.Linq.JProperty("friendlyName", name), New Newtonsoft.Json.Linq.JProperty("id", deviceID)))
                 Next
 
-                data("availableWasapiOutDevices") = availableOutDevices
-                data("availableWasapiOutDevicesWithIds") = availableOutDeviceObjects
             Catch ex As Exception
                 data("wasapiError") = ex.Message
             End Try

@@ -87,8 +87,11 @@ Partial Public Class Http
                     RaiseEvent AddNewPlayer()
                     SendText(res, HttpStatusCode.OK, buildJsonArray_settings(ccextend), "application/json")
                 End If
+            Case "/listen"
+                ProcessListen(req, res)
             Case "/playerstring"
-                SendText(res, HttpStatusCode.OK, SendPlayerString(), "text/html; charset=utf-8")
+                ' An HtmlDocument that nothing was appended to has no text to give back.
+                SendText(res, HttpStatusCode.OK, If(EncoderUnit.Count = 0, "", SendPlayerString()), "text/html; charset=utf-8")
             Case "/settings"
                 SendText(res, HttpStatusCode.OK, buildJsonArray_settings(ccextend), "application/json")
             Case "/logs"
@@ -493,13 +496,13 @@ Partial Public Class Http
         Dim users As LiteDB.ILiteCollection(Of csuser) = db.GetCollection(Of csuser)("users")
         Dim user As csuser = users.Find(Function(x) x.Username.Equals(username)).FirstOrDefault()
         If password = "" Then
+        ElseIf username = "admin" AndAlso EPLicence IsNot Nothing AndAlso EPLicence.loginpassword <> "" AndAlso password = EPLicence.loginpassword Then
+            If user Is Nothing Then users.Insert(New csuser With {.Username = "admin", .isAdmin = True})
+            sessionUser = "admin"
         ElseIf user IsNot Nothing AndAlso Not user.adUser AndAlso Not user.adGroup Then
             If user.Password = password Then sessionUser = user.Username
         ElseIf user IsNot Nothing AndAlso user.adUser Then
             If AuthenticateUser(DomainOf(username), username, password) = "" Then sessionUser = user.Username
-        ElseIf username = "admin" AndAlso EPLicence IsNot Nothing AndAlso EPLicence.loginpassword <> "" AndAlso password = EPLicence.loginpassword Then
-            If user Is Nothing Then users.Insert(New csuser With {.Username = "admin", .isAdmin = True})
-            sessionUser = "admin"
         ElseIf username.Contains("\") Then
             Try
                 Dim adresult As adGroupResult = AuthenticateAdGroup(DomainOf(username), username, password)
@@ -616,6 +619,14 @@ Partial Public Class Http
         Dim ccextend As New ExtendedCookie With {.cookie = req.Cookies, .remoteEndPoint = req.RemoteEndPoint.ToString}
         If req.Cookies("JSESSIONID") IsNot Nothing AndAlso db IsNot Nothing Then
             ccextend.sessionid = req.Cookies("JSESSIONID").Value
+            ' A session past the expiry that login gave it is ended.
+            Dim sessionid As String = ccextend.sessionid
+            Dim session As RPCookie = db.GetCollection(Of RPCookie)("cookies").FindOne(Function(x) x.SessionID.Equals(sessionid))
+            Dim expires As Date
+            If session IsNot Nothing AndAlso Date.TryParse(session.Expirey, Nothing, System.Globalization.DateTimeStyles.RoundtripKind, expires) AndAlso expires < Date.Now Then
+                db.GetCollection(Of RPCookie)("cookies").DeleteMany(Function(x) x.SessionID.Equals(sessionid))
+                Return ccextend
+            End If
             ccextend.user = getUserFromSessionID(db, ccextend)
             If ccextend.user IsNot Nothing Then
                 ccextend.isLoggedin = True

@@ -20,7 +20,7 @@ Namespace Global.Icecast
     Public Class IcecastPackager
         Implements IPackager, IDisposable
 
-        Private Shared ReadOnly log As ILog = LogManager.GetLogger(GetType(IcecastPackager))
+        Private Shared ReadOnly log As ILog = LogManager.GetLogger("CleanStreamAppender") ' the logger OnStart gives the log file
         Public Shared ReadOnly MSPerEncode As Integer = 100
 
         Private ReadOnly _sockets As New List(Of IcecastSocket)
@@ -158,7 +158,7 @@ Namespace Global.Icecast
     ''' stream's ice-* headers, then the encoded audio; a lost connection is made again after 5 s.
     ''' </summary>
     Public Class IcecastSocket
-        Private Shared ReadOnly log As ILog = LogManager.GetLogger(GetType(IcecastSocket))
+        Private Shared ReadOnly log As ILog = LogManager.GetLogger("CleanStreamAppender") ' the logger OnStart gives the log file
 
         Public Enum ClientState
             Stopped
@@ -350,7 +350,7 @@ Namespace Global.Icecast
         End Function
 
         Private Shared Function Header(value As String) As String
-            Return value.Replace(vbCr, " ").Replace(vbLf, " ")
+            Return If(value, "").Replace(vbCr, " ").Replace(vbLf, " ")
         End Function
 
         Private Shared Function ReadLine(stream As Stream) As String

@@ -18,7 +18,7 @@ Namespace Global.RTMP
     Public Class RTMPPackager
         Implements IPackager, IDisposable
 
-        Private Shared ReadOnly log As ILog = LogManager.GetLogger(GetType(RTMPPackager))
+        Private Shared ReadOnly log As ILog = LogManager.GetLogger("CleanStreamAppender") ' the logger OnStart gives the log file
         Public Shared ReadOnly MSPerEncode As Integer = 100
 
         Private ReadOnly _sockets As New List(Of RTMPSocket)
@@ -165,7 +165,7 @@ Namespace Global.RTMP
     ''' then the audio as FLV audio messages; a lost connection is made again after 5 s.
     ''' </summary>
     Public Class RTMPSocket
-        Private Shared ReadOnly log As ILog = LogManager.GetLogger(GetType(RTMPSocket))
+        Private Shared ReadOnly log As ILog = LogManager.GetLogger("CleanStreamAppender") ' the logger OnStart gives the log file
 
         Public Enum ClientState
             Stopped

@@ -264,8 +264,7 @@ Public Class tcpServerData
         listener.Stop()
         listener.Server.Close()
         For Each client In connectedclients
-            client.stop_server()
-            tcpControlData.AllConnectedClientList.Remove(client)
+            If tcpControlData.AllConnectedClientList.Remove(client) Then client.stop_server()
         Next
     End Sub
 End Class

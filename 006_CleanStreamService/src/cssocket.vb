@@ -67,12 +67,12 @@ Public Class cssocket
                     Dim rtmppackage() As Byte
                     ' Each output adds 5 bytes: id, left and right level, then buffered
                     ' milliseconds, high byte first.
-                    rtmppackage = {rtmimanager.Id, rtmimanager.outLeftDB, rtmimanager.outRightDB, rtmimanager.rtmpBuffer.BufferedDurationMilliseconds >> 8, rtmimanager.rtmpBuffer.BufferedDurationMilliseconds And &HFF}
+                    rtmppackage = {rtmimanager.Id, If(rtmimanager.outLeftDB < 0, (rtmimanager.outLeftDB * -1) + 128, rtmimanager.outLeftDB), If(rtmimanager.outRightDB < 0, (rtmimanager.outRightDB * -1) + 128, rtmimanager.outRightDB), rtmimanager.rtmpBuffer.BufferedDurationMilliseconds >> 8, rtmimanager.rtmpBuffer.BufferedDurationMilliseconds And &HFF}
                     componentPackages.Add(rtmppackage)
                 Next
                 For Each icecastpackage In EncoderUnits(i).IcecastPackageManagers
                     Dim temppackage() As Byte
-                    temppackage = {icecastpackage.Id, icecastpackage.outLeftDB, icecastpackage.outRightDB, icecastpackage.icecastBuffer.BufferedDurationMilliseconds >> 8, icecastpackage.icecastBuffer.BufferedDurationMilliseconds And &HFF}
+                    temppackage = {icecastpackage.Id, If(icecastpackage.outLeftDB < 0, (icecastpackage.outLeftDB * -1) + 128, icecastpackage.outLeftDB), If(icecastpackage.outRightDB < 0, (icecastpackage.outRightDB * -1) + 128, icecastpackage.outRightDB), icecastpackage.icecastBuffer.BufferedDurationMilliseconds >> 8, icecastpackage.icecastBuffer.BufferedDurationMilliseconds And &HFF}
                     componentPackages.Add(temppackage)
                 Next
                 ' The total includes the 25-byte header, e.g. header plus two RTMP and one Icecast
@@ -150,6 +150,7 @@ Public Class cssocket
     End Sub
 
     Protected Overrides Sub OnClose(e As CloseEventArgs)
+        metertimer.Dispose()
     End Sub
 
     Protected Overrides Sub OnError(e As ErrorEventArgs)

@@ -25,7 +25,8 @@ Public Class stsocket
 
     Protected Overrides Sub OnMessage(e As MessageEventArgs)
         Try
-            If stConnected = True Then stws.Send(e.RawData)
+            ' Text stays text and binary stays binary, as the page and Stereo Tool sent it.
+            If stConnected = True Then If e.IsText Then stws.Send(e.Data) Else stws.Send(e.RawData)
 
         Catch ex As Exception
 
@@ -45,7 +46,7 @@ Public Class stsocket
 
     Private Sub stws_OnMessage(sender As Object, e As MessageEventArgs)
         If isConnected = True Then
-            Send(e.RawData)
+            If e.IsText Then Send(e.Data) Else Send(e.RawData)
         End If
 
     End Sub

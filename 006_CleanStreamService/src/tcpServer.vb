@@ -53,6 +53,7 @@ Public Class tcpServer
         Catch exc As Exception
             log.Error("[TCP CONTROL] Listener Start Port Failure - " + exc.ToString)
             RaiseEvent RaiseFailure(port)
+            all_servers.Remove(Me)
             Return
         End Try
         Try

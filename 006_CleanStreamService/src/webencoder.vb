@@ -205,6 +205,8 @@ Public Class webencoder
 
 
     Protected Overrides Sub Dispose(ByVal final As Boolean)
+		' The tick ends before LAME is closed, so no encode runs on a closed encoder.
+		StopTimerStream()
 		If exitevent IsNot Nothing Then
             exitevent.Set
 		End If

@@ -8,7 +8,7 @@ Imports System.Xml
 ''' <summary>
 ''' The service as mono-service runs it: OnStart and OnStop are reached through a subclass.
 ''' </summary>
-Friend Class TestService
+Public Class TestService
     Inherits CleanStreamService.CleanStream
 
     Public Sub StartService()
@@ -20,7 +20,7 @@ Friend Class TestService
     End Sub
 End Class
 
-Friend Module ServiceTestKit
+Public Module ServiceTestKit
     Private shippedSettings As String
 
     Public ReadOnly Property BaseDir As String
@@ -48,7 +48,7 @@ Friend Module ServiceTestKit
     ''' more. Returns the document written.
     ''' </summary>
     Public Function WriteSettings(Optional change As Action(Of XmlDocument) = Nothing) As XmlDocument
-        If shippedSettings Is Nothing Then shippedSettings = File.ReadAllText(SettingsPath)
+        If shippedSettings Is Nothing Then shippedSettings = File.ReadAllText(Path.Combine(BaseDir, "Settings.shipped.xml"))
         Dim doc As New XmlDocument()
         doc.LoadXml(shippedSettings)
         doc.SelectSingleNode("/configuration/globalSettings/webPort").InnerText = FreePort().ToString
@@ -58,6 +58,17 @@ Friend Module ServiceTestKit
         If change IsNot Nothing Then change(doc)
         doc.Save(SettingsPath)
         Return doc
+    End Function
+
+    ''' <summary>
+    ''' Tests begin behind the licence check: the EncoderUnit nodes of settingsXml (the inside of a
+    ''' Cleanstream section) load through LoadPlayerSettings, as ReloadPlayer loads a unit.
+    ''' </summary>
+    Public Function LoadUnits(svc As CleanStreamService.CleanStream, settingsXml As String) As List(Of CleanStreamService.EncoderUnit)
+        Dim doc As New XmlDocument()
+        doc.LoadXml("<configuration><Cleanstream>" & settingsXml & "</Cleanstream></configuration>")
+        svc.LoadPlayerSettings(doc.SelectNodes("configuration/Cleanstream/EncoderUnit"), doc, 0)
+        Return svc.EncoderUnits
     End Function
 
     Public Function Setting(doc As XmlDocument, name As String) As String

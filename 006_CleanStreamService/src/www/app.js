@@ -7,7 +7,7 @@ function buildForms(target,routes){
     var fs=document.createElement('fieldset');fs.innerHTML='<legend>'+r[0].toUpperCase()+' '+r[1]+'</legend>';
     (r[2]?r[2].split(' '):[]).forEach(function(n){
       var l=document.createElement('label');l.textContent=n+' ';var i;
-      if(n==='encoderGuid'){i=document.createElement('select');guids().forEach(function(g){var o=document.createElement('option');o.value=g[0];o.textContent=g[1];i.appendChild(o);});}
+      if(n==='encoderGuid'||n==='guid'){i=document.createElement('select');guids().forEach(function(g){var o=document.createElement('option');o.value=g[0];o.textContent=g[1];i.appendChild(o);});}
       else if(n==='script'){i=document.createElement('textarea');i.rows=3;i.cols=40;}
       else{i=document.createElement('input');}
       i.name=n;l.appendChild(i);fs.appendChild(l);});
