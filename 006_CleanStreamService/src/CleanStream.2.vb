@@ -192,11 +192,12 @@ Partial Public Class CleanStream
             For i = 0 To bladelist.Count - 1
                 bladeparent.RemoveChild(bladelist(i))
             Next
-            ' Each entry's key supplies guid and name, and its value supplies address.
+            ' Each entry's key supplies guid and name, and its value supplies address (host:port
+            ' when the blade's port is not the usual one).
             For Each bladeitem In wheatstoneblades
                 ' Elements are created with an empty namespace URI, so they carry no namespace.
                 Dim newblade As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "blade", "")
-                newblade.AppendChild(CreateSetting("address", bladeitem.Value.address, myDoc))
+                newblade.AppendChild(CreateSetting("address", bladeitem.Value.address & If(bladeitem.Value.port <> WheatstonePort, ":" & bladeitem.Value.port, ""), myDoc))
                 newblade.AppendChild(CreateSetting("guid", bladeitem.Key._guid, myDoc))
                 newblade.AppendChild(CreateSetting("name", bladeitem.Key.name, myDoc))
                 bladeparent.AppendChild(newblade)

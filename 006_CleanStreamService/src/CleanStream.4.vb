@@ -39,9 +39,12 @@ Partial Public Class CleanStream
 	Public ScheduleEngine As ScheduleEngineHost
 
 	' The Ember+ provider listens on the protocol's usual port.
-	Public Const EmberPlusPort As Integer = 9000
+	Public Shared EmberPlusPort As Integer = 9000
 	' LWRP, the Livewire routing protocol of the Axia node, answers on TCP port 93.
 	Public Const LwrpPort As Integer = 93
+	' A Wheatstone blade takes SLIO commands on its automation control port; a blade's address
+	' in the settings may name another port as host:port.
+	Public Const WheatstonePort As Integer = 55776
 
 	Private components As System.ComponentModel.IContainer
 
@@ -165,6 +168,8 @@ Partial Public Class CleanStream
 		luaEngine = New LuaEngine.Engine()
 		AddHandler luaEngine.EmailEvent, AddressOf LuaEmail
 		AddHandler luaEngine.DataReceivedLogEvent, AddressOf LuaDataReceivedLog
+		' The engine's persistent variables share the service's database file, so both open it in shared mode.
+		luaEngine.databaseFilePath = "Filename=" & Path.Combine(basedir, "cleanstreamserver.db") & ";Connection=shared"
 		AddHandler luaEngine.LuaDebugMessage, Sub(sender As Object, message As Object)
 												  If http IsNot Nothing Then
 													  http.BroadcastDebugMessage(CStr(message))
@@ -173,6 +178,7 @@ Partial Public Class CleanStream
 
 		' The receivers SaveSettings writes come back before the web server takes the next free id.
 		LoadDataReceivers(glob)
+		LoadWheatstoneBlades(glob)
 
 		' The web server, wrapped for the Lua engine.
 		Dim cssTheme As Http.bootstrapTheme = CType(ReadInteger(glob, "webTheme", 0), Http.bootstrapTheme)
@@ -367,6 +373,53 @@ Partial Public Class CleanStream
 			Catch ex As Exception
 				logger.Error("Data receiver " & rx.Name & " (" & rx.Type & "): " & ex.Message)
 			End Try
+		Next
+	End Sub
+
+	''' <summary>
+	''' The blades SaveSettings writes (address, guid, name), each with its connection; a lost
+	''' connection is made again after 5 s while the blade is still listed.
+	''' </summary>
+	Private Sub LoadWheatstoneBlades(ByVal glob As XmlNode)
+		wheatstoneblades = New Dictionary(Of WSServerGroup, Object)
+		For Each node As XmlNode In glob.SelectNodes("wheatstoneBlade/blade")
+			Dim address As String = ReadString(node, "address", "")
+			Dim port As Integer = WheatstonePort
+			If address.Contains(":") AndAlso Integer.TryParse(address.Substring(address.LastIndexOf(":") + 1), port) Then
+				address = address.Substring(0, address.LastIndexOf(":"))
+			Else
+				port = WheatstonePort
+			End If
+			Dim blade As New WSServerGroup("", ReadString(node, "guid", ""), ReadString(node, "name", ""))
+			Dim connection As New TCPConnection(address, port)
+			Dim reconnect = Sub(sender As TCPConnection)
+								Execute(Sub()
+											If wheatstoneblades.ContainsValue(sender) Then sender.Connect()
+										End Sub, 5000)
+							End Sub
+			AddHandler connection.Connected, Sub(sender As TCPConnection) logger.Info("Wheatstone blade " & blade.name & " connected to " & sender.address & ":" & sender.port)
+			AddHandler connection.Disconnected, Sub(sender As TCPConnection)
+													logger.Info("Wheatstone blade " & blade.name & " disconnected")
+													reconnect(sender)
+												End Sub
+			AddHandler connection.SockError, Sub(message As String, sender As TCPConnection)
+												 logger.Error("Wheatstone blade " & blade.name & " - " & message)
+												 reconnect(sender)
+											 End Sub
+			AddHandler connection.DataReceived, Sub(sender As TCPConnection, data As String, count As Long) logger.Debug("Wheatstone Receive " & blade.name & " - " & data)
+			wheatstoneblades.Add(blade, connection)
+			connection.Connect()
+		Next
+	End Sub
+
+	''' <summary>
+	''' OnStop ends the blades' connections; OnStart loads them again.
+	''' </summary>
+	Public Sub StopWheatstoneBlades()
+		Dim blades = wheatstoneblades
+		wheatstoneblades = New Dictionary(Of WSServerGroup, Object)
+		For Each blade In blades
+			blade.Value.Dispose()
 		Next
 	End Sub
 
@@ -819,7 +872,7 @@ Partial Public Class CleanStream
 	Public Sub UpdateWS(ByVal msg As String, ByVal server As String)
 		Try
 			For Each blade In wheatstoneblades
-				If blade.Key.name = server OrElse blade.Key._guid = server OrElse blade.Value.address = server Then
+				If (blade.Key.name = server OrElse blade.Key._guid = server OrElse blade.Value.address = server) AndAlso blade.Value.IsConnected Then
 					logger.Info("Wheatstone Send " & blade.Key.name & " - " & msg)
 					blade.Value.SendData(msg)
 				End If
@@ -830,12 +883,15 @@ Partial Public Class CleanStream
 	End Sub
 
 	''' <summary>
-	''' Passes a unit's status change to the Ember+ consumers.
+	''' Passes a unit's status change to the Ember+ consumers as the parameter
+	''' CleanStream/Player_&lt;id&gt;/&lt;status&gt;.
 	''' </summary>
 	Public Sub UpdateEmber(ByVal playerid As Integer, ByVal status As AxiaStatus.Status, ByVal state As Boolean)
 		Try
 			If emberplus IsNot Nothing Then
-				logger.Debug("Ember+ Player_" & playerid & " " & [Enum].GetName(GetType(AxiaStatus.Status), status) & "=" & state)
+				Dim path As String = "CleanStream/Player_" & playerid & "/" & [Enum].GetName(GetType(AxiaStatus.Status), status)
+				logger.Debug("Ember+ " & path & "=" & state)
+				emberplus.UpdateParameter(path, state)
 			End If
 		Catch ex As Exception
 			logger.Error("Ember+ - " & ex.Message)

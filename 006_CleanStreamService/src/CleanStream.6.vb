@@ -34,7 +34,8 @@ Partial Public Class CleanStream
 	End Sub
 
 	''' <summary>
-	''' Takes a unit that goes (deleted or reloaded) and its packagers out of the Lua engine.
+	''' Takes a unit that goes (deleted or reloaded) and its packagers out of the Lua engine,
+	''' before StopEncoderUnit drops its packagers.
 	''' </summary>
 	Public Sub UnregisterUnitFromLua(ByVal eu As EncoderUnit)
 		If luaEngine Is Nothing Then Exit Sub

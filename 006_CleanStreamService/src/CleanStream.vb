@@ -63,13 +63,17 @@ Partial Public Class CleanStream
 	Public axiagpio As TCPConnection
 	Public AxiaGpioObj As AxiaGPIO
 	Public Sub AxiaGpioSocketError(ByVal sender As String, ByVal sen As TCPConnection)
-		AxiaGpioObj.connectCounter += 1
+		' Assigning adds to the counter: past connectMax errors AxiaGPIO turns useAxia off.
+		AxiaGpioObj.connectCounter = 1
+		AxiaGpioObj.AxiaConnected = False
 		axialogger.Error("Axia Socket Error - " + sender)
 		' The cached pin states are cleared so that nothing from the lost connection is kept while
-		' StartAxiaGPIO is handed to Execute with 5000.
+		' StartAxiaGPIO is handed to Execute with 5000, unless OnStop ended Axia GPIO meanwhile.
 		gpilist.Clear()
 		gpolist.Clear()
-		Execute(AddressOf StartAxiaGPIO, 5000)
+		Execute(Sub()
+					If AxiaGPIOThread IsNot Nothing AndAlso sen Is axiagpio Then StartAxiaGPIO()
+				End Sub, 5000)
 	End Sub
 
 	Public Sub AxiaGpioDataReceived(ByVal sender As TCPConnection, ByVal Data As String, ByVal BytesReceived As Long)
@@ -79,6 +83,7 @@ Partial Public Class CleanStream
 		' skips empty strings, and none of the checks below match them.
 		Dim tmp() As String = Data.Split({Chr(13), Chr(13), Chr(10)})
 		For i As Integer = 0 To tmp.Count - 1
+			Try
 			SendAxiaWebSocket(tmp(i))
 			If tmp(i).Contains("VER LWRP") Then
 				AxiaGpioObj.ngpo = get_lwrpval(tmp(i), "NGPO")
@@ -113,11 +118,18 @@ Partial Public Class CleanStream
 			ElseIf tmp(i).Contains("GPO") Then	'Updates global variable
 				ProcessGPOMessage(tmp(i))
 			End If
+			Catch ex As Exception
+				axialogger.Error("AXIA Receive - " & tmp(i) & " - " & ex.Message)
+			End Try
 		Next
 		' Settings are saved once after all lines are handled, and only if a CFG GPO line was
 		' seen.
 		If saveSettingsNeeded Then
-			SaveSettings()
+			Try
+				SaveSettings()
+			Catch ex As Exception
+				axialogger.Error("AXIA SaveSettings - " & ex.Message)
+			End Try
 		End If
 	End Sub
 
@@ -284,8 +296,8 @@ Partial Public Class CleanStream
 				If http IsNot Nothing Then
 					http.BroadcastMessage(root.ToString())
 				End If
-				e_unit.StopEncoderUnit()
 				UnregisterUnitFromLua(e_unit)
+				e_unit.StopEncoderUnit()
 				EncoderUnits.Remove(e_unit)
 				Thread.Sleep(5000)
 				LoadPlayerSettings(matchnodes, xmlDoc, 0)
@@ -377,6 +389,7 @@ Partial Public Class CleanStream
 		new_server.StopListening()
 		new_server = Nothing
 		If emberplus IsNot Nothing Then emberplus.Dispose()
+		StopWheatstoneBlades()
 		If DelayedManifestTimer IsNot Nothing Then DelayedManifestTimer.Dispose()
 		If luaEngine IsNot Nothing Then
 			luaEngine.Dispose()
@@ -450,8 +463,8 @@ Partial Public Class CleanStream
 		SyncLock EncoderUnits
 			Dim e_unit As EncoderUnit = EncoderUnits.Find(Function(x) x.EncoderUnitGuid.ToString = guid)
 			If e_unit IsNot Nothing Then
-				e_unit.StopEncoderUnit()
 				UnregisterUnitFromLua(e_unit)
+				e_unit.StopEncoderUnit()
 				EncoderUnits.Remove(e_unit)
 				' Settings are saved while the EncoderUnits lock is still held.
 				SaveSettings()

@@ -432,13 +432,14 @@ Partial Public Class EncoderUnit
     Public Sub BeginTcpDataServer(ByVal args As Object())
         ' args(0) is the port and args(1) the id. The shared _tcpServerData field is
         ' overwritten by every thread that runs this.
-        _tcpServerData = New tcpServerData(args(0), Me, args(1))
-        ' The server is listed and settings are saved only after Listen succeeds, and before
-        ' ListenStart. A port that fails to bind is never saved.
-        If _tcpServerData.Listen Then
-            _tcpServerDataList.Add(_tcpServerData)
+        Dim server As New tcpServerData(args(0), Me, args(1))
+        _tcpServerData = server
+        ' Settings are saved, then the server is listed (AddTcpDataPort waits for that), only after
+        ' Listen succeeds and before ListenStart. A port that fails to bind is never saved.
+        If server.Listen Then
             RaiseEvent SaveSettings()
-            _tcpServerData.ListenStart()
+            _tcpServerDataList.Add(server)
+            server.ListenStart()
         End If
     End Sub
 

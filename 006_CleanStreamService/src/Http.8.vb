@@ -161,6 +161,10 @@ Partial Public Class Http
                 ProcessApiPost(req, res)
                 Exit Sub
             End If
+            If path = "/lua" OrElse path.StartsWith("/lua/") Then
+                ProcessLuaPost(req, res)
+                Exit Sub
+            End If
             Dim data As JObject = ReadPostData(req)
             If path = "/login.html" Then
                 Login(req, res, data)
@@ -196,7 +200,7 @@ Partial Public Class Http
                     catalog("audioInputSettings") = inputSettings
                 End If
                 SendText(res, HttpStatusCode.OK, catalog.ToString, "application/json")
-            ElseIf {"/saveglobalsettings", "/saveemailsettings", "/addemailgroup", "/deleteemailgroup", "/addluascript", "/deleteluascript", "/addluareceiver", "/deleteluareceiver"}.Contains(path.ToLower) Then
+            ElseIf {"/saveglobalsettings", "/saveemailsettings", "/addemailgroup", "/deleteemailgroup", "/addluascript", "/updateluascript", "/deleteluascript", "/addluareceiver", "/deleteluareceiver"}.Contains(path.ToLower) Then
                 If Not checkIsLoggedInandAdmin(ccextend) Then
                     SendText(res, HttpStatusCode.Forbidden, "Administrators only")
                 Else
@@ -234,7 +238,8 @@ Partial Public Class Http
     End Sub
 
     Private Shared ReadOnly EncoderRoutes As String() = {"/updateencoderinstance", "/enabledprocessor", "/bypassprocessor", "/addhlsoutputinstance", "/updatehlsoutputinstance", "/updatehlsencoderstate",
-        "/updatertmpencoderinstance", "/updatertmpoutputinstance", "/deletertmpinstance", "/updateicecastencoderinstance", "/updateicecastoutputinstance", "/deleteicecastinstance"}
+        "/updatertmpencoderinstance", "/updatertmpoutputinstance", "/deletertmpinstance", "/updateicecastencoderinstance", "/updateicecastoutputinstance", "/deleteicecastinstance",
+        "/addtimeshiftedmanifest", "/updatetimeshiftedmanifest", "/removetimeshiftedmanifest"}
 
     ''' <summary>
     ''' The routes that change one unit (its encoderGuid): "OK ..." when changed (Settings.xml is
@@ -340,10 +345,12 @@ Partial Public Class Http
                     If isRtmp Then
                         Dim rtmp As New RtmpBufferPackager(New rtmpSettings With {.Name = name, .Profile = profile, .Bitrate = PostInteger(data, "bitrate", 32000), .Id = newId, .AudioDelay = PostInteger(data, "delay", 0)}, New WaveFormat(48000, 16, 2))
                         eu.AddRTMPPackager(rtmp)
+                        sortingoptions.luaEngine.AddPackager(rtmp.rtmpPackager)
                         rtmp.StartPackager()
                     Else
                         Dim ice As New IcecastBufferPackager(New icecastSettings With {.Name = name, .Profile = profile, .Bitrate = PostInteger(data, "bitrate", 32000), .Id = newId, .AudioDelay = PostInteger(data, "delay", 0)}, New WaveFormat(48000, 16, 2))
                         eu.AddIcecastPackager(ice)
+                        sortingoptions.luaEngine.AddPackager(ice.icecastPackager)
                         ice.StartPackager()
                     End If
                     Return "OK " & newId
@@ -376,14 +383,16 @@ Partial Public Class Http
                 Dim outputId As Integer = PostInteger(data, "outputId", -1)
                 If path = "/deletertmpinstance" Then
                     If eu.RTMPPackageManagers.Find(Function(x) x.Id = id) Is Nothing Then Return "Packager not found"
+                    If outputId = -1 Then sortingoptions.luaEngine.RemovePackager(eu.RTMPPackageManagers.Find(Function(x) x.Id = id).rtmpPackager)
                     If outputId <> -1 Then eu.RemoveRtmpPackagerOutput(id, outputId) Else eu.RemoveRTMPPackager(id)
                 Else
                     If eu.IcecastPackageManagers.Find(Function(x) x.Id = id) Is Nothing Then Return "Packager not found"
+                    If outputId = -1 Then sortingoptions.luaEngine.RemovePackager(eu.IcecastPackageManagers.Find(Function(x) x.Id = id).icecastPackager)
                     If outputId <> -1 Then eu.RemoveIcecastPackagerOutput(id, outputId) Else eu.RemoveIcecastPackager(id)
                 End If
                 Return "OK Deleted"
         End Select
-        Return Nothing
+        Return ProcessTimeShiftPost(path, eu, data)
     End Function
 
     ''' <summary>
@@ -443,17 +452,9 @@ Partial Public Class Http
                 EmailServerSettings.emailGroups.Add(group)
             Case "/deleteemailgroup"
                 If EmailServerSettings.emailGroups.RemoveAll(Function(x) x._guid = PostValue(data, "guid") OrElse x.groupname = PostValue(data, "guid")) = 0 Then Return "Group not found"
-            Case "/addluascript"
-                Dim callback As LuaEngine.AvailableCallbacks = LuaEngine.AvailableCallbacks.DataReceivedUtf8
-                If PostValue(data, "callback") <> "" AndAlso Not [Enum].TryParse(PostValue(data, "callback"), True, callback) Then Return "Unknown callback"
-                Try
-                    sortingoptions.luaEngine.AddScript(New LuaEngine.ScriptState With {.Name = PostValue(data, "name"), .FunctionName = PostValue(data, "functionName"), .Script = PostValue(data, "script"),
-                                                       .DataReceiverId = PostInteger(data, "dataReceiverId", -1), .Callback = callback})
-                Catch ex As Exception
-                    Return ex.Message
-                End Try
-            Case "/deleteluascript"
-                sortingoptions.luaEngine.RemoveScript(PostInteger(data, "id", -1))
+            Case "/addluascript", "/updateluascript", "/deleteluascript"
+                ' Kept in the database too (Http.10.vb).
+                Return ProcessLuaScriptPost(path, data)
             Case "/addluareceiver"
                 Dim rx As LuaEngine.IDataChannelReceive
                 Select Case PostValue(data, "type")

@@ -6,8 +6,6 @@ Imports System.Text
 Imports System.Threading
 Imports CleanStreamPrototypes
 Imports log4net
-Imports NAudio.Wave
-Imports Newtonsoft.Json
 Imports RTMP
 
 Namespace Global.Icecast
@@ -15,142 +13,20 @@ Namespace Global.Icecast
     ''' <summary>
     ''' Encodes a unit's audio (MP3, or AAC in ADTS where the profile says so) and streams it to
     ''' every Icecast mount it holds. Init, EncodeBytes and InternallyTriggered work as in
-    ''' RTMPPackager; a TITLE set with SetMetadata goes to each server's metadata update.
+    ''' StreamPackager; a TITLE set with SetMetadata goes to each server's metadata update.
     ''' </summary>
     Public Class IcecastPackager
-        Implements IPackager, IDisposable
-
-        Private Shared ReadOnly log As ILog = LogManager.GetLogger("CleanStreamAppender") ' the logger OnStart gives the log file
-        Public Shared ReadOnly MSPerEncode As Integer = 100
-
-        Private ReadOnly _sockets As New List(Of IcecastSocket)
-        Private ReadOnly _metadata As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        Private ReadOnly _encodeLock As New Object
-        Private _source As IWaveProvider
-        Private _pump As AudioEncoderPump
-        Private _timer As CCSTimer.QueueTimer
+        Inherits StreamPackager(Of IcecastSocket)
 
         Public Sub New(name As String)
-            _Name = name
+            MyBase.New(name, "Icecast", CodecProfile.MP3Stereo, 128000, True)
         End Sub
-
-        Public Property Id As Integer = -1 Implements IPackager.Id
-        Public ReadOnly Property Name As String Implements IPackager.Name
-        Public Property Profile As CodecProfile = CodecProfile.MP3Stereo
-        Public Property Bitrate As Integer = 128000
-        Public Property Enabled As Boolean Implements IPackager.Enabled
-        <JsonIgnore>
-        Public Property InternallyTriggered As Boolean
-        Public Property MetadataHistory As New TimeLimitedQueue(Of Tuple(Of DateTime, String, String))(7, Function(t) t.Item1)
 
         Public ReadOnly Property IcecastSockets As IcecastSocket()
             Get
-                SyncLock _sockets
-                    Return _sockets.ToArray()
-                End SyncLock
+                Return Sockets
             End Get
         End Property
-
-        Public Sub Init(source As IWaveProvider)
-            _source = AudioEncoderPump.To16Bit(source)
-        End Sub
-
-        Public Sub Play() Implements IPackager.Play
-            If _source Is Nothing Then Throw New InvalidOperationException("IcecastPackager " & Name & ": Init before Play")
-            SyncLock _encodeLock
-                If _pump IsNot Nothing Then _pump.Dispose()
-                _pump = New AudioEncoderPump(Profile, Bitrate, _source, True)
-            End SyncLock
-            Enabled = True
-            log.Info("Icecast packager " & Name & " playing " & Profile.ToString() & " " & Bitrate & " bps")
-            For Each s In IcecastSockets
-                s.Start(_pump.Info, GetMetadata("TITLE"))
-            Next
-            If InternallyTriggered Then
-                _timer = New CCSTimer.QueueTimer()
-                AddHandler _timer.TimerTick, Sub() EncodeBytes(MSPerEncode * _source.WaveFormat.AverageBytesPerSecond \ 1000)
-                _timer.Start(CUInt(MSPerEncode), CUInt(MSPerEncode))
-            End If
-        End Sub
-
-        Public Sub [Stop]() Implements IPackager.Stop
-            Enabled = False
-            If _timer IsNot Nothing Then
-                _timer.Stop()
-                _timer = Nothing
-            End If
-            For Each s In IcecastSockets
-                s.Stop()
-            Next
-        End Sub
-
-        Public Sub EncodeBytes(ByteCount As Integer)
-            Dim frames As List(Of EncodedFrame)
-            SyncLock _encodeLock
-                If Not Enabled OrElse _pump Is Nothing Then Return
-                Try
-                    frames = _pump.Encode(ByteCount)
-                Catch ex As Exception
-                    log.Error("Icecast packager " & Name & " encode error: " & ex.Message)
-                    Return
-                End Try
-            End SyncLock
-            If frames.Count = 0 Then Return
-            For Each s In IcecastSockets
-                s.Send(frames)
-            Next
-        End Sub
-
-        Public Sub AddOutput(socket As IcecastSocket)
-            SyncLock _sockets
-                _sockets.Add(socket)
-            End SyncLock
-            If Enabled AndAlso _pump IsNot Nothing Then socket.Start(_pump.Info, GetMetadata("TITLE"))
-        End Sub
-
-        Public Sub DeleteOutput(id As Integer)
-            Dim removed As List(Of IcecastSocket)
-            SyncLock _sockets
-                removed = _sockets.FindAll(Function(x) x.Id = id)
-                _sockets.RemoveAll(Function(x) x.Id = id)
-            End SyncLock
-            removed.ForEach(Sub(x) x.Stop())
-        End Sub
-
-        Public Sub SetMetadata(key As String, value As String) Implements IPackager.SetMetadata
-            If String.IsNullOrEmpty(key) Then Return
-            SyncLock _metadata
-                _metadata(key) = value
-            End SyncLock
-            If key.ToUpperInvariant() = "TITLE" Then
-                MetadataHistory.Enqueue(New Tuple(Of DateTime, String, String)(DateTime.Now, key, value))
-                For Each s In IcecastSockets
-                    s.UpdateTitle(value)
-                Next
-            End If
-        End Sub
-
-        Public Sub SetMetadata(metadata As Dictionary(Of String, String)) Implements IPackager.SetMetadata
-            For Each kvp In metadata
-                SetMetadata(kvp.Key, kvp.Value)
-            Next
-        End Sub
-
-        Public Function GetMetadata(key As String) As String Implements IPackager.GetMetadata
-            SyncLock _metadata
-                Dim value As String = Nothing
-                If key IsNot Nothing AndAlso _metadata.TryGetValue(key, value) Then Return value
-            End SyncLock
-            Return ""
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            [Stop]()
-            SyncLock _encodeLock
-                If _pump IsNot Nothing Then _pump.Dispose()
-                _pump = Nothing
-            End SyncLock
-        End Sub
     End Class
 
     ''' <summary>
@@ -158,6 +34,8 @@ Namespace Global.Icecast
     ''' stream's ice-* headers, then the encoded audio; a lost connection is made again after 5 s.
     ''' </summary>
     Public Class IcecastSocket
+        Inherits StreamSocket
+
         Private Shared ReadOnly log As ILog = LogManager.GetLogger("CleanStreamAppender") ' the logger OnStart gives the log file
 
         Public Enum ClientState
@@ -180,15 +58,12 @@ Namespace Global.Icecast
 
         Public Event StateChanged As EventHandler
 
-        Public Property Id As Integer = -1
-        Public Property Name As String
-        Public Property Host As String
-        Public Property Port As Integer = 8000
-        ''' <summary>The mount, e.g. /live.</summary>
-        Public Property PublishPath As String
-        Public Property StreamName As String
-        Public Property Username As String = "source"
-        Public Property Password As String
+        ''' <summary>PublishPath is the mount, e.g. /live.</summary>
+        Public Sub New()
+            Port = 8000
+            Username = "source"
+        End Sub
+
         Public Property Url As String
         Public Property Genre As String
         Public Property Description As String
@@ -219,7 +94,7 @@ Namespace Global.Icecast
             RaiseEvent StateChanged(Me, EventArgs.Empty)
         End Sub
 
-        Friend Sub Start(info As EncoderInfo, title As String)
+        Friend Overrides Sub Start(info As EncoderInfo, title As String)
             [Stop]()
             _info = info
             _title = title
@@ -228,7 +103,7 @@ Namespace Global.Icecast
             _thread.Start()
         End Sub
 
-        Friend Sub [Stop]()
+        Friend Overrides Sub [Stop]()
             Dim t = _thread
             If t Is Nothing Then Return
             _running = False
@@ -239,7 +114,7 @@ Namespace Global.Icecast
             SetState(ClientState.Stopped)
         End Sub
 
-        Friend Sub Send(frames As List(Of EncodedFrame))
+        Friend Overrides Sub Send(frames As List(Of EncodedFrame))
             If _state <> ClientState.AckReceived Then Return
             For Each f In frames
                 _queue.Enqueue(f)
@@ -251,7 +126,7 @@ Namespace Global.Icecast
         End Sub
 
         ''' <summary>Sends the title to the server's metadata update (admin/metadata, mode updinfo).</summary>
-        Friend Sub UpdateTitle(title As String)
+        Friend Overrides Sub SetTitle(title As String)
             _title = title
             If _state <> ClientState.AckReceived Then Return
             ThreadPool.QueueUserWorkItem(Sub() SendTitle(title))
@@ -260,7 +135,7 @@ Namespace Global.Icecast
         Private Sub SendTitle(title As String)
             Try
                 Dim address = "http://" & Host & ":" & ServerPort & "/admin/metadata?mount=" & Uri.EscapeDataString(Mount) &
-                          "&mode=updinfo&song=" & Uri.EscapeDataString(If(title, ""))
+                          "&mode=updinfo&charset=UTF-8&song=" & Uri.EscapeDataString(If(title, ""))
                 Dim request = CType(WebRequest.Create(address), HttpWebRequest)
                 request.Headers(HttpRequestHeader.Authorization) = "Basic " & Credentials()
                 request.Timeout = 10000
@@ -282,7 +157,7 @@ Namespace Global.Icecast
                     SetState(ClientState.Connecting)
                     Dim stream = Connect()
                     SetState(ClientState.AckReceived)
-                    If Not String.IsNullOrEmpty(_title) Then UpdateTitle(_title)
+                    If Not String.IsNullOrEmpty(_title) Then SetTitle(_title)
                     Dim frame As EncodedFrame = Nothing
                     While _running
                         _signal.WaitOne(1000)

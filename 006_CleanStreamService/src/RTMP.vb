@@ -6,7 +6,6 @@ Imports System.Threading
 Imports CleanStreamPrototypes
 Imports log4net
 Imports NAudio.Wave
-Imports Newtonsoft.Json
 
 Namespace Global.RTMP
 
@@ -16,147 +15,17 @@ Namespace Global.RTMP
     ''' n bytes of 16-bit PCM from it, or, when InternallyTriggered, a timer reads 100 ms at a time.
     ''' </summary>
     Public Class RTMPPackager
-        Implements IPackager, IDisposable
-
-        Private Shared ReadOnly log As ILog = LogManager.GetLogger("CleanStreamAppender") ' the logger OnStart gives the log file
-        Public Shared ReadOnly MSPerEncode As Integer = 100
-
-        Private ReadOnly _sockets As New List(Of RTMPSocket)
-        Private ReadOnly _metadata As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        Private ReadOnly _encodeLock As New Object
-        Private _source As IWaveProvider
-        Private _pump As AudioEncoderPump
-        Private _timer As CCSTimer.QueueTimer
+        Inherits StreamPackager(Of RTMPSocket)
 
         Public Sub New(name As String)
-            _Name = name
+            MyBase.New(name, "RTMP", CodecProfile.AACPlusStereo, 32000, False)
         End Sub
-
-        Public Property Id As Integer = -1 Implements IPackager.Id
-        Public ReadOnly Property Name As String Implements IPackager.Name
-        Public Property Profile As CodecProfile = CodecProfile.AACPlusStereo
-        Public Property Bitrate As Integer = 32000
-        Public Property Enabled As Boolean Implements IPackager.Enabled
-        <JsonIgnore>
-        Public Property InternallyTriggered As Boolean
-        Public Property MetadataHistory As New TimeLimitedQueue(Of Tuple(Of DateTime, String, String))(7, Function(t) t.Item1)
 
         Public ReadOnly Property RTMPSockets As RTMPSocket()
             Get
-                SyncLock _sockets
-                    Return _sockets.ToArray()
-                End SyncLock
+                Return Sockets
             End Get
         End Property
-
-        ''' <summary>Takes the audio source; float is turned into 16-bit PCM.</summary>
-        Public Sub Init(source As IWaveProvider)
-            _source = AudioEncoderPump.To16Bit(source)
-        End Sub
-
-        ''' <summary>Starts the encoder and connects every output.</summary>
-        Public Sub Play() Implements IPackager.Play
-            If _source Is Nothing Then Throw New InvalidOperationException("RTMPPackager " & Name & ": Init before Play")
-            SyncLock _encodeLock
-                If _pump IsNot Nothing Then _pump.Dispose()
-                _pump = New AudioEncoderPump(Profile, Bitrate, _source, False)
-            End SyncLock
-            Enabled = True
-            log.Info("RTMP packager " & Name & " playing " & Profile.ToString() & " " & Bitrate & " bps")
-            For Each s In RTMPSockets
-                s.Start(_pump.Info)
-            Next
-            If InternallyTriggered Then
-                _timer = New CCSTimer.QueueTimer()
-                AddHandler _timer.TimerTick, Sub() EncodeBytes(MSPerEncode * _source.WaveFormat.AverageBytesPerSecond \ 1000)
-                _timer.Start(CUInt(MSPerEncode), CUInt(MSPerEncode))
-            End If
-        End Sub
-
-        ''' <summary>Stops encoding; every output leaves the server.</summary>
-        Public Sub [Stop]() Implements IPackager.Stop
-            Enabled = False
-            If _timer IsNot Nothing Then
-                _timer.Stop()
-                _timer = Nothing
-            End If
-            For Each s In RTMPSockets
-                s.Stop()
-            Next
-        End Sub
-
-        ''' <summary>Reads ByteCount bytes of 16-bit PCM, encodes them and sends the frames to the outputs.</summary>
-        Public Sub EncodeBytes(ByteCount As Integer)
-            Dim frames As List(Of EncodedFrame)
-            SyncLock _encodeLock
-                If Not Enabled OrElse _pump Is Nothing Then Return
-                Try
-                    frames = _pump.Encode(ByteCount)
-                Catch ex As Exception
-                    log.Error("RTMP packager " & Name & " encode error: " & ex.Message)
-                    Return
-                End Try
-            End SyncLock
-            If frames.Count = 0 Then Return
-            For Each s In RTMPSockets
-                s.Send(frames)
-            Next
-        End Sub
-
-        Public Sub AddOutput(socket As RTMPSocket)
-            SyncLock _sockets
-                _sockets.Add(socket)
-            End SyncLock
-            If Enabled AndAlso _pump IsNot Nothing Then socket.Start(_pump.Info)
-        End Sub
-
-        Public Sub DeleteOutput(id As Integer)
-            Dim removed As List(Of RTMPSocket)
-            SyncLock _sockets
-                removed = _sockets.FindAll(Function(x) x.Id = id)
-                _sockets.RemoveAll(Function(x) x.Id = id)
-            End SyncLock
-            removed.ForEach(Sub(x) x.Stop())
-        End Sub
-
-        ''' <summary>
-        ''' TITLE goes into the history and to the outputs as onMetaData; every key is kept for
-        ''' GetMetadata.
-        ''' </summary>
-        Public Sub SetMetadata(key As String, value As String) Implements IPackager.SetMetadata
-            If String.IsNullOrEmpty(key) Then Return
-            SyncLock _metadata
-                _metadata(key) = value
-            End SyncLock
-            If key.ToUpperInvariant() = "TITLE" Then
-                MetadataHistory.Enqueue(New Tuple(Of DateTime, String, String)(DateTime.Now, key, value))
-                For Each s In RTMPSockets
-                    s.SetTitle(value)
-                Next
-            End If
-        End Sub
-
-        Public Sub SetMetadata(metadata As Dictionary(Of String, String)) Implements IPackager.SetMetadata
-            For Each kvp In metadata
-                SetMetadata(kvp.Key, kvp.Value)
-            Next
-        End Sub
-
-        Public Function GetMetadata(key As String) As String Implements IPackager.GetMetadata
-            SyncLock _metadata
-                Dim value As String = Nothing
-                If key IsNot Nothing AndAlso _metadata.TryGetValue(key, value) Then Return value
-            End SyncLock
-            Return ""
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            [Stop]()
-            SyncLock _encodeLock
-                If _pump IsNot Nothing Then _pump.Dispose()
-                _pump = Nothing
-            End SyncLock
-        End Sub
     End Class
 
     ''' <summary>
@@ -165,6 +34,8 @@ Namespace Global.RTMP
     ''' then the audio as FLV audio messages; a lost connection is made again after 5 s.
     ''' </summary>
     Public Class RTMPSocket
+        Inherits StreamSocket
+
         Private Shared ReadOnly log As ILog = LogManager.GetLogger("CleanStreamAppender") ' the logger OnStart gives the log file
 
         Public Enum ClientState
@@ -193,14 +64,9 @@ Namespace Global.RTMP
 
         Public Event StateChanged As EventHandler
 
-        Public Property Id As Integer = -1
-        Public Property Name As String
-        Public Property Host As String
-        Public Property Port As Integer = 1935
-        Public Property PublishPath As String
-        Public Property StreamName As String
-        Public Property Username As String
-        Public Property Password As String
+        Public Sub New()
+            Port = 1935
+        End Sub
 
         Public ReadOnly Property State As ClientState
             Get
@@ -215,7 +81,8 @@ Namespace Global.RTMP
             RaiseEvent StateChanged(Me, EventArgs.Empty)
         End Sub
 
-        Friend Sub Start(info As EncoderInfo)
+        ''' <summary>The title came already through SetTitle.</summary>
+        Friend Overrides Sub Start(info As EncoderInfo, title As String)
             [Stop]()
             _info = info
             _running = True
@@ -223,7 +90,7 @@ Namespace Global.RTMP
             _thread.Start()
         End Sub
 
-        Friend Sub [Stop]()
+        Friend Overrides Sub [Stop]()
             Dim t = _thread
             If t Is Nothing Then Return
             _running = False
@@ -234,7 +101,7 @@ Namespace Global.RTMP
             SetState(ClientState.Stopped)
         End Sub
 
-        Friend Sub Send(frames As List(Of EncodedFrame))
+        Friend Overrides Sub Send(frames As List(Of EncodedFrame))
             If _state <> ClientState.AckReceived Then Return
             For Each f In frames
                 _queue.Enqueue(f)
@@ -246,7 +113,7 @@ Namespace Global.RTMP
             _signal.Set()
         End Sub
 
-        Friend Sub SetTitle(title As String)
+        Friend Overrides Sub SetTitle(title As String)
             _title = title
             _titleChanged = True
             _signal.Set()

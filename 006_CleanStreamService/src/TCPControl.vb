@@ -370,7 +370,6 @@ Public Class tcpControl
             End SyncLock
 
         Catch ex As Exception
-            log.Error("TMPDEBUG " & ex.ToString) 'TMPDEBUG
             Me.SendMessage("ERROR IN COMMAND" & vbCrLf)
         End Try
     End Sub

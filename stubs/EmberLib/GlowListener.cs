@@ -1,6 +1,7 @@
 // Stand-in for EmberLib's GlowListener (the Ember+ provider side): it listens on a TCP port,
 // accepts Ember+ consumers and keeps them in ClientList until they close or the listener is
-// disposed. It does not speak the Glow/BER protocol itself.
+// disposed. It does not speak the Glow/BER protocol itself: UpdateParameter sends every consumer
+// the parameter's path and new value as one text line, path=value.
 using System;
 using System.Collections.Generic;
 using System.Net;
@@ -57,6 +58,23 @@ namespace EmberLib
             catch (Exception) { }
             lock (ClientList) ClientList.Remove(client);
             client.Close();
+        }
+
+        /// <summary>Tells every connected consumer that the parameter at path now holds value.</summary>
+        public void UpdateParameter(string path, object value)
+        {
+            byte[] line = System.Text.Encoding.UTF8.GetBytes(path + "=" + Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture) + "\n");
+            lock (ClientList)
+            {
+                foreach (var c in ClientList)
+                {
+                    try
+                    {
+                        c.GetStream().Write(line, 0, line.Length);
+                    }
+                    catch (Exception) { }
+                }
+            }
         }
 
         public void Dispose()

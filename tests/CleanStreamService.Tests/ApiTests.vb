@@ -72,18 +72,14 @@ Public Class ApiTests
     End Function
 
     ''' <summary>
-    ''' A unit as LoadPlayerSettings registers one (in the unit list, its HLS packager with the Lua
-    ''' engine), never started. The refusing licence loads none, so the test places it; the caller
-    ''' takes it out again before OnStop, which stops only started units.
+    ''' An RTP unit with an HLS packager (id 1001), loaded behind the licence check through
+    ''' LoadPlayerSettings, which registers the packager with the Lua engine.
     ''' </summary>
-    Private Shared Function PlaceUnit(svc As TestService) As EncoderUnit
-        Dim eu As New EncoderUnit(New EncoderUnitSettings(), CleanStream.logger, svc.LameList, 7, New EmailSettings()) With {
-            .EncoderUnitName = "ApiUnit", .EncoderUnitGuid = Guid.NewGuid}
-        eu.LoadPackageManager("api-" & Guid.NewGuid.ToString("N"))
-        svc.EncoderUnits.Add(eu)
-        svc.luaEngine.AddEncoder(eu)
-        svc.luaEngine.AddPackager(eu.HLSPackageManager)
-        Return eu
+    Private Shared Function LoadApiUnit(svc As TestService) As EncoderUnit
+        Return LoadUnits(svc, "<EncoderUnit><FriendlyName>ApiUnit</FriendlyName><AudioInputMode>RTP</AudioInputMode>" &
+            "<AudioInput><Type>RTP</Type><BindAddress>127.0.0.1</BindAddress><MulticastAddress></MulticastAddress><MulticastPort>" & FreePort() & "</MulticastPort></AudioInput>" &
+            "<Settings><PlayerID>1</PlayerID></Settings><hlsPackageManager><Name>api-" & Guid.NewGuid.ToString("N") & "</Name><Id>1001</Id>" &
+            "<MediaSegmentDuration>1</MediaSegmentDuration></hlsPackageManager></EncoderUnit>").Single()
     End Function
 
     <Fact>
@@ -93,6 +89,9 @@ Public Class ApiTests
         Dim web = StartWithAdmin(svc, sid)
         Try
             Assert.Equal("401 Not logged in as administrator", Send(web, "POST", "/api/addclientkey", "clientid=x&read=true"))
+            svc.db.GetCollection(Of csuser)("users").Insert(New csuser With {.Username = "user-" & sid})
+            svc.db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "user-" & sid, .SessionID = "u" & sid})
+            Assert.Equal("401 Not logged in as administrator", Send(web, "POST", "/api/addclientkey", "clientid=x&read=true", "u" & sid))
             Dim clientid As String = Nothing
             Dim token = NewToken(web, sid, "read=true", clientid)
             Assert.Equal("401 Invalid client or secret", Send(web, "POST", "/api/token", "clientid=" & clientid & "&secret=wrong"))
@@ -123,7 +122,7 @@ Public Class ApiTests
         Dim sid As String = Nothing
         Dim web = StartWithAdmin(svc, sid)
         Try
-            Dim eu = PlaceUnit(svc)
+            Dim eu = LoadApiUnit(svc)
             Dim token = NewToken(web, sid, "read=on")
             Assert.Equal("ApiUnit", Json(Send(web, "GET", "/api/encoders", token:=token))(0)("EncoderUnitName").ToString)
             Assert.Equal("ApiUnit", Json(Send(web, "GET", "/api/encoders?id=" & eu.EncoderUnitGuid.ToString, token:=token))("EncoderUnitName").ToString)
@@ -132,7 +131,6 @@ Public Class ApiTests
             Dim one = Json(Send(web, "GET", "/api/packagers?id=" & eu.HLSPackageManager.Id, token:=token))
             Assert.Equal(eu.HLSPackageManager.Name, Assert.Single(one)("Name").ToString)
         Finally
-            svc.EncoderUnits.Clear()
             svc.StopService()
         End Try
     End Sub
@@ -143,11 +141,7 @@ Public Class ApiTests
         Dim sid As String = Nothing
         Dim web = StartWithAdmin(svc, sid)
         Try
-            ' A packager the Lua engine holds, as a unit's HLS packager is registered, fed as a
-            ' started unit feeds it (EncoderUnit.3.vb).
-            Dim hls As New HLS.HLSPackager("api-" & Guid.NewGuid.ToString("N")) With {.Id = 1042}
-            hls.Init(New NAudio.Wave.BufferedWaveProvider(New NAudio.Wave.WaveFormat(48000, 16, 2)))
-            svc.luaEngine.AddPackager(hls)
+            Dim hls = LoadApiUnit(svc).HLSPackageManager
             Dim token = NewToken(web, sid, "read=true&write=true")
             Dim id = "id=" & hls.Id
             Assert.Equal("200 Packager Control Update", Send(web, "POST", "/api/packagercontrol", id & "&enabled=false", token:=token))

@@ -108,62 +108,60 @@ Public Class EmailTests
     Private Const GroupId As String = "6f1c1a52-0000-4000-8000-0000000000aa"
 
     ''' <summary>
-    ''' A unit named Studio whose e-mail group is "ops" (two addresses), built as the service's
-    ''' CreateEncoderUnit builds one, logging into appender.
+    ''' Starts the service with the SMTP server on smtpPort (auth with csuser/s3cret when auth is
+    ''' on) and the e-mail group "ops" of two addresses; loads the unit "Studio", whose group it is,
+    ''' through LoadPlayerSettings.
     ''' </summary>
-    Private Shared Function NewUnit(port As Integer, appender As log4net.Appender.MemoryAppender) As EncoderUnit
-        Dim mail As New EmailSettings()
-        mail.Server.server = "127.0.0.1"
-        mail.Server.port = port
-        mail.Server.mailfrom = "cleanstream@localhost"
-        mail.emailGroups.Add(New EmailGroup("ops", GroupId))
-        mail.emailGroups(0).address.AddRange({"a@localhost", "b@localhost"})
-        CType(log4net.LogManager.GetRepository(), log4net.Repository.Hierarchy.Hierarchy).Configured = True
-        Dim logger = log4net.LogManager.GetLogger("EmailTests" & Guid.NewGuid.ToString("N"))
-        CType(logger.Logger, log4net.Repository.Hierarchy.Logger).AddAppender(appender)
-        Dim unit As New EncoderUnit(New EncoderUnitSettings(), logger, New List(Of PlayerLameClass), 1, mail) With {.EncoderUnitName = "Studio"}
-        unit.EmailGroup = GroupId
-        Return unit
+    Private Shared Function StartWithUnit(svc As TestService, smtpPort As Integer, Optional auth As Boolean = False) As EncoderUnit
+        WriteSettings(Sub(d)
+                          Dim g = d.SelectSingleNode("/configuration/globalSettings")
+                          g.SelectSingleNode("mailServer").InnerText = "127.0.0.1"
+                          g.SelectSingleNode("mailPort").InnerText = smtpPort.ToString
+                          g.SelectSingleNode("mailAuth").InnerText = auth.ToString
+                          g.SelectSingleNode("mailUser").InnerText = "csuser"
+                          g.SelectSingleNode("mailPass").InnerText = "s3cret"
+                          g.SelectSingleNode("mailFrom").InnerText = "cleanstream@localhost"
+                          g.SelectSingleNode("mailGroups").InnerXml = "<mailGroup><name>ops</name><guid>" & GroupId & "</guid><addresss><address>a@localhost</address><address>b@localhost</address></addresss></mailGroup>"
+                      End Sub)
+        svc.StartService()
+        Return LoadUnits(svc, "<EncoderUnit><FriendlyName>Studio</FriendlyName><AudioInputMode>RTP</AudioInputMode><AudioInput><Type>RTP</Type><BindAddress>127.0.0.1</BindAddress>" &
+                         "<MulticastAddress></MulticastAddress><MulticastPort>" & FreeUdpPort() & "</MulticastPort></AudioInput><Settings><PlayerID>1</PlayerID><emailGroup>" & GroupId & "</emailGroup></Settings></EncoderUnit>").Single()
     End Function
 
     <Fact>
     Public Sub PlaybackStoppedAlertReachesEveryAddressOfTheGroup()
+        Dim svc As New TestService()
         Using smtp As New SmtpListener()
-            Dim unit = NewUnit(smtp.Port, New log4net.Appender.MemoryAppender())
-            unit.ErrorPlayBackStopped(Nothing, New StoppedEventArgs())
+            Try
+                ' The handler the unit's wave player raises when playback stops.
+                StartWithUnit(svc, smtp.Port).ErrorPlayBackStopped(Nothing, New StoppedEventArgs())
 
-            Dim mail = smtp.Take()
-            Assert.Equal({"a@localhost", "b@localhost"}, mail.Recipients)
-            Assert.Null(mail.Login)
-            Assert.Equal("Player - Studio PlayBackStopped:", mail.Message.Subject)
-            Dim expected As String = Helpers.BuildNotificationBody("Playback Stopped", "Studio").Replace(vbCr, "")
-            Dim body As String = mail.Message.TextBody.Replace(vbCr, "")
-            ' The body ends with the time it was made.
-            Assert.StartsWith(expected.Substring(0, expected.IndexOf("Time: ")), body)
-            Assert.Contains("Time: " & DateTime.Now.ToString("yyyy-MM-dd"), body)
+                Dim mail = smtp.Take()
+                Assert.Equal({"a@localhost", "b@localhost"}, mail.Recipients)
+                Assert.Null(mail.Login)
+                Assert.Equal("Player - Studio PlayBackStopped:", mail.Message.Subject)
+                Dim expected As String = Helpers.BuildNotificationBody("Playback Stopped", "Studio").Replace(vbCr, "")
+                Dim body As String = mail.Message.TextBody.Replace(vbCr, "")
+                ' The body ends with the time it was made.
+                Assert.StartsWith(expected.Substring(0, expected.IndexOf("Time: ")), body)
+                Assert.Contains("Time: " & DateTime.Now.ToString("yyyy-MM-dd"), body)
+            Finally
+                svc.StopService()
+            End Try
         End Using
     End Sub
 
     <Fact>
-    Public Sub LuaEmailLogsInWithTheConfiguredUserAndReachesTheGroup()
+    Public Sub WithAuthTheAlertAndLuaEmailLogInWithTheConfiguredUser()
+        Dim svc As New TestService()
         Using smtp As New SmtpListener()
-            WriteSettings(Sub(d)
-                              Dim g = d.SelectSingleNode("/configuration/globalSettings")
-                              g.SelectSingleNode("mailServer").InnerText = "127.0.0.1"
-                              g.SelectSingleNode("mailPort").InnerText = smtp.Port.ToString
-                              g.SelectSingleNode("mailAuth").InnerText = "True"
-                              g.SelectSingleNode("mailUser").InnerText = "csuser"
-                              g.SelectSingleNode("mailPass").InnerText = "s3cret"
-                              g.SelectSingleNode("mailFrom").InnerText = "cleanstream@localhost"
-                              g.SelectSingleNode("mailGroups").InnerXml = "<mailGroup><name>ops</name><guid>" & GroupId & "</guid><addresss><address>a@localhost</address><address>b@localhost</address></addresss></mailGroup>"
-                          End Sub)
-            Dim svc As New TestService()
-            svc.StartService()
             Try
+                StartWithUnit(svc, smtp.Port, auth:=True).ErrorPlayBackStopped(Nothing, New StoppedEventArgs())
+                Assert.Equal("csuser:s3cret", smtp.Take().Login)
+
                 svc.luaEngine.AddScript(New LuaEngine.ScriptState With {.Name = "mailtest", .FunctionName = "mailtest",
                                         .Script = "function mailtest() Email('Lua alert', 'From Lua', 'ops') end"})
                 Assert.True(svc.luaEngine.RunScript("mailtest"))
-
                 Dim mail = smtp.Take()
                 Assert.Equal("csuser:s3cret", mail.Login)
                 Assert.Equal({"a@localhost", "b@localhost"}, mail.Recipients)
@@ -177,19 +175,26 @@ Public Class EmailTests
 
     <Fact>
     Public Sub UnreachableServerIsLoggedAndTheUnitGoesOn()
-        Dim appender As New log4net.Appender.MemoryAppender()
+        Dim svc As New TestService()
         Dim closed As Integer = FreePort()
-        Dim unit = NewUnit(closed, appender)
-        unit.ErrorPlayBackStopped(Nothing, New StoppedEventArgs())
-        Assert.True(WaitFor(Function() appender.GetEvents().Any(Function(e) e.Level Is log4net.Core.Level.Error AndAlso
-                                                                         e.RenderedMessage.Contains("SendMail to smtp://127.0.0.1:" & closed & "/ failed"))),
-                    "the failed send is logged as an error")
-
-        ' The next alert goes out once the server can be reached.
-        Using smtp As New SmtpListener()
-            unit.EmailServerSettings.Server.port = smtp.Port
+        Try
+            Dim unit = StartWithUnit(svc, closed)
+            Dim log As New log4net.Appender.MemoryAppender()
+            CType(CleanStream.logger.Logger, log4net.Repository.Hierarchy.Logger).AddAppender(log)
             unit.ErrorPlayBackStopped(Nothing, New StoppedEventArgs())
-            Assert.Equal({"a@localhost", "b@localhost"}, smtp.Take().Recipients)
-        End Using
+            Assert.True(WaitFor(Function() log.GetEvents().Any(Function(e) e.Level Is log4net.Core.Level.Error AndAlso
+                                                                         e.RenderedMessage.Contains("SendMail to smtp://127.0.0.1:" & closed & "/ failed"))),
+                        "the failed send is logged as an error")
+
+            ' The unit stays loaded, and its next alert goes out once the server can be reached.
+            Using smtp As New SmtpListener()
+                unit.EmailServerSettings.Server.port = smtp.Port
+                Assert.Same(unit, svc.EncoderUnits.Single())
+                unit.ErrorPlayBackStopped(Nothing, New StoppedEventArgs())
+                Assert.Equal({"a@localhost", "b@localhost"}, smtp.Take().Recipients)
+            End Using
+        Finally
+            svc.StopService()
+        End Try
     End Sub
 End Class

@@ -1,80 +1,14 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Threading
 Imports CleanStreamService
 Imports Xunit
 
 ''' <summary>
 ''' Issue 6: an encoder unit takes RTP audio through its delay and the processor; channel mixing,
-''' Reconfigure and the two MP3 web encoders. The licence stand-in refuses, so LoadPlayerSettings
-''' loads no unit: the tests build the unit as CreateEncoderUnit does behind the check and start
-''' it with StartLoad.
+''' Reconfigure and the two MP3 web encoders. The units load behind the licence check through
+''' LoadPlayerSettings in a started service.
 ''' </summary>
 Public Class EncoderUnitAudioTests
-
-    ''' <summary>
-    ''' Sends 48 kHz stereo L24 RTP (dynamic payload type 96, 5 ms packets) to 127.0.0.1:port at
-    ''' the real rate: a 1 kHz sine whose peak on each channel is Left and Right.
-    ''' </summary>
-    Private NotInheritable Class RtpSender
-        Implements IDisposable
-        Public Left As Single, Right As Single
-        Private ReadOnly client As New UdpClient()
-        Private ReadOnly target As IPEndPoint
-        Private ReadOnly worker As Thread
-        Private running As Boolean = True
-
-        Public Sub New(port As Integer, left As Single, right As Single)
-            Me.Left = left
-            Me.Right = right
-            target = New IPEndPoint(IPAddress.Loopback, port)
-            worker = New Thread(AddressOf Run) With {.IsBackground = True}
-            worker.Start()
-        End Sub
-
-        Private Shared Sub Put24(packet() As Byte, at As Integer, value As Double)
-            Dim v As Integer = CInt(Math.Round(value * 8388607))
-            packet(at) = CByte((v >> 16) And &HFF) : packet(at + 1) = CByte((v >> 8) And &HFF) : packet(at + 2) = CByte(v And &HFF)
-        End Sub
-
-        Private Sub Run()
-            Const frames As Integer = 240
-            Dim packet(12 + frames * 6 - 1) As Byte
-            packet(0) = &H80 : packet(1) = 96 : packet(8) = &H12 : packet(11) = &H34
-            Dim clock = Stopwatch.StartNew()
-            Dim n As Long = 0
-            While running
-                Dim ts As Long = n * frames
-                packet(2) = CByte((n >> 8) And &HFF) : packet(3) = CByte(n And &HFF)
-                For b = 0 To 3
-                    packet(4 + b) = CByte((ts >> (24 - 8 * b)) And &HFF)
-                Next
-                For f = 0 To frames - 1
-                    Dim s As Double = Math.Sin(2 * Math.PI * 1000 * ((ts + f) Mod 48) / 48000)
-                    Put24(packet, 12 + f * 6, s * Left)
-                    Put24(packet, 15 + f * 6, s * Right)
-                Next
-                ' Unconnected, so a port nobody listens on yet refuses nothing.
-                client.Send(packet, packet.Length, target)
-                n += 1
-                Dim wait As Long = n * 5 - clock.ElapsedMilliseconds
-                If wait > 0 Then Thread.Sleep(CInt(wait))
-            End While
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            running = False
-            worker.Join(1000)
-            client.Close()
-        End Sub
-    End Class
-
-    Private Shared Function FreeUdpPort() As Integer
-        Using probe As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
-            Return CType(probe.Client.LocalEndPoint, IPEndPoint).Port
-        End Using
-    End Function
 
     Private Shared Function RtpSettings(port As Integer) As Dictionary(Of String, String)
         Return New Dictionary(Of String, String) From {
@@ -82,17 +16,20 @@ Public Class EncoderUnitAudioTests
     End Function
 
     ''' <summary>
-    ''' A unit with RTP input as CreateEncoderUnit makes it from Settings.xml, started.
+    ''' An EncoderUnit node as SaveSettings writes it: RTP input on 127.0.0.1:port.
     ''' </summary>
-    Private Shared Function StartRtpUnit(port As Integer, delayMs As Integer, Optional processor As Boolean = False, Optional ice As IcecastBufferPackager = Nothing) As EncoderUnit
-        Dim eu As New EncoderUnit(New EncoderUnitSettings(), log4net.LogManager.GetLogger("EncoderUnitAudioTests"), New List(Of PlayerLameClass), 1, New EmailSettings()) With {
-            .EncoderUnitGuid = Guid.NewGuid, .EncoderUnitName = "Audio Test", .defaultEncodingRate = 128,
-            .AudioInputMode = AudioInputInterface.WaveInputMode.RTP, .WaveOutMode = EncoderUnit.WaveOutputMode.RTP,
-            .AudioInput = New AudioInputRTP(), .AudioInputSettings = RtpSettings(port),
-            .AudioDelay = delayMs, .MinDb = -50, .MaxDb = 0, ._processorEnabled = processor, .stereotoolLicence = ""}
-        If ice IsNot Nothing Then eu.AddIcecastPackager(ice)
-        eu.StartLoad()
-        Return eu
+    Private Shared Function UnitXml(id As Integer, name As String, port As Integer, delayMs As Integer, Optional processor As Boolean = False, Optional extra As String = "") As String
+        Return "<EncoderUnit><FriendlyName>" & name & "</FriendlyName><AudioInputMode>RTP</AudioInputMode><AudioInput><Type>RTP</Type>" &
+            "<ChannelMixMode>None</ChannelMixMode><BindAddress>127.0.0.1</BindAddress><MulticastAddress>239.192.0.32</MulticastAddress><MulticastPort>" & port & "</MulticastPort></AudioInput>" &
+            "<Settings><PlayerID>" & id & "</PlayerID><AudioDelay>" & delayMs & "</AudioDelay><MinDb>-50</MinDb><MaxDb>0</MaxDb>" &
+            "<Processing><Enabled>" & processor & "</Enabled><Licence></Licence><Bypass>False</Bypass></Processing></Settings>" & extra & "</EncoderUnit>"
+    End Function
+
+    Private Shared Function StartService() As TestService
+        WriteSettings()
+        Dim svc As New TestService()
+        svc.StartService()
+        Return svc
     End Function
 
     Private Shared Function Levels(eu As EncoderUnit) As String
@@ -102,9 +39,10 @@ Public Class EncoderUnitAudioTests
     <Fact>
     Public Sub RtpAudioComesOutDelayedWithLevelsAndPacketCounts()
         Dim port = FreeUdpPort()
+        Dim svc = StartService()
         Using sender As New RtpSender(port, 0, 0)
-            Dim eu = StartRtpUnit(port, 1000)
             Try
+                Dim eu = LoadUnits(svc, UnitXml(1, "Audio Test", port, 1000)).Single()
                 Assert.True(WaitFor(Function() eu.RTPPacketsPerSecond > 150), "packets/s " & eu.RTPPacketsPerSecond)
                 Assert.Equal("127.0.0.1", eu.RTPSourceAddress)
                 Thread.Sleep(1200)
@@ -126,7 +64,7 @@ Public Class EncoderUnitAudioTests
                 Dim bytes = eu.RTPBytesReceived
                 Assert.True(WaitFor(Function() eu.RTPBytesReceived > bytes, 1000))
             Finally
-                eu.StopEncoderUnit()
+                svc.StopService()
             End Try
         End Using
     End Sub
@@ -137,16 +75,20 @@ Public Class EncoderUnitAudioTests
         Directory.CreateDirectory(Path.Combine(BaseDir, "presets"))
         File.WriteAllText(Path.Combine(BaseDir, "presets", "AudioTest.sts"), "[Stereo Tool stand-in preset]" & vbLf & "9100 0 loaded" & vbLf)
         Dim port = FreeUdpPort()
+        Dim svc = StartService()
+        Dim eu As EncoderUnit = Nothing
         Using sender As New RtpSender(port, 0.5F, 0.25F)
-            Dim ice As New IcecastBufferPackager(New icecastSettings With {.Id = 1}, New NAudio.Wave.WaveFormat(48000, 16, 2))
-            Dim eu = StartRtpUnit(port, 0, processor:=True, ice:=ice)
-            Dim messages As New List(Of String)
-            AddHandler eu.BroadcastMessage, Sub(m)
-                                                SyncLock messages
-                                                    messages.Add(m)
-                                                End SyncLock
-                                            End Sub
             Try
+                Dim units = LoadUnits(svc, UnitXml(1, "Audio Test", port, 0, True, "<icecastPackageManagers><icecastPackageManager><Name>ice</Name><Id>1</Id></icecastPackageManager></icecastPackageManagers>") &
+                                           UnitXml(2, "Other", FreeUdpPort(), 0))
+                eu = units(0)
+                Dim ice = eu.IcecastPackageManagers.Single()
+                Dim messages As New List(Of String)
+                AddHandler eu.BroadcastMessage, Sub(m)
+                                                    SyncLock messages
+                                                        messages.Add(m)
+                                                    End SyncLock
+                                                End Sub
                 Assert.NotNull(eu.StereoTool)
                 Assert.True(WaitFor(Function() Levels(eu) = "-6/-12 -> -6/-12", 5000), Levels(eu))
                 ' The processed audio feeds the stream packagers.
@@ -154,12 +96,8 @@ Public Class EncoderUnitAudioTests
 
                 ' The Lua engine asks by unit name through IAudioDevice: 50 ms at 48 kHz, and 0 for
                 ' a unit without processor.
-                Dim engine As New LuaEngine.Engine()
-                Dim other As New EncoderUnit(New EncoderUnitSettings(), eu.logger, New List(Of PlayerLameClass), 2, New EmailSettings()) With {.EncoderUnitName = "Other"}
-                engine.AddEncoder(eu)
-                engine.AddEncoder(other)
-                Assert.Equal(2400, engine.GetProcessorLatency("Audio Test"))
-                Assert.Equal(0, engine.GetProcessorLatency("Other"))
+                Assert.Equal(2400, svc.luaEngine.GetProcessorLatency("Audio Test"))
+                Assert.Equal(0, svc.luaEngine.GetProcessorLatency("Other"))
 
                 ' Bypassed, the preset is not loaded and audio still passes; the change is broadcast.
                 eu.ProcessorBypassed = "True"
@@ -180,7 +118,7 @@ Public Class EncoderUnitAudioTests
                 Assert.True(WaitFor(Function() eu.RTPBytesReceived > 0, 3000))
                 Assert.True(eu.predelayencoder IsNot Nothing AndAlso eu.postdelayencoder IsNot Nothing)
             Finally
-                eu.StopEncoderUnit()
+                svc.StopService()
             End Try
             ' A stopped unit lets its processor go.
             Assert.Null(eu.StereoTool)
@@ -191,9 +129,10 @@ Public Class EncoderUnitAudioTests
     Public Sub ChannelMixModesChangeChannelsAsNamed()
         Dim port = FreeUdpPort()
         ' -6 dB left, -20 dB right; a mono sum peaks at 0.3 (-10 dB).
+        Dim svc = StartService()
         Using sender As New RtpSender(port, 0.5F, 0.1F)
-            Dim eu = StartRtpUnit(port, 0)
             Try
+                Dim eu = LoadUnits(svc, UnitXml(1, "Audio Test", port, 0)).Single()
                 Dim expected As New Dictionary(Of ccsAsio.ChannelMixMode, String) From {
                     {ccsAsio.ChannelMixMode.None, "-6/-20 -> -6/-20"},
                     {ccsAsio.ChannelMixMode.MonoLeft, "-6/-6 -> -6/-6"},
@@ -206,7 +145,7 @@ Public Class EncoderUnitAudioTests
                     Assert.True(WaitFor(Function() Levels(eu) = pair.Value, 3000), pair.Key.ToString & ": " & Levels(eu))
                 Next
             Finally
-                eu.StopEncoderUnit()
+                svc.StopService()
             End Try
         End Using
     End Sub
@@ -214,9 +153,10 @@ Public Class EncoderUnitAudioTests
     <Fact>
     Public Sub ReconfigureMovesToAnotherRtpSourceAndRefusesBadConfigurations()
         Dim portA = FreeUdpPort(), portB = FreeUdpPort()
+        Dim svc = StartService()
         Using senderA As New RtpSender(portA, 0.5F, 0), senderB As New RtpSender(portB, 0, 0.5F)
-            Dim eu = StartRtpUnit(portA, 0)
             Try
+                Dim eu = LoadUnits(svc, UnitXml(1, "Audio Test", portA, 0)).Single()
                 Assert.True(WaitFor(Function() Levels(eu) = "-6/-50 -> -6/-50", 5000), Levels(eu))
                 Assert.Equal("", eu.Reconfigure(AudioInputInterface.WaveInputMode.RTP, RtpSettings(portB)))
                 Assert.True(WaitFor(Function() Levels(eu) = "-50/-6 -> -50/-6", 5000), Levels(eu))
@@ -237,7 +177,7 @@ Public Class EncoderUnitAudioTests
                 Assert.True(WaitFor(Function() eu.RTPBytesReceived > bytes, 1000))
                 Assert.Equal("-50/-6 -> -50/-6", Levels(eu))
             Finally
-                eu.StopEncoderUnit()
+                svc.StopService()
             End Try
         End Using
     End Sub
@@ -267,17 +207,18 @@ Public Class EncoderUnitAudioTests
     <Fact>
     Public Sub PreAndPostDelayWebEncodersProduceMp3ThatDecodes()
         Dim port = FreeUdpPort()
+        Dim svc = StartService()
+        Dim pre As New MemoryStream(), post As New MemoryStream()
         Using sender As New RtpSender(port, 0, 0)
-            Dim eu = StartRtpUnit(port, 1000)
-            Dim pre As New MemoryStream(), post As New MemoryStream()
-            eu.predelayencoder.AddStream(pre)
-            eu.postdelayencoder.AddStream(post)
             Try
+                Dim eu = LoadUnits(svc, UnitXml(1, "Audio Test", port, 1000)).Single()
+                eu.predelayencoder.AddStream(pre)
+                eu.postdelayencoder.AddStream(post)
                 Thread.Sleep(1500)
                 sender.Left = 0.5F : sender.Right = 0.5F
                 Thread.Sleep(3500)
             Finally
-                eu.StopEncoderUnit()
+                svc.StopService()
             End Try
             Assert.True(pre.Length > 0 AndAlso post.Length > 0, pre.Length & "/" & post.Length)
             ' The tone starts AudioDelay later in the post-delay MP3.

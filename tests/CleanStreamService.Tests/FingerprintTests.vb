@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Threading
 Imports System.Xml
 Imports System.Collections.Concurrent
@@ -10,12 +8,14 @@ Imports Xunit
 
 ''' <summary>
 ''' Issue 17: a unit with RTP input matches the audio of its fingerprint assets; assets come from
-''' the fpfiles folder and Settings.xml and are saved back.
+''' the fpfiles folder and Settings.xml and are saved back. The unit loads behind the licence
+''' check through LoadPlayerSettings in a started service.
 ''' </summary>
 Public Class FingerprintTests
     Implements IDisposable
 
     Private ReadOnly files As New List(Of String)
+    Private ReadOnly svc As New TestService()
 
     Public Sub Dispose() Implements IDisposable.Dispose
         files.ForEach(Sub(f) File.Delete(f))
@@ -49,6 +49,19 @@ Public Class FingerprintTests
         Return New FileInfo(name)
     End Function
 
+    ''' <summary>
+    ''' Starts the service with the asset file kept under id in Settings.xml, and loads the unit
+    ''' "FP" (RTP input on rtpPort) that holds the asset by its id, as SaveSettings writes it.
+    ''' </summary>
+    Private Function StartWithAsset(asset As FileInfo, id As Guid, rtpPort As Integer) As EncoderUnit
+        WriteSettings(Sub(d) d.SelectSingleNode("/configuration/globalSettings/fingerPrintAssets").InnerXml =
+                          "<asset><id>" & id.ToString & "</id><name>" & asset.Name & "</name></asset>")
+        svc.StartService()
+        Return LoadUnits(svc, "<EncoderUnit><FriendlyName>FP</FriendlyName><AudioInputMode>RTP</AudioInputMode><AudioInput><Type>RTP</Type><BindAddress>127.0.0.1</BindAddress>" &
+                         "<MulticastAddress></MulticastAddress><MulticastPort>" & rtpPort & "</MulticastPort></AudioInput><Settings><PlayerID>1</PlayerID></Settings>" &
+                         "<hlsPackageManager><Name>FP</Name></hlsPackageManager><fingerPrintAssets><asset>" & id.ToString & "</asset></fingerPrintAssets></EncoderUnit>").Single()
+    End Function
+
     ''' <summary>Sends the samples and waits until the unit has taken them all in.</summary>
     Private Shared Sub Play(unit As EncoderUnit, sender As RtpSender, samples As Single())
         sender.Send(samples)
@@ -66,24 +79,14 @@ Public Class FingerprintTests
         Dim assetAudio = Audio(1)
         Dim info = AssetFile(assetAudio)
         Dim id = Guid.NewGuid
-        Dim asset As New FingerPrintAsset(FingerPrintIdentifier.FingerPrint.GetFingerPrint(info.FullName, id).Result, info, id)
         Dim silence(5 * 48000 - 1) As Single
-
-        CType(log4net.LogManager.GetRepository(), log4net.Repository.Hierarchy.Hierarchy).Configured = True
-        Dim appender As New log4net.Appender.MemoryAppender()
-        Dim logger = log4net.LogManager.GetLogger("FingerprintTests" & Guid.NewGuid.ToString("N"))
-        CType(logger.Logger, log4net.Repository.Hierarchy.Logger).AddAppender(appender)
         Dim port = FreeUdpPort()
-        ' Built as the service's CreateEncoderUnit builds a unit with RTP input and an asset.
-        Dim unit As New EncoderUnit(New EncoderUnitSettings(), logger, New List(Of PlayerLameClass), 1, New EmailSettings()) With {
-            .EncoderUnitName = "FP", .EncoderUnitGuid = Guid.NewGuid, .WaveOutMode = EncoderUnit.WaveOutputMode.RTP,
-            .AudioInputMode = AudioInputInterface.WaveInputMode.RTP, .AudioInput = New AudioInputRTP(),
-            .AudioInputSettings = New Dictionary(Of String, String) From {{"bindaddress", "127.0.0.1"}, {"multicastaddress", ""}, {"multicastport", port.ToString}}}
-        unit.fingerprintlist.Add(asset)
-        Dim matches As New ConcurrentQueue(Of String)
-        AddHandler unit.BroadcastMessage, Sub(m As String) If m.Contains("""fingerprint""") Then matches.Enqueue(m)
-        unit.StartLoad()
         Try
+            Dim unit = StartWithAsset(info, id, port)
+            Dim log As New log4net.Appender.MemoryAppender()
+            CType(CleanStream.logger.Logger, log4net.Repository.Hierarchy.Logger).AddAppender(log)
+            Dim matches As New ConcurrentQueue(Of String)
+            AddHandler unit.BroadcastMessage, Sub(m As String) If m.Contains("""fingerprint""") Then matches.Enqueue(m)
             Using sender As New RtpSender(port)
                 Assert.True(WaitFor(Function()
                                         sender.Send(silence.Take(4800).ToArray())
@@ -97,16 +100,15 @@ Public Class FingerprintTests
                 Play(unit, sender, assetAudio.Concat(silence).ToArray())
                 Assert.True(WaitFor(Function() matches.Count > 0), "the asset's audio matches")
                 Assert.Contains(id.ToString, matches.Single())
-                Assert.Contains(appender.GetEvents(), Function(e) e.RenderedMessage.Contains("Fingerprint matched: " & info.Name))
+                Assert.Contains(log.GetEvents(), Function(e) e.RenderedMessage.Contains("Fingerprint matched: " & info.Name))
 
                 unit.RemoveFingerPrint(id)
                 Play(unit, sender, assetAudio.Concat(silence).ToArray())
                 Thread.Sleep(1000)
                 Assert.Single(matches)
-                Assert.Empty(unit.fingerprintlist)
             End Using
         Finally
-            unit.StopEncoderUnit()
+            svc.StopService()
         End Try
     End Sub
 
@@ -115,34 +117,32 @@ Public Class FingerprintTests
         Dim known = AssetFile(Audio(1))
         Dim added = AssetFile(Audio(2))
         Dim knownId = Guid.NewGuid
-        WriteSettings(Sub(d) d.SelectSingleNode("/configuration/globalSettings/fingerPrintAssets").InnerXml =
-                          "<asset><id>" & knownId.ToString & "</id><name>" & known.Name & "</name></asset>")
-        Dim svc As New TestService()
-        svc.StartService()
-        Dim addedId As Guid
+        Dim saved As New XmlDocument()
         Try
+            Dim unit = StartWithAsset(known, knownId, FreeUdpPort())
+            ' The file Settings.xml names keeps its id; a new file in fpfiles gets one.
             Dim asset = svc.fingerprint.Single(Function(a) a.name = known.Name)
             Assert.Equal(knownId, asset.id)
             Assert.Equal(knownId, CType(asset.hash, FingerPrintIdentifier.FingerPrint).Guid)
-            addedId = svc.fingerprint.Single(Function(a) a.name = added.Name).id
+            Dim addedId = svc.fingerprint.Single(Function(a) a.name = added.Name).id
             Assert.NotEqual(Guid.Empty, addedId)
-            ' A unit holding the asset, as LoadPlayerSettings makes one (placed past the licence check).
-            Dim unit As New EncoderUnit(New EncoderUnitSettings(), CleanStream.logger, svc.LameList, 1, New EmailSettings()) With {
-                .EncoderUnitName = "FP", .EncoderUnitGuid = Guid.NewGuid, .AudioInputMode = AudioInputInterface.WaveInputMode.RTP,
-                .WaveOutMode = EncoderUnit.WaveOutputMode.RTP, .AudioInput = New AudioInputRTP()}
-            unit.LoadPackageManager("FP")
-            unit.fingerprintlist.Add(asset)
-            svc.EncoderUnits.Add(unit)
+            Assert.Same(asset, unit.fingerprintlist.Single())
+
             svc.SaveSettings()
+            saved.Load(SettingsPath)
+            Dim ids = saved.SelectNodes("/configuration/globalSettings/fingerPrintAssets/asset").Cast(Of XmlNode).ToDictionary(Function(n) n.SelectSingleNode("name").InnerText, Function(n) n.SelectSingleNode("id").InnerText)
+            Assert.Equal(knownId.ToString, ids(known.Name))
+            Assert.Equal(addedId.ToString, ids(added.Name))
+            Assert.Equal(knownId.ToString, saved.SelectSingleNode("//Cleanstream/EncoderUnit/fingerPrintAssets/asset").InnerText)
+
+            ' A removed asset leaves the unit's list in Settings.xml, not the global one.
+            unit.RemoveFingerPrint(knownId)
+            svc.SaveSettings()
+            saved.Load(SettingsPath)
+            Assert.Null(saved.SelectSingleNode("//Cleanstream/EncoderUnit/fingerPrintAssets/asset"))
+            Assert.Contains(known.Name, saved.SelectSingleNode("/configuration/globalSettings/fingerPrintAssets").InnerText)
         Finally
             svc.StopService()
         End Try
-
-        Dim saved As New XmlDocument()
-        saved.Load(SettingsPath)
-        Dim ids = saved.SelectNodes("/configuration/globalSettings/fingerPrintAssets/asset").Cast(Of XmlNode).ToDictionary(Function(n) n.SelectSingleNode("name").InnerText, Function(n) n.SelectSingleNode("id").InnerText)
-        Assert.Equal(knownId.ToString, ids(known.Name))
-        Assert.Equal(addedId.ToString, ids(added.Name))
-        Assert.Equal(knownId.ToString, saved.SelectSingleNode("//Cleanstream/EncoderUnit/fingerPrintAssets/asset").InnerText)
     End Sub
 End Class

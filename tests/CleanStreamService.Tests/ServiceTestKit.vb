@@ -94,4 +94,60 @@ Public Module ServiceTestKit
         End While
         Return condition()
     End Function
+
+    ''' <summary>
+    ''' One request to 127.0.0.1:port, redirects not followed and the connection not kept alive
+    ''' (Mono would reuse a closed one); sessionId goes as the JSESSIONID cookie, token as the
+    ''' bearer, a body as a form.
+    ''' </summary>
+    Public Function SendHttp(port As Integer, method As String, path As String, Optional body As String = Nothing,
+                             Optional sessionId As String = Nothing, Optional token As String = Nothing) As HttpAnswer
+        Dim req = CType(WebRequest.Create("http://127.0.0.1:" & port & path), HttpWebRequest)
+        req.Method = method
+        req.Timeout = 10000
+        req.KeepAlive = False
+        req.AllowAutoRedirect = False
+        If sessionId IsNot Nothing Then req.Headers.Add("Cookie", "JSESSIONID=" & sessionId)
+        If token IsNot Nothing Then req.Headers.Add("Authorization", "Bearer " & token)
+        If body IsNot Nothing Then
+            req.ContentType = "application/x-www-form-urlencoded"
+            Dim bytes = Text.Encoding.UTF8.GetBytes(body)
+            req.ContentLength = bytes.Length
+            Using s = req.GetRequestStream()
+                s.Write(bytes, 0, bytes.Length)
+            End Using
+        End If
+        Dim res As HttpWebResponse
+        Try
+            res = CType(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            res = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using res
+            Using reader As New StreamReader(res.GetResponseStream())
+                Return New HttpAnswer With {.Status = CInt(res.StatusCode), .Body = reader.ReadToEnd(), .Headers = res.Headers}
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The session id of a new administrator (a csuser and its RPCookie in the service's database).
+    ''' </summary>
+    Public Function AdminSession(svc As CleanStreamService.CleanStream) As String
+        Dim sid As String = Guid.NewGuid.ToString("N")
+        svc.db.GetCollection(Of CleanStreamService.csuser)("users").Insert(New CleanStreamService.csuser With {.Username = "admin-" & sid, .isAdmin = True})
+        svc.db.GetCollection(Of CleanStreamService.RPCookie)("cookies").Insert(New CleanStreamService.RPCookie With {.Username = "admin-" & sid, .SessionID = sid})
+        Return sid
+    End Function
 End Module
+
+''' <summary>The answer SendHttp gives; ToString is "status body".</summary>
+Public Class HttpAnswer
+    Public Status As Integer
+    Public Body As String
+    Public Headers As WebHeaderCollection
+
+    Public Overrides Function ToString() As String
+        Return Status & " " & Body
+    End Function
+End Class
