@@ -90,7 +90,7 @@ Public Class EncoderUnitAudioTests
                                                     End SyncLock
                                                 End Sub
                 Assert.NotNull(eu.StereoTool)
-                Assert.True(WaitFor(Function() Levels(eu) = "-6/-12 -> -6/-12", 5000), Levels(eu))
+                Assert.True(WaitFor(Function() Levels(eu) = "-6/-12 -> -6/-12", 10000), Levels(eu))
                 ' The processed audio feeds the stream packagers.
                 Assert.True(WaitFor(Function() ice.outLeftDB = -6 AndAlso ice.outRightDB = -12, 3000), ice.outLeftDB & "/" & ice.outRightDB)
 
@@ -142,7 +142,7 @@ Public Class EncoderUnitAudioTests
                     {ccsAsio.ChannelMixMode.Stereo, "-6/-20 -> -6/-20"}}
                 For Each pair In expected
                     eu.ChannelMixMode = pair.Key
-                    Assert.True(WaitFor(Function() Levels(eu) = pair.Value, 3000), pair.Key.ToString & ": " & Levels(eu))
+                    Assert.True(WaitFor(Function() Levels(eu) = pair.Value, If(pair.Key = ccsAsio.ChannelMixMode.None, 10000, 3000)), pair.Key.ToString & ": " & Levels(eu))
                 Next
             Finally
                 svc.StopService()
@@ -157,7 +157,7 @@ Public Class EncoderUnitAudioTests
         Using senderA As New RtpSender(portA, 0.5F, 0), senderB As New RtpSender(portB, 0, 0.5F)
             Try
                 Dim eu = LoadUnits(svc, UnitXml(1, "Audio Test", portA, 0)).Single()
-                Assert.True(WaitFor(Function() Levels(eu) = "-6/-50 -> -6/-50", 5000), Levels(eu))
+                Assert.True(WaitFor(Function() Levels(eu) = "-6/-50 -> -6/-50", 10000), Levels(eu))
                 Assert.Equal("", eu.Reconfigure(AudioInputInterface.WaveInputMode.RTP, RtpSettings(portB)))
                 Assert.True(WaitFor(Function() Levels(eu) = "-50/-6 -> -50/-6", 5000), Levels(eu))
                 Assert.True(WaitFor(Function() eu.RTPPacketsPerSecond > 150), "packets/s " & eu.RTPPacketsPerSecond)

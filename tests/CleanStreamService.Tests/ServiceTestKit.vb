@@ -11,6 +11,11 @@ Imports System.Xml
 Public Class TestService
     Inherits CleanStreamService.CleanStream
 
+    Shared Sub New()
+        ' Many services start and stop in one test process; Mono adds pool threads slowly.
+        Threading.ThreadPool.SetMinThreads(100, 100)
+    End Sub
+
     Public Sub StartService()
         OnStart(New String() {})
     End Sub
