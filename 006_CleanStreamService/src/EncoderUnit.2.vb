@@ -607,18 +607,25 @@ Partial Public Class EncoderUnit
     End Sub
     Public Sub AddSFTPOutputs(ByVal dest As String, ByVal enabled As Boolean, ByVal name As String, ByVal password As String, ByVal username As String, ByVal port As Integer, ByVal baseaddress As String)
 
-        HLSPackageManager.AddOutput(New HLS.HLSSFTPOutput With {.BaseAddress = baseaddress, .Enabled = enabled, .Name = name, .Password = password, .UserName = username, .Port = port, .OutputDirectory = dest})
+        Dim sftpoutput As New HLS.HLSSFTPOutput With {.BaseAddress = baseaddress, .Enabled = enabled, .Name = name, .Password = password, .UserName = username, .Port = port, .OutputDirectory = dest}
+        ' Initialised before it is added, as the S3 output is: adding it writes the master playlist.
+        sftpoutput.Init()
+        HLSPackageManager.AddOutput(sftpoutput)
 
     End Sub
 
     Public Sub AddFTPOutputs(ByVal dest As String, ByVal enabled As Boolean, ByVal name As String, ByVal password As String, ByVal username As String, ByVal port As Integer, ByVal baseaddress As String)
 
-        HLSPackageManager.AddOutput(New HLS.HLSFTPOutput With {.BaseAddress = baseaddress, .Enabled = enabled, .Name = name, .Password = password, .UserName = username, .Port = port, .OutputDirectory = dest})
+        Dim ftpoutput As New HLS.HLSFTPOutput With {.BaseAddress = baseaddress, .Enabled = enabled, .Name = name, .Password = password, .UserName = username, .Port = port, .OutputDirectory = dest}
+        ftpoutput.Init()
+        HLSPackageManager.AddOutput(ftpoutput)
 
     End Sub
     Public Sub AddWebDavOutputs(ByVal dest As String, ByVal enabled As Boolean, ByVal name As String, ByVal password As String, ByVal username As String, ByVal baseaddress As String)
 
-        HLSPackageManager.AddOutput(New HLS.HLSWebDavOutput With {.BaseAddress = baseaddress, .Enabled = enabled, .Name = name, .Password = password, .UserName = username})
+        Dim davoutput As New HLS.HLSWebDavOutput With {.BaseAddress = baseaddress & dest, .Enabled = enabled, .Name = name, .Password = password, .UserName = username}
+        davoutput.Init()
+        HLSPackageManager.AddOutput(davoutput)
 
     End Sub
     Public Sub AddS3Outputs(ByVal region As String, ByVal bucketname As String, ByVal bucketpath As String, ByVal accesskey As String, ByVal secretkey As String, ByVal name As String, ByVal enabled As Boolean)
