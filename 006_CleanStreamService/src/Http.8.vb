@@ -464,10 +464,21 @@ Partial Public Class Http
                         rx = New LuaEngine.TcpRxServerDataChannel(PostInteger(data, "port", 0))
                     Case "tcpClient"
                         rx = New LuaEngine.TcpRxClientDataChannel(PostValue(data, "address"), PostInteger(data, "port", 0)) With {.InitMsg = PostValue(data, "initMsg")}
+                    Case "axia"
+                        rx = New LuaEngine.AxiaRxDataChannel(PostValue(data, "address"), PostInteger(data, "port", CleanStream.LwrpPort))
+                    Case "eventTimer"
+                        Dim time As TimeSpan
+                        If Not TimeSpan.TryParse(PostValue(data, "time"), time) Then Return "An event timer needs a time (hh:mm:ss)"
+                        rx = New LuaEngine.LuaTimer(If(PostValue(data, "name") <> "", PostValue(data, "name"), "Timer"), time)
+                    Case "fileWatcher"
+                        rx = New LuaEngine.FileWatcherDataChannel(PostValue(data, "path"), If(PostValue(data, "filter") <> "", PostValue(data, "filter"), "*.*"))
+                    Case "zettaClient"
+                        rx = New LuaEngine.ZettaClientDataChannel(PostValue(data, "address"), PostInteger(data, "port", 0), PostValue(data, "username"), PostValue(data, "password"))
                     Case Else
-                        Return "Unknown receiver type (udp, tcpServer or tcpClient)"
+                        Return "Unknown receiver type (udp, tcpServer, tcpClient, axia, eventTimer, fileWatcher or zettaClient)"
                 End Select
-                If PostValue(data, "name") <> "" Then rx.Name = PostValue(data, "name")
+                ' A timer took its name ("EventTimer: name") in the constructor, as LoadSettings makes it.
+                If PostValue(data, "name") <> "" AndAlso rx.Type <> "eventTimer" Then rx.Name = PostValue(data, "name")
                 Try
                     sortingoptions.luaEngine.AddReceiver(rx)
                     rx.Connect()

@@ -225,6 +225,7 @@ Public Class WebTests
             Assert.Equal(200, SendHttp(port, "POST", "/saveglobalsettings", "defaultEncodingRate=96", sid).Status)
             Assert.Equal(200, SendHttp(port, "POST", "/addemailgroup", "name=ops&addresses=a@localhost,b@localhost", sid).Status)
             Assert.Equal(200, SendHttp(port, "POST", "/addluareceiver", "type=udp&name=cues&port=" & udpPort, sid).Status)
+            Assert.Equal(200, SendHttp(port, "POST", "/addluareceiver", "type=eventTimer&name=hourly&time=01:00:00", sid).Status)
         Finally
             svc.StopService()
         End Try
@@ -238,6 +239,7 @@ Public Class WebTests
             Assert.Equal("ops", items.First(Function(t) t("emailGroups") IsNot Nothing)("emailGroups")(0)("Name").ToString)
             Dim receivers = JArray.Parse(items.First(Function(t) t("luaDataReceivers") IsNot Nothing)("luaDataReceivers").ToString)
             Assert.Contains(receivers, Function(r) r("Name").ToString = "cues" AndAlso CInt(r("Port")) = udpPort)
+            Assert.Contains(receivers, Function(r) r("Name").ToString = "EventTimer: hourly" AndAlso r("Time").ToString = "01:00:00")
         Finally
             restarted.StopService()
         End Try
