@@ -713,7 +713,7 @@ Partial Public Class CleanStream
 	End Sub
 
 	''' <summary>
-	''' The same handlers AddNewPlayer attaches to a new unit.
+	''' The handlers of a unit, new (AddNewPlayer) or loaded (LoadPlayerSettings).
 	''' </summary>
 	Private Sub AttachEncoderUnitHandlers(ByVal eu As EncoderUnit)
 		AddHandler eu.UpdateAxia, AddressOf UpdateAxia

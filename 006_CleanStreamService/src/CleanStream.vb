@@ -422,24 +422,7 @@ Partial Public Class CleanStream
 				eu.AudioInputMode = AudioInputInterface.WaveInputMode.RTP
 				eu.AudioInput = New AudioInputRTP()
 			End If
-			AddHandler eu.UpdateAxia, AddressOf UpdateAxia
-			AddHandler eu.UpdateWS, AddressOf UpdateWS
-			AddHandler eu.ReloadPlayer, Sub(ByVal guid As String) ReloadPlayer(guid)
-			AddHandler eu.SaveSettings, Sub() SaveSettings()
-			AddHandler eu.UpdateEmber, AddressOf UpdateEmber
-			AddHandler eu.DebugMessage, Sub(ByVal message As String)
-											If http IsNot Nothing Then
-												http.BroadcastDebugMessage(message)
-											End If
-										End Sub
-			AddHandler eu.BroadcastMessage, Sub(ByVal message As String)
-												If http IsNot Nothing Then
-													http.BroadcastMessage(message)
-												End If
-											End Sub
-			AddHandler eu.ClearAsioOutput, Sub(ByVal index As Integer)
-											   AsioClear.Enqueue(New AsioClearObject(index))
-										   End Sub
+			AttachEncoderUnitHandlers(eu)
 			eu.EncoderUnitGuid = Guid.NewGuid
 			eu.EncoderUnitName = "EncoderUnit " & eu.playerid
 			' Spaces become underscores, so "EncoderUnit 3" gives the name "EncoderUnit_3".

@@ -16,30 +16,7 @@ Public Class ApiTests
     ''' </summary>
     Private Shared Function Send(port As Integer, method As String, path As String, Optional body As String = Nothing,
                                  Optional sessionId As String = Nothing, Optional token As String = Nothing) As String
-        Dim req = CType(WebRequest.Create("http://127.0.0.1:" & port & path), HttpWebRequest)
-        req.Method = method
-        req.Timeout = 10000
-        If sessionId IsNot Nothing Then req.Headers.Add("Cookie", "JSESSIONID=" & sessionId)
-        If token IsNot Nothing Then req.Headers.Add("Authorization", "Bearer " & token)
-        If body IsNot Nothing Then
-            req.ContentType = "application/x-www-form-urlencoded"
-            Dim bytes = Text.Encoding.UTF8.GetBytes(body)
-            req.ContentLength = bytes.Length
-            Using s = req.GetRequestStream()
-                s.Write(bytes, 0, bytes.Length)
-            End Using
-        End If
-        Dim res As HttpWebResponse
-        Try
-            res = CType(req.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            res = CType(ex.Response, HttpWebResponse)
-        End Try
-        Using res
-            Using reader As New StreamReader(res.GetResponseStream())
-                Return CInt(res.StatusCode) & " " & reader.ReadToEnd()
-            End Using
-        End Using
+        Return SendHttp(port, method, path, body, sessionId, token).ToString()
     End Function
 
     Private Shared Function Json(answer As String) As JToken
@@ -52,9 +29,7 @@ Public Class ApiTests
     Private Shared Function StartWithAdmin(svc As TestService, ByRef sid As String) As Integer
         Dim doc = WriteSettings()
         svc.StartService()
-        sid = Guid.NewGuid.ToString("N")
-        svc.db.GetCollection(Of csuser)("users").Insert(New csuser With {.Username = "admin-" & sid, .isAdmin = True})
-        svc.db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "admin-" & sid, .SessionID = sid})
+        sid = AdminSession(svc)
         Return CInt(Setting(doc, "webPort"))
     End Function
 

@@ -195,26 +195,6 @@ Public Class LiveWebTests
         End Try
     End Sub
 
-    ''' <summary>The MP3 decoded by ffmpeg to 48 kHz mono 16-bit samples.</summary>
-    Private Shared Function DecodeMp3(mp3 As Byte()) As Short()
-        Dim file = Path.GetTempFileName()
-        Try
-            IO.File.WriteAllBytes(file, mp3)
-            Dim psi As New ProcessStartInfo("ffmpeg", "-v error -f mp3 -i """ & file & """ -f s16le -ac 1 -ar 48000 -") With {
-                .UseShellExecute = False, .RedirectStandardOutput = True}
-            Using p = Process.Start(psi), pcm As New MemoryStream()
-                p.StandardOutput.BaseStream.CopyTo(pcm)
-                p.WaitForExit(10000)
-                Assert.Equal(0, p.ExitCode)
-                Dim samples(CInt(pcm.Length \ 2) - 1) As Short
-                Buffer.BlockCopy(pcm.ToArray(), 0, samples, 0, samples.Length * 2)
-                Return samples
-            End Using
-        Finally
-            IO.File.Delete(file)
-        End Try
-    End Function
-
     ''' <summary>What the listen route sends in about 2.5 s.</summary>
     Private Shared Function Listen(run As LiveRun, query As String) As Byte()
         Dim req = run.Request("/listen?" & query)

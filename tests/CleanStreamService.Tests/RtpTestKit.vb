@@ -84,4 +84,26 @@ Public Module RtpTestKit
             Return CType(probe.Client.LocalEndPoint, IPEndPoint).Port
         End Using
     End Function
+
+    ''' <summary>
+    ''' Mono 16-bit PCM of an MP3 through ffmpeg.
+    ''' </summary>
+    Public Function DecodeMp3(mp3() As Byte) As Short()
+        Dim file As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllBytes(file, mp3)
+        Try
+            Dim info As New ProcessStartInfo("ffmpeg", "-v error -f mp3 -i """ & file & """ -f s16le -ac 1 -ar 48000 -") With {
+                .UseShellExecute = False, .RedirectStandardOutput = True}
+            Using p = Process.Start(info), pcm As New IO.MemoryStream()
+                p.StandardOutput.BaseStream.CopyTo(pcm)
+                Xunit.Assert.True(p.WaitForExit(10000))
+                Xunit.Assert.Equal(0, p.ExitCode)
+                Dim samples(CInt(pcm.Length \ 2) - 1) As Short
+                Buffer.BlockCopy(pcm.ToArray(), 0, samples, 0, samples.Length * 2)
+                Return samples
+            End Using
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Function
 End Module

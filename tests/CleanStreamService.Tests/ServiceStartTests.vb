@@ -119,8 +119,8 @@ Public Class ServiceStartTests
             Dim sid As String = Guid.NewGuid.ToString("N")
             svc.db.GetCollection(Of csuser)("users").Insert(New csuser With {.Username = "admin-" & sid, .isAdmin = True})
             svc.db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "admin-" & sid, .SessionID = sid})
-            Assert.Equal("401 Not logged in", HttpGet(web, "/add", Nothing))
-            Assert.Equal("400 Licence count exceeded", HttpGet(web, "/add", sid))
+            Assert.Equal("401 Not logged in", SendHttp(web, "GET", "/add").ToString())
+            Assert.Equal("400 Licence count exceeded", SendHttp(web, "GET", "/add", sessionId:=sid).ToString())
             Assert.Empty(svc.EncoderUnits)
 
             ' Nothing loaded, so there is nothing to delete or reload.
@@ -158,22 +158,5 @@ Public Class ServiceStartTests
         Dim doc As New XmlDocument()
         doc.Load(SettingsPath)
         Return doc
-    End Function
-
-    Private Shared Function HttpGet(port As Integer, path As String, sessionId As String) As String
-        Dim req = CType(WebRequest.Create("http://127.0.0.1:" & port & path), HttpWebRequest)
-        req.Timeout = 10000
-        If sessionId IsNot Nothing Then req.Headers.Add("Cookie", "JSESSIONID=" & sessionId)
-        Dim res As HttpWebResponse
-        Try
-            res = CType(req.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            res = CType(ex.Response, HttpWebResponse)
-        End Try
-        Using res
-            Using reader As New StreamReader(res.GetResponseStream())
-                Return CInt(res.StatusCode) & " " & reader.ReadToEnd()
-            End Using
-        End Using
     End Function
 End Class
