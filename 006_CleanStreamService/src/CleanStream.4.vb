@@ -554,7 +554,7 @@ Partial Public Class CleanStream
 		eu.AudioInputSettings = New Dictionary(Of String, String)
 		If inputnode IsNot Nothing Then
 			For Each child As XmlNode In inputnode.ChildNodes
-				If child.NodeType = XmlNodeType.Element AndAlso child.Name <> "Type" AndAlso child.Name <> "ChannelMixMode" Then
+				If child.NodeType = XmlNodeType.Element AndAlso child.Name <> "Type" Then
 					eu.AudioInputSettings(child.Name.ToLower) = child.InnerText
 				End If
 			Next

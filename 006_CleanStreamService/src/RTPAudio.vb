@@ -13,7 +13,7 @@ Namespace Global.RTPAudio
     ''' the sample rate is taken to be the sender's).
     ''' The payload types 10 and 11 are L16 stereo and mono. For a dynamic payload type the sample
     ''' size and channel count come from the first two packets in sequence: the timestamp step gives
-    ''' the frames in a packet, the payload length over it the bytes of a frame.
+    ''' the frames in the earlier packet, its payload length over it the bytes of a frame.
     ''' </summary>
     Public Class RTPAudioReceiver
         Implements IWaveIn
@@ -35,6 +35,7 @@ Namespace Global.RTPAudio
         Private _channels As Integer
         Private _lastSequence As Integer = -1
         Private _lastTimestamp As UInteger
+        Private _lastPayloadLen As Integer
         Private _lastSsrc As UInteger
 
         Public Event DataAvailable As EventHandler(Of WaveInEventArgs) Implements IWaveIn.DataAvailable
@@ -218,6 +219,7 @@ Namespace Global.RTPAudio
                 _lastSsrc = ssrc
                 _lastSequence = sequence
                 _lastTimestamp = timestamp
+                _lastPayloadLen = payloadLen
                 _bytesPerSample = 0
                 _channels = 0
                 If payloadType = 10 Then
@@ -235,10 +237,11 @@ Namespace Global.RTPAudio
                 If delta > 1 Then _PacketsLost += delta - 1
                 If _bytesPerSample = 0 AndAlso delta = 1 Then
                     Dim frames = (CLng(timestamp) - CLng(_lastTimestamp)) And &HFFFFFFFFL
-                    If frames > 0 AndAlso payloadLen Mod frames = 0 Then DetectLayout(CInt(payloadLen \ frames))
+                    If frames > 0 AndAlso _lastPayloadLen Mod frames = 0 Then DetectLayout(CInt(_lastPayloadLen \ frames))
                 End If
                 _lastSequence = sequence
                 _lastTimestamp = timestamp
+                _lastPayloadLen = payloadLen
             End If
             CountPacket(len, sender)
             If _bytesPerSample = 0 Then Return

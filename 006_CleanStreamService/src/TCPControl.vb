@@ -494,7 +494,7 @@ Public Class tcpControl
             Select Case theCode
                 Case "OPENDEVICES"
 
-                    theUnit.OpenAudioDevices()
+                    theUnit.OpenAudioDevicesFromHttp()
                     OKtoPerform = True
 
                 Case "WAVEINDEVICE"

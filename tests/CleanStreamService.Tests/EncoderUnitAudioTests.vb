@@ -69,6 +69,23 @@ Public Class EncoderUnitAudioTests
         End Using
     End Sub
 
+    ' Issue 20 job 1: L16 mono as ffmpeg sends it, a dynamic payload type in packets of
+    ' alternating length; the -18 dB tone reaches both channels.
+    <Fact>
+    Public Sub L16MonoFromFfmpegIsDecoded()
+        Dim port = FreeUdpPort()
+        Dim svc = StartService()
+        Dim ffmpeg = Process.Start(New ProcessStartInfo("ffmpeg", "-v error -re -f lavfi -i sine=f=440:sample_rate=48000 -ac 1 -c:a pcm_s16be -f rtp rtp://127.0.0.1:" & port) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        Try
+            Dim eu = LoadUnits(svc, UnitXml(1, "Audio Test", port, 0)).Single()
+            Assert.True(WaitFor(Function() Levels(eu) = "-18/-18 -> -18/-18", 10000), Levels(eu))
+        Finally
+            ffmpeg.Kill()
+            svc.StopService()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ProcessorPassesAudioAndBypassPresetLatencyActOnIt()
         File.Delete(Path.Combine(BaseDir, "PresetEncoder_1.sts"))

@@ -143,6 +143,30 @@ Public Class TcpControlTests
         Directory.Delete(dir, True)
     End Sub
 
+    ' Issue 20 job 2: SET ...OPENDEVICES reopens the unit's input, and its HLS segments keep coming.
+    <Fact>
+    Public Sub OpenDevicesKeepsTheUnitsAudioGoing()
+        Dim dir = Path.Combine(Path.GetTempPath(), "cs-tcp-" & Guid.NewGuid.ToString("N"))
+        Using rig As New ControlRig(dir), c As New LineClient(rig.Port)
+            Dim playlist = Path.Combine(dir, rig.Unit.HLSPackageManager.Encoders.Single().Name & ".m3u8")
+            Dim lastSegment = Function()
+                                  Try
+                                      Return File.ReadAllLines(playlist).LastOrDefault(Function(l) l <> "" AndAlso Not l.StartsWith("#"))
+                                  Catch ex As IOException
+                                      Return Nothing
+                                  End Try
+                              End Function
+            Assert.True(WaitFor(Function() lastSegment() IsNot Nothing), "the unit writes its playlist")
+            c.Ask("LOGIN", "LOGGED IN")
+            c.Ask("SET ENCODER_1.OPENDEVICES", "OPENDEVICES")
+            For i = 1 To 2
+                Dim seen = lastSegment()
+                Assert.True(WaitFor(Function() lastSegment() <> seen), "segment " & i & " after " & seen)
+            Next
+        End Using
+        Directory.Delete(dir, True)
+    End Sub
+
     ' Job 3: ADD ...TCPDATAPORT opens a port that relays between its clients; DEL closes it.
     <Fact>
     Public Sub TcpDataPortRelaysBetweenClientsUntilDeleted()

@@ -35,9 +35,9 @@ Public Class WebTests
     ''' The RTP unit "Studio" (player 1, an HLS packager, the processor on when asked) loaded behind
     ''' the licence check through LoadPlayerSettings, as SaveSettings writes it.
     ''' </summary>
-    Private Shared Function LoadStudio(svc As TestService, Optional processor As Boolean = False) As EncoderUnit
+    Private Shared Function LoadStudio(svc As TestService, Optional processor As Boolean = False, Optional mixMode As String = "None") As EncoderUnit
         Return LoadUnits(svc, "<EncoderUnit><FriendlyName>Studio</FriendlyName><AudioInputMode>RTP</AudioInputMode>" &
-            "<AudioInput><Type>RTP</Type><BindAddress>127.0.0.1</BindAddress><MulticastAddress>239.192.0.32</MulticastAddress><MulticastPort>" & FreeUdpPort() & "</MulticastPort></AudioInput>" &
+            "<AudioInput><Type>RTP</Type><ChannelMixMode>" & mixMode & "</ChannelMixMode><BindAddress>127.0.0.1</BindAddress><MulticastAddress>239.192.0.32</MulticastAddress><MulticastPort>" & FreeUdpPort() & "</MulticastPort></AudioInput>" &
             "<Settings><PlayerID>1</PlayerID><AudioDelay>0</AudioDelay><Processing><Enabled>" & processor & "</Enabled><Licence></Licence><Bypass>False</Bypass></Processing></Settings>" &
             "<hlsPackageManager><Name>Studio</Name><Id>1001</Id></hlsPackageManager></EncoderUnit>").Single()
     End Function
@@ -118,6 +118,25 @@ Public Class WebTests
             Assert.Equal("200 Deleted", SendHttp(port, "POST", "/deleteencoderunit", "guid=" & guid, sid).ToString)
             Assert.Empty(svc.EncoderUnits)
             Assert.Null(SavedUnit())
+        Finally
+            svc.StopService()
+        End Try
+    End Sub
+
+    ' Issue 20 job 3: a loaded unit's mix mode shows in its audio configuration, and that
+    ' configuration posted back keeps it.
+    <Fact>
+    Public Sub LoadedMixModeShowsAndSurvivesItsConfigurationPostedBack()
+        Dim svc As New TestService()
+        Dim sid As String = Nothing
+        Dim port = StartAndLogin(svc, sid)
+        Try
+            Dim eu = LoadStudio(svc, mixMode:="MonoLeft")
+            Dim config = JObject.Parse(SendHttp(port, "GET", "/audio/encoder/" & eu.EncoderUnitGuid.ToString, sessionId:=sid).Body)("audioConfig")
+            Assert.Equal("MonoLeft", config("channelMixMode").ToString)
+            Dim update As New JObject(New JProperty("encoderGuid", eu.EncoderUnitGuid.ToString), New JProperty("audioConfig", config))
+            Assert.Equal("200 Configuration updated", SendHttp(port, "POST", "/updateencoderinstance", update.ToString, sid).ToString)
+            Assert.Equal(ccsAsio.ChannelMixMode.MonoLeft, eu.ChannelMixMode)
         Finally
             svc.StopService()
         End Try
