@@ -9,10 +9,12 @@ Partial Public Class Http
     ''' GET /listen?id=&lt;unit guid or player id&gt;&amp;delay=pre|post: the unit's audio before
     ''' (pre, the default) or after (post) its delay, as the live MP3 of its webencoder, for an
     ''' audio element of the page. The request is held until the listener goes away or the unit
-    ''' stops; the server closes the response then.
+    ''' stops; the response is closed when the unit stops.
     ''' </summary>
     Public Sub ProcessListen(ByVal req As HttpListenerRequest, ByVal res As HttpListenerResponse)
         Dim id As String = req.QueryString("id")
+        ' Read before streaming: the request is gone once the listener leaves.
+        Dim delay As String = req.QueryString("delay"), remote As String = req.RemoteEndPoint.ToString
         Dim eu As EncoderUnit = FindEncoderUnit(id)
         If eu Is Nothing AndAlso Not String.IsNullOrEmpty(id) Then
             SyncLock EncoderUnit
@@ -20,7 +22,7 @@ Partial Public Class Http
             End SyncLock
         End If
         Dim encoder As webencoder = Nothing
-        If eu IsNot Nothing Then encoder = If(req.QueryString("delay") = "post", eu.postdelayencoder, eu.predelayencoder)
+        If eu IsNot Nothing Then encoder = If(delay = "post", eu.postdelayencoder, eu.predelayencoder)
         If encoder Is Nothing OrElse Not encoder.CanWrite Then
             SendText(res, HttpStatusCode.NotFound, "Encoder not found")
             Exit Sub
@@ -33,9 +35,13 @@ Partial Public Class Http
         encoder.AddStream(listener)
         ' The encoder drops the stream from its list when a write to it fails.
         While Not listener.Ended.WaitOne(1000)
-            If Not encoder.CanWrite Then Exit While
+            If Not encoder.CanWrite Then
+                ' The unit went away: the listener is still there, so its response ends here.
+                res.Close()
+                Exit While
+            End If
         End While
-        logger.Debug("Listen " & req.QueryString("delay") & " of " & eu.EncoderUnitName & " from " & req.RemoteEndPoint.ToString & " ended")
+        logger.Debug("Listen " & delay & " of " & eu.EncoderUnitName & " from " & remote & " ended")
     End Sub
 
     ''' <summary>

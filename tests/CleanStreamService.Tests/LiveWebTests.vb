@@ -220,6 +220,8 @@ Public Class LiveWebTests
     <Fact>
     Public Sub ListenRouteStreamsMp3BeforeAndAfterTheDelay()
         Using run As New LiveRun(1000, 0.5F)
+            Dim log As New log4net.Appender.MemoryAppender()
+            CType(CleanStream.logger.Logger, log4net.Repository.Hierarchy.Logger).AddAppender(log)
             ' The tone has come through the delay.
             Assert.True(WaitFor(Function() run.Unit.outLeftDB = -6, 5000), run.Unit.outLeftDB.ToString)
             Dim pre = DecodeMp3(Listen(run, "id=" & run.Unit.EncoderUnitGuid.ToString))
@@ -231,6 +233,15 @@ Public Class LiveWebTests
             Assert.True(WaitFor(Function() run.Unit.predelayencoder.encodelist.Count = 0 AndAlso run.Unit.postdelayencoder.encodelist.Count = 0, 5000))
             Dim ex = Assert.Throws(Of WebException)(Sub() run.Request("/listen?id=" & Guid.NewGuid.ToString).GetResponse())
             Assert.Equal(HttpStatusCode.NotFound, CType(ex.Response, HttpWebResponse).StatusCode)
+            ' Issue 21: leaving logs no error; a unit deleted under a listener ends its response.
+            Assert.Empty(log.GetEvents().Where(Function(e) e.Level >= log4net.Core.Level.Error).Select(Function(e) e.RenderedMessage))
+            Using res = run.Request("/listen?id=7").GetResponse(), body = res.GetResponseStream()
+                Dim buffer(4095) As Byte
+                Assert.True(body.Read(buffer, 0, buffer.Length) > 0)
+                Assert.Equal(200, SendHttp(run.WebPort, "POST", "/deleteencoderunit", "guid=" & run.Unit.EncoderUnitGuid.ToString, run.SessionId).Status)
+                While body.Read(buffer, 0, buffer.Length) > 0
+                End While
+            End Using
         End Using
     End Sub
 

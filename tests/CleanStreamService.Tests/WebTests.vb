@@ -142,6 +142,40 @@ Public Class WebTests
         End Try
     End Sub
 
+    ' Issue 21 job 1: headless Chromium fills in and posts the settings page's group form and the
+    ' main page's time-shift form.
+    <Fact>
+    Public Sub PageFormsListGroupsAndUnitsAndPostThem()
+        Dim svc As New TestService()
+        Dim sid As String = Nothing
+        Dim port = StartAndLogin(svc, sid)
+        Try
+            Dim eu = LoadStudio(svc)
+            Assert.Equal(200, SendHttp(port, "POST", "/addemailgroup", "name=ops&addresses=a@localhost", sid).Status)
+            Dim groupSaved = Function()
+                                 Dim saved As New XmlDocument()
+                                 saved.Load(SettingsPath)
+                                 Return saved.SelectSingleNode("//mailGroups/mailGroup[name='ops']") IsNot Nothing
+                             End Function
+            Assert.True(groupSaved())
+            Using page As New BrowserPage("http://127.0.0.1:" & port, sid)
+                page.Open("/settings.html")
+                Dim groupForm = "document.querySelector('form[action=""/deleteemailgroup""]')"
+                Assert.True(WaitFor(Function() page.Eval(groupForm & ".guid.selectedOptions[0].textContent") = "ops"), "the group form lists the group")
+                page.Eval(groupForm & ".submit()")
+                Assert.True(WaitFor(Function() Not groupSaved()), "the group is deleted")
+
+                page.Open("/")
+                Dim shiftForm = "document.querySelector('form[action=""/addtimeshiftedmanifest""]')"
+                Assert.True(WaitFor(Function() page.Eval(shiftForm & ".encoderGuid.value") = eu.EncoderUnitGuid.ToString), "the time-shift form lists the unit")
+                page.Eval(shiftForm & ".name.value='late';" & shiftForm & ".submit()")
+                Assert.True(WaitFor(Function() page.Eval("document.body.innerText") = "Time-shifted manifests are not licensed for this unit"), page.Eval("document.body.innerText"))
+            End Using
+        Finally
+            svc.StopService()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub DeviceCatalogListsInterfacesAndEmptyWindowsDevices()
         Dim svc As New TestService()
