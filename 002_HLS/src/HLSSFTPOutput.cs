@@ -123,14 +123,22 @@ namespace HLS
         }
 
         /// <summary>
-        /// Connect throws if the server can't be reached or login fails. The error handler is
-        /// attached only after a successful connect.
+        /// A failed connect (server unreachable, login refused) is logged, as the FTP output logs
+        /// its connection test; the calls that follow fail and log on the unconnected client. The
+        /// error handler is attached only after a successful connect.
         /// </summary>
         public void Init()
         {
             _client = new SftpClient(BaseAddress,Port, UserName, Password);
-            _client.Connect();
-            _client.ErrorOccurred += _client_ErrorOccurred;
+            try
+            {
+                _client.Connect();
+                _client.ErrorOccurred += _client_ErrorOccurred;
+            }
+            catch (Exception ex)
+            {
+                HLSPackager.Logger?.Error("SFTP Out: " + Name + " - Connection failed", ex);
+            }
         }
 
         /// <summary>

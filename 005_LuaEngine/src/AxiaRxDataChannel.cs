@@ -68,7 +68,7 @@ namespace LuaEngine
         public int Port { get; set; } = 93;
         public bool LoggingEnabled { get; set; }
         public string Type => "axia";
-        public bool IsConnected => client?.Connected ?? false;
+        public bool IsConnected => client?.Client?.Connected ?? false; // a failed connect drops the socket
 
         [JsonIgnore]
         public ConcurrentDictionary<int, ResponseObject> GPIs { get; } = new ConcurrentDictionary<int, ResponseObject>();

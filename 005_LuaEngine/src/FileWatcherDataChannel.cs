@@ -24,6 +24,8 @@ namespace LuaEngine
         public event EventHandler<DataReceivedEventArgs> DataReceived;
 
         private FileSystemWatcher watcher;
+        private string lastPath;
+        private DateTime lastWrite;
 
         public FileWatcherDataChannel() { }
 
@@ -81,6 +83,18 @@ namespace LuaEngine
             if (data == null || data.Length == 0)
             {
                 return;
+            }
+            // One write raises several events (Created, then Changed once or more): a file is
+            // passed on once for each time it was written.
+            DateTime written = File.GetLastWriteTimeUtc(path);
+            lock (this)
+            {
+                if (path == lastPath && written == lastWrite)
+                {
+                    return;
+                }
+                lastPath = path;
+                lastWrite = written;
             }
             if (LoggingEnabled)
             {

@@ -23,7 +23,7 @@ namespace LuaEngine
         public string KeepAliveMsg { get; set; } = "";
         public int KeepAliveInterval { get; set; } = 30000;
         public string Type => "tcpClient";
-        public bool IsConnected => client?.Connected ?? false;
+        public bool IsConnected => client?.Client?.Connected ?? false; // a failed connect drops the socket
 
         public event EventHandler<DataReceivedEventArgs> DataReceived;
 

@@ -358,6 +358,11 @@ Partial Public Class Http
                 Dim inner As Object = If(isRtmp, CObj(CType(packager, RtmpBufferPackager).rtmpPackager), CType(packager, IcecastBufferPackager).icecastPackager)
                 If PostValue(data, "profile") <> "" Then inner.Profile = profile
                 If PostValue(data, "bitrate") <> "" Then inner.Bitrate = PostInteger(data, "bitrate", inner.Bitrate)
+                If (PostValue(data, "profile") <> "" OrElse PostValue(data, "bitrate") <> "") AndAlso inner.Enabled Then
+                    ' A playing packager starts again, so that its stream takes the new encoding.
+                    inner.Stop()
+                    inner.Play()
+                End If
                 If PostValue(data, "delay") <> "" Then packager.Delay = PostInteger(data, "delay", 0)
                 Return "OK " & id
             Case "/updatertmpoutputinstance"

@@ -39,7 +39,7 @@ namespace ZettaAPI
 
         /// <summary>The sites the host runs, as it answered the login.</summary>
         public List<Site> Sites { get; } = new List<Site>();
-        public bool Connected => client.Connected;
+        public bool Connected => client.Client?.Connected ?? false; // a failed connect drops the socket
 
         /// <summary>Connects and logs in; throws UnauthorizedAccessException when the host refuses.</summary>
         public void Login(string host, int port, string username, string password)

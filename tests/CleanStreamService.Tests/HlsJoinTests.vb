@@ -124,6 +124,24 @@ Public Class HlsJoinTests
                             End Function, 15000), "the cue shows: " & Playlist(encoder))
     End Sub
 
+    ' Issue 22 job 1: an SFTP output that can't connect is logged; the unit loads, writes HLS to its
+    ' folder output, and SaveSettings keeps both outputs.
+    <Fact>
+    Public Sub FailingSftpOutputLeavesTheUnitAndItsFolderOutputRunning()
+        WriteSettings()
+        svc.StartService()
+        Dim rtpPort = FreeUdpPort()
+        Dim sftp = "<Output><Type>SFTP</Type><Directory>/hls</Directory><BaseAddress>127.0.0.1</BaseAddress><Username>cs</Username><Password>pw</Password>" &
+            "<Port>" & FreePort() & "</Port><Enabled>True</Enabled><FriendlyName>sftp</FriendlyName></Output>"
+        Dim unit = LoadUnits(svc, UnitXml(rtpPort, Mp3).Replace("</Outputs>", sftp & "</Outputs>")).Single()
+        FeedTone(rtpPort)
+        Assert.True(WaitFor(Function() Playlist(unit.HLSPackageManager.Encoders.Single()).Contains("#EXTINF:"), 20000), "the folder output has segments")
+        svc.SaveSettings()
+        Dim saved As New XmlDocument()
+        saved.Load(SettingsPath)
+        Assert.Equal("FILE SFTP", String.Join(" ", saved.SelectNodes("//hlsPackageManager/Outputs/Output/Type").Cast(Of XmlNode).Select(Function(n) n.InnerText)))
+    End Sub
+
     Private Const Manifest As String = "<Manifest><Name>later</Name><OffsetSeconds>60</OffsetSeconds><WindowSize>-1</WindowSize><OffsetCorrectionSeconds>0</OffsetCorrectionSeconds>" &
         "<Schedules><Schedule><Month>1</Month><Week>1</Week><DayOfWeek>0</DayOfWeek><Hour>0</Hour><Minute>0</Minute><OffsetSeconds>120</OffsetSeconds></Schedule></Schedules>" &
         "<LastAppliedSchedule></LastAppliedSchedule><ScheduleTimeZoneId></ScheduleTimeZoneId></Manifest>"

@@ -142,6 +142,32 @@ Public Class LuaServiceTests
         End Try
     End Sub
 
+    ' Issue 22 job 3: receivers whose connect failed show IsConnected False in /settings; one write
+    ' of a watched file runs its script once.
+    <Fact>
+    Public Sub FailedConnectsShowAsNotConnectedAndOneWriteRunsOnce()
+        Dim closed = FreePort()
+        Start(Sub(g)
+                  g.SelectSingleNode("TCPClientReceivers").InnerXml = "<TCPClientReceiver><Name>tcpc</Name><Id>7</Id><Address>127.0.0.1</Address><Port>" & closed & "</Port><Enabled>True</Enabled></TCPClientReceiver>"
+                  g.SelectSingleNode("AxiaReceivers").InnerXml = "<AxiaReceiver><Name>axia</Name><Id>10</Id><IpAddress>127.0.0.1</IpAddress><Port>" & closed & "</Port></AxiaReceiver>"
+                  g.SelectSingleNode("ZettaReceivers").InnerXml = "<ZettaReceiver><Name>zetta</Name><Id>11</Id><Address>127.0.0.1</Address><Port>" & closed & "</Port><Enabled>True</Enabled></ZettaReceiver>"
+                  g.SelectSingleNode("Watchers").InnerXml = "<Watcher><Name>files</Name><Id>8</Id><Path>" & temp & "</Path><Filter>*.txt</Filter><Enabled>True</Enabled></Watcher>"
+              End Sub)
+        Dim packager As New RTMP.RTMPPackager("titles") With {.Id = 4242}
+        svc.luaEngine.AddPackager(packager)
+        svc.luaEngine.AddScript(Script("on8", "function on8(ev, id, text, src) runs = (runs or 0) + 1 SetMetadata(4242, 'TITLE', runs .. ':' .. text) end", 8))
+        File.WriteAllText(Path.Combine(temp, "np.txt"), "watched")
+        Assert.True(WaitFor(Function() packager.GetMetadata("TITLE") = "1:watched"), packager.GetMetadata("TITLE"))
+        Thread.Sleep(1000)
+        Assert.Equal("1:watched", packager.GetMetadata("TITLE"))
+
+        Dim settings = Newtonsoft.Json.Linq.JArray.Parse(SendHttp(CInt(Setting(doc, "webPort")), "GET", "/settings", sessionId:=AdminSession(svc)).Body)
+        Dim receivers = Newtonsoft.Json.Linq.JArray.Parse(settings.Children().First(Function(t) t("luaDataReceivers") IsNot Nothing)("luaDataReceivers").ToString)
+        For Each name In {"tcpc", "axia", "zetta"}
+            Assert.Equal(name & " False", name & " " & CStr(receivers.Children().First(Function(r) r("Name").ToString = name)("IsConnected")))
+        Next
+    End Sub
+
     ' Job 3: onstart (kept in the database) runs after the start-up delay, onstop at stop.
     <Fact>
     Public Sub OnStartRunsAfterTheDelayAndOnStopAtStop()

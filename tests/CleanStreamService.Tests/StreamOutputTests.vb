@@ -181,7 +181,7 @@ Friend Class StreamUnitRun
     ''' <summary>ffprobe decoding 2 s of the stream at url (killed after 20 s): its audio stream and format tags.</summary>
     Public Shared Function Probe(url As String) As JObject
         Dim args = "-v error -rw_timeout 10000000 -read_intervals %+2 -count_frames -select_streams a:0 " &
-                   "-show_entries stream=codec_name,sample_rate,channels,nb_read_frames:format_tags -of json " & url
+                   "-show_entries stream=codec_name,sample_rate,channels,bit_rate,nb_read_frames:format_tags -of json " & url
         Using p = Process.Start(New ProcessStartInfo("ffprobe", args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Dim output = p.StandardOutput.ReadToEndAsync()
             If Not p.WaitForExit(20000) Then p.Kill()
@@ -375,6 +375,18 @@ Public Class IcecastOutputTests
                                     Dim m = Mount("/job3")
                                     Return m IsNot Nothing AndAlso m("title") IsNot Nothing AndAlso m("title").ToString = "Café at 8"
                                 End Function), "the mount's title in status-json.xsl")
+        End Using
+    End Sub
+
+    ' Issue 22 job 2: a new bitrate from the web route reaches the running stream.
+    <Fact>
+    Public Sub BitrateFromTheWebRouteReachesTheRunningStream()
+        Using run = StartUnit("/job5")
+            Assert.True(WaitFor(Function() Socket(run).State = Icecast.IcecastSocket.ClientState.Connected), "the source is accepted")
+            Dim form = "encoderGuid=" & run.Unit.EncoderUnitGuid.ToString & "&id=6&bitrate=64000"
+            Assert.Equal("200 6", SendHttp(run.WebPort, "POST", "/updateicecastencoderinstance", form, run.SessionId).ToString)
+            Assert.True(WaitFor(Function() Socket(run).State = Icecast.IcecastSocket.ClientState.Connected AndAlso Mount("/job5") IsNot Nothing))
+            Assert.Equal(64000, CInt(StreamUnitRun.Probe("http://127.0.0.1:" & server.Port & "/job5")("streams")(0)("bit_rate")))
         End Using
     End Sub
 
