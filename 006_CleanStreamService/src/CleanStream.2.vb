@@ -402,7 +402,8 @@ Partial Public Class CleanStream
 
         ' Child order per unit is FriendlyName, asioDriverName, WaveinDeviceID, AudioInputMode,
         ' AudioInput, WaveoutDeviceID, Settings, hlsPackageManager, rtmpPackageManagers,
-        ' icecastPackageManagers, fingerPrintAssets.
+        ' icecastPackageManagers, fingerPrintAssets, axiaControlPorts, axiaStatusPorts,
+        ' wsControlPorts, wsStatusPorts.
         For i = 0 To EncoderUnits.Count - 1
             Dim doc As New XmlDocument
             Dim myEncoderUnit As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "EncoderUnit", "")
@@ -694,6 +695,11 @@ Partial Public Class CleanStream
             myEncoderUnit.AppendChild(IcecastManagerParent)
 
             myEncoderUnit.AppendChild(fingerprintparent)
+            ' GPIO: the unit's Axia control and status ports and its Wheatstone ones.
+            myEncoderUnit.AppendChild(CreatePortSettings("axiaControlPorts", "axiaControlPort", EncoderUnits(i).ControlPorts, myDoc))
+            myEncoderUnit.AppendChild(CreatePortSettings("axiaStatusPorts", "axiaStatusPort", EncoderUnits(i).StatusPorts, myDoc))
+            myEncoderUnit.AppendChild(CreatePortSettings("wsControlPorts", "wsControlPort", EncoderUnits(i).WSControlPorts, myDoc))
+            myEncoderUnit.AppendChild(CreatePortSettings("wsStatusPorts", "wsStatusPort", EncoderUnits(i).WSStatusPorts, myDoc))
             ' HLS end
             parentnode.AppendChild(myEncoderUnit)
         Next

@@ -690,7 +690,61 @@ Partial Public Class CleanStream
 			Dim asset As FingerPrintAsset = fingerprint.Find(Function(x) x.id.ToString = assetnode.InnerText)
 			If asset IsNot Nothing Then eu.fingerprintlist.Add(asset)
 		Next
+
+		' The unit's GPIO ports, as SaveSettings writes them.
+		For Each portnode As XmlNode In node.SelectNodes("axiaControlPorts/axiaControlPort")
+			eu.ControlPorts.Add(ReadPort(portnode, New AxiaControl(ReadInteger(portnode, "Port", 0))))
+		Next
+		For Each portnode As XmlNode In node.SelectNodes("axiaStatusPorts/axiaStatusPort")
+			eu.StatusPorts.Add(ReadPort(portnode, New AxiaStatus(ReadInteger(portnode, "Port", 0))))
+		Next
+		For Each portnode As XmlNode In node.SelectNodes("wsControlPorts/wsControlPort")
+			eu.WSControlPorts.Add(ReadPort(portnode, New WSControl(ReadInteger(portnode, "Port", 0))))
+		Next
+		For Each portnode As XmlNode In node.SelectNodes("wsStatusPorts/wsStatusPort")
+			eu.WSStatusPorts.Add(ReadPort(portnode, New WSStatus(ReadInteger(portnode, "Port", 0))))
+		Next
 		Return eu
+	End Function
+
+	''' <summary>
+	''' The members of a GPIO port that Settings.xml keeps: Port and Pin1 to Pin5; enabled, pingroup
+	''' and snakeMode of a control port; Server and the single Control or StatusObj of a Wheatstone port.
+	''' </summary>
+	Private Shared Function PortFields(ByVal port As Object) As List(Of String)
+		Dim fields As New List(Of String) From {"Port", "Pin1", "Pin2", "Pin3", "Pin4", "Pin5"}
+		If TypeOf port Is AxiaControl Then fields.AddRange({"enabled", "pingroup", "snakeMode"})
+		If TypeOf port Is WSControl Then fields.AddRange({"Server", "Control"})
+		If TypeOf port Is WSStatus Then fields.AddRange({"Server", "StatusObj"})
+		Return fields
+	End Function
+
+	''' <summary>
+	''' listName holding one itemName element for each GPIO port, its PortFields as children (an
+	''' enum by name).
+	''' </summary>
+	Public Function CreatePortSettings(ByVal listName As String, ByVal itemName As String, ByVal ports As IEnumerable, ByVal doc As XmlDocument) As XmlNode
+		Dim list As XmlNode = doc.CreateElement(listName)
+		For Each port As Object In ports
+			Dim item As XmlNode = list.AppendChild(doc.CreateElement(itemName))
+			For Each field As String In PortFields(port)
+				item.AppendChild(CreateSetting(field, CallByName(port, field, CallType.Get), doc))
+			Next
+		Next
+		Return list
+	End Function
+
+	''' <summary>
+	''' Sets the PortFields of port that its node holds, as CreatePortSettings writes them.
+	''' </summary>
+	Private Shared Function ReadPort(Of T)(ByVal portnode As XmlNode, ByVal port As T) As T
+		For Each field As String In PortFields(port)
+			Dim value As XmlNode = portnode.SelectSingleNode(field)
+			If value Is Nothing Then Continue For
+			Dim current As Object = CallByName(port, field, CallType.Get)
+			CallByName(port, field, CallType.Let, If(TypeOf current Is [Enum], [Enum].Parse(current.GetType, value.InnerText, True), CObj(value.InnerText)))
+		Next
+		Return port
 	End Function
 
 	Private Sub LoadHLSOutput(ByVal eu As EncoderUnit, ByVal outputnode As XmlNode)

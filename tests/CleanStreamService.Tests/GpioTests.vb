@@ -111,7 +111,7 @@ Public Class GpioTests
     ''' <summary>
     ''' The service with useAxia on and the node as its Axia receiver (LWRP at node.Port), a blade
     ''' when bladePort > 0, Ember+ when ember; one RTP unit "Studio" (player 1) loaded through
-    ''' LoadPlayerSettings.
+    ''' LoadPlayerSettings, with the GPIO ports of its node.
     ''' </summary>
     Private NotInheritable Class GpioRig
         Implements IDisposable
@@ -119,7 +119,7 @@ Public Class GpioTests
         Public ReadOnly Unit As EncoderUnit
         Public ReadOnly WebPort As Integer
 
-        Public Sub New(nodePort As Integer, Optional bladePort As Integer = 0, Optional ember As Boolean = False)
+        Public Sub New(nodePort As Integer, Optional bladePort As Integer = 0, Optional ember As Boolean = False, Optional ports As String = "")
             If ember Then CleanStream.EmberPlusPort = FreePort()
             Dim doc = WriteSettings(Sub(d)
                                         Dim g = d.SelectSingleNode("/configuration/globalSettings")
@@ -136,7 +136,7 @@ Public Class GpioTests
             End Using
             Unit = LoadUnits(Svc, "<EncoderUnit><FriendlyName>Studio</FriendlyName><AudioInputMode>RTP</AudioInputMode>" &
                 "<AudioInput><FriendlyName>Studio</FriendlyName><Type>RTP</Type><BindAddress>127.0.0.1</BindAddress><MulticastAddress>239.192.0.32</MulticastAddress><MulticastPort>" & rtpPort & "</MulticastPort></AudioInput>" &
-                "<Settings><PlayerID>1</PlayerID><AudioDelay>0</AudioDelay></Settings></EncoderUnit>").Single()
+                "<Settings><PlayerID>1</PlayerID><AudioDelay>0</AudioDelay></Settings>" & ports & "</EncoderUnit>").Single()
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -245,6 +245,76 @@ Public Class GpioTests
             Assert.True(rig.Svc.AxiaGpioObj.useAxia)
             Assert.True(WaitFor(Function() Not rig.Svc.AxiaGpioObj.useAxia), "the third error switches Axia GPIO off")
             Assert.False(rig.Svc.AxiaGpioObj.AxiaConnected)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The four port lists of a unit's Settings.xml node: control port 146 (pin 1 pulse1, pin 5
+    ''' reload), status port 147 (pin 1 pulse1), and a Wheatstone control and status port.
+    ''' </summary>
+    Private Const PortsXml As String =
+        "<axiaControlPorts><axiaControlPort><Port>146</Port><Pin1>pulse1</Pin1><Pin2>none</Pin2><Pin3>none</Pin3><Pin4>none</Pin4><Pin5>reload</Pin5>" &
+        "<enabled>True</enabled><pingroup>146</pingroup><snakeMode>153</snakeMode></axiaControlPort></axiaControlPorts>" &
+        "<axiaStatusPorts><axiaStatusPort><Port>147</Port><Pin1>pulse1</Pin1><Pin2>static2</Pin2><Pin3>none</Pin3><Pin4>none</Pin4><Pin5>playbackstopped</Pin5></axiaStatusPort></axiaStatusPorts>" &
+        "<wsControlPorts><wsControlPort><Port>20</Port><Pin1>none</Pin1><Pin2>none</Pin2><Pin3>none</Pin3><Pin4>none</Pin4><Pin5>none</Pin5>" &
+        "<enabled>False</enabled><pingroup>21</pingroup><snakeMode>22</snakeMode><Server>Blade1</Server><Control>static2</Control></wsControlPort></wsControlPorts>" &
+        "<wsStatusPorts><wsStatusPort><Port>12</Port><Pin1>none</Pin1><Pin2>none</Pin2><Pin3>none</Pin3><Pin4>none</Pin4><Pin5>none</Pin5>" &
+        "<Server>Blade1</Server><StatusObj>playbackstopped</StatusObj></wsStatusPort></wsStatusPorts>"
+
+    ''' <summary>The port lists of the first unit in Settings.xml.</summary>
+    Private Shared Function SavedPorts() As String
+        Dim saved As New XmlDocument()
+        saved.Load(SettingsPath)
+        Dim unit = saved.SelectSingleNode("//Cleanstream/EncoderUnit")
+        Return String.Concat({"axiaControlPorts", "axiaStatusPorts", "wsControlPorts", "wsStatusPorts"}.Select(Function(n) unit(n).OuterXml))
+    End Function
+
+    ' Issue 23 jobs 1 and 4: with the ports of the unit's Settings.xml node, a GPO line from the node
+    ' pulses the status port back to the node, and reaches the Ember+ consumers.
+    <Fact>
+    Public Sub PortsFromSettingsAnswerAGpoLine()
+        Using node As New Peer(), rig As New GpioRig(node.Port, ember:=True, ports:=PortsXml), consumer = Peer.ClientOf(CleanStream.EmberPlusPort)
+            Assert.True(WaitFor(Function() rig.Svc.AxiaGpioObj.AxiaConnected AndAlso node.Received.Contains("VER") AndAlso rig.Svc.emberplus.ClientList.Count = 1))
+            node.Send("GPO 146 Lhhhh" & vbCrLf)
+            Assert.True(WaitFor(Function() node.Received.Contains("GPI 147 Hxxxx"), 5000), node.Received)
+            Assert.InRange(node.Received.IndexOf("GPI 147 Lxxxx" & vbCrLf), 0, node.Received.IndexOf("GPI 147 Hxxxx"))
+            Assert.True(WaitFor(Function() consumer.Received = "CleanStream/Player_1/pulse1=True" & vbLf & "CleanStream/Player_1/pulse1=False" & vbLf, 5000), consumer.Received)
+        End Using
+    End Sub
+
+    ' Issue 23 job 2: SaveSettings writes the port lists back unchanged, and a service started on
+    ' that file loads them again.
+    <Fact>
+    Public Sub PortListsSurviveSaveAndAStart()
+        Dim unitXml As String
+        Using node As New Peer(), rig As New GpioRig(node.Port, ports:=PortsXml)
+            rig.Svc.SaveSettings()
+            Assert.Equal(PortsXml, SavedPorts())
+            Dim saved As New XmlDocument()
+            saved.Load(SettingsPath)
+            unitXml = saved.SelectSingleNode("//Cleanstream/EncoderUnit").OuterXml
+        End Using
+        Dim restarted As New TestService()
+        restarted.StartService()
+        Try
+            LoadUnits(restarted, unitXml)
+            restarted.SaveSettings()
+            Assert.Equal(PortsXml, SavedPorts())
+        Finally
+            restarted.StopService()
+        End Try
+    End Sub
+
+    ' Issue 23 job 3: a GPO pin mapped to reload reloads the unit from Settings.xml.
+    <Fact>
+    Public Sub ReloadPinReloadsTheUnit()
+        Using node As New Peer(), rig As New GpioRig(node.Port, ports:=PortsXml)
+            rig.Svc.SaveSettings()
+            Assert.True(WaitFor(Function() rig.Svc.AxiaGpioObj.AxiaConnected AndAlso node.Received.Contains("VER")))
+            node.Send("GPO 146 hhhhL" & vbCrLf)
+            Assert.True(WaitFor(Function() rig.Svc.EncoderUnits.Count = 1 AndAlso rig.Svc.EncoderUnits(0) IsNot rig.Unit, 15000), "a new unit")
+            Dim reloaded = rig.Svc.EncoderUnits(0)
+            Assert.Equal("Studio 146 147", reloaded.EncoderUnitName & " " & reloaded.ControlPorts.Single().Port & " " & reloaded.StatusPorts.Single().Port)
         End Using
     End Sub
 
