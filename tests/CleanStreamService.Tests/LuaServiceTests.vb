@@ -51,6 +51,16 @@ Public Class LuaServiceTests
         Return New LuaEngine.ScriptState With {.Name = name, .FunctionName = name, .Script = code, .DataReceiverId = receiver, .Callback = callback}
     End Function
 
+    ''' <summary>
+    ''' Writes a file from another process, as a playout system would: Mono checks file sharing
+    ''' between the handles of one process, so a write from here could clash with the watcher's read.
+    ''' </summary>
+    Private Shared Sub WriteFromShell(path As String, text As String)
+        Using p = Process.Start(New ProcessStartInfo("sh", "-c ""printf '" & text & "' > '" & path & "'""") With {.UseShellExecute = False})
+            p.WaitForExit()
+        End Using
+    End Sub
+
     Private Shared Sub SendUdp(port As Integer, text As String)
         Using udp As New UdpClient()
             Dim data = Encoding.UTF8.GetBytes(text)
@@ -129,7 +139,7 @@ Public Class LuaServiceTests
                 Assert.True(WaitFor(Function() packager.GetMetadata("TITLE") = "7:client"), "the TCP client receiver")
             End Using
 
-            File.WriteAllText(Path.Combine(temp, "np.txt"), "watched")
+            WriteFromShell(Path.Combine(temp, "np.txt"), "watched")
             Assert.True(WaitFor(Function() packager.GetMetadata("TITLE") = "8:watched"), "the file watcher")
 
             ' The web server is a receiver too: a POST to /lua.
@@ -156,7 +166,7 @@ Public Class LuaServiceTests
         Dim packager As New RTMP.RTMPPackager("titles") With {.Id = 4242}
         svc.luaEngine.AddPackager(packager)
         svc.luaEngine.AddScript(Script("on8", "function on8(ev, id, text, src) runs = (runs or 0) + 1 SetMetadata(4242, 'TITLE', runs .. ':' .. text) end", 8))
-        File.WriteAllText(Path.Combine(temp, "np.txt"), "watched")
+        WriteFromShell(Path.Combine(temp, "np.txt"), "watched")
         Assert.True(WaitFor(Function() packager.GetMetadata("TITLE") = "1:watched"), packager.GetMetadata("TITLE"))
         Thread.Sleep(1000)
         Assert.Equal("1:watched", packager.GetMetadata("TITLE"))
