@@ -119,6 +119,15 @@ Public Class TcpControlTests
         End Using
     End Sub
 
+    ''' <summary>The last line of the playlist that match takes; Nothing while it can't be read.</summary>
+    Private Shared Function LastPlaylistLine(playlist As String, match As Func(Of String, Boolean)) As String
+        Try
+            Return File.ReadAllLines(playlist).LastOrDefault(match)
+        Catch ex As IOException
+            Return Nothing
+        End Try
+    End Function
+
     ' Job 2: SET ...METADATA reaches the unit's HLS packager, and its title shows in the playlist.
     <Fact>
     Public Sub MetadataTitleReachesThePlaylist()
@@ -127,12 +136,8 @@ Public Class TcpControlTests
             Dim packager = rig.Unit.HLSPackageManager
             Dim playlist = Path.Combine(dir, packager.Encoders.Single().Name & ".m3u8")
             Dim lastTitle = Function()
-                                Try
-                                    Dim extinf = File.ReadAllLines(playlist).LastOrDefault(Function(l) l.StartsWith("#EXTINF:"))
-                                    Return If(extinf Is Nothing, Nothing, extinf.Substring(extinf.IndexOf(",") + 1))
-                                Catch ex As IOException
-                                    Return Nothing
-                                End Try
+                                Dim extinf = LastPlaylistLine(playlist, Function(l) l.StartsWith("#EXTINF:"))
+                                Return If(extinf Is Nothing, Nothing, extinf.Substring(extinf.IndexOf(",") + 1))
                             End Function
             Assert.True(WaitFor(Function() lastTitle() IsNot Nothing), "the unit writes its playlist")
             c.Ask("LOGIN", "LOGGED IN")
@@ -149,13 +154,7 @@ Public Class TcpControlTests
         Dim dir = Path.Combine(Path.GetTempPath(), "cs-tcp-" & Guid.NewGuid.ToString("N"))
         Using rig As New ControlRig(dir), c As New LineClient(rig.Port)
             Dim playlist = Path.Combine(dir, rig.Unit.HLSPackageManager.Encoders.Single().Name & ".m3u8")
-            Dim lastSegment = Function()
-                                  Try
-                                      Return File.ReadAllLines(playlist).LastOrDefault(Function(l) l <> "" AndAlso Not l.StartsWith("#"))
-                                  Catch ex As IOException
-                                      Return Nothing
-                                  End Try
-                              End Function
+            Dim lastSegment = Function() LastPlaylistLine(playlist, Function(l) l <> "" AndAlso Not l.StartsWith("#"))
             Assert.True(WaitFor(Function() lastSegment() IsNot Nothing), "the unit writes its playlist")
             c.Ask("LOGIN", "LOGGED IN")
             c.Ask("SET ENCODER_1.OPENDEVICES", "OPENDEVICES")
