@@ -176,8 +176,6 @@ Partial Public Class CleanStream
 												  End If
 											  End Sub
 
-		' The receivers SaveSettings writes come back before the web server takes the next free id.
-		LoadDataReceivers(glob)
 		LoadWheatstoneBlades(glob)
 
 		' The web server, wrapped for the Lua engine.
@@ -205,7 +203,10 @@ Partial Public Class CleanStream
 		AddHandler http.SaveSettings, AddressOf SaveSettings
 		AddHandler http.AddNewPlayer, AddressOf AddNewPlayer
 		AddHandler http.DeletePlayer, AddressOf DeletePlayer
+		' The web server, not written to Settings.xml, takes Id 1 before the saved receivers come back,
+		' so scripts bound to it keep it across starts.
 		luaEngine.AddReceiver(http)
+		LoadDataReceivers(glob)
 		LoadLuaScripts()
 		logger.Info("Web server listening on port " & WebPort)
 
@@ -240,12 +241,6 @@ Partial Public Class CleanStream
 		TcpControlThread.IsBackground = True
 		TcpControlThread.Start()
 		logger.Info("TCP control server listening on port " & TCPControlPort)
-
-		If AxiaGpioObj.useAxia Then
-			AxiaGPIOThread = New Thread(AddressOf StartAxiaGPIO)
-			AxiaGPIOThread.IsBackground = True
-			AxiaGPIOThread.Start()
-		End If
 
 		If useEmberPlus Then
 			Try
@@ -406,9 +401,32 @@ Partial Public Class CleanStream
 												 logger.Error("Wheatstone blade " & blade.name & " - " & message)
 												 reconnect(sender)
 											 End Sub
-			AddHandler connection.DataReceived, Sub(sender As TCPConnection, data As String, count As Long) logger.Debug("Wheatstone Receive " & blade.name & " - " & data)
+			AddHandler connection.DataReceived, Sub(sender As TCPConnection, data As String, count As Long)
+													logger.Debug("Wheatstone Receive " & blade.name & " - " & data)
+													WheatstoneDataReceived(blade, sender, data)
+												End Sub
 			wheatstoneblades.Add(blade, connection)
 			connection.Connect()
+		Next
+	End Sub
+
+	''' <summary>
+	''' A blade's SLIO lines, &lt;SLIO:port|LVL:n&gt; as UpdateWS sends them, drive the units' Wheatstone
+	''' control ports of that port whose Server is the blade (by name, guid or address): a static
+	''' control follows the level, a pulse control fires on level 1.
+	''' </summary>
+	Private Sub WheatstoneDataReceived(ByVal blade As WSServerGroup, ByVal sender As TCPConnection, ByVal data As String)
+		For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(data, "<SLIO:(\d+)\|LVL:(\d+)>")
+			Dim level As Boolean = m.Groups(2).Value = "1"
+			For i As Integer = 0 To EncoderUnits.Count - 1
+				For Each ctrl As WSControl In EncoderUnits(i).WSControlPorts.FindAll(Function(x) x.Port = CInt(m.Groups(1).Value) AndAlso (x.Server = blade.name OrElse x.Server = blade._guid OrElse x.Server = sender.address))
+					If ctrl.Control >= AxiaControl.ControlType.static1 AndAlso ctrl.Control <= AxiaControl.ControlType.static10 Then
+						EncoderUnits(i).setWSStaticGPIO(ctrl, level)
+					ElseIf ctrl.Control >= AxiaControl.ControlType.pulse1 AndAlso ctrl.Control <= AxiaControl.ControlType.pulse10 AndAlso level Then
+						EncoderUnits(i).setPulseWS(ctrl)
+					End If
+				Next
+			Next
 		Next
 	End Sub
 
@@ -487,6 +505,13 @@ Partial Public Class CleanStream
 		Catch ex As Exception
 			logger.Error("LoadSettings: " & ex.Message)
 		End Try
+		' Axia GPIO starts once the units of a start are loaded: the node's CFG GPO answer saves the
+		' settings, which hold only the units in memory.
+		If AxiaGpioObj.useAxia AndAlso (reload Is Nothing OrElse Not reload.reload) Then
+			AxiaGPIOThread = New Thread(AddressOf StartAxiaGPIO)
+			AxiaGPIOThread.IsBackground = True
+			AxiaGPIOThread.Start()
+		End If
 	End Sub
 
 	''' <summary>

@@ -378,7 +378,8 @@ Partial Public Class CleanStream
 		If axiagpio IsNot Nothing Then
 			axiagpio.Disconnect()
 			axiagpio.Dispose()
-			AxiaGPIOThread.Abort()
+			' Axia GPIO starts after the units load, so a stop before that finds no thread.
+			If AxiaGPIOThread IsNot Nothing Then AxiaGPIOThread.Abort()
 			AxiaGPIOThread = Nothing
 		End If
 		EncoderUnitThread.Abort()

@@ -125,7 +125,7 @@ Public Class GpioTests
                                         Dim g = d.SelectSingleNode("/configuration/globalSettings")
                                         g.SelectSingleNode("useAxia").InnerText = "True"
                                         g.SelectSingleNode("useEmberPlus").InnerText = ember.ToString
-                                        g.SelectSingleNode("AxiaReceivers").InnerXml = "<AxiaReceiver><IpAddress>127.0.0.1</IpAddress><Port>" & nodePort & "</Port><LoggingEnabled>False</LoggingEnabled><Name>Node</Name><Id>1</Id></AxiaReceiver>"
+                                        g.SelectSingleNode("AxiaReceivers").InnerXml = "<AxiaReceiver><IpAddress>127.0.0.1</IpAddress><Port>" & nodePort & "</Port><LoggingEnabled>False</LoggingEnabled><Name>Node</Name><Id>2</Id></AxiaReceiver>"
                                         If bladePort > 0 Then g.SelectSingleNode("wheatstoneBlade").InnerXml = "<blade><address>127.0.0.1:" & bladePort & "</address><guid>b1ade000-0000-4000-8000-000000000001</guid><name>Blade1</name></blade>"
                                     End Sub)
             WebPort = CInt(Setting(doc, "webPort"))
@@ -316,6 +316,45 @@ Public Class GpioTests
             Dim reloaded = rig.Svc.EncoderUnits(0)
             Assert.Equal("Studio 146 147", reloaded.EncoderUnitName & " " & reloaded.ControlPorts.Single().Port & " " & reloaded.StatusPorts.Single().Port)
         End Using
+    End Sub
+
+    ' Issue 27 job 1: a blade's SLIO line drives the unit's Wheatstone control port of that blade
+    ' and port: pulse1 pulses the pulse1 status port, static1 (its blade named by guid) sets the
+    ' static1 status port to the level; a port that no unit has sends nothing.
+    <Fact>
+    Public Sub BladeSlioLineDrivesWheatstoneControlPorts()
+        Dim guid = "b1ade000-0000-4000-8000-000000000001"
+        Dim ports = "<wsControlPorts><wsControlPort><Port>5</Port><Server>Blade1</Server><Control>pulse1</Control></wsControlPort>" &
+            "<wsControlPort><Port>7</Port><Server>" & guid & "</Server><Control>static1</Control></wsControlPort></wsControlPorts>" &
+            "<wsStatusPorts><wsStatusPort><Port>6</Port><Server>Blade1</Server><StatusObj>pulse1</StatusObj></wsStatusPort>" &
+            "<wsStatusPort><Port>8</Port><Server>" & guid & "</Server><StatusObj>static1</StatusObj></wsStatusPort></wsStatusPorts>"
+        Using node As New Peer(), blade As New Peer(), rig As New GpioRig(node.Port, blade.Port, ports:=ports)
+            Assert.True(WaitFor(Function() rig.Svc.wheatstoneblades.Values.Cast(Of TCPConnection).Single().IsConnected AndAlso blade.ClientCount = 1))
+            blade.Send("<SLIO:9|LVL:1>" & vbCrLf & "<SLIO:5|LVL:1>" & vbCrLf)
+            Assert.True(WaitFor(Function() blade.Received = "<SLIO:6|LVL:1>" & vbCrLf & "<SLIO:6|LVL:0>" & vbCrLf, 5000), blade.Received)
+            blade.Send("<SLIO:7|LVL:1>" & vbCrLf)
+            Assert.True(WaitFor(Function() blade.Received.EndsWith("<SLIO:6|LVL:0>" & vbCrLf & "<SLIO:8|LVL:1>" & vbCrLf), 5000), blade.Received)
+            blade.Send("<SLIO:7|LVL:0>" & vbCrLf)
+            Assert.True(WaitFor(Function() blade.Received.EndsWith("<SLIO:8|LVL:1>" & vbCrLf & "<SLIO:8|LVL:0>" & vbCrLf), 5000), blade.Received)
+        End Using
+    End Sub
+
+    ' Issue 27 job 2: Axia GPIO connects (and the node's CFG GPO answer saves the settings) only
+    ' once the start's unit load has ended.
+    <Fact>
+    Public Sub AxiaGpioConnectsAfterTheUnitLoad()
+        Dim log As New log4net.Appender.MemoryAppender()
+        Dim root = CType(log4net.LogManager.GetRepository(), log4net.Repository.Hierarchy.Hierarchy).Root
+        root.AddAppender(log)
+        Try
+            Using node As New Peer(), rig As New GpioRig(node.Port)
+                Assert.True(WaitFor(Function() rig.Svc.AxiaGpioObj.AxiaConnected))
+                Dim messages = log.GetEvents().Select(Function(e) e.RenderedMessage).ToList()
+                Assert.InRange(messages.FindIndex(Function(m) m.Contains("encoder unit(s) loaded")), 0, messages.FindIndex(Function(m) m.StartsWith("Axia GPIO connected")))
+            End Using
+        Finally
+            root.RemoveAppender(log)
+        End Try
     End Sub
 
     Private Shared Function CountOf(s As String, part As String) As Integer

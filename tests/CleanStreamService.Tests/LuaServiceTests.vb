@@ -239,6 +239,29 @@ Public Class LuaServiceTests
         svc.luaEngine.DeletePersistantVariable("keepvar")
     End Sub
 
+    ' Issue 28: a script bound to the web server receiver, with a receiver added beside it, still
+    ' runs on POST /lua after a restart.
+    <Fact>
+    Public Sub HttpReceiverScriptRunsAfterARestart()
+        Start()
+        Dim sid = AdminSession(svc)
+        Assert.Equal("Saved", Post("/addluareceiver", "type=udp&name=beside&port=" & FreeUdpPort(), sid))
+        Using ack As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            ack.Client.ReceiveTimeout = 10000
+            Dim from As New IPEndPoint(IPAddress.Any, 0)
+            Dim code = "function onhttp(ev, id, text, src) SendUdp(" & CType(ack.Client.LocalEndPoint, IPEndPoint).Port & ", '127.0.0.1', text) end"
+            Assert.Equal("Saved", Post("/addluascript", "name=onhttp&functionName=onhttp&dataReceiverId=" & svc.http.Id & "&script=" & Uri.EscapeDataString(code), sid))
+            Assert.Equal("OK", Post("/lua", "hello-one", sid))
+            Assert.Equal("hello-one", Encoding.UTF8.GetString(ack.Receive(from)))
+
+            svc.StopService()
+            svc = New TestService()
+            svc.StartService()
+            Assert.Equal("OK", Post("/lua", "hello-two", sid))
+            Assert.Equal("hello-two", Encoding.UTF8.GetString(ack.Receive(from)))
+        End Using
+    End Sub
+
     ' Job 5: a script's Email reaches the mail server of the settings, its Log the web pages that
     ' asked for debug messages.
     <Fact>
