@@ -417,9 +417,10 @@ Partial Public Class CleanStream
 	''' </summary>
 	Private Sub WheatstoneDataReceived(ByVal blade As WSServerGroup, ByVal sender As TCPConnection, ByVal data As String)
 		For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(data, "<SLIO:(\d+)\|LVL:(\d+)>")
+			Dim port As Integer = CInt(m.Groups(1).Value)
 			Dim level As Boolean = m.Groups(2).Value = "1"
 			For i As Integer = 0 To EncoderUnits.Count - 1
-				For Each ctrl As WSControl In EncoderUnits(i).WSControlPorts.FindAll(Function(x) x.Port = CInt(m.Groups(1).Value) AndAlso (x.Server = blade.name OrElse x.Server = blade._guid OrElse x.Server = sender.address))
+				For Each ctrl As WSControl In EncoderUnits(i).WSControlPorts.FindAll(Function(x) x.Port = port AndAlso IsBlade(blade, sender, x.Server))
 					If ctrl.Control >= AxiaControl.ControlType.static1 AndAlso ctrl.Control <= AxiaControl.ControlType.static10 Then
 						EncoderUnits(i).setWSStaticGPIO(ctrl, level)
 					ElseIf ctrl.Control >= AxiaControl.ControlType.pulse1 AndAlso ctrl.Control <= AxiaControl.ControlType.pulse10 AndAlso level Then
@@ -429,6 +430,13 @@ Partial Public Class CleanStream
 			Next
 		Next
 	End Sub
+
+	''' <summary>
+	''' A unit's Wheatstone port names its blade by name, guid or address.
+	''' </summary>
+	Private Shared Function IsBlade(ByVal blade As WSServerGroup, ByVal connection As TCPConnection, ByVal server As String) As Boolean
+		Return blade.name = server OrElse blade._guid = server OrElse connection.address = server
+	End Function
 
 	''' <summary>
 	''' OnStop ends the blades' connections; OnStart loads them again.
@@ -951,7 +959,7 @@ Partial Public Class CleanStream
 	Public Sub UpdateWS(ByVal msg As String, ByVal server As String)
 		Try
 			For Each blade In wheatstoneblades
-				If (blade.Key.name = server OrElse blade.Key._guid = server OrElse blade.Value.address = server) AndAlso blade.Value.IsConnected Then
+				If IsBlade(blade.Key, blade.Value, server) AndAlso blade.Value.IsConnected Then
 					logger.Info("Wheatstone Send " & blade.Key.name & " - " & msg)
 					blade.Value.SendData(msg)
 				End If
