@@ -354,6 +354,8 @@ namespace HLS
                     Enabled = false;
                 }
 
+                // The encoder being replaced releases its native resources first.
+                this.Encoder?.Dispose();
                 if (Profile == CodecProfile.MP3)
                     this.Encoder = new Mp3Encoder(Bitrate, useVBR: false);
                 else
@@ -382,6 +384,9 @@ namespace HLS
             middleBufferBackup = new byte[middleBufferSize];
             Start = DateTime.Now;
             Runtime = TimeSpan.Zero;
+            // The new buffers start empty, so output buffered before the restart is dropped.
+            middleBufferPosition = 0;
+            segmentInputBytes = 0;
             segmentFrameCount = 0;
             // Reset the mapping so a restart gets a fresh epoch instead of a stale one
             // from the previous run.
@@ -561,7 +566,7 @@ namespace HLS
                 String segmentData = segment.Discontinuity ? "#EXT-X-DISCONTINUITY\r\n" : "";
                 // The literal Z is correct only because CreatedAtUtc is derived from
                 // DateTime.UtcNow.
-                segmentData += "#EXT-X-PROGRAM-DATE-TIME:" + segment.CreatedAtUtc.ToString("yyyy-MM-ddTHH:mm:ss.fffZ") + "\r\n";
+                segmentData += "#EXT-X-PROGRAM-DATE-TIME:" + segment.CreatedAtUtc.ToString("yyyy-MM-ddTHH:mm:ss.fffZ", CultureInfo.InvariantCulture) + "\r\n";
                 foreach (String s in segment.AdditionalManifestStrings)
                 {
                     segmentData += s + "\r\n";
@@ -650,7 +655,7 @@ namespace HLS
                     string cmd = SCTE35.SpliceRequest.ToHex(signal.Build(ptsClockSec).Encode());
 
                     DateTime utc = signal.SpliceUtc.ToUniversalTime();
-                    string start = utc.ToString("yyyy-MM-ddTHH:mm:ss.fffZ");
+                    string start = utc.ToString("yyyy-MM-ddTHH:mm:ss.fffZ", CultureInfo.InvariantCulture);
 
                     string tag = $"#EXT-X-DATERANGE:ID=\"{signal.EventId}\",START-DATE=\"{start}\"";
                     if (signal.Cancel)
@@ -760,14 +765,17 @@ namespace HLS
             }
 
             HLSSegment segment = new HLSSegment();
-            segment.AudioPayload = this.middleBuffer;
+            // The segment gets its own copy, so the listed segments keep their audio while the
+            // buffers are written again.
+            segment.AudioPayload = new byte[middleBufferPosition];
+            Buffer.BlockCopy(this.middleBuffer, 0, segment.AudioPayload, 0, middleBufferPosition);
             segment.PayloadSize = middleBufferPosition;
             middleBufferPosition = 0;
 
-            // Swap (rather than copy) the buffers: the filled buffer goes to the segment and the
-            // spare one receives the next segment's output.
+            // Swap the buffers: the filled one becomes the spare and the spare one receives the
+            // next segment's output.
             byte[] swap = this.middleBufferBackup;
-            this.middleBufferBackup = segment.AudioPayload;
+            this.middleBufferBackup = this.middleBuffer;
             this.middleBuffer = swap;
 
             // Segment duration from the number of complete codec frames and the source rate;

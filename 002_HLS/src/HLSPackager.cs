@@ -131,6 +131,15 @@ namespace HLS
                 } else {
                     currentCue = null;
                 }
+                // Turning it off ends a break at once: its cue window closes here, as Package
+                // closes one that runs out.
+                if (!value) {
+                    if (currentCue != null)
+                        RecordMarker("CUE-IN", 0, null, spliceEventID);
+                    markingBytes = 0;
+                    markingBytesRemaining = 0;
+                    currentCue = null;
+                }
                 markSegments = value;
             }
         }
@@ -672,7 +681,9 @@ namespace HLS
         {
             // At this point Name is the parameter, so the log shows only the new name.
             Logger?.Info ($"[HLSPackager] -[{Name}] - renaming packager to {Name} child encoders will also be renamed");
-            if (Enabled)
+            // Stop clears Enabled, so whether to play again is read before it.
+            bool wasEnabled = Enabled;
+            if (wasEnabled)
                 Stop ();
             
             foreach (HLSEncoder encoder in encoders.Values) {
@@ -683,7 +694,7 @@ namespace HLS
             
             this.Name = Name;
             
-            if (Enabled)
+            if (wasEnabled)
                 Play ();
 
             RefreshMasterPlaylist ();
@@ -1110,7 +1121,10 @@ namespace HLS
                     && ManifestOffsetSchedule.ApplyMostRecent(tsConfig, out scheduleApplied))
                     Logger?.Info($"[HLSPackager] -[{Name}] - Schedule applied on add: {scheduleApplied}");
             }
-            TimeShiftedManifests.Add(tsConfig);
+            // Under the mutex, as Package walks the list on the encode thread.
+            lock (_encodeMutex) {
+                TimeShiftedManifests.Add(tsConfig);
+            }
 
             Logger?.Info($"[HLSPackager] -[{Name}] - Added time-shifted manifest '{name}' offset={tsConfig.Offset.TotalSeconds}s correction={offsetCorrection.TotalSeconds}s windowSize={windowSize} variants={encoderCorrections?.Count ?? 0} schedules={schedules?.Count ?? 0}");
 
@@ -1184,7 +1198,9 @@ namespace HLS
             if (tsConfig == null)
                 return;
 
-            TimeShiftedManifests.Remove(tsConfig);
+            lock (_encodeMutex) {
+                TimeShiftedManifests.Remove(tsConfig);
+            }
 
             Logger?.Info($"[HLSPackager] -[{Name}] - Removed time-shifted manifest '{name}'");
 
@@ -1391,17 +1407,20 @@ namespace HLS
                 if (bytesRead != Bytes2read)
                     Logger?.Error ("[HLSPackager] -[" + Name + "] - Input buffer underfilled");
 
-                foreach (HLSEncoder encoder in encoders.Values) {
-                    // override set input provider.
-                    if (encoder.SourceProvider == null)
-                        encoder.Init (new BufferedWaveProvider (sourceStream.WaveFormat) {
-                            DiscardOnBufferOverflow = true,
-                            ReadFully = false
-                        });
+                // Under the mutex, as encoders are added and deleted under it.
+                lock (_encodeMutex) {
+                    foreach (HLSEncoder encoder in encoders.Values) {
+                        // override set input provider.
+                        if (encoder.SourceProvider == null)
+                            encoder.Init (new BufferedWaveProvider (sourceStream.WaveFormat) {
+                                DiscardOnBufferOverflow = true,
+                                ReadFully = false
+                            });
 
-                    if (encoder.Enabled) {
-                        ((BufferedWaveProvider)encoder.SourceProvider).AddSamples (readBuffer, 0, bytesRead);
-                        encoder.EncodeBytes (bytesRead);
+                        if (encoder.Enabled) {
+                            ((BufferedWaveProvider)encoder.SourceProvider).AddSamples (readBuffer, 0, bytesRead);
+                            encoder.EncodeBytes (bytesRead);
+                        }
                     }
                 }
 

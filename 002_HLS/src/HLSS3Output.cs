@@ -47,10 +47,11 @@ namespace HLS {
                 // WaitAll throws AggregateException only when every task has finished and at least
                 // one faulted; a timeout returns false instead.
                 done = Task.WaitAll(snapshot, timeout);
-            } catch (AggregateException) {
-                // Any exception here means every task reached a final state, so the wait is
-                // treated as complete.
-                done = true; // a faulted request still counts as finished
+            } catch (AggregateException ex) {
+                // Every task reached a final state, but a faulted one stored nothing, so the
+                // flush failed.
+                HLSPackager.Logger?.Error($"[HLSS3Output] - [{Name}] - S3 request failed: {ex.InnerException?.Message}");
+                return false;
             }
             if (!done) {
                 // Only tasks still running are counted; finished ones may have been removed from
@@ -177,7 +178,8 @@ namespace HLS {
         private void EnsureSilenceUploaded(HLSEncoder encoder) {
             byte[] silenceData = encoder.SilenceAssetData;
             string silenceName = encoder.SilenceAssetName;
-            if (silenceData is null || string.IsNullOrEmpty(silenceName)) {
+            // Before Init or while disabled UploadSilence sends nothing, so nothing is recorded.
+            if (silenceData is null || string.IsNullOrEmpty(silenceName) || s3Client is null || (!Enabled)) {
                 return;
             }
             lock (_uploadedSilence) {

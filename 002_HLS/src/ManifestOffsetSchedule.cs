@@ -245,8 +245,12 @@ namespace HLS
         /// </summary>
         public static bool ApplyMostRecent(TimeShiftedManifestConfig config, out string detail)
         {
-            var tz = ResolveZone(config?.ScheduleTimeZoneId, out _);
-            return ApplyMostRecent(config, DateTime.UtcNow, tz, out detail);
+            var tz = ResolveZone(config?.ScheduleTimeZoneId, out string zoneProblem);
+            bool applied = ApplyMostRecent(config, DateTime.UtcNow, tz, out detail);
+            // The rules fired in the fallback zone, not the configured one named in the detail.
+            if (applied && zoneProblem != null)
+                detail += " - " + zoneProblem;
+            return applied;
         }
 
         /// <summary>

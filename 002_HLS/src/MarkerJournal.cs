@@ -70,7 +70,7 @@ namespace HLS
         }
 
         private string FileForDay(DateTime utcDay)
-            => Path.Combine(_dir, FilePrefix + utcDay.ToString("yyyyMMdd") + ".ndjson");
+            => Path.Combine(_dir, FilePrefix + utcDay.ToString("yyyyMMdd", CultureInfo.InvariantCulture) + ".ndjson");
 
         public void Append(MarkerEvent ev)
         {

@@ -120,6 +120,13 @@ namespace HLS
                     metadata.CreatedAtUtc = _segments.Last.Value.CreatedAtUtc;
                 }
 
+                // Without a wall-clock time the creation time is the lookup time, so it must not
+                // fall before the previous LookupUtc either.
+                if (_segments.Last != null && metadata.WallClockUtc == default && metadata.CreatedAtUtc < _segments.Last.Value.LookupUtc)
+                {
+                    metadata.CreatedAtUtc = _segments.Last.Value.LookupUtc;
+                }
+
                 // The check compares against the previous LookupUtc rather than its WallClockUtc,
                 // because that is the value the search orders by.
                 if (_segments.Last != null && metadata.WallClockUtc != default && metadata.WallClockUtc < _segments.Last.Value.LookupUtc)

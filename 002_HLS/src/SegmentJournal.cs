@@ -48,11 +48,10 @@ namespace HLS
         }
 
         /// <summary>
-        /// The day is formatted in the current culture; Load and Prune only find files whose day
-        /// reads as invariant digits.
+        /// The day is formatted in the invariant culture, as Prune reads it back.
         /// </summary>
         private string FileForDay(DateTime utcDay)
-            => Path.Combine(_dir, FilePrefix + _variantKey + "-" + utcDay.ToString("yyyyMMdd") + ".ndjson");
+            => Path.Combine(_dir, FilePrefix + _variantKey + "-" + utcDay.ToString("yyyyMMdd", CultureInfo.InvariantCulture) + ".ndjson");
 
         private string GlobPattern => FilePrefix + _variantKey + "-*.ndjson";
 

@@ -204,6 +204,13 @@ namespace HLS
                     });
                 }
 
+                // The first segment lies so far past the target that even its clamped gap slots
+                // start beyond the window: nothing near the target to publish yet.
+                if (items.Count == 0)
+                {
+                    return null;
+                }
+
                 // Trim leading items down to windowSize, keeping the item whose wall range holds the target.
                 while (items.Count > windowSize)
                 {

@@ -100,7 +100,7 @@ namespace HLS
                     if (!ManifestOffsetSchedule.TryGetNext(Schedules, nowLocal, out var rule, out var occurrence)) return null;
                     return new NextScheduleInfo
                     {
-                        NextLocal = occurrence.ToString("yyyy-MM-dd'T'HH:mm:ss"),
+                        NextLocal = occurrence.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture),
                         OffsetSeconds = rule.OffsetSeconds,
                         TimeZone = string.IsNullOrEmpty(ScheduleTimeZoneId) ? "server local" : ScheduleTimeZoneId,
                     };

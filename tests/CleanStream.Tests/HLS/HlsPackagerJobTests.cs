@@ -1,7 +1,9 @@
 using System;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
+using System.Threading;
 using CleanStreamPrototypes;
 using HLS;
 using Xunit;
@@ -186,6 +188,101 @@ namespace CleanStream.Tests.HLSTests
                 rig.Feed(1.2, realTime: false);
                 // Numbering goes on from the restored archive.
                 Assert.Equal(lastIndex + 1, after.ArchiveIndex.Last.SegmentIndex);
+            }
+        }
+
+        // Listed segments keep their own audio, also after the encoders restart with output
+        // still buffered.
+        [Fact]
+        public void ListedSegmentsKeepTheirAudioAcrossARestart()
+        {
+            using (var rig = new HlsRig(Unique("payload"), false, (CodecProfile.LC, 64000)))
+            {
+                rig.Feed(0.5, realTime: false);
+                rig.Packager.Init(rig.Source);
+                rig.Feed(3.5, realTime: false);
+                HLSEncoder encoder = rig.Encoder(CodecProfile.LC);
+                Assert.Equal(4, encoder.CurrentSegments.Count);
+                foreach (HLSSegment segment in encoder.CurrentSegments)
+                {
+                    Assert.Equal(0xFF, segment.AudioPayload[0]);
+                    Assert.Equal(File.ReadAllBytes(Path.Combine(rig.Dir, encoder.GetSegmentName(segment))), segment.GetBytes());
+                }
+            }
+        }
+
+        // Packager control: a rename while playing goes on playing; CUE=FALSE ends a timed break
+        // at once, with its CUE-IN.
+        [Fact]
+        public void RenameKeepsPlayingAndCueFalseEndsABreak()
+        {
+            using (var rig = new HlsRig(Unique("control"), false, (CodecProfile.LC, 64000)))
+            {
+                rig.Packager.Rename(rig.Packager.Name + "_b");
+                Assert.True(rig.Packager.Enabled);
+                rig.Packager.SetMetadata("CUE", "30000");
+                rig.Feed(1.2, realTime: false);
+                rig.Packager.SetMetadata("CUE", "FALSE");
+                Assert.Contains(rig.Packager.MarkerHistory, m => m.Type == "CUE-IN");
+            }
+        }
+
+        // Encoders and delayed manifests come and go while the audio thread packages.
+        [Fact]
+        public void EncodersAndManifestsChangeWhileEncoding()
+        {
+            using (var rig = new HlsRig(Unique("busy"), false, (CodecProfile.LC, 64000)))
+            {
+                Exception fault = null;
+                var feeder = new Thread(() => { try { rig.Feed(20, realTime: false); } catch (Exception e) { fault = e; } });
+                feeder.Start();
+                while (feeder.IsAlive)
+                {
+                    int id = rig.Packager.AddEncoding(CodecProfile.MP3, 128000);
+                    rig.Packager.AddTimeShiftedManifest("d", TimeSpan.FromSeconds(3), 2);
+                    rig.Packager.RemoveTimeShiftedManifest("d");
+                    rig.Packager.DeleteEncoding(id);
+                }
+                Assert.Null(fault);
+            }
+        }
+
+        // A delay longer than the archive reaches publishes nothing yet; packaging goes on.
+        [Fact]
+        public void DelayBeyondTheArchiveLeavesItsManifestUnwritten()
+        {
+            using (var rig = new HlsRig(Unique("late"), false, (CodecProfile.LC, 64000)))
+            {
+                rig.Packager.ArchiveRetention = TimeSpan.FromSeconds(2);
+                rig.Packager.AddTimeShiftedManifest("late", TimeSpan.FromSeconds(30), 3);
+                rig.Feed(2.2, realTime: false);
+                HLSEncoder encoder = rig.Encoder(CodecProfile.LC);
+                Assert.Equal(2, encoder.CurrentSegmentIndex);
+                Assert.False(File.Exists(Path.Combine(rig.Dir, encoder.Name + "_late.m3u8")));
+            }
+        }
+
+        // Under a culture with another calendar, journal names and playlists keep Gregorian dates.
+        [Fact]
+        public void DatesStayGregorianUnderAThaiCulture()
+        {
+            CultureInfo culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("th-TH");
+            string name = Unique("thai");
+            try
+            {
+                using (var rig = new HlsRig(name, true, (CodecProfile.LC, 64000)))
+                {
+                    rig.Feed(1.2, realTime: false);
+                    DateTime now = DateTime.UtcNow;
+                    string dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "hlsarchive", name);
+                    Assert.Single(Directory.GetFiles(dir, "segments-*-" + now.ToString("yyyyMMdd", CultureInfo.InvariantCulture) + ".ndjson"));
+                    Assert.Contains("#EXT-X-PROGRAM-DATE-TIME:" + now.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture), rig.Playlist(CodecProfile.LC));
+                }
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
             }
         }
     }

@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Linq;
 using System.Threading;
 using CleanStreamPrototypes;
 using HLS;
@@ -74,6 +75,18 @@ namespace CleanStream.Tests.HLSTests
                 packager.Dispose();
                 try { Directory.Delete(dir, true); } catch { }
             }
+        }
+
+        // An entry without a wall-clock time, created before the previous entry's wall-clock
+        // time, keeps the archive in time order, so a lookup still finds the segment.
+        [Fact]
+        public void ArchiveStaysInTimeOrderForAnEntryWithoutWallClock()
+        {
+            DateTime now = DateTime.UtcNow;
+            var index = new SegmentArchiveIndex();
+            index.Add(new SegmentMetadata { SegmentIndex = 1, SegmentLength = 5, CreatedAtUtc = now.AddSeconds(-10), WallClockUtc = now });
+            index.Add(new SegmentMetadata { SegmentIndex = 2, SegmentLength = 5, CreatedAtUtc = now.AddSeconds(-5) });
+            Assert.Equal(1, index.GetWindowAt(now.AddSeconds(2), 0, 0, out _).Single().SegmentIndex);
         }
     }
 }
