@@ -345,7 +345,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
                     .preset = My.Application.Info.DirectoryPath & "\presets" & PresetSelected & ".sts",
                     .webenable = encoderProcessWebEnable,
                     .WebPort = GetRandomAvailablePort(),
-                    .whitelist = "0.0.0.0/0",
+                    .whitelist = "127.0.0.1/32",
                     .presetPrefix = playerid.ToString
                 }
                 StereoTool.LoadStereoTool()

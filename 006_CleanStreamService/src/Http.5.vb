@@ -22,6 +22,8 @@ Imports MulticastReceiver
 Partial Public Class Http
 
     Function AuthenticateUser(path As String, user As String, pass As String) As String
+        ' An empty user or password would bind anonymously or as the service itself.
+        If String.IsNullOrEmpty(user) OrElse String.IsNullOrEmpty(pass) Then Return "User name and password are required"
         Dim fqdn As String = GetFQDN(path)
         Dim de As DirectoryEntry = New DirectoryEntry("LDAP://" & fqdn, user, pass, Global.System.DirectoryServices.AuthenticationTypes.Secure)
 
@@ -72,6 +74,8 @@ Partial Public Class Http
 
     Function AuthenticateAdGroup(path As String, user As String, pass As String) As adGroupResult
         Dim adGroupsearch As New adGroupResult
+        ' As in AuthenticateUser; the result keeps its "Login Failed".
+        If String.IsNullOrEmpty(user) OrElse String.IsNullOrEmpty(pass) Then Return adGroupsearch
         Try
             Dim fqdn As String = GetFQDN(path)
             Dim de As DirectoryEntry = New DirectoryEntry("LDAP://" & fqdn, user, pass, Global.System.DirectoryServices.AuthenticationTypes.Secure)

@@ -204,6 +204,8 @@ Public Class WebTests
         Try
             Dim eu = LoadStudio(svc, processor:=True)
             Dim post = Function(route As String, form As String) SendHttp(port, "POST", route, "encoderGuid=" & eu.EncoderUnitGuid.ToString & "&" & form, sid).ToString
+            ' Issue 32 find 2: the processor's web interface answers this machine only.
+            Assert.Equal("127.0.0.1/32", eu.StereoTool.stereotool.GetParameter(Of String)(4121, 0))
 
             ' Processor: bypassed, then off; on again exceeds the licence's processor count.
             Assert.Equal("200 ", post("/bypassprocessor", "bypass=true"))
