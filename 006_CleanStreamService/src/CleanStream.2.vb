@@ -490,13 +490,13 @@ Partial Public Class CleanStream
 
             ' HLS start
 
-            Dim RTMPManagerParent As XmlNode
-            Dim IcecastManagerParent As XmlNode
-            Dim fingerprintparent As XmlNode
+            Dim RTMPManagerParent As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "rtmpPackageManagers", "")
+            Dim IcecastManagerParent As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "icecastPackageManagers", "")
+            Dim fingerprintparent As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "fingerPrintAssets", "")
             Dim hlspackagemanager As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "hlsPackageManager", "")
             ' The HLS details, the RTMP and Icecast managers and the unit's fingerprint assets are
             ' all built inside this block, so they are only produced when the unit has an
-            ' HLSPackageManager.
+            ' HLSPackageManager; otherwise they are written empty.
             If EncoderUnits(i).HLSPackageManager IsNot Nothing Then
                 hlspackagemanager.AppendChild(CreateSetting("Name", EncoderUnits(i).HLSPackageManager.Name, myDoc))
                 hlspackagemanager.AppendChild(CreateSetting("Id", EncoderUnits(i).HLSPackageManager.Id, myDoc))

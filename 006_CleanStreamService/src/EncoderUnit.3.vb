@@ -248,7 +248,12 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
             End If
         Catch ex As FileNotFoundException
             logger.Debug(ex)
+            CleanupDevices(False)
+            Return False
         Catch ex As Exception
+            logger.Error("Player_" & playerid & " OpenAudioDevicesBase failed - " & ex.Message)
+            CleanupDevices(False)
+            Return False
         End Try
 
         Return True

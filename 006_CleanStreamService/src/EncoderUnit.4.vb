@@ -120,7 +120,7 @@ Partial Public Class EncoderUnit
 
     Public Sub DeleteGPOPort(port As Integer) Implements IAudioDevice.DeleteGPOPort
         ' Sends an empty SRCA value for the given GPO port.
-        RaiseEvent UpdateAxia("CFG GPO " & port & " SRCA:""" & vbCrLf)
+        RaiseEvent UpdateAxia("CFG GPO " & port & " SRCA:""""" & vbCrLf)
     End Sub
 
     ''' <summary>

@@ -438,7 +438,9 @@ Partial Public Class EncoderUnit
         ' Listen succeeds and before ListenStart. A port that fails to bind is never saved.
         If server.Listen Then
             RaiseEvent SaveSettings()
-            _tcpServerDataList.Add(server)
+            SyncLock _tcpServerDataList
+                _tcpServerDataList.Add(server)
+            End SyncLock
             server.ListenStart()
         End If
     End Sub

@@ -294,7 +294,7 @@ Partial Public Class Http
                     Case "SFTP"
                         eu.AddSFTPOutputs(PostValue(data, "directory"), enabled, name, PostValue(data, "password"), PostValue(data, "username"), PostInteger(data, "port", 22), PostValue(data, "baseaddress"))
                     Case "WEBDAV"
-                        eu.AddWebDavOutputs("", enabled, name, PostValue(data, "password"), PostValue(data, "username"), PostValue(data, "baseaddress"))
+                        eu.AddWebDavOutputs(PostValue(data, "directory"), enabled, name, PostValue(data, "password"), PostValue(data, "username"), PostValue(data, "baseaddress"))
                     Case "S3"
                         eu.AddS3Outputs(PostValue(data, "region"), PostValue(data, "bucketname"), PostValue(data, "bucketpath"), PostValue(data, "accesskey"), PostValue(data, "secretkey"), name, enabled)
                     Case Else

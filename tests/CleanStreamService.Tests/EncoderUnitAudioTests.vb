@@ -199,6 +199,25 @@ Public Class EncoderUnitAudioTests
         End Using
     End Sub
 
+    ' Issue 32 find 11: a unit without HLS packager (stopped) saved after another leaves that
+    ' unit's Icecast packager where it was.
+    <Fact>
+    Public Sub SaveBesideAStoppedUnitKeepsTheOtherUnitsPackagers()
+        Dim svc = StartService()
+        Try
+            Dim units = LoadUnits(svc, UnitXml(1, "First", FreeUdpPort(), 0, extra:="<icecastPackageManagers><icecastPackageManager><Name>ice</Name><Id>1</Id></icecastPackageManager></icecastPackageManagers>") &
+                                       UnitXml(2, "Second", FreeUdpPort(), 0))
+            units(1).StopEncoderUnit()
+            svc.SaveSettings()
+            Dim saved As New Xml.XmlDocument()
+            saved.Load(SettingsPath)
+            Assert.Equal("ice", saved.SelectSingleNode("//Cleanstream/EncoderUnit[1]/icecastPackageManagers/icecastPackageManager/Name")?.InnerText)
+            Assert.Null(saved.SelectSingleNode("//Cleanstream/EncoderUnit[2]/icecastPackageManagers/icecastPackageManager"))
+        Finally
+            svc.StopService()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub PreAndPostDelayWebEncodersProduceMp3ThatDecodes()
         Dim port = FreeUdpPort()

@@ -166,6 +166,9 @@ Public Class GpioTests
                 Assert.True(WaitFor(Function() texts.Any(Function(t) t.Contains("GPO 146 lhhhh")), 5000), String.Join("|", texts))
             End Using
             Assert.Equal("", disabledPort.snakeMode)
+            ' Issue 32 find 15: deleting a GPO port clears its source with an empty value.
+            rig.Unit.DeleteGPOPort(146)
+            Assert.True(WaitFor(Function() node.Received.Contains("CFG GPO 146 SRCA:""""" & vbCrLf)), node.Received)
             Assert.True(rig.Svc.AxiaGpioObj.AxiaConnected)
             Assert.Equal(8, rig.Svc.AxiaGpioObj.ngpo)
             Assert.Equal("""xNode""", rig.Svc.AxiaGpioObj.devn)

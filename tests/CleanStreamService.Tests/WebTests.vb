@@ -227,6 +227,9 @@ Public Class WebTests
             Assert.Equal("200 ", post("/updateHLSEncoderState", "profile=MP3&bitrate=128000&enabled=false"))
             Assert.Empty(eu.HLSPackageManager.Encoders)
             Assert.Null(SavedUnit().SelectSingleNode("hlsPackageManager/Encoders/Encoder"))
+            ' Issue 32 find 14: a WebDAV output writes into its directory.
+            Assert.Equal("200 Added", post("/addhlsoutputinstance", "type=WEBDAV&name=dav&directory=studio/&baseaddress=" & Uri.EscapeDataString("http://127.0.0.1:1/dav/")))
+            Assert.Equal("http://127.0.0.1:1/dav/studio/", SavedUnit().SelectSingleNode("hlsPackageManager/Outputs/Output[Type='WEBDAV']/BaseAddress").InnerText)
 
             ' RTMP and Icecast: a packager gets an output and a new bitrate, then goes.
             For Each kind In {"rtmp", "icecast"}
