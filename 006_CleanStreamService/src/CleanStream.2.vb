@@ -106,7 +106,7 @@ Partial Public Class CleanStream
         End If
         If myDoc.SelectSingleNode("/configuration/globalSettings/webApiLogging") IsNot Nothing And http IsNot Nothing Then
             myDoc.SelectSingleNode("/configuration/globalSettings/webApiLogging").InnerText = http.LoggingEnabled
-        Else
+        ElseIf myDoc.SelectSingleNode("/configuration/globalSettings/webApiLogging") Is Nothing Then
             myDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("webApiLogging", "false", myDoc))
         End If
         If myDoc.SelectSingleNode("/configuration/globalSettings/HLSwebPort") IsNot Nothing Then
@@ -381,9 +381,9 @@ Partial Public Class CleanStream
             myTcpClientReceiver.AppendChild(CreateSetting("Id", tcpclientreceivers(i).Id, myDoc))
             myTcpClientReceiver.AppendChild(CreateSetting("Port", tcpclientreceivers(i).Port, myDoc))
             myTcpClientReceiver.AppendChild(CreateSetting("Address", DirectCast(tcpclientreceivers(i), TcpRxClientDataChannel).IPAddress.ToString, myDoc))
-            myTcpClientReceiver.AppendChild(CreateSetting("InitMsg", DirectCast(tcpclientreceivers(i), TcpRxClientDataChannel).InitMsg.Replace(vbCr, "\r").Replace("\n", vbCrLf).Replace(vbTab, "\t"), myDoc))
+            myTcpClientReceiver.AppendChild(CreateSetting("InitMsg", DirectCast(tcpclientreceivers(i), TcpRxClientDataChannel).InitMsg.Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t"), myDoc))
             myTcpClientReceiver.AppendChild(CreateSetting("KeepAliveEnabled", DirectCast(tcpclientreceivers(i), TcpRxClientDataChannel).KeepAliveEnabled, myDoc))
-            myTcpClientReceiver.AppendChild(CreateSetting("KeepAliveMsg", DirectCast(tcpclientreceivers(i), TcpRxClientDataChannel).KeepAliveMsg.Replace(vbCr, "\r").Replace(vbCrLf, "\n").Replace(vbTab, "\t"), myDoc))
+            myTcpClientReceiver.AppendChild(CreateSetting("KeepAliveMsg", DirectCast(tcpclientreceivers(i), TcpRxClientDataChannel).KeepAliveMsg.Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t"), myDoc))
             myTcpClientReceiver.AppendChild(CreateSetting("KeepAliveInterval", DirectCast(tcpclientreceivers(i), TcpRxClientDataChannel).KeepAliveInterval, myDoc))
             tcpclientparent.AppendChild(myTcpClientReceiver)
         Next

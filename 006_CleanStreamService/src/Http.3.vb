@@ -93,7 +93,7 @@ Partial Public Class Http
                 data("availableWasapiDevicesWithIds") = availableDeviceObjects
                 data("availableWasapiOutDevices") = availableOutDevices
                 data("availableWasapiOutDevicesWithIds") = availableOutDeviceObjects
-                Dim enumerator As New MMDeviceEnumerator()
+                Using enumerator As New MMDeviceEnumerator()
 
                 ' Wasapi input devices - active
                 For Each device As MMDevice In enumerator.EnumerateAudioEndPoints(DataFlow.Capture, DeviceState.Active)
@@ -102,6 +102,7 @@ Partial Public Class Http
 
                     availableDevices.Add(name)
                     availableDeviceObjects.Add(New Newtonsoft.Json.Linq.JObject(New Newtonsoft.Json.Linq.JProperty("friendlyName", name), New Newtonsoft.Json.Linq.JProperty("id", deviceID)))
+                    device.Dispose()
                 Next
 
                 ' Wasapi output devices - active
@@ -111,7 +112,9 @@ Partial Public Class Http
 
                     availableOutDevices.Add(name)
                     availableOutDeviceObjects.Add(New Newtonsoft.Json.Linq.JObject(New Newtonsoft.Json.Linq.JProperty("friendlyName", name), New Newtonsoft.Json.Linq.JProperty("id", deviceID)))
+                    device.Dispose()
                 Next
+                End Using
 
             Catch ex As Exception
                 data("wasapiError") = ex.Message

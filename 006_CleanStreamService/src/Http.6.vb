@@ -117,7 +117,7 @@ Partial Public Class Http
 
                 Dim ASIOInputDevices = Nothing
                 Dim ASIOOutputDevices = Nothing
-                Dim StereoToolObj
+                Dim StereoToolObj = Nothing
                 Dim RTMPPackagerString As String
                 Dim IcePackagerString As String
 

@@ -274,9 +274,8 @@ Partial Public Class Http
             Dim packagerId = req.QueryString("id")
             Dim historyCount As Integer = 50
             If Not String.IsNullOrEmpty(req.QueryString("history")) Then
-                ' TryParse sets the count to 0 when the text is not a number, so "history=abc"
-                ' returns no markers rather than the default 50.
-                Integer.TryParse(req.QueryString("history"), historyCount)
+                ' A history that is not a number keeps the default 50.
+                If Not Integer.TryParse(req.QueryString("history"), historyCount) Then historyCount = 50
             End If
             If historyCount < 0 Then
                 historyCount = 0
