@@ -67,6 +67,11 @@ Public Class DordaTroCircularBuffer
     Public Function Write(ByVal data() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer
         SyncLock lockObject
             Dim bytesWritten As Integer = 0
+            ' What does not fit before the read position is dropped: equal positions count as empty.
+            If count > buffer.Length - 1 - BufferedBytes Then
+                RaiseEvent bufferFull()
+                count = buffer.Length - 1 - BufferedBytes
+            End If
 
             Dim part As Integer = Math.Min(buffer.Length - writePosition, count)
 
@@ -88,7 +93,13 @@ Public Class DordaTroCircularBuffer
     End Function
 
     Public Sub ReSizeBuffer(ByVal size As Integer)
-        buffer = New Byte(size - 1) {}
+        SyncLock lockObject
+            buffer = New Byte(size - 1) {}
+            byteCount = buffer.Length
+            readPosition = 0
+            writePosition = 0
+            updateBufferedBytes()
+        End SyncLock
     End Sub
 
     Public Function Read(ByVal data() As Byte, ByVal offset As Integer, ByVal count As Integer, ByVal readPositionoffset As Integer) As Integer
@@ -142,7 +153,7 @@ Public Class DordaTroCircularBuffer
     End Property
 
     ''' <summary>
-    ''' Returns the size given at construction, not the buffered byte count.
+    ''' Returns the size given at construction or by ReSizeBuffer, not the buffered byte count.
     ''' </summary>
     Public ReadOnly Property Count() As Integer
         Get
@@ -158,6 +169,7 @@ Public Class DordaTroCircularBuffer
             readPosition = 0
             ' Starting the writer _delayAmount bytes ahead makes reads lag by the delay.
             writePosition = _delayAmount
+            updateBufferedBytes()
         End SyncLock
     End Sub
 
