@@ -579,7 +579,7 @@ Public Class sampleRateInCounter
             Next
             ' Stored records are replayed first. Any padding is stamped every ten minutes,
             ' starting ten minutes after the last stored record.
-            Dim balance As Integer = 1440 - filestore.Count
+            Dim balance As Integer = sampleRateRecordQueue.Limit - filestore.Count
             If balance > 0 Then
                 Dim lastDate As Date = filestore(filestore.Count - 1).recordedTime.Add(New TimeSpan(0, 10, 0))
                 For x As Integer = 0 To balance - 1
@@ -602,6 +602,8 @@ Public Class sampleRateInCounter
             multipler = 192
         ElseIf waveformat.BitsPerSample = 32 Then
             multipler = 384
+        Else
+            multipler = 48 * waveformat.BlockAlign
         End If
 
     End Sub
@@ -650,6 +652,8 @@ Public Class sampleRateInCounter
                 ' Same as the 16-bit case but with 4 bytes per sample, so 230,400,000 bytes
                 ' over 600000 ms gives 48000 Hz. The threshold still fits in an Integer.
                 sr = New sampleRateRecord(((((globalcounter / 2) / 4) / actualTime) * 1000), (((globalcounter / 2) / 4) / actualTime) * 1000)
+            Else
+                sr = New sampleRateRecord(globalcounter / _waveformat.BlockAlign / actualTime * 1000, globalcounter / _waveformat.BlockAlign / actualTime * 1000)
             End If
 
 

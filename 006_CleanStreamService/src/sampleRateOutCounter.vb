@@ -49,6 +49,8 @@ Public Class sampleRateOutCounter
             multipler = 48 * 4
         ElseIf WaveFormat.BitsPerSample = 32 Then
             multipler = 48 * 8
+        Else
+            multipler = 48 * WaveFormat.BlockAlign
         End If
     End Sub
     Public Sub New(source As ISampleProvider, Optional samples As Boolean = False)
@@ -81,7 +83,8 @@ Public Class sampleRateOutCounter
         If globalcounter = 0 Then start = thistime
 
 
-        globalcounter += count
+        ' In sample mode the bytes read are counted as frames.
+        globalcounter += If(samples, count \ WaveFormat.BlockAlign, count)
 
         If globalcounter >= interval * multipler Then
             Dim span As Double = thistime.Subtract(start).TotalMilliseconds
@@ -94,6 +97,8 @@ Public Class sampleRateOutCounter
                 localboyd = New sampleRateRecord(((globalcounter / 2) / 2) / span * 1000, CLng(((globalcounter / 2) / 2) / span * 1000))
             ElseIf _waveformat.BitsPerSample = 32 Then
                 localboyd = New sampleRateRecord(((globalcounter / 2) / 4) / span * 1000, CLng(((globalcounter / 2) / 4) / span * 1000))
+            Else
+                localboyd = New sampleRateRecord(globalcounter / _waveformat.BlockAlign / span * 1000, CLng(globalcounter / _waveformat.BlockAlign / span * 1000))
             End If
 
             sampleRateRecordQueue.Enqueue(localboyd)
