@@ -28,7 +28,7 @@ Public Class HLSBufferPackager
         ' A NaN left-channel peak skips the update, which leaves the previous levels in place.
         If e.MaxSampleValues IsNot Nothing AndAlso Not Double.IsNaN(e.MaxSampleValues(0)) Then
             outLeftDB = CInt(Helpers.GetMeterValue(e.MaxSampleValues(0), CInt(MinDb), CInt(MaxDb)))
-            outRightDB = CInt(Helpers.GetMeterValue(e.MaxSampleValues(1), CInt(MinDb), CInt(MaxDb)))
+            outRightDB = CInt(Helpers.GetMeterValue(e.MaxSampleValues(e.MaxSampleValues.Length - 1), CInt(MinDb), CInt(MaxDb)))
         End If
     End Sub
     Public HLSPackageManager As HLS.HLSPackager
@@ -95,13 +95,20 @@ Public Class HLSBufferPackager
         Me.HLSPackageManager.AddOutput(New HLS.HLSFileOutput(dest) With {.Enabled = enabled, .Name = name})
     End Sub
     Public Sub AddSFTPOutputs(dest As String, enabled As Boolean, name As String, password As String, username As String, port As Integer, baseaddress As String)
-        Me.HLSPackageManager.AddOutput(New HLS.HLSSFTPOutput() With {.BaseAddress = baseaddress, .Enabled = enabled, .Name = name, .Password = password, .UserName = username, .Port = port, .OutputDirectory = dest})
+        Dim sftp As New HLS.HLSSFTPOutput() With {.BaseAddress = baseaddress, .Enabled = enabled, .Name = name, .Password = password, .UserName = username, .Port = port, .OutputDirectory = dest}
+        ' Initialized before it is registered, as the S3 output is: registering writes the master playlist.
+        sftp.Init()
+        Me.HLSPackageManager.AddOutput(sftp)
     End Sub
     Public Sub AddFTPOutputs(dest As String, enabled As Boolean, name As String, password As String, username As String, port As Integer, baseaddress As String)
-        Me.HLSPackageManager.AddOutput(New HLS.HLSFTPOutput() With {.BaseAddress = baseaddress, .Enabled = enabled, .Name = name, .Password = password, .UserName = username, .Port = port, .OutputDirectory = dest})
+        Dim ftp As New HLS.HLSFTPOutput() With {.BaseAddress = baseaddress, .Enabled = enabled, .Name = name, .Password = password, .UserName = username, .Port = port, .OutputDirectory = dest}
+        ftp.Init()
+        Me.HLSPackageManager.AddOutput(ftp)
     End Sub
     Public Sub AddWebDavOutputs(dest As String, enabled As Boolean, name As String, password As String, username As String, baseaddress As String)
-        Me.HLSPackageManager.AddOutput(New HLS.HLSWebDavOutput() With {.BaseAddress = baseaddress, .Enabled = enabled, .Name = name, .Password = password, .UserName = username})
+        Dim dav As New HLS.HLSWebDavOutput() With {.BaseAddress = baseaddress & dest, .Enabled = enabled, .Name = name, .Password = password, .UserName = username}
+        dav.Init()
+        Me.HLSPackageManager.AddOutput(dav)
     End Sub
     Public Sub AddS3Outputs(region As String, bucketname As String, bucketpath As String, accesskey As String, secretkey As String, name As String, enabled As Boolean)
         Dim s3 As New HLS.HLSS3Output() With {.RegionEndpoint = region, .Enabled = enabled, .Name = name, .BucketName = bucketname, .S3Directory = bucketpath, .S3AccessKey = accesskey, .S3SecretKey = secretkey}
