@@ -172,9 +172,9 @@ Public Class webencoder
 	Private Sub OnTimerStream()
 		Try
 			If m_IsTimerStreamRunning Then
-				' 1920 bytes is 10 ms of 48 kHz stereo 16-bit audio: 48000 × 2 × 2 / 100.
-				Dim llength = 1920
-				Dim bytes() As Byte = New [Byte](1920 - 1) {}
+				' One tick reads 10 ms of the input format, e.g. 1920 bytes of 48 kHz stereo 16-bit audio.
+				Dim llength = inputFormat.AverageBytesPerSecond \ 100
+				Dim bytes() As Byte = New [Byte](llength - 1) {}
 				Dim samplesread = audiobuffer.Read(bytes, 0, llength)
 				Write(bytes, 0, samplesread)
 			End If
@@ -199,7 +199,7 @@ Public Class webencoder
     End Sub
 
     Public Sub UpdateEncoderBitrate(ByVal quality As Integer)
-        _lame.BitRate = 8
+        _lame.BitRate = quality
         _lame.InitParams()
     End Sub
 
@@ -229,11 +229,15 @@ Public Class webencoder
 		End If
 
 		' Encode needs at least one full 16-bit frame, 4 bytes for stereo. inPosition / 2 is the
-		' count of shorts passed to LAME.
+		' count of shorts passed to LAME, or inPosition \ 4 the count of floats for float input.
 		If inPosition >= inputFormat.Channels * 2 Then
 			Dim len As Integer = 0
 			If encodelist.Count > 0 Then
-				len = _lame.Write(inBuffer.shorts, inPosition / 2, outBuffer, outBuffer.Length, False)
+				If inputFormat.Encoding = WaveFormatEncoding.IeeeFloat Then
+					len = _lame.Write(inBuffer.floats, inPosition \ 4, outBuffer, outBuffer.Length, False)
+				Else
+					len = _lame.Write(inBuffer.shorts, inPosition / 2, outBuffer, outBuffer.Length, False)
+				End If
 			End If
 			If len > 0 Then
 				Dim foo As Object = Nothing

@@ -76,6 +76,16 @@ namespace LameDLLWrap
             return Native.lame_encode_buffer_interleaved(lame, samples, nSamples / NumChannels, output, outputSize);
         }
 
+        /// <summary>
+        /// As the 16-bit Write, for 32-bit float samples in the range -1 to 1.
+        /// </summary>
+        public int Write(float[] samples, int nSamples, byte[] output, int outputSize, bool mono)
+        {
+            if (mono || NumChannels == 1)
+                return Native.lame_encode_buffer_ieee_float(lame, samples, samples, nSamples, output, outputSize);
+            return Native.lame_encode_buffer_interleaved_ieee_float(lame, samples, nSamples / NumChannels, output, outputSize);
+        }
+
         /// <summary>Encodes what LAME still holds and writes the last frames.</summary>
         public int Flush(byte[] output, int outputSize)
         {
@@ -127,6 +137,10 @@ namespace LameDLLWrap
             public static extern int lame_encode_buffer(IntPtr lame, short[] left, short[] right, int samples, byte[] output, int outputSize);
             [DllImport(Lame, CallingConvention = CallingConvention.Cdecl)]
             public static extern int lame_encode_buffer_interleaved(IntPtr lame, short[] pcm, int samplesPerChannel, byte[] output, int outputSize);
+            [DllImport(Lame, CallingConvention = CallingConvention.Cdecl)]
+            public static extern int lame_encode_buffer_ieee_float(IntPtr lame, float[] left, float[] right, int samples, byte[] output, int outputSize);
+            [DllImport(Lame, CallingConvention = CallingConvention.Cdecl)]
+            public static extern int lame_encode_buffer_interleaved_ieee_float(IntPtr lame, float[] pcm, int samplesPerChannel, byte[] output, int outputSize);
             [DllImport(Lame, CallingConvention = CallingConvention.Cdecl)]
             public static extern int lame_encode_flush(IntPtr lame, byte[] output, int outputSize);
         }
