@@ -24,6 +24,8 @@ Public Class ccAsioOut
     Public inputs As New Dictionary(Of String, List(Of WaveOutOptions))
     Public outputs As New Dictionary(Of String, List(Of WaveOutOptions))
     Private Shared Mutexes As New Dictionary(Of String, Mutex)
+    ' Set by StopPlaying and StopAsio so that a stop asked for is not undone by the stopped handler.
+    Private stopRequested As Boolean = False
     Public Sub New(ByRef encoderunits As List(Of EncoderUnit), ByRef AsioClear As Queue(Of AsioClearObject), log As ILog, Optional asioDriver As String = "")
         Me.AsioClear = AsioClear
         Me.log = log
@@ -47,9 +49,9 @@ Public Class ccAsioOut
                 AddHandler audioOutDriver.PlaybackStopped, Sub(sender, e)
                                                                UpdateAsioPlayBackState(NAudio.Wave.PlaybackState.Stopped)
                                                                SyncLock _encoderunits
-                                                                   ' A driver that stops is started again as long as
-                                                                   ' any encoder unit exists.
-                                                                   If _encoderunits.Count > 0 Then audioOutDriver.Play()
+                                                                   ' A driver that stops by itself is started again as
+                                                                   ' long as any encoder unit exists.
+                                                                   If _encoderunits.Count > 0 AndAlso Not stopRequested Then audioOutDriver.Play()
                                                                End SyncLock
                                                            End Sub
                 AddHandler audioOutDriver.PlaybackStart, Sub(sender, e)
@@ -72,14 +74,17 @@ Public Class ccAsioOut
     End Sub
 
     Public Sub StopPlaying()
+        stopRequested = True
         asiooutdrivers.ForEach(Sub(x) x.Stop())
     End Sub
 
     Public Sub PlayAsio()
+        stopRequested = False
         asiooutdrivers.ForEach(Sub(x) x.Play())
     End Sub
 
     Public Sub StopAsio()
+        stopRequested = True
         asiooutdrivers.ForEach(Sub(x)
                                    RemoveHandler x.AudioAvailable, AddressOf AsioDataAvailable
                                    RemoveHandler x.PlaybackStopped, Function() Nothing
@@ -254,7 +259,7 @@ Public Class ccAsioOut
                 Dim allunits = _encoderunits
                 For j As Integer = 0 To allunits.Count - 1
 
-                    If allunits.Item(j).AudioInput.AudioInputType = AudioInputInterface.WaveInputMode.ASIO Then
+                    If allunits.Item(j).AudioInput IsNot Nothing AndAlso allunits.Item(j).AudioInput.AudioInputType = AudioInputInterface.WaveInputMode.ASIO Then
                         For i As Integer = 0 To asiooutdrivers.Count - 1
                             If asiooutdrivers.Item(i).DriverName = allunits(j).asioDriverName Then
                                 allunits(j).asioplaystate = asiooutdrivers.Item(i).PlaybackState
