@@ -21,8 +21,8 @@ namespace StereoToolWrapper
         private bool lastProcessorBypass;
         private string lastProcessorCpu;
         public string presetPrefix;
-        public bool webenable = true;
-        public string whitelist = "0.0.0.0/0";
+        public bool webenable = false;
+        public string whitelist = "127.0.0.1/32";
         public event EventHandler<StereoToolChangeEventArgs> OnStereoToolChanged;
 
         private static readonly Random _rand = new Random();
@@ -194,7 +194,6 @@ namespace StereoToolWrapper
             this._wf = wf;
             this._source = source;
             licence = stereotoollicence;
-            LoadStereoTool();
         }
 
         ~StereoToolSampleProvider()
@@ -318,7 +317,7 @@ namespace StereoToolWrapper
             }
             if (read > 0)
             {
-                this.stereotool.Process(buf, (read / 2), 2, 48000);
+                this.stereotool.Process(buf, (read / _wf.Channels), _wf.Channels, _wf.SampleRate);
             }
             Buffer.BlockCopy(buf, 0, buffer, offset * 4, read * 4);
             return read;

@@ -72,6 +72,13 @@ namespace CleanStream.Tests.StereoTool
         }
 
         [Fact]
+        public void WebInterfaceIsOffAndLocalOnlyByDefault()
+        {
+            Assert.Equal("0", processor.stereotool.GetParameter<string>(524, 0));
+            Assert.Equal("127.0.0.1/32", processor.stereotool.GetParameter<string>(4121, 0));
+        }
+
+        [Fact]
         public void LatencyAndVersionAreReported()
         {
             int latency = processor.GetLatency(48000, false);
