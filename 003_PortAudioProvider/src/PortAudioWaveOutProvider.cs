@@ -121,8 +121,9 @@ namespace PortAudioProvider
             // Latency is split across buffers, rounding up: (300 + 2 − 1) / 2 = 150 ms. At 48000
             // Hz, 16-bit stereo, that is 28800 bytes.
             int bufferSize = waveProvider.WaveFormat.ConvertLatencyToByteSize((DesiredLatency + NumberOfBuffers - 1) / NumberOfBuffers);
-            // Sets the callback's read size to 960 frames × 2 channels = 1920 floats.
-            InitializeAudioResources(960, 2);
+            // Sets the callback's read size to 960 frames × the provider's channels (1920 floats
+            // for stereo).
+            InitializeAudioResources(960, waveProvider.WaveFormat.Channels);
 
             playbackState = PlaybackState.Stopped;
         }
@@ -160,7 +161,7 @@ namespace PortAudioProvider
                 StreamParameters inputParams = new StreamParameters
                 {
                     device = DeviceNumber,
-                    channelCount = 2,
+                    channelCount = OutputWaveFormat.Channels,
                     sampleFormat = SampleFormat.Float32,
                     suggestedLatency = inputDeviceInfo.defaultLowOutputLatency,
                     hostApiSpecificStreamInfo = IntPtr.Zero,
@@ -168,11 +169,11 @@ namespace PortAudioProvider
 
 
                 Stream.Callback outputCB = Callback;
-                // The stream runs at the provider's sample rate, 960 frames per buffer, as stereo
-                // Float32.
+                // The stream runs at the provider's sample rate and channel count, 960 frames per
+                // buffer, as Float32.
                 inputStream = new Stream(null, outputParameters: inputParams, sampleRate: OutputWaveFormat.SampleRate, framesPerBuffer: 960, StreamFlags.ClipOff, outputCB, userData: data);
                 streamHandle = GCHandle.Alloc(inputStream);
-                // When the stream finishes, it is aborted and its handle released.
+                // When the stream finishes by itself, Stop aborts it and releases its handle.
                 inputStream.SetFinishedCallback(StopPlaying);
                 Error err = inputStream.Start();
 
@@ -185,9 +186,11 @@ namespace PortAudioProvider
         {
             try
             {
-                if (inputStream != null)
-                    inputStream.Abort();
-                StopPlaying();
+                // Runs on PortAudio's thread, which cannot abort its own stream: after Stop there is
+                // nothing left to do; when the source ended, Stop runs on another thread.
+                Stream ended = inputStream;
+                if (playbackState != PlaybackState.Stopped)
+                    ThreadPool.QueueUserWorkItem(_ => { if (inputStream == ended) Stop(); });
 
             }
             catch (Exception ex)
@@ -296,8 +299,9 @@ namespace PortAudioProvider
 
 
         /// <summary>
-        /// Reads up to 1920 floats through ToSampleProvider, then fills the whole device buffer.
-        /// Anything past the read count is written as silence.
+        /// Reads up to one buffer of floats through ToSampleProvider, then fills the whole device
+        /// buffer. Anything past the read count is written as silence; when the provider gives
+        /// nothing, the stream completes.
         /// </summary>
         unsafe StreamCallbackResult Callback(
         IntPtr input, IntPtr output,
@@ -311,9 +315,9 @@ namespace PortAudioProvider
             int readTotalFloats = data.waveprovider.ToSampleProvider().Read(dataBuffer, 0, dataBuffer.Length);
             //Process Output Data
             float* pOutSampleBuffer = (float*)(output);
-            // Two channels give frameCount × 2 floats. This assumes frameCount is at most 960,
-            // since dataBuffer holds 1920.
-            for (uint i = 0; i < frameCount*2; i++)
+            // frameCount × channels floats. This assumes frameCount is at most 960, the frames
+            // dataBuffer holds.
+            for (uint i = 0; i < frameCount * OutputWaveFormat.Channels; i++)
             {
                 if (i < readTotalFloats)
                 {
@@ -325,7 +329,7 @@ namespace PortAudioProvider
                 }
             }
 
-            return StreamCallbackResult.Continue;
+            return readTotalFloats > 0 ? StreamCallbackResult.Continue : StreamCallbackResult.Complete;
         }
 
 

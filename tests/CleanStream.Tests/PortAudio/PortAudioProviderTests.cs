@@ -10,15 +10,18 @@ using Xunit;
 namespace CleanStream.Tests.PortAudio
 {
     // The machine has no sound card: ALSA is pointed, before PortAudio first starts, at a
-    // configuration whose default PCM is of type null (it takes and gives audio as fast as asked).
+    // configuration whose default PCM is of type null (it takes and gives audio as fast as asked);
+    // the PCM "tap" keeps what is played to it in a WAV file.
     public class PortAudioProviderTests
     {
         static PortAudioProviderTests()
         {
-            string config = Path.Combine(Path.GetTempPath(), "cleanstream-alsa-null.conf");
-            File.WriteAllText(config, "pcm.!default {\n    type null\n}\n");
+            string config = Path.Combine(Path.GetTempPath(), $"cleanstream-alsa-{Guid.NewGuid():N}.conf");
+            File.WriteAllText(config, "pcm.!default {\n    type null\n}\npcm.tap {\n    type file\n    slave.pcm { type null }\n    file \"" + Tap + "\"\n    format wav\n}\n");
             Environment.SetEnvironmentVariable("ALSA_CONFIG_PATH", config);
         }
+
+        static readonly string Tap = Path.Combine(Path.GetTempPath(), $"cleanstream-tap-{Guid.NewGuid():N}.wav");
 
         static int DefaultDevice(System.Collections.Generic.List<DeviceItem> devices)
         {
@@ -85,6 +88,38 @@ namespace CleanStream.Tests.PortAudio
             Thread.Sleep(200);
             Assert.Equal(atStop, Interlocked.Read(ref frames));
             player.Dispose();
+        }
+
+        [Fact]
+        public void PlaybackStopsWhenTheSourceEnds()
+        {
+            var player = new PortAudioWaveOutProvider { DeviceNumber = DefaultDevice(PortAudioWaveOutProvider.GetAvailableOutputDevices()) };
+            var stopped = new ManualResetEvent(false);
+            player.PlaybackStopped += (s, e) => stopped.Set();
+
+            player.Init(new SignalGenerator(48000, 2).Take(TimeSpan.FromSeconds(0.5)).ToWaveProvider());
+            player.Play();
+
+            Assert.True(stopped.WaitOne(5000));
+            Assert.Equal(PlaybackState.Stopped, player.PlaybackState);
+            player.Dispose();
+        }
+
+        [Fact]
+        public void MonoPlaysAsMono()
+        {
+            var player = new PortAudioWaveOutProvider { DeviceNumber = PortAudioWaveOutProvider.GetAvailableOutputDevices().Single(d => d.DeviceName == "tap").DeviceId };
+            player.Init(new SignalGenerator(48000, 1) { Gain = 0.2 }.ToWaveProvider());
+            player.Play();
+            SpinWait.SpinUntil(() => new FileInfo(Tap).Length > 48000, 5000);
+            player.Dispose();
+
+            using (var reader = new BinaryReader(File.Open(Tap, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
+            {
+                reader.BaseStream.Position = 22;
+                Assert.Equal(1, reader.ReadInt16());
+            }
+            File.Delete(Tap);
         }
     }
 }
