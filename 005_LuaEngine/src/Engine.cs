@@ -171,8 +171,15 @@ namespace LuaEngine
         {
             // Runs the shutdown script first, while receivers are still connected and the Lua
             // state still exists. Disposing the state earlier would leave onstop with nothing to
-            // run in.
-            RunShutdown();
+            // run in. A failing onstop is logged and the release goes on.
+            try
+            {
+                RunShutdown();
+            }
+            catch (Exception ex)
+            {
+                Log("[LuaEngine] - Exception occured while executing onstop: " + ex.ToString());
+            }
 
             foreach (IDataChannelReceive dcr in dataChannelReceives.Values)
             {
@@ -551,10 +558,10 @@ namespace LuaEngine
                 {
                     // Preprocess the received data for multi-record XML handling
                     string xmlString = Encoding.UTF8.GetString(e.Data, 0, e.Length);
-                    // Removes every Unicode control and format character, including CR, LF and
-                    // tab, so that stray framing bytes do not break LoadXml. Whitespace inside
-                    // text nodes is lost as a result.
-                    string preprocessedData = Regex.Replace(xmlString, @"\p{C}+", string.Empty);
+                    // Removes every Unicode control and format character but CR, LF, tab and the
+                    // surrogate halves of characters beyond the BMP, so that stray framing bytes
+                    // do not break LoadXml.
+                    string preprocessedData = Regex.Replace(xmlString, @"[\p{C}-[\r\n\t\p{Cs}]]+", string.Empty);
 
                     // Split by '<?' to handle multiple XML records
                     string[] xmlRecords = preprocessedData.Split(new[] { "<?" }, StringSplitOptions.RemoveEmptyEntries);
@@ -733,13 +740,13 @@ namespace LuaEngine
                         }
                     }
                 }
-                // For event timer sources, the filter does not check Callback. Every enabled
-                // script bound to this receiver, or to all receivers, is called with the
-                // Axia-style arguments.
+                // For event timer sources, every enabled AxiaDataReceived script bound to this
+                // receiver, or to all receivers, is called with the Axia-style arguments.
                 if (source.Type == "eventTimer")
                 {
                     var eventTimerScripts = scripts.Values.Where(s => s.Enabled &&
-                                                                        (s.DataReceiverId == -1 || s.DataReceiverId.Equals(source.Id)));
+                                                                        (s.DataReceiverId == -1 || s.DataReceiverId.Equals(source.Id)) &&
+                                                                        s.Callback == AvailableCallbacks.AxiaDataReceived);
 
                     // Process 'EventTimer' scripts
                     foreach (var script in eventTimerScripts)
@@ -862,12 +869,13 @@ namespace LuaEngine
                 identifier = Guid.NewGuid().ToString();
             }
 
-            // The timer fires once. A delay of -1 (Timeout.Infinite) means it never fires, and
-            // other negative values make the Timer constructor throw.
+            // The timer fires once, started only once it is stored, so that even a delay of 0
+            // finds its entry. A delay of -1 (Timeout.Infinite) means it never fires, and other
+            // negative values make Change throw.
             Timer timer = new Timer(_ =>
             {
                 SetMetadataTable(Id, table, identifier);
-            }, null, delay, Timeout.Infinite);
+            }, null, Timeout.Infinite, Timeout.Infinite);
 
             // A pending timer with the same identifier is disposed, so the newer call replaces the
             // earlier one instead of both firing.
@@ -878,15 +886,15 @@ namespace LuaEngine
             }
             // Store the new timer, overwriting any existing timer with the same identifier
             activeTimers.AddOrUpdate(identifier, timer, (key, oldTimer) => timer);
+            timer.Change(delay, Timeout.Infinite);
         }
 
         public void SetMetadataTableByTime(int Id, LuaTable table, DateTime DueTime, string identifier = null)
         {
             Logger?.Info($"[LuaEngine] - Setting MetaTable with duetime {DueTime.ToString("o")} {JsonConvert.SerializeObject(table)} with id {identifier}");
             // Converts the due time to a delay relative to local now. For a DueTime 2.5 s ahead,
-            // the delay is 2500. A due time already in the past gives a negative delay; see line
-            // 719.
-            setMetadataTableWithDelay(Id, table, (int)DueTime.Subtract(DateTime.Now).TotalMilliseconds, identifier);
+            // the delay is 2500. A due time already in the past gives a delay of 0.
+            setMetadataTableWithDelay(Id, table, Math.Max(0, (int)DueTime.Subtract(DateTime.Now).TotalMilliseconds), identifier);
         }
 
         /// <summary>
@@ -966,7 +974,7 @@ namespace LuaEngine
             Timer timer = new Timer(_ =>
             {
                 SetMetadata(id, Key, Value, identifier);
-            }, null, delay, Timeout.Infinite);
+            }, null, Timeout.Infinite, Timeout.Infinite);
 
             if (activeTimers.TryGetValue(identifier, out Timer lastTimer))
             {
@@ -975,14 +983,15 @@ namespace LuaEngine
             }
             // Store the new timer, overwriting any existing timer with the same identifier
             activeTimers.AddOrUpdate(identifier, timer, (key, oldTimer) => timer);
+            timer.Change(delay, Timeout.Infinite);
         }
 
         public void SetMetadataByTime(int id, string Key, string Value, DateTime DueTime, string identifier = null)
         {
             Logger?.Info($"[LuaEngine] - Setting Metadata with duetime {DueTime.ToString("o")} {Key}:{Value} with id {identifier}");
             // The delay is computed against local time. A UTC DueTime is still subtracted from
-            // local now without conversion.
-            setMetadataWithDelay(id, Key, Value, (int)DueTime.Subtract(DateTime.Now).TotalMilliseconds, identifier);
+            // local now without conversion. A due time already in the past gives a delay of 0.
+            setMetadataWithDelay(id, Key, Value, Math.Max(0, (int)DueTime.Subtract(DateTime.Now).TotalMilliseconds), identifier);
         }
 
         // Splice scheduling entry points exposed to Lua. Each builds a SPLICE

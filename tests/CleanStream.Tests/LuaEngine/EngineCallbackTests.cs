@@ -31,6 +31,8 @@ namespace CleanStream.Tests.LuaEngineTests
 
                 rx.Send("<?xml version=\"1.0\"?><np><title>Tune</title></np>");
                 Assert.Equal("xml:Tune", h.Next("xml:"));
+                rx.Send("<?xml version=\"1.0\"\r\nencoding=\"utf-8\"?>\r\n<np><title>Tune \U0001F3B5</title></np>");
+                Assert.Equal("xml:Tune \U0001F3B5", h.Next("xml:"));
             }
         }
 
@@ -88,6 +90,17 @@ namespace CleanStream.Tests.LuaEngineTests
             Assert.Equal("started", h.Next("started"));
             h.Engine.Dispose();
             Assert.Equal("stopped", h.Next("stopped"));
+            Assert.True(rx.Disconnected);
+        }
+
+        [Fact]
+        public void FailingOnStopStillReleasesTheReceivers()
+        {
+            var rx = new TestReceiver();
+            var h = new LuaHarness();
+            h.Engine.AddReceiver(rx);
+            h.Add("onstop", "function onstop() error('no stop') end");
+            h.Engine.Dispose();
             Assert.True(rx.Disconnected);
         }
     }

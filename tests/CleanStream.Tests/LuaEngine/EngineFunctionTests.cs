@@ -25,6 +25,8 @@ namespace CleanStream.Tests.LuaEngineTests
                     SetMetadataWithDelay(1, 'title', 'cancelled', 400, 'd2')
                     CancelSetMetadataWithDelay('d2')
                     SetMetadataByTime(1, 'album', 'timed', DateTime.Now:AddMilliseconds(600))
+                    SetMetadataByTime(1, 'genre', 'past', DateTime.Now:AddSeconds(-5))
+                    SetMetadataTableByTime(1, { mood = 'past' }, DateTime.Now:AddSeconds(-5))
                     ScheduleSplice(1, 7, 1500.4, 30000)
                     CancelSplice(1, 7)
                     Log('splices:' .. GetScheduledSplices(1) .. GetScheduledSplices(2))
@@ -33,9 +35,9 @@ namespace CleanStream.Tests.LuaEngineTests
                 string splices = h.Next("splices:");
                 Assert.StartsWith("splices:[\"title=now,", splices);
                 Assert.EndsWith("\"][]", splices);
-                for (int i = 0; i < 50 && packager.Set.Count < 6; i++) Thread.Sleep(100);
+                for (int i = 0; i < 50 && packager.Set.Count < 8; i++) Thread.Sleep(100);
                 // Delayed and timed ones come later; the cancelled one never does.
-                var expected = new[] { "title=now", "artist=table", "SPLICE=ACTION=OUT;ID=7;IN=1500;DURATION=30000;ANNOUNCE=0", "SPLICE=ACTION=CANCEL;ID=7", "title=later", "album=timed" };
+                var expected = new[] { "title=now", "artist=table", "SPLICE=ACTION=OUT;ID=7;IN=1500;DURATION=30000;ANNOUNCE=0", "SPLICE=ACTION=CANCEL;ID=7", "title=later", "album=timed", "genre=past", "mood=past" };
                 Thread.Sleep(300);
                 Assert.Equal(expected.OrderBy(x => x), packager.Set.OrderBy(x => x));
             }

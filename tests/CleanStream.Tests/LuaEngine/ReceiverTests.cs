@@ -111,9 +111,13 @@ namespace CleanStream.Tests.LuaEngineTests
                 var timer = new LuaTimer("tick", TimeSpan.FromMilliseconds(100));
                 h.Engine.AddReceiver(timer);
                 h.Add("ontick", "function ontick(id, list) Log('tick:' .. id) end", AvailableCallbacks.AxiaDataReceived, timer.Id);
+                h.Add("ontext", "function ontext(ev, id, text) Log('text:' .. tostring(text ~= nil)) end");
                 timer.Connect();
                 Assert.Equal("tick:" + timer.Id, h.Next("tick:"));
                 Assert.Equal("tick:" + timer.Id, h.Next("tick:"));
+                // The UTF-8 script bound to all receivers runs once a tick, as a UTF-8 script.
+                Assert.Equal("text:true", h.Next("text:"));
+                Assert.Equal("text:true", h.Next("text:"));
             }
         }
 
