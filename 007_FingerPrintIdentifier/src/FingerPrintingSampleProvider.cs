@@ -38,8 +38,8 @@ namespace FingerPrintIdentifier
         public WaveFormat WaveFormat => Source?.WaveFormat;
 
         /// <summary>
-        /// Always reports count as read, even when the source returned fewer samples, so the output
-        /// never signals end of stream.
+        /// Always reports count as read, even when the source returned fewer samples (the rest is
+        /// silence), so the output never signals end of stream.
         /// </summary>
         public int Read(float[] buffer, int offset, int count)
         {
@@ -47,6 +47,7 @@ namespace FingerPrintIdentifier
             float[] arr = new float[count];
             samplesRead = Source.Read(arr, 0, count);
             System.Buffer.BlockCopy(arr, 0, buffer, offset * 4, samplesRead * 4);
+            Array.Clear(buffer, offset + samplesRead, count - samplesRead);
 
             // WaveBuffer exposes the same memory as floats and bytes, letting the float samples be
             // queued as bytes for the resampler.

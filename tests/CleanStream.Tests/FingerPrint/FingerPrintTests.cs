@@ -130,5 +130,20 @@ namespace CleanStream.Tests.FingerPrint
                 Assert.Equal(expected, new ArraySegment<float>(buffer, 40, expected.Length));
             }
         }
+
+        [Fact]
+        public void ShortReadIsFilledWithSilence()
+        {
+            var source = new BufferedWaveProvider(WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)) { ReadFully = false };
+            source.AddSamples(new byte[400], 0, 400);
+            using (var provider = new FingerPrintingSampleProvider())
+            {
+                provider.Init(source);
+                var buffer = new float[960];
+                for (int i = 0; i < buffer.Length; i++) buffer[i] = 1;
+                Assert.Equal(960, provider.Read(buffer, 0, 960));
+                Assert.All(buffer, s => Assert.Equal(0f, s));
+            }
+        }
     }
 }
