@@ -597,14 +597,14 @@ Partial Public Class EncoderUnit
         'reformat stream for recording
         Dim samplesRecorded As Integer
         ' In a 32-bit float stream this is the byte count after conversion to 16-bit, not a sample
-        ' count: 3840 float bytes (480 stereo frames) become 1920 PCM16 bytes. It sizes buffertmp
-        ' and is the value given to sampleRateIn.
+        ' count: 3840 float bytes (480 stereo frames) become 1920 PCM16 bytes. It sizes buffertmp;
+        ' sampleRateIn counts the bytes recorded, in the stream's own format.
         If _globalWaveFormat.BitsPerSample = 32 Then ' reformat
             samplesRecorded = inArgs.BytesRecorded / 2
         Else
             samplesRecorded = inArgs.BytesRecorded
         End If
-        sampleRateIn.addSamples(samplesRecorded, 0)
+        sampleRateIn.addSamples(inArgs.BytesRecorded, 0)
 
         Dim recorderOutBytes As Integer = 0
         Dim buffertmp() As Byte
