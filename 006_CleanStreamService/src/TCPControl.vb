@@ -283,13 +283,15 @@ Public Class tcpControl
             SyncLock wait_aSec
                 If strArray(0) <> "" Then
                     If strArray(0) = "LOGIN" Then
-                        Me.whologgedin = True
-                        Me.SendMessage("USER LOGGED IN" & vbCrLf)
-                        If strArray.Count > 1 Then
-                            If strArray(1) = "user" Then
+                        ' LOGIN admin <password>: the built-in administrator with the global password
+                        ' of Settings.xml, as on the web.
+                        Me.whologgedin = False
+                        If strArray.Count > 2 Then
+                            If strArray(1) = "admin" AndAlso EPLicence IsNot Nothing AndAlso EPLicence.loginpassword <> "" AndAlso String.Equals(Mid(str, 13), EPLicence.loginpassword) Then
                                 Me.whologgedin = True
                             End If
                         End If
+                        Me.SendMessage(If(Me.whologgedin, "USER LOGGED IN", "ERROR IN COMMAND - NOT LOGGED IN") & vbCrLf)
 
                         Exit Sub
                     End If

@@ -58,7 +58,7 @@ Public Class tcpServer
         End Try
         Try
             While listenbool
-                Dim control_router As tcpControl = New tcpControl(listener.AcceptTcpClient, DelayUnits, port, log, engine)
+                Dim control_router As tcpControl = New tcpControl(listener.AcceptTcpClient, DelayUnits, port, log, engine) With {.EPLicence = EPLicence}
                 AddHandler control_router.WebsocketSend, Sub(str As String) RaiseEvent WebsocketSend(str)
                 control_router.Start()
             End While

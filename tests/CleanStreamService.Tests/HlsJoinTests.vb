@@ -54,7 +54,7 @@ Public Class HlsJoinTests
     End Function
 
     Private Function StartWithUnit(encoders As String) As HLS.HLSPackager
-        WriteSettings()
+        WriteSettings(AddressOf SetPassword)
         svc.StartService()
         Dim rtpPort = FreeUdpPort()
         Dim unit = LoadUnits(svc, UnitXml(rtpPort, encoders)).Single()
@@ -100,7 +100,7 @@ Public Class HlsJoinTests
         ' TCP control.
         Using control As New TcpClient()
             control.Connect(IPAddress.Loopback, CInt(Setting(doc, "tcpControl")))
-            Dim line = Encoding.ASCII.GetBytes("LOGIN" & vbCrLf & "SET ENCODER_1.METADATA=KEY=TITLE VALUE=Artist - Song PACKAGER=1001" & vbCrLf)
+            Dim line = Encoding.ASCII.GetBytes(TcpLogin & vbCrLf & "SET ENCODER_1.METADATA=KEY=TITLE VALUE=Artist - Song PACKAGER=1001" & vbCrLf)
             control.GetStream().Write(line, 0, line.Length)
             Assert.True(WaitFor(Function() Playlist(encoder).Contains(",Artist - Song"), 15000), "the title shows")
         End Using

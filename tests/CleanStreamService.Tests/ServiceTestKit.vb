@@ -52,6 +52,13 @@ Public Module ServiceTestKit
     ''' The shipped Settings.xml with free ports for the three servers; change lets a test set
     ''' more. Returns the document written.
     ''' </summary>
+    ''' <summary>A TCP control LOGIN with the global password that SetPassword puts in the settings.</summary>
+    Public Const TcpLogin As String = "LOGIN admin tcp-pass"
+
+    Public Sub SetPassword(doc As XmlDocument)
+        doc.SelectSingleNode("/configuration/globalSettings/password").InnerText = "tcp-pass"
+    End Sub
+
     Public Function WriteSettings(Optional change As Action(Of XmlDocument) = Nothing) As XmlDocument
         If shippedSettings Is Nothing Then shippedSettings = File.ReadAllText(Path.Combine(BaseDir, "Settings.shipped.xml"))
         Dim doc As New XmlDocument()

@@ -70,7 +70,7 @@ Public Class TcpControlTests
         Private rtp As RtpSender
 
         Public Sub New(Optional hlsDir As String = Nothing)
-            Port = CInt(Setting(WriteSettings(), "tcpControl"))
+            Port = CInt(Setting(WriteSettings(AddressOf SetPassword), "tcpControl"))
             Svc.StartService()
             Dim rtpPort As Integer = FreeUdpPort()
             Dim hls = If(hlsDir Is Nothing, "", "<hlsPackageManager><Name>Studio</Name><Id>1001</Id><MediaSegmentDuration>1</MediaSegmentDuration>" &
@@ -93,7 +93,7 @@ Public Class TcpControlTests
     <Fact>
     Public Sub ClientLogsInAndGetsEncodersAndUnitItems()
         Using rig As New ControlRig(), c As New LineClient(rig.Port)
-            Assert.Equal("USER LOGGED IN" & vbCrLf, c.Ask("LOGIN", "LOGGED IN"))
+            Assert.Equal("USER LOGGED IN" & vbCrLf, c.Ask(TcpLogin, "LOGGED IN"))
             Assert.Equal("STATUS GET ENCODERS" & vbCrLf & "BEGIN" & vbCrLf & "ID=1 NAME=Studio" & vbCrLf & "END" & vbCrLf, c.Ask("GET ENCODERS", "END"))
             Dim items = c.Ask("GET ENCODER_1.TCPCONTROLPORT,WAVEOUTDEVICE,PACKAGERS,TCPDATAPORT,DATAPORT", "DATAPORT" & vbCrLf)
             Assert.StartsWith("STATUS ENCODER_1." & vbCrLf & "BEGIN" & vbCrLf, items)
@@ -111,7 +111,7 @@ Public Class TcpControlTests
     <Fact>
     Public Sub DelTcpControlPortStopsThatServer()
         Using rig As New ControlRig(), c As New LineClient(rig.Port)
-            c.Ask("LOGIN", "LOGGED IN")
+            c.Ask(TcpLogin, "LOGGED IN")
             Assert.Equal("STATUS TCPCONTROLPORT " & rig.Port & " DELETED" & vbCrLf, c.Ask("DEL ENCODER_1.TCPCONTROLPORT=" & rig.Port, "DELETED"))
             Assert.False(Listens(rig.Port))
             Assert.DoesNotContain("PORT=" & rig.Port & vbCrLf, c.Ask("GET ENCODER_1.TCPCONTROLPORT", "END"))
@@ -140,7 +140,7 @@ Public Class TcpControlTests
                                 Return If(extinf Is Nothing, Nothing, extinf.Substring(extinf.IndexOf(",") + 1))
                             End Function
             Assert.True(WaitFor(Function() lastTitle() IsNot Nothing), "the unit writes its playlist")
-            c.Ask("LOGIN", "LOGGED IN")
+            c.Ask(TcpLogin, "LOGGED IN")
             c.Send("SET ENCODER_1.METADATA=KEY=TITLE VALUE=Artist - Song PACKAGER=1001" & vbCrLf)
             Assert.True(WaitFor(Function() packager.GetMetadata("TITLE") = "Artist - Song"), "the title reaches the packager")
             Assert.True(WaitFor(Function() lastTitle() = "Artist - Song"), "the title shows in the playlist")
@@ -156,7 +156,7 @@ Public Class TcpControlTests
             Dim playlist = Path.Combine(dir, rig.Unit.HLSPackageManager.Encoders.Single().Name & ".m3u8")
             Dim lastSegment = Function() LastPlaylistLine(playlist, Function(l) l <> "" AndAlso Not l.StartsWith("#"))
             Assert.True(WaitFor(Function() lastSegment() IsNot Nothing), "the unit writes its playlist")
-            c.Ask("LOGIN", "LOGGED IN")
+            c.Ask(TcpLogin, "LOGGED IN")
             c.Ask("SET ENCODER_1.OPENDEVICES", "OPENDEVICES")
             For i = 1 To 2
                 Dim seen = lastSegment()
@@ -170,7 +170,7 @@ Public Class TcpControlTests
     <Fact>
     Public Sub TcpDataPortRelaysBetweenClientsUntilDeleted()
         Using rig As New ControlRig(), c As New LineClient(rig.Port)
-            c.Ask("LOGIN", "LOGGED IN")
+            c.Ask(TcpLogin, "LOGGED IN")
             Dim port = FreePort()
             Dim other = FreePort()
             Assert.Equal("STATUS TCPDATAPORT " & port & " ADDED" & vbCrLf, c.Ask("ADD ENCODER_1.TCPDATAPORT=" & port, "ADDED"))
@@ -219,7 +219,7 @@ Public Class TcpControlTests
                     Assert.Equal(11, forwarded.GetStream().Read(got, 0, 11))
                     Assert.Equal("NOW PLAYING", Encoding.ASCII.GetString(got))
                 End Using
-                c.Ask("LOGIN", "LOGGED IN")
+                c.Ask(TcpLogin, "LOGGED IN")
                 c.Send("SET ENCODER_1.DATAPORT.1.ENABLE=FALSE" & vbCrLf)
                 Assert.Contains("ENABLE=FALSE", c.Ask("GET ENCODER_1.DATAPORT", "END"))
                 Assert.False(channel.enabled)
@@ -239,7 +239,12 @@ Public Class TcpControlTests
         Using rig As New ControlRig(), c As New LineClient(rig.Port)
             port = rig.Port
             Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf, c.Ask("ADD ENCODER_1.TCPDATAPORT=" & FreePort(), "ERROR"))
-            Assert.Equal("USER LOGGED IN" & vbCrLf, c.Ask("LOGIN", "LOGGED IN"))
+            ' A LOGIN without the global password logs no one in.
+            For Each bad In {"LOGIN", "LOGIN user", "LOGIN admin wrong", "LOGIN admin TCP-PASS"}
+                Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf, c.Ask(bad, "ERROR"))
+            Next
+            Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf, c.Ask("SET ENCODER_1.WAVEINDEVICE=Line 2", "ERROR"))
+            Assert.Equal("USER LOGGED IN" & vbCrLf, c.Ask(TcpLogin, "LOGGED IN"))
             For Each bad In {"HELLO", "GET ENCODER_1", "GET ENCODER_1.NOTHING", "SET ENCODER_1.METADATA=KEY=TITLE VALUE=x PACKAGER=99",
                              "SET ENCODER_7.OPENDEVICES", "DEL ENCODER_7.TCPDATAPORT=5000", "UNSUB ENCODER_x.BUILD"}
                 Assert.Equal("ERROR IN COMMAND" & vbCrLf, c.Ask(bad, "ERROR"))
