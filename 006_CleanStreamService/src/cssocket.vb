@@ -61,7 +61,7 @@ Public Class cssocket
                 '// id, outleftdb, outrightdb, inleftdb, inrightdb, internaldelayoffst, rtpconnected, rtptotal, processorenabled, rtmpcount, icecastconnected,
                 '// icecasttotal, icecastcount, rtppackets/sec, 4 bytes of rtpbyesreceived, 4 bytes of IP address of source
 
-                Dim componentheader() As Byte = {0, 0, EncoderUnits(i).playerid, If(EncoderUnits(i).outLeftDB < 0, ((EncoderUnits(i).outLeftDB * -1) + 128), EncoderUnits(i).outLeftDB), If(EncoderUnits(i).outRightDB < 0, ((EncoderUnits(i).outRightDB * -1) + 128), EncoderUnits(i).outRightDB), If(EncoderUnits(i).inLeftDB < 0, ((EncoderUnits(i).inLeftDB * -1) + 128), EncoderUnits(i).inLeftDB), If(EncoderUnits(i).inRightDB < 0, ((EncoderUnits(i).inRightDB * -1) + 128), EncoderUnits(i).inRightDB), EncoderUnits(i).InternalDelayOffsetMS, EncoderUnits(i).OutputConnected, EncoderUnits(i).OutputTotal, If(EncoderUnits(i).ProcessorEnabled, "1", "0"), EncoderUnits(i).RTMPPackageManagers.Count, EncoderUnits(i).IcecastOutputConnected, EncoderUnits(i).IcecastOutputTotal, EncoderUnits(i).IcecastPackageManagers.Count, rtppackets >> 8 And &HFF, rtppackets And &HFF, rtpbytesreceived >> 24 And &HFF, rtpbytesreceived >> 16 And &HFF, rtpbytesreceived >> 8 And &HFF, rtpbytesreceived And &HFF, sourceIP(0), sourceIP(1), sourceIP(2), sourceIP(3)}
+                Dim componentheader() As Byte = {0, 0, EncoderUnits(i).playerid, If(EncoderUnits(i).outLeftDB < 0, Math.Min((EncoderUnits(i).outLeftDB * -1) + 128, 255), EncoderUnits(i).outLeftDB), If(EncoderUnits(i).outRightDB < 0, Math.Min((EncoderUnits(i).outRightDB * -1) + 128, 255), EncoderUnits(i).outRightDB), If(EncoderUnits(i).inLeftDB < 0, Math.Min((EncoderUnits(i).inLeftDB * -1) + 128, 255), EncoderUnits(i).inLeftDB), If(EncoderUnits(i).inRightDB < 0, Math.Min((EncoderUnits(i).inRightDB * -1) + 128, 255), EncoderUnits(i).inRightDB), Math.Min(Math.Max(EncoderUnits(i).InternalDelayOffsetMS, 0), 255), EncoderUnits(i).OutputConnected, EncoderUnits(i).OutputTotal, If(EncoderUnits(i).ProcessorEnabled, "1", "0"), EncoderUnits(i).RTMPPackageManagers.Count, EncoderUnits(i).IcecastOutputConnected, EncoderUnits(i).IcecastOutputTotal, EncoderUnits(i).IcecastPackageManagers.Count, rtppackets >> 8 And &HFF, rtppackets And &HFF, rtpbytesreceived >> 24 And &HFF, rtpbytesreceived >> 16 And &HFF, rtpbytesreceived >> 8 And &HFF, rtpbytesreceived And &HFF, sourceIP(0), sourceIP(1), sourceIP(2), sourceIP(3)}
                 componentPackages.Add(componentheader)
                 For Each rtmimanager In EncoderUnits(i).RTMPPackageManagers
                     Dim rtmppackage() As Byte
@@ -161,7 +161,8 @@ Public Class cssocket
             ' The timer is paused while sending so a slow send can't overlap the next tick.
             metertimer.Stop()
             If State = WebSocketState.Open Then
-                Context?.WebSocket?.Send(GetMeterData)
+                Dim meterData = GetMeterData()
+                If meterData IsNot Nothing Then Context?.WebSocket?.Send(meterData)
             Else
                 ' A tick with the socket no longer open closes this session.
                 Context.WebSocket.Close()

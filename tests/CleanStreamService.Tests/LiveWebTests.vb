@@ -71,6 +71,23 @@ Public Class LiveWebTests
         Return If(b > 128, 128 - b, CInt(b))
     End Function
 
+    ' A level below -127 dB (a unit's MinDb of -130 in silence) still gives a meter frame, at -127 dB.
+    <Fact>
+    Public Sub MeterFrameHoldsALevelBelowAByte()
+        Using run As New LiveRun(0, 0)
+            run.Unit.MinDb = -130
+            Dim socket As New cssocket(run.Service.EncoderUnits)
+            Try
+                Assert.True(WaitFor(Function() run.Unit.inLeftDB = -130))
+                Dim frame = socket.GetMeterData()
+                Assert.NotNull(frame)
+                Assert.Equal(-127, Db(frame(7)))
+            Finally
+                socket.metertimer.Dispose()
+            End Try
+        End Using
+    End Sub
+
     <Fact>
     Public Sub MeterFramesFollowRtpAudioAtBothRatesAndMessagesComeAsSwitched()
         Using run As New LiveRun(0, 0)
