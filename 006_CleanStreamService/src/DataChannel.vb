@@ -148,10 +148,10 @@ Public Class udpDataClientSend
 
 	Public Sub send(data() As Byte) Implements dChannelSend.send
 		If enabled Then
-			' On a UDP socket, Connect only sets the default remote endpoint. It runs before every
-			' send, so a changed address or port applies to the next message.
-			udpClient.Connect(address, port)
-			udpClient.Send(data, data.Length)
+			' Each datagram names its endpoint, so a changed address or port applies to the next
+			' message; an unconnected socket gets no "connection refused" from a destination that
+			' is down.
+			udpClient.Send(data, data.Length, address, port)
 			If loggingEnabled Then
 				log.Info("[UDP TX] - " & address & ":" & port & " - " & Text.Encoding.UTF8.GetString(data))
 			End If
@@ -469,15 +469,19 @@ Public Class dataChannel
 	Public Sub addSend(ByVal send As dChannelSend)
 		' Duplicates are ignored, so a sender is connected only once when it is added.
 		If Not senders.Contains(send) Then
-			senders.Add(send)
-			send.connect()
+			SyncLock senders
+				senders.Add(send)
+				send.connect()
+			End SyncLock
 		End If
 	End Sub
 
 	Public Sub renmoveSend(ByVal send As dChannelSend)
 		If senders.Contains(send) Then
-			send.disconnect()
-			senders.Remove(send)
+			SyncLock senders
+				send.disconnect()
+				senders.Remove(send)
+			End SyncLock
 		End If
 	End Sub
 
@@ -497,16 +501,20 @@ Public Class dataChannel
 
 	Public Sub close()
 		' Only the senders are closed here; the receiver keeps running.
-		For i As Integer = 0 To senders.Count - 1
-			senders(i).disconnect()
-		Next
-		senders.Clear()
+		SyncLock senders
+			For i As Integer = 0 To senders.Count - 1
+				senders(i).disconnect()
+			Next
+			senders.Clear()
+		End SyncLock
 	End Sub
 
 	Public Sub sendMsg(ByVal data() As Byte)
 		' Senders run in list order on the receiving thread. If one throws, ForEach stops and
 		' later senders miss that message.
-		senders.ForEach(Sub(x) x.send(data))
+		SyncLock senders
+			senders.ForEach(Sub(x) x.send(data))
+		End SyncLock
 	End Sub
 
 End Class

@@ -203,6 +203,8 @@ Public Class TcpControlTests
             udpTarget.Client.ReceiveTimeout = 5000
             Dim channel As New dataChannel(dataType.tcp, FreePort(), rig.Unit, Nothing, 1)
             channel.connect()
+            ' A UDP destination with nothing listening comes first; the others still get every message.
+            channel.addSend(New udpDataClientSend With {.address = "127.0.0.1", .port = FreeUdpPort(), .enabled = True})
             channel.addSend(New udpDataClientSend With {.address = "127.0.0.1", .port = CType(udpTarget.Client.LocalEndPoint, IPEndPoint).Port, .enabled = True})
             Dim tcpSend As New tcpDataClientSend With {.address = "127.0.0.1", .port = CType(tcpTarget.LocalEndpoint, IPEndPoint).Port, .enabled = True}
             channel.addSend(tcpSend)
@@ -218,6 +220,9 @@ Public Class TcpControlTests
                     forwarded.ReceiveTimeout = 5000
                     Assert.Equal(11, forwarded.GetStream().Read(got, 0, 11))
                     Assert.Equal("NOW PLAYING", Encoding.ASCII.GetString(got))
+                    Thread.Sleep(100)
+                    source.GetStream().Write(Encoding.ASCII.GetBytes("NEXT"), 0, 4)
+                    Assert.Equal("NEXT", Encoding.ASCII.GetString(udpTarget.Receive(from)))
                 End Using
                 c.Ask(TcpLogin, "LOGGED IN")
                 c.Send("SET ENCODER_1.DATAPORT.1.ENABLE=FALSE" & vbCrLf)
