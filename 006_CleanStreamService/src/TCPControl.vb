@@ -96,8 +96,10 @@ Public Class tcpControl
         Me._client = client
         Me.engine = engine
         Me._clientIP = client.Client.RemoteEndPoint.ToString
-        AllConnectedClients.Add(Me._clientIP, Me)
-        AllConnectedClientList.Add(Me)
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Add(Me._clientIP, Me)
+            AllConnectedClientList.Add(Me)
+        End SyncLock
         Me.whoConnected = Me._clientIP
         Me.whologgedin = False
     End Sub
@@ -120,19 +122,25 @@ Public Class tcpControl
 
                 Dim rx As Integer
                 SyncLock _client.GetStream()
-                    rx = _client.GetStream.EndRead(ar)
+                    Try
+                        rx = _client.GetStream.EndRead(ar)
+                    Catch ex As IOException
+                        rx = 0 ' the peer reset the connection: a disconnect
+                    End Try
                 End SyncLock
                 If rx < 1 Then
                     _client.Close()
-                    AllConnectedClients.Remove(Me._clientIP)
                     Me.whoDisconnected = Me._clientIP
                     'remove client from list
-                    For i = 0 To AllConnectedClientList.Count - 1
-                        If AllConnectedClientList(i)._clientIP = Me._clientIP Then
-                            AllConnectedClientList.RemoveAt(i)
-                            Exit For
-                        End If
-                    Next
+                    SyncLock AllConnectedClientList
+                        AllConnectedClients.Remove(Me._clientIP)
+                        For i = 0 To AllConnectedClientList.Count - 1
+                            If AllConnectedClientList(i)._clientIP = Me._clientIP Then
+                                AllConnectedClientList.RemoveAt(i)
+                                Exit For
+                            End If
+                        Next
+                    End SyncLock
 
                     Me._clientIP = Nothing
                     RaiseEvent whodiscon(Me.whoDisconnected)
@@ -197,13 +205,14 @@ Public Class tcpControl
             Dim myClient = AllConnectedClientList(i)
             Try
                 myClient._client.Close()
-                AllConnectedClients.Remove(myClient)
-                Me.whoDisconnected = Me._clientIP
+                AllConnectedClients.Remove(myClient._clientIP)
+                Me.whoDisconnected = myClient._clientIP
                 RaiseEvent whodiscon(Me.whoDisconnected)
             Catch ex As Exception
 
             End Try
         Next
+        AllConnectedClientList.Clear()
     End Sub
     Public Sub disconnectConnected4010Client(ByVal ip As String, ByVal port As String)
         For i = 0 To AllConnectedClientList.Count - 1
@@ -217,7 +226,7 @@ Public Class tcpControl
                 AllConnectedClientList.RemoveAt(i)
 
 
-                Me.whoDisconnected = Me._clientIP
+                Me.whoDisconnected = ip & ":" & port
                 RaiseEvent whodiscon(Me.whoDisconnected)
                 Exit For
             End If
@@ -225,9 +234,13 @@ Public Class tcpControl
 
     End Sub
     Public Shared Sub broadcastmessage(ByVal msg As String, Optional ByVal subclass As String = "")
-        For i = 0 To AllConnectedClientList.Count - 1
+        Dim clients As tcpControl()
+        SyncLock AllConnectedClientList
+            clients = AllConnectedClientList.ToArray()
+        End SyncLock
+        For i = 0 To clients.Length - 1
             Try
-                Dim myClient = AllConnectedClientList(i)
+                Dim myClient = clients(i)
                 'string from broadast for subscriptions
                 'SUB ENCODER_1.BUILD=TRUE
                 'SUB ENCODER_1.EXIT=TRUE

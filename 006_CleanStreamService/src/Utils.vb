@@ -35,8 +35,10 @@ Public Class tcpClientServer
         Me.port = port
         ' The key is the remote "ip:port" string. Hashtable.Add throws on a duplicate key,
         ' which happens here before any read is started.
-        AllConnectedClients.Add(_clientIP, Me)
-        AllConnectedClientList.Add(Me)
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Add(_clientIP, Me)
+            AllConnectedClientList.Add(Me)
+        End SyncLock
         ReDim data(_client.ReceiveBufferSize - 1)
         'Asynchronously read data from client
         _client.GetStream.BeginRead(data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
@@ -46,8 +48,10 @@ Public Class tcpClientServer
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString
         Me.port = port
-        AllConnectedClients.Add(_clientIP, Me)
-        AllConnectedClientList.Add(Me)
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Add(_clientIP, Me)
+            AllConnectedClientList.Add(Me)
+        End SyncLock
         ReDim data(_client.ReceiveBufferSize - 1)
         'Asynchronously read data from client
         _client.GetStream.BeginRead(data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
@@ -65,20 +69,26 @@ Public Class tcpClientServer
                 ' This is the same stream lock that SendMessage and the re-arm below take, so
                 ' a read completion and a write never overlap.
                 SyncLock _client.GetStream()
-                    bytesRead = _client.GetStream.EndRead(ar)
+                    Try
+                        bytesRead = _client.GetStream.EndRead(ar)
+                    Catch ex As IOException
+                        bytesRead = 0 ' the peer reset the connection: a disconnect
+                    End Try
                 End SyncLock
 
                 'If read 0 bytes client has disconnected
                 If bytesRead < 1 Then
                     _client.Close()
-                    AllConnectedClients.Remove(_clientIP)
+                    SyncLock AllConnectedClientList
+                        AllConnectedClients.Remove(_clientIP)
 
-                    For intDx As Integer = 0 To AllConnectedClientList.Count - 1
-                        If AllConnectedClientList(intDx)._clientIP = _clientIP Then
-                            AllConnectedClientList.RemoveAt(intDx)
-                            Exit For
-                        End If
-                    Next
+                        For intDx As Integer = 0 To AllConnectedClientList.Count - 1
+                            If AllConnectedClientList(intDx)._clientIP = _clientIP Then
+                                AllConnectedClientList.RemoveAt(intDx)
+                                Exit For
+                            End If
+                        Next
+                    End SyncLock
 
                     ' Clearing the IP makes purgeConnectedClients skip the Hashtable removal
                     ' for this already-removed client.
@@ -163,6 +173,7 @@ Public Class tcpClientServer
 
             End Try
         Next
+        AllConnectedClientList.Clear()
 
     End Sub
     Public Sub disconnectConnectedClient(ip As String, port As String)
@@ -264,7 +275,9 @@ Public Class tcpServerData
         listener.Stop()
         listener.Server.Close()
         For Each client In connectedclients
-            If tcpControlData.AllConnectedClientList.Remove(client) Then client.stop_server()
+            SyncLock tcpControlData.AllConnectedClientList
+                If tcpControlData.AllConnectedClientList.Remove(client) Then client.stop_server()
+            End SyncLock
         Next
     End Sub
 End Class

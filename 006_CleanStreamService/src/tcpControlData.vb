@@ -58,8 +58,10 @@ Public Class tcpControlData
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString()
         Me.port = port
-        AllConnectedClients.Add(_clientIP, Me)
-        AllConnectedClientList.Add(Me)
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Add(_clientIP, Me)
+            AllConnectedClientList.Add(Me)
+        End SyncLock
 
         whoConnected = _clientIP
         whologgedin = False
@@ -82,20 +84,26 @@ Public Class tcpControlData
             If _client.Connected Then
                 Dim received As Integer
                 SyncLock (_client.GetStream)
-                    received = _client.GetStream.EndRead(ar)
+                    Try
+                        received = _client.GetStream.EndRead(ar)
+                    Catch ex As IO.IOException
+                        received = 0 ' the peer reset the connection: a disconnect
+                    End Try
                 End SyncLock
                 If received < 1 Then
                     _client.Close()
-                    AllConnectedClients.Remove(_clientIP)
 
                     whoDisconnected = _clientIP
 
-                    For i = 0 To AllConnectedClientList.Count - 1
-                        If AllConnectedClientList(i)._clientIP = _clientIP Then
-                            AllConnectedClientList.RemoveAt(i)
-                            Exit For
-                        End If
-                    Next
+                    SyncLock AllConnectedClientList
+                        AllConnectedClients.Remove(_clientIP)
+                        For i = 0 To AllConnectedClientList.Count - 1
+                            If AllConnectedClientList(i)._clientIP = _clientIP Then
+                                AllConnectedClientList.RemoveAt(i)
+                                Exit For
+                            End If
+                        Next
+                    End SyncLock
 
                     _clientIP = Nothing
 
@@ -153,12 +161,13 @@ Public Class tcpControlData
                 tcpd._client.Close()
                 tcpControlData.AllConnectedClients.Remove(tcpd.whoConnected)
 
-                Me.whoDisconnected = _clientIP
+                Me.whoDisconnected = tcpd.whoConnected
                 RaiseEvent whodiscon(whoDisconnected)
             Catch ex As Exception
 
             End Try
         Next
+        AllConnectedClientList.Clear()
 
     End Sub
 
@@ -171,7 +180,7 @@ Public Class tcpControlData
                 tcpControlData.AllConnectedClients.Remove(ip + ":" + port)
                 AllConnectedClientList.RemoveAt(i)
 
-                Me.whoDisconnected = _clientIP
+                Me.whoDisconnected = ip + ":" + port
                 RaiseEvent whodiscon(whoDisconnected)
                 Exit For
             End If
@@ -187,15 +196,21 @@ Public Class tcpControlData
 
     Public Sub stop_server()
         _client.Close()
-        AllConnectedClients.Remove(_clientIP)
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Remove(_clientIP)
+        End SyncLock
     End Sub
 
     Shared Sub broadcastmessage(ByVal msg As Byte(), ByVal sender As String, Optional subclass As String = "")
         ' Relayed only to the other clients of the sender's own data port.
-        Dim from As tcpControlData = AllConnectedClientList.Find(Function(x) x.whoConnected = sender)
-        For i = 0 To AllConnectedClientList.Count - 1 Step 1
+        Dim clients As tcpControlData()
+        SyncLock AllConnectedClientList
+            clients = AllConnectedClientList.ToArray()
+        End SyncLock
+        Dim from As tcpControlData = Array.Find(clients, Function(x) x.whoConnected = sender)
+        For i = 0 To clients.Length - 1 Step 1
             Try
-                Dim tcpd As tcpControlData = AllConnectedClientList.Item(i)
+                Dim tcpd As tcpControlData = clients(i)
                 If tcpd.whoConnected <> sender AndAlso (from Is Nothing OrElse tcpd.port = from.port) Then
 
                     If subclass <> "" And Not tcpd.GetType.GetProperty(subclass) Is Nothing Then

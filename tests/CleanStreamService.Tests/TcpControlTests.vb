@@ -236,6 +236,51 @@ Public Class TcpControlTests
         End Using
     End Sub
 
+    ' Clients of a data port that come and go at once, while they send, all leave its client list.
+    <Fact>
+    Public Sub DataPortClientsComingAndGoingAtOnceAllLeave()
+        Using rig As New ControlRig(), c As New LineClient(rig.Port)
+            c.Ask(TcpLogin, "LOGGED IN")
+            Dim port = FreePort()
+            c.Ask("ADD ENCODER_1.TCPDATAPORT=" & port, "ADDED")
+            Dim listed = Function(ep As String)
+                             SyncLock tcpControlData.AllConnectedClientList
+                                 Return tcpControlData.AllConnectedClientList.Exists(Function(x) x.whoConnected = ep)
+                             End SyncLock
+                         End Function
+            For round = 1 To 40
+                Dim clients = Enumerable.Range(0, 50).Select(Function(i) New TcpClient()).ToList()
+                Parallel.ForEach(clients, Sub(x) x.Connect(IPAddress.Loopback, port))
+                Dim eps = clients.Select(Function(x) x.Client.LocalEndPoint.ToString()).ToList()
+                Assert.True(WaitFor(Function() eps.All(listed)))
+                Parallel.ForEach(clients, Sub(x)
+                                              x.GetStream().Write({65, 10}, 0, 2)
+                                              x.Close()
+                                          End Sub)
+                Assert.True(WaitFor(Function() Not eps.Any(listed), 3000), "round " & round)
+            Next
+        End Using
+    End Sub
+
+    ' Purging the control port's clients closes each, empties the client list and table, and names each.
+    <Fact>
+    Public Sub PurgeDropsEveryControlClient()
+        Using rig As New ControlRig(), a As New TcpClient(), b As New TcpClient()
+            a.Connect(IPAddress.Loopback, rig.Port)
+            b.Connect(IPAddress.Loopback, rig.Port)
+            Dim eps = {a.Client.LocalEndPoint.ToString(), b.Client.LocalEndPoint.ToString()}
+            Assert.True(WaitFor(Function() eps.All(Function(ep) tcpControl.AllConnectedClients.ContainsKey(ep))))
+            Dim gone As New List(Of String)
+            Dim handler As tcpControl.whodisconEventHandler = Sub(who) gone.Add(who)
+            AddHandler tcpControl.whodiscon, handler
+            tcpControl.AllConnectedClientList(0).purgeConnected4010Client()
+            RemoveHandler tcpControl.whodiscon, handler
+            Assert.Empty(tcpControl.AllConnectedClientList)
+            Assert.False(eps.Any(Function(ep) tcpControl.AllConnectedClients.ContainsKey(ep)))
+            Assert.True(eps.All(Function(ep) gone.Contains(ep)), String.Join(",", gone))
+        End Using
+    End Sub
+
     ' Job 4: malformed commands and unknown units get their ERROR replies and the connection stays
     ' usable; the server stops with the service.
     <Fact>
