@@ -309,20 +309,24 @@ Partial Public Class EncoderUnit
     End Sub
     Public Sub CleanUpDataServer()
         ' Walking backwards keeps RemoveAt from shifting entries not yet visited.
-        For c = tcpControl.AllConnectedClientList.Count - 1 To 0 Step -1
-            tcpControl.AllConnectedClientList(c).stop_server()
-            tcpControl.AllConnectedClientList.RemoveAt(c)
-        Next
+        SyncLock tcpControl.AllConnectedClientList
+            For c = tcpControl.AllConnectedClientList.Count - 1 To 0 Step -1
+                tcpControl.AllConnectedClientList(c).stop_server()
+                tcpControl.AllConnectedClientList.RemoveAt(c)
+            Next
+        End SyncLock
         For c = _tcpServerDataList.Count - 1 To 0 Step -1
             _tcpServerDataList(c).stop_server = True
 
             _tcpServerDataList(c).StopListening()
             _tcpServerDataList.RemoveAt(c)
         Next
-        For c = tcpControlData.AllConnectedClientList.Count - 1 To 0 Step -1
-            tcpControlData.AllConnectedClientList(c).stop_server()
-            tcpControlData.AllConnectedClientList.RemoveAt(c)
-        Next
+        SyncLock tcpControlData.AllConnectedClientList
+            For c = tcpControlData.AllConnectedClientList.Count - 1 To 0 Step -1
+                tcpControlData.AllConnectedClientList(c).stop_server()
+                tcpControlData.AllConnectedClientList.RemoveAt(c)
+            Next
+        End SyncLock
         ' Data channels are closed but stay in dataPortList, so LoadDataPorts can connect the
         ' same entries again.
         For i = 0 To dataPortList.Count - 1
