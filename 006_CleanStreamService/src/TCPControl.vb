@@ -201,36 +201,40 @@ Public Class tcpControl
 
     End Sub
     Public Sub purgeConnected4010Client()
-        For i = 0 To AllConnectedClientList.Count - 1
-            Dim myClient = AllConnectedClientList(i)
-            Try
-                myClient._client.Close()
-                AllConnectedClients.Remove(myClient._clientIP)
-                Me.whoDisconnected = myClient._clientIP
-                RaiseEvent whodiscon(Me.whoDisconnected)
-            Catch ex As Exception
+        SyncLock AllConnectedClientList
+            For i = 0 To AllConnectedClientList.Count - 1
+                Dim myClient = AllConnectedClientList(i)
+                Try
+                    myClient._client.Close()
+                    AllConnectedClients.Remove(myClient._clientIP)
+                    Me.whoDisconnected = myClient._clientIP
+                    RaiseEvent whodiscon(Me.whoDisconnected)
+                Catch ex As Exception
 
-            End Try
-        Next
-        AllConnectedClientList.Clear()
+                End Try
+            Next
+            AllConnectedClientList.Clear()
+        End SyncLock
     End Sub
     Public Sub disconnectConnected4010Client(ByVal ip As String, ByVal port As String)
-        For i = 0 To AllConnectedClientList.Count - 1
-            Dim myClient = AllConnectedClientList(i)
-            If myClient.whoConnected = ip & ":" & port Then
-                myClient._client.Close()
-                AllConnectedClients.Remove(ip & ":" & port)
+        SyncLock AllConnectedClientList
+            For i = 0 To AllConnectedClientList.Count - 1
+                Dim myClient = AllConnectedClientList(i)
+                If myClient.whoConnected = ip & ":" & port Then
+                    myClient._client.Close()
+                    AllConnectedClients.Remove(ip & ":" & port)
 
-                'remove client from list
+                    'remove client from list
 
-                AllConnectedClientList.RemoveAt(i)
+                    AllConnectedClientList.RemoveAt(i)
 
 
-                Me.whoDisconnected = ip & ":" & port
-                RaiseEvent whodiscon(Me.whoDisconnected)
-                Exit For
-            End If
-        Next
+                    Me.whoDisconnected = ip & ":" & port
+                    RaiseEvent whodiscon(Me.whoDisconnected)
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
     End Sub
     Public Shared Sub broadcastmessage(ByVal msg As String, Optional ByVal subclass As String = "")

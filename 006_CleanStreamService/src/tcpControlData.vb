@@ -155,36 +155,40 @@ Public Class tcpControlData
 
     Public Sub purgeConnected4010Client()
 
-        For i = 0 To AllConnectedClientList.Count - 1 Step 1
-            Dim tcpd As tcpControlData = AllConnectedClientList.Item(i)
-            Try
-                tcpd._client.Close()
-                tcpControlData.AllConnectedClients.Remove(tcpd.whoConnected)
+        SyncLock AllConnectedClientList
+            For i = 0 To AllConnectedClientList.Count - 1 Step 1
+                Dim tcpd As tcpControlData = AllConnectedClientList.Item(i)
+                Try
+                    tcpd._client.Close()
+                    tcpControlData.AllConnectedClients.Remove(tcpd.whoConnected)
 
-                Me.whoDisconnected = tcpd.whoConnected
-                RaiseEvent whodiscon(whoDisconnected)
-            Catch ex As Exception
+                    Me.whoDisconnected = tcpd.whoConnected
+                    RaiseEvent whodiscon(whoDisconnected)
+                Catch ex As Exception
 
-            End Try
-        Next
-        AllConnectedClientList.Clear()
+                End Try
+            Next
+            AllConnectedClientList.Clear()
+        End SyncLock
 
     End Sub
 
     Public Sub disconnectConnected4010Client(ip As String, port As String)
 
-        For i = 0 To AllConnectedClientList.Count - 1 Step 1
-            Dim tcpd As tcpControlData = AllConnectedClientList.Item(i)
-            If tcpd.whoConnected = (ip + ":" + port) Then
-                tcpd._client.Close()
-                tcpControlData.AllConnectedClients.Remove(ip + ":" + port)
-                AllConnectedClientList.RemoveAt(i)
+        SyncLock AllConnectedClientList
+            For i = 0 To AllConnectedClientList.Count - 1 Step 1
+                Dim tcpd As tcpControlData = AllConnectedClientList.Item(i)
+                If tcpd.whoConnected = (ip + ":" + port) Then
+                    tcpd._client.Close()
+                    tcpControlData.AllConnectedClients.Remove(ip + ":" + port)
+                    AllConnectedClientList.RemoveAt(i)
 
-                Me.whoDisconnected = ip + ":" + port
-                RaiseEvent whodiscon(whoDisconnected)
-                Exit For
-            End If
-        Next
+                    Me.whoDisconnected = ip + ":" + port
+                    RaiseEvent whodiscon(whoDisconnected)
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
     End Sub
 
