@@ -285,5 +285,52 @@ namespace CleanStream.Tests.HLSTests
                 CultureInfo.CurrentCulture = culture;
             }
         }
+    
+
+        // Job: an S3 output (a local moto server, through the SDK's AWS_ENDPOINT_URL_S3) stores the
+        // playlist and segments; one enabled after segments came also stores its silence filler.
+        [Fact]
+        public void S3OutputEnabledLateStoresSegmentsAndSilence()
+        {
+            var listener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            listener.Start();
+            string endpoint = "http://127.0.0.1:" + ((System.Net.IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            var moto = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo(
+                Environment.GetEnvironmentVariable("MOTO_SERVER") ?? "moto_server", "-H 127.0.0.1 -p " + endpoint.Split(':')[2]) { UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true });
+            moto.BeginErrorReadLine();
+            moto.BeginOutputReadLine();
+            Environment.SetEnvironmentVariable("AWS_ENDPOINT_URL_S3", endpoint);
+            try
+            {
+                var client = new Amazon.S3.AmazonS3Client("key", "secret", new Amazon.S3.AmazonS3Config { ServiceURL = endpoint, ForcePathStyle = true });
+                string bucket = Unique("job").ToLowerInvariant().Replace("_", "-");
+                var clock = System.Diagnostics.Stopwatch.StartNew();
+                while (true)
+                {
+                    try { client.PutBucket(bucket); break; }
+                    catch (Exception) when (clock.ElapsedMilliseconds < 30000) { Thread.Sleep(500); }
+                }
+                using (var rig = new HlsRig(Unique("s3"), false, (CodecProfile.MP3, 128000)))
+                {
+                    var s3 = new HLSS3Output { RegionEndpoint = "us-east-1", Enabled = false, Name = "s3", BucketName = bucket, S3Directory = "live", S3AccessKey = "key", S3SecretKey = "secret" };
+                    s3.Init();
+                    rig.Packager.AddOutput(s3);
+                    rig.Feed(2.5, realTime: false);
+                    s3.Enabled = true;
+                    rig.Feed(2.5, realTime: false);
+                    Assert.True(s3.Flush(TimeSpan.FromSeconds(20)));
+                    var keys = client.ListObjects(bucket).S3Objects.Select(o => o.Key).ToList();
+                    Assert.Contains("live/" + rig.Encoder(CodecProfile.MP3).Name + ".m3u8", keys);
+                    Assert.Contains("live/" + rig.Encoder(CodecProfile.MP3).SilenceAssetName, keys);
+                    Assert.True(keys.Count(k => k.EndsWith(".mp3")) >= 3, string.Join(",", keys));
+                }
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("AWS_ENDPOINT_URL_S3", null);
+                moto.Kill();
+            }
+        }
     }
 }
