@@ -23,7 +23,6 @@ namespace HLS
 
 		private DateTime Start;
 		private byte[] middleBuffer;
-        private byte[] middleBufferBackup;
         private int middleBufferPosition = 0;
         // Per-segment totals, used to tell a segment with real content from one that holds
         // no completed codec frame.
@@ -381,10 +380,9 @@ namespace HLS
             // end throws and is caught in EncodeBytes, which ends that call.
             int middleBufferSize = (int)(2 * MediaSegmentDuration.TotalSeconds * waveProvider.WaveFormat.AverageBytesPerSecond);
             middleBuffer = new byte[middleBufferSize];
-            middleBufferBackup = new byte[middleBufferSize];
             Start = DateTime.Now;
             Runtime = TimeSpan.Zero;
-            // The new buffers start empty, so output buffered before the restart is dropped.
+            // The new buffer starts empty, so output buffered before the restart is dropped.
             middleBufferPosition = 0;
             segmentInputBytes = 0;
             segmentFrameCount = 0;
@@ -766,17 +764,11 @@ namespace HLS
 
             HLSSegment segment = new HLSSegment();
             // The segment gets its own copy, so the listed segments keep their audio while the
-            // buffers are written again.
+            // buffer is written again.
             segment.AudioPayload = new byte[middleBufferPosition];
             Buffer.BlockCopy(this.middleBuffer, 0, segment.AudioPayload, 0, middleBufferPosition);
             segment.PayloadSize = middleBufferPosition;
             middleBufferPosition = 0;
-
-            // Swap the buffers: the filled one becomes the spare and the spare one receives the
-            // next segment's output.
-            byte[] swap = this.middleBufferBackup;
-            this.middleBufferBackup = this.middleBuffer;
-            this.middleBuffer = swap;
 
             // Segment duration from the number of complete codec frames and the source rate;
             // falls back to consumed input bytes, then to payload size and bitrate.
