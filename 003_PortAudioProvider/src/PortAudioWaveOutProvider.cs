@@ -28,7 +28,7 @@ namespace PortAudioProvider
         private readonly object waveOutLock;
         private readonly SynchronizationContext syncContext;
         private GCHandle streamHandle;
-        private Stream inputStream;
+        private Stream outputStream;
         private IWaveProvider waveStream;
         private volatile PlaybackState playbackState;
         private AutoResetEvent callbackEvent;
@@ -51,7 +51,7 @@ namespace PortAudioProvider
 
         public static List<DeviceItem> GetAvailableOutputDevices()
         {
-            var inputDevices = new List<DeviceItem>();
+            var outputDevices = new List<DeviceItem>();
 
             try
             {
@@ -73,7 +73,7 @@ namespace PortAudioProvider
                             DeviceName = deviceInfo.name,
                             Device = deviceInfo
                         };
-                        inputDevices.Add(deviceItem);
+                        outputDevices.Add(deviceItem);
                     }
                 }
             }
@@ -82,7 +82,7 @@ namespace PortAudioProvider
                 Console.WriteLine("Error retrieving input devices: " + ex.Message);
             }
 
-            return inputDevices;
+            return outputDevices;
         }
         public PortAudioWaveOutProvider()
         {
@@ -157,13 +157,13 @@ namespace PortAudioProvider
 
                 var data = new OutputData(this.waveStream);
 
-                DeviceInfo inputDeviceInfo = PortAudio.GetDeviceInfo(DeviceNumber);
-                StreamParameters inputParams = new StreamParameters
+                DeviceInfo outputDeviceInfo = PortAudio.GetDeviceInfo(DeviceNumber);
+                StreamParameters outputParams = new StreamParameters
                 {
                     device = DeviceNumber,
                     channelCount = OutputWaveFormat.Channels,
                     sampleFormat = SampleFormat.Float32,
-                    suggestedLatency = inputDeviceInfo.defaultLowOutputLatency,
+                    suggestedLatency = outputDeviceInfo.defaultLowOutputLatency,
                     hostApiSpecificStreamInfo = IntPtr.Zero,
                 };
 
@@ -171,11 +171,11 @@ namespace PortAudioProvider
                 Stream.Callback outputCB = Callback;
                 // The stream runs at the provider's sample rate and channel count, 960 frames per
                 // buffer, as Float32.
-                inputStream = new Stream(null, outputParameters: inputParams, sampleRate: OutputWaveFormat.SampleRate, framesPerBuffer: 960, StreamFlags.ClipOff, outputCB, userData: data);
-                streamHandle = GCHandle.Alloc(inputStream);
+                outputStream = new Stream(null, outputParameters: outputParams, sampleRate: OutputWaveFormat.SampleRate, framesPerBuffer: 960, StreamFlags.ClipOff, outputCB, userData: data);
+                streamHandle = GCHandle.Alloc(outputStream);
                 // When the stream finishes by itself, Stop aborts it and releases its handle.
-                inputStream.SetFinishedCallback(StopPlaying);
-                Error err = inputStream.Start();
+                outputStream.SetFinishedCallback(StopPlaying);
+                outputStream.Start();
 
 
 
@@ -188,9 +188,9 @@ namespace PortAudioProvider
             {
                 // Runs on PortAudio's thread, which cannot abort its own stream: after Stop there is
                 // nothing left to do; when the source ended, Stop runs on another thread.
-                Stream ended = inputStream;
+                Stream ended = outputStream;
                 if (playbackState != PlaybackState.Stopped)
-                    ThreadPool.QueueUserWorkItem(_ => { if (inputStream == ended) Stop(); });
+                    ThreadPool.QueueUserWorkItem(_ => { if (outputStream == ended) Stop(); });
 
             }
             catch (Exception ex)
@@ -203,19 +203,19 @@ namespace PortAudioProvider
         {
             try
             {
-                if (inputStream != null)
-                    inputStream.Abort();
+                if (outputStream != null)
+                    outputStream.Abort();
             }
             catch (Exception ex)
             {
                 Console.WriteLine("Error stopping recording: " + ex.Message);
             }
-            // After the first call inputStream is null, so later calls neither abort nor free
+            // After the first call outputStream is null, so later calls neither abort nor free
             // again.
-            if (inputStream != null)
+            if (outputStream != null)
             {
                 streamHandle.Free();
-                inputStream = null;
+                outputStream = null;
             }
         }
 
