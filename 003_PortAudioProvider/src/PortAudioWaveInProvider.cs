@@ -91,7 +91,7 @@ namespace PortAudioProvider
             get { return _waveFormat; }
             set { _waveFormat = value; } 
         }
-        bool isPlaying = false;
+        bool isRecording = false;
         public void Dispose()
         {
             StopRecording();
@@ -144,8 +144,8 @@ namespace PortAudioProvider
             // When the stream finishes, this aborts it, raises RecordingStopped and then releases
             // the handle.
             inputStream.SetFinishedCallback(StopRecording);
-            Error err = inputStream.Start();
-            isPlaying = true;
+            inputStream.Start();
+            isRecording = true;
         }
 
         private void RaiseRecordingStoppedEvent(Exception e)
@@ -200,7 +200,7 @@ namespace PortAudioProvider
                 stream.Abort();
                 streamHandle.Free();
             }
-            isPlaying = false;
+            isRecording = false;
         }
 
 
