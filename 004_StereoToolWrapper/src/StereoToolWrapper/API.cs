@@ -90,8 +90,8 @@ namespace StereoToolWrapper
                 var fields = typeof(API).GetFields(BindingFlags.Static | BindingFlags.NonPublic);
                 foreach (var field in fields)
                 {
-                    var name = (string)field.Name;
-                    var type = (Type)field.FieldType;
+                    var name = field.Name;
+                    var type = field.FieldType;
                     var symbol = LibraryLoader.ResolveSymbol(image, name);
                     if (symbol == IntPtr.Zero)
                     {

@@ -94,7 +94,7 @@ namespace StereoToolWrapper
                 {
                     if (stereotool != null)
                     {
-                        return stereotool.WebPort; ;
+                        return stereotool.WebPort;
 
                     }
                     else return webport;
