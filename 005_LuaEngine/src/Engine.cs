@@ -57,7 +57,7 @@ namespace LuaEngine
             state.State.Encoding = System.Text.Encoding.UTF8;
             state.LoadCLRPackage();
 
-            // This must run before import is replaced on line 62, or the LuaEngine types will not
+            // This must run before import is replaced below, or the LuaEngine types will not
             // be reachable from scripts.
             state.DoString("import ('LuaEngine')", "chunk");
 
@@ -266,8 +266,7 @@ namespace LuaEngine
 
             // Only one Axia receiver is allowed. GetGPI, GetGPO and GetCFGGPO always use the first
             // one they find.
-            if (rx.GetType() == typeof(AxiaRxDataChannel) &&
-                rx.GetType() == typeof(AxiaRxDataChannel))
+            if (rx.GetType() == typeof(AxiaRxDataChannel))
             {
                 if (dataChannelReceives.Values.Any(arx => arx.GetType() == typeof(AxiaRxDataChannel)))
                 {
@@ -642,7 +641,7 @@ namespace LuaEngine
                                                                         (s.DataReceiverId == -1 || s.DataReceiverId.Equals(source.Id)) &&
                                                                         s.Callback == AvailableCallbacks.DataReceivedUtf8);
 
-                // Process 'DataReceievdUtf8' scripts
+                // Process 'DataReceivedUtf8' scripts
                 if (utf8Scripts.Count() > 0)
                 {
                     string utf8String = Encoding.UTF8.GetString(e.Data, 0, e.Length);
