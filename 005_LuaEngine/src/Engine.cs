@@ -181,10 +181,10 @@ namespace LuaEngine
                 Log("[LuaEngine] - Exception occured while executing onstop: " + ex.ToString());
             }
 
-            foreach (IDataChannelReceive dcr in dataChannelReceives.Values)
+            foreach (IDataChannelReceive receiver in dataChannelReceives.Values)
             {
 
-                dcr?.Disconnect();
+                receiver?.Disconnect();
             }
 
             // Disposing a timer stops any pending delayed metadata or UDP send from firing after
@@ -350,13 +350,13 @@ namespace LuaEngine
             packagers[packager.Id] = packager;
         }
         /// <summary>
-        /// Adds Packager for lua control. 
+        /// Adds Encoder for lua control. 
         /// </summary>
-        /// <param name="packager"></param>
-        public void AddEncoder(IAudioDevice packager)
+        /// <param name="encoder"></param>
+        public void AddEncoder(IAudioDevice encoder)
         {
             // Encoders are keyed by Id but looked up by Name in GetProcessorLatency.
-            encoders[packager.Id] = packager;
+            encoders[encoder.Id] = encoder;
         }
         /// <summary>
         /// Removes a packager added with AddPackager, unless another one has since taken its Id.
@@ -706,12 +706,12 @@ namespace LuaEngine
                 // trigger these scripts.
                 if (sender.GetType() == typeof(AxiaRxDataChannel))
                 {
-                    var pyramidScripts = scripts.Values.Where(s => s.Enabled &&
+                    var axiaScripts = scripts.Values.Where(s => s.Enabled &&
                                   (s.DataReceiverId == -1 || s.DataReceiverId.Equals(source.Id)) &&
                                   s.Callback == AvailableCallbacks.AxiaDataReceived);
 
                     // Process 'AxiaDataReceived' scripts
-                    foreach (var script in pyramidScripts)
+                    foreach (var script in axiaScripts)
                     {
                         lock (script)
                         {
@@ -1295,10 +1295,10 @@ namespace LuaEngine
             // The engine does not send mail itself. It only raises the event for a subscriber.
             EmailEvent?.Invoke(this, new EmailEventArgs { Subject = Subject, MessageBody = MessageBody, ToAddess = ToAddress });
         }
-        public int GetProcessorLatency(string id)
+        public int GetProcessorLatency(string name)
         {
             // Encoders are matched by Name. An unknown name gives latency 0.
-            var encoder = encoders.Values.FirstOrDefault(arx => arx.Name == id);
+            var encoder = encoders.Values.FirstOrDefault(device => device.Name == name);
 
             if (encoder != null)
             {
@@ -1309,11 +1309,11 @@ namespace LuaEngine
                 return 0;
             }
         }
-        public long GetProcessorLatencyMs(string id)
+        public long GetProcessorLatencyMs(string name)
         {
             // Converts samples to ms at 48 kHz. For example, 96 samples give 2 ms. Integer
             // division truncates, so 47 samples give 0.
-            return GetProcessorLatency(id) * 1000L / 48000L;
+            return GetProcessorLatency(name) * 1000L / 48000L;
         }
 
         /// <summary>
