@@ -73,7 +73,7 @@ namespace HLS
 
         private bool markSegments;
 
-        // --- Scheduled SCTE-35 splices (issue #15) -------------------
+        // --- Scheduled SCTE-35 splices -------------------
         //
         // ScheduleSplice books a break ahead of time: an announcement goes
         // out before the booked time, then a CUE-OUT/CUE-IN pair is marked
@@ -625,7 +625,7 @@ namespace HLS
         {
             try
             {
-                DateTime self = DateTime.UtcNow;
+                DateTime nowUtc = DateTime.UtcNow;
                 // Records are read in journal order, so the last SPLICE- record for each event id
                 // is its latest state.
                 Dictionary<long, MarkerEvent> last = new Dictionary<long, MarkerEvent>();
@@ -647,7 +647,7 @@ namespace HLS
                     DateTime spliceUtc = ev.SpliceUtc.Value;
                     // A booking whose time has passed is not fired late on startup. The id range
                     // check guards the cast from long to uint just below.
-                    if (spliceUtc <= self || ev.EventId < 1 || ev.EventId > uint.MaxValue)
+                    if (spliceUtc <= nowUtc || ev.EventId < 1 || ev.EventId > uint.MaxValue)
                         continue;
 
                     uint eventId = (uint)ev.EventId;
@@ -658,7 +658,7 @@ namespace HLS
                         DurationSec = ev.DurationSec,
                         Revision = ev.Revision,
                         CreatedUtc = ev.Utc,
-                        UpdatedUtc = self,
+                        UpdatedUtc = nowUtc,
                     };
                     // The id allocator is moved past every restored id, so new auto ids do not
                     // clash with them.
@@ -715,7 +715,7 @@ namespace HLS
                         if (!signal.Cancel)
                             signal.OffsetSec = (signal.SpliceUtc - DateTime.UtcNow).TotalSeconds;
 
-                double markSpeed = sourceStream.WaveFormat.AverageBytesPerSecond;
+                double bytesPerSecond = sourceStream.WaveFormat.AverageBytesPerSecond;
 
                 double elapsedBreakSeconds = 0;
                 
@@ -723,12 +723,12 @@ namespace HLS
                 // 30s break with 20s left gives 10s. With no timed break, -1 is passed to the
                 // encoders instead.
                 if (markingBytes > 0) 
-                    elapsedBreakSeconds = (markingBytes - markingBytesRemaining) / markSpeed;
+                    elapsedBreakSeconds = (markingBytes - markingBytesRemaining) / bytesPerSecond;
 
                 foreach (HLSEncoder encoder in encoders.Values) {  
                     if (encoder.Enabled) {
                         if (markingBytes > 0) {
-                            encoder.Package(markSegments, title,  markingBytes / markSpeed, elapsedBreakSeconds, currentCue, signals);                        
+                            encoder.Package(markSegments, title,  markingBytes / bytesPerSecond, elapsedBreakSeconds, currentCue, signals);                        
                         }
                         else {
                             encoder.Package(markSegments, title, -1, -1, currentCue, signals);
@@ -789,7 +789,7 @@ namespace HLS
                 return -1;
             
             string ProfileName;
-            if (profile == CodecProfile.mp3)
+            if (profile == CodecProfile.MP3)
             {
                 ProfileName = "MP3";
             }
@@ -854,17 +854,17 @@ namespace HLS
             return outputs.Keys.Max() + 1;
         }
 
-        public void DeleteEncoding(int encoderGuid)
+        public void DeleteEncoding(int encoderId)
         {
             lock (_encodeMutex) {
-                if (!encoders.ContainsKey (encoderGuid))
+                if (!encoders.ContainsKey (encoderId))
                     return;
 
-                HLSEncoder encoder = encoders [encoderGuid];
+                HLSEncoder encoder = encoders [encoderId];
 
                 Logger?.Info ("[HLSPackager] -[" + Name + "] - removing encoder " + encoder.Name);
 
-                encoders.Remove (encoderGuid);
+                encoders.Remove (encoderId);
                 // The encoder is disposed under the mutex, so Package cannot be using it at that
                 // moment.
                 encoder.Dispose ();
@@ -1376,14 +1376,14 @@ namespace HLS
                 // Segment boundary: normally inputBytesPerSegment bytes. While
                 // a break is being marked the final chunk may be a smaller
                 // remainder, so the segment closes where the break ends.
-                int SegSize = Math.Min (inputBytesPerSegment,
+                int segmentSize = Math.Min (inputBytesPerSegment,
                     markingBytesRemaining > 0 ? markingBytesRemaining : inputBytesPerSegment);
 
                 // Tail fold: when the break has more than one segment left and what would remain
                 // after this segment is under 18% of a segment, the whole remainder becomes this
                 // segment. Example at 5s segments of 16-bit stereo 44.1kHz (176400 B/s, 882000 B
                 // per segment): 5.5s remaining is 970200 B, the 88200 B tail is under 158760 B, so
-                // SegSize becomes 970200.
+                // segmentSize becomes 970200.
                 if (markingBytesRemaining > inputBytesPerSegment
                     && markingBytesRemaining - inputBytesPerSegment < inputBytesPerSegment * MaxBreakTailFraction)
                 {
@@ -1392,19 +1392,19 @@ namespace HLS
                     // break finish inside the segment in progress. The
                     // segment runs long, but the break does not land
                     // half-packaged on top of the next one.
-                    SegSize = markingBytesRemaining;
+                    segmentSize = markingBytesRemaining;
                 }
 
-                int Bytes2read = Math.Min (ByteCount, SegSize - segmentByteCount);
+                int bytesToRead = Math.Min (ByteCount, segmentSize - segmentByteCount);
                 // Never request more than readBuffer can hold.
-                Bytes2read = Math.Min (Bytes2read, readBuffer.Length);
+                bytesToRead = Math.Min (bytesToRead, readBuffer.Length);
 
-                int bytesRead = sourceStream.Read (readBuffer, 0, Bytes2read);
+                int bytesRead = sourceStream.Read (readBuffer, 0, bytesToRead);
                 ByteCount -= bytesRead;
                 segmentByteCount += bytesRead;
                 // A short read still counts only the bytes actually read. If the source keeps
                 // returning 0, ByteCount never drops and the loop keeps calling Read.
-                if (bytesRead != Bytes2read)
+                if (bytesRead != bytesToRead)
                     Logger?.Error ("[HLSPackager] -[" + Name + "] - Input buffer underfilled");
 
                 // Under the mutex, as encoders are added and deleted under it.
@@ -1427,7 +1427,7 @@ namespace HLS
                 // Package runs only once the segment is full. An underfilled Read leaves
                 // segmentByteCount short, and the loop reads again with whatever ByteCount is
                 // left.
-                if (segmentByteCount >= SegSize) {
+                if (segmentByteCount >= segmentSize) {
                     Package ();
                 }
             }
@@ -1508,7 +1508,7 @@ namespace HLS
         }
 
         /// <summary>
-        /// The SPLICE key drives scheduled splices (issue #15). Values are a
+        /// The SPLICE key drives scheduled splices. Values are a
         /// semicolon or ampersand separated list of key=value pairs:
         /// 
         ///   SPLICE=ACTION=OUT;ID=44012;AT=2025-01-21T10:30:00Z;DURATION=30000
