@@ -446,12 +446,12 @@ namespace HLS
                     }.GetBytes();
                     ms.Write(silenceId3, 0, silenceId3.Length);
 
-                    int produced = 0;
+                    int consumed = 0;
                     int frameCount = 0;
                     int safety = 10000;
                     // Counts consumed input, not output. The safety counter caps the loop at 10000
                     // iterations if the encoder keeps consuming without finishing.
-                    while (produced < segmentBytes && safety-- > 0)
+                    while (consumed < segmentBytes && safety-- > 0)
                     {
                         int bytesProduced = 0;
                         int bytesConsumed = 0;
@@ -462,7 +462,7 @@ namespace HLS
                         if (bytesConsumed == 0 && bytesProduced == 0)
                             break;
 
-                        produced += bytesConsumed; // consumed input advances by frame duration
+                        consumed += bytesConsumed; // consumed input advances by frame duration
                         if (bytesProduced > 0)
                         {
                             ms.Write(outBuffer, 0, bytesProduced);
@@ -545,7 +545,7 @@ namespace HLS
         {
             // Version 4 only when the playlist carries #EXT-X-DATERANGE cue metadata; otherwise 3.
             int hlsVersion = CurrentSegments.Any(s => s.AdditionalManifestStrings.Any(m => m.StartsWith("#EXT-X-DATERANGE", StringComparison.Ordinal))) ? 4 : 3;
-            String Data = "#EXTM3U\r\n"
+            String playlist = "#EXTM3U\r\n"
                 + String.Format("#EXT-X-VERSION:{0}\r\n", hlsVersion)
                 + String.Format("#EXT-X-MEDIA-SEQUENCE:{0}\r\n", (CurrentSegments.Count > 0 ? CurrentSegments.Peek() : null)?.SegmentIndex)
                 + "#EXT-X-TARGETDURATION:" + ((int)MediaSegmentDuration.TotalSeconds+1).ToString() + "\r\n";
@@ -556,7 +556,7 @@ namespace HLS
             // With an empty window the tag is left out entirely.
             if (firstLive != null)
             {
-                Data += String.Format("#EXT-X-DISCONTINUITY-SEQUENCE:{0}\r\n", firstLive.LiveDiscontinuitySequence);
+                playlist += String.Format("#EXT-X-DISCONTINUITY-SEQUENCE:{0}\r\n", firstLive.LiveDiscontinuitySequence);
             }
 
             foreach (HLSSegment segment in CurrentSegments)
@@ -571,9 +571,9 @@ namespace HLS
                 }
                 segmentData += GetSegmentName(segment) + "\r\n";
 
-                Data += segmentData;
+                playlist += segmentData;
             }
-            return Data;
+            return playlist;
         }
 
         /// <summary>
@@ -607,9 +607,9 @@ namespace HLS
             if (prior == null)
             {
                 // Empty archive: start past the number of slots the retention window can hold.
-                long converge = (long)Math.Ceiling(ArchiveRetention.TotalSeconds / MediaSegmentDuration.TotalSeconds) + 1;
-                segment.SequenceShift = converge;
-                segment.DiscontinuitySequence = converge;
+                long startSequence = (long)Math.Ceiling(ArchiveRetention.TotalSeconds / MediaSegmentDuration.TotalSeconds) + 1;
+                segment.SequenceShift = startSequence;
+                segment.DiscontinuitySequence = startSequence;
                 return;
             }
 
@@ -772,7 +772,6 @@ namespace HLS
 
             // Segment duration from the number of complete codec frames and the source rate;
             // falls back to consumed input bytes, then to payload size and bitrate.
-            int consumedBytes = segmentInputBytes;
             int avgBytesPerSec = this.waveProvider.WaveFormat.AverageBytesPerSecond;
             int encoderFrameSize = (Encoder != null) ? Encoder.FrameSize : -1;
             if (encoderFrameSize > 0 && avgBytesPerSec > 0)
@@ -784,7 +783,7 @@ namespace HLS
             }
             else if (avgBytesPerSec > 0)
             {
-                segment.SegmentLength = (double)consumedBytes / (double)avgBytesPerSec;
+                segment.SegmentLength = (double)segmentInputBytes / (double)avgBytesPerSec;
             }
             else
             {
