@@ -101,7 +101,7 @@ namespace HLS.SCTE35
         {
             var r = new SpliceInfoSection
             {
-                SpliceCommandType = 5,
+                SpliceCommandType = SpliceCommand.SpliceInsertType,
                 Tier = 0xFFF,
                 PTSAdjustment = 0,
                 SAPType = 3
@@ -170,7 +170,7 @@ namespace HLS.SCTE35
         /// </summary>
         public SpliceRequest ToCancel()
         {
-            var c = new SpliceRequest
+            return new SpliceRequest
             {
                 EventId = this.EventId,
                 Cancel = true,
@@ -184,7 +184,6 @@ namespace HLS.SCTE35
                 Revision = this.Revision, // Its cancel message for the same request, so revision is same
                 IsAnnouncement = this.IsAnnouncement // Same request, so same announcement status
             };
-            return c;
         }
 
         /// <summary>
