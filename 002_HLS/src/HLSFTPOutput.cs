@@ -45,7 +45,7 @@ namespace HLS {
         }
         public int Id { get; set; } = -1;
         public string Type {
-            get { return GetType().Name.ToString(); }
+            get { return GetType().Name; }
         }
         private Queue<(String, DateTime)> queue = new Queue<(String, DateTime)>();
         public Queue<(string, DateTime)> Queue {

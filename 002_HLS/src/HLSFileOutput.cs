@@ -21,7 +21,7 @@ namespace HLS
         public string Name { get; set; }
         public bool Enabled { get; set; } = true;
         public int Id { get; set; } = -1;
-        public string Type { get => GetType().Name.ToString(); }
+        public string Type { get => GetType().Name; }
 
         private Queue<(string, DateTime)> queue = new Queue<(string, DateTime)>();
         public Queue<(string, DateTime)> Queue => queue;

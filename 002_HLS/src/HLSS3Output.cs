@@ -73,7 +73,7 @@ namespace HLS {
             get { return Amazon.RegionEndpoint.EnumerableAllRegions.Select(ep => ep.SystemName); }
         }
         public string Type {
-            get { return GetType().Name.ToString(); }
+            get { return GetType().Name; }
         }
         public void Dispose() {
             // Throws if Init was never called, since the transfer utility is created only there.

@@ -22,7 +22,7 @@ namespace HLS
         public string UserName { get; set; }
         public string Password { get; set; }
         public int Port { get; set; } = 22;
-        public string Type { get => GetType().Name.ToString(); }
+        public string Type { get => GetType().Name; }
         private SftpClient _client;
         public bool Enabled { get; set; } = true;
 
@@ -71,21 +71,21 @@ namespace HLS
         /// </summary>
         public void SegmentChangedEventHandler(object source, SegmentChangedEventArgs args)
         {
-            HLSEncoder Encoder = (HLSEncoder)source;
+            HLSEncoder encoder = (HLSEncoder)source;
             switch (args.ChangeType)
             {
                 case ChangeType.Added:
-                    MemoryStream str =new MemoryStream(args.Segment.GetBytes());
+                    MemoryStream stream = new MemoryStream(args.Segment.GetBytes());
                     // The upload runs synchronously on the thread raising the event, so a slow
                     // server holds up that thread.
                     try
                     { 
-                        _client.UploadFile(str, OutputDirectory + "/" + Encoder.GetSegmentName(args.Segment));
-                        HLSPackager.Logger?.Info($"[HLSSFTPOutput] - [{Name}] - Segment {Encoder.GetSegmentName(args.Segment)} uploaded to SFTP Site");
+                        _client.UploadFile(stream, OutputDirectory + "/" + encoder.GetSegmentName(args.Segment));
+                        HLSPackager.Logger?.Info($"[HLSSFTPOutput] - [{Name}] - Segment {encoder.GetSegmentName(args.Segment)} uploaded to SFTP Site");
                     }
                     catch (Exception ex)
                     {
-                        HLSPackager.Logger?.Error("SFTP: " + Name + " - Failed to write segment " + Encoder.GetSegmentName(args.Segment), ex);
+                        HLSPackager.Logger?.Error("SFTP: " + Name + " - Failed to write segment " + encoder.GetSegmentName(args.Segment), ex);
 
                     }
                     break;
@@ -93,12 +93,12 @@ namespace HLS
                 case ChangeType.Removed:
                     try
                     { 
-                        _client.DeleteFile(OutputDirectory + "/" + Encoder.GetSegmentName(args.Segment));
-                        HLSPackager.Logger?.Info($"[HLSSFTPOutput] - [{Name}] - Segment {Encoder.GetSegmentName(args.Segment)} Delete from SFTP Site");
+                        _client.DeleteFile(OutputDirectory + "/" + encoder.GetSegmentName(args.Segment));
+                        HLSPackager.Logger?.Info($"[HLSSFTPOutput] - [{Name}] - Segment {encoder.GetSegmentName(args.Segment)} Delete from SFTP Site");
                     }
                     catch (Exception ex)
                     {
-                        HLSPackager.Logger?.Error("SFTP: " + Name + " - Failed to delete segment " + Encoder.GetSegmentName(args.Segment), ex);
+                        HLSPackager.Logger?.Error("SFTP: " + Name + " - Failed to delete segment " + encoder.GetSegmentName(args.Segment), ex);
                     }
                     break;
             }
@@ -109,10 +109,10 @@ namespace HLS
         /// </summary>
         public void WritePlaylist(string name, string body)
         {
-            MemoryStream str = new MemoryStream(Encoding.ASCII.GetBytes(body));
+            MemoryStream stream = new MemoryStream(Encoding.ASCII.GetBytes(body));
             try
             {
-                _client.UploadFile(str, OutputDirectory + "/" + name);
+                _client.UploadFile(stream, OutputDirectory + "/" + name);
                 HLSPackager.Logger?.Info($"[HLSSFTPOutput] - [{Name}] - Playlist {name} uploaded to SFTP Site");
             }
             catch (Exception ex)

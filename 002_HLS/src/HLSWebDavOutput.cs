@@ -16,7 +16,7 @@ namespace HLS
 
         public string UserName { get; set; }
         public string Password { get; set; }
-        public string Type { get => GetType().Name.ToString(); }
+        public string Type { get => GetType().Name; }
         private WebDavClient _client;
         public bool Enabled { get; set; } = true;
 
@@ -69,37 +69,37 @@ namespace HLS
         /// </summary>
         public void SegmentChangedEventHandler(object source, SegmentChangedEventArgs args)
         {
-            HLSEncoder Encoder = (HLSEncoder)source;
+            HLSEncoder encoder = (HLSEncoder)source;
             switch (args.ChangeType)
             {
                 case ChangeType.Added:
-                    MemoryStream str = new MemoryStream(args.Segment.GetBytes());
-                    _client.PutFile(Encoder.GetSegmentName(args.Segment), str).ContinueWith(task =>
+                    MemoryStream stream = new MemoryStream(args.Segment.GetBytes());
+                    _client.PutFile(encoder.GetSegmentName(args.Segment), stream).ContinueWith(task =>
                     {
                         if (task.Exception != null)
                         {
-                            HLSPackager.Logger?.Error("WebDav: " + Name + " - Failed to write segment " + Encoder.GetSegmentName(args.Segment), task.Exception);
+                            HLSPackager.Logger?.Error("WebDav: " + Name + " - Failed to write segment " + encoder.GetSegmentName(args.Segment), task.Exception);
                         }
                         else
                         {
                             if (!task.Result.IsSuccessful) {
-                                HLSPackager.Logger?.Warn("WebDav: " + Name + " - Failed to write segment " + Encoder.GetSegmentName(args.Segment) + " Response: " + task.Result.StatusCode + " " + task.Result.Description, task.Exception);
+                                HLSPackager.Logger?.Warn("WebDav: " + Name + " - Failed to write segment " + encoder.GetSegmentName(args.Segment) + " Response: " + task.Result.StatusCode + " " + task.Result.Description, task.Exception);
                             }
                         }
                     });
                     break;
 
                 case ChangeType.Removed:
-                    _client.Delete(Encoder.GetSegmentName(args.Segment)).ContinueWith(task =>
+                    _client.Delete(encoder.GetSegmentName(args.Segment)).ContinueWith(task =>
                     {
                         if (task.Exception != null)
                         {
-                            HLSPackager.Logger?.Error("WebDav: " + Name + " - Failed to delete segment " + Encoder.GetSegmentName(args.Segment), task.Exception);
+                            HLSPackager.Logger?.Error("WebDav: " + Name + " - Failed to delete segment " + encoder.GetSegmentName(args.Segment), task.Exception);
                         }
                         else
                         {
                             if (!task.Result.IsSuccessful) {
-                                HLSPackager.Logger?.Warn("WebDav: " + Name + " - Failed to delete segment " + Encoder.GetSegmentName(args.Segment) + " Response: " + task.Result.StatusCode + " " + task.Result.Description, task.Exception);
+                                HLSPackager.Logger?.Warn("WebDav: " + Name + " - Failed to delete segment " + encoder.GetSegmentName(args.Segment) + " Response: " + task.Result.StatusCode + " " + task.Result.Description, task.Exception);
                             }
                         }
                     });
@@ -112,8 +112,8 @@ namespace HLS
         /// </summary>
         public void WritePlaylist(string name, string body)
         {
-            MemoryStream str = new MemoryStream(Encoding.ASCII.GetBytes(body));
-            _client.PutFile(name, str).ContinueWith(task =>
+            MemoryStream stream = new MemoryStream(Encoding.ASCII.GetBytes(body));
+            _client.PutFile(name, stream).ContinueWith(task =>
             {
                 if (task.Exception != null)
                 {
