@@ -133,7 +133,7 @@ namespace HLS
                 DateTime afterLookup = targetLookup.AddSeconds((segmentsAfter + 1) * segmentSeconds);
 
                 // Walk the window in order, filling each gap before a segment with token asset slots.
-                bool hitExtra = false;
+                bool pastWindow = false;
 
                 for (int index = 0; index < realElements.Count; ++index)
                 {
@@ -166,7 +166,7 @@ namespace HLS
                         if (gapStart >= afterLookup)
                         {
                             // The gap lies beyond the window: nothing further is emitted.
-                            hitExtra = true;
+                            pastWindow = true;
                             break;
                         }
 
@@ -187,7 +187,7 @@ namespace HLS
                         });
                     }
 
-                    if (hitExtra)
+                    if (pastWindow)
                     {
                         break;
                     }
