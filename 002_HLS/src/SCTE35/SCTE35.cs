@@ -99,7 +99,7 @@ namespace HLS.SCTE35
         /// </summary>
         public SpliceInfoSection Build(double ptsClockSec)
         {
-            var r = new SpliceInfoSection
+            var section = new SpliceInfoSection
             {
                 SpliceCommandType = SpliceCommand.SpliceInsertType,
                 Tier = 0xFFF,
@@ -107,7 +107,7 @@ namespace HLS.SCTE35
                 SAPType = 3
             };
 
-            var c = new SpliceCommandInsert
+            var insert = new SpliceCommandInsert
             {
                 SpliceEventID = EventId,
                 SpliceEventCancelIndicator = Cancel
@@ -117,34 +117,34 @@ namespace HLS.SCTE35
             // field set on this request is ignored.
             if (!Cancel)
             {
-                c.OutOfNetworkIndicator = OutOfNetwork;
-                c.ProgramSpliceFlag = true;
-                c.SpliceImmediateFlag = Immediate;      // <- key: true => NO splice_time field
-                c.DurationFlag = DurationSec > 0;
-                c.EventIdComplianceflag = true;
+                insert.OutOfNetworkIndicator = OutOfNetwork;
+                insert.ProgramSpliceFlag = true;
+                insert.SpliceImmediateFlag = Immediate;      // <- key: true => NO splice_time field
+                insert.DurationFlag = DurationSec > 0;
+                insert.EventIdComplianceflag = true;
 
                 // Break length is in 90 kHz ticks, so 30 s becomes 2,700,000 ticks.
-                if (c.DurationFlag)
-                    c.BreakDuration = new BreakDuration((ulong)Math.Round(DurationSec * 90000.0), true);
+                if (insert.DurationFlag)
+                    insert.BreakDuration = new BreakDuration((ulong)Math.Round(DurationSec * 90000.0), true);
 
                 // Without a splice time, the message takes effect as soon as it is received.
                 if (!Immediate)
                 {
                     // Only include splice_time (and offset) for delayed / "timed" signals
-                    c.SpliceTime = new SpliceTime
+                    insert.SpliceTime = new SpliceTime
                     {
                         TimeSpecifiedFlag = true,
                         PTSTime = PtsFromSeconds(ptsClockSec + OffsetSec)
                     };
                 }
 
-                c.UniqueProgramID = UniqueProgramId;
-                c.AvailNum = AvailNum;
-                c.AvailsExpected = AvailsExpected;
+                insert.UniqueProgramID = UniqueProgramId;
+                insert.AvailNum = AvailNum;
+                insert.AvailsExpected = AvailsExpected;
             }
 
-            r.SpliceCommand = c;
-            return r.Seal();
+            section.SpliceCommand = insert;
+            return section.Seal();
         }
 
         /// <summary>
