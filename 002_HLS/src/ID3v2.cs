@@ -42,22 +42,21 @@ namespace HLS
         /// </summary>
         internal byte[] GetBytes()
         {
-            int payload_length = 0;
+            int payloadLength = 0;
             byte[][] frames = new byte[Frames.Count][];
             for (int i = 0; i < Frames.Count; i++)
             {
-                ID3Frame frame = Frames[i];
-                frames[i] = frame.GetBytes();
-                payload_length += frames[i].Length;
+                frames[i] = Frames[i].GetBytes();
+                payloadLength += frames[i].Length;
             }
             byte[] header = new byte[10];
             System.Buffer.BlockCopy(id3bytes, 0, header, 0, 3);
             System.Buffer.BlockCopy(Version.GetBytes(), 0, header, 3, 2);
             // Only the low 8 bits of Flags are kept.
             header[5] = (byte)Flags;
-            System.Buffer.BlockCopy(GetSynchSafeIntBytes(payload_length), 0, header, 6, 4);
+            System.Buffer.BlockCopy(GetSynchSafeIntBytes(payloadLength), 0, header, 6, 4);
 
-            byte[] output = new byte[10 + payload_length];
+            byte[] output = new byte[10 + payloadLength];
             int offset = 0;
             System.Buffer.BlockCopy(header, 0, output, 0, 10);
             offset += 10;
