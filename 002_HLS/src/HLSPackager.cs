@@ -788,18 +788,18 @@ namespace HLS
             if (profile == CodecProfile.unknown)
                 return -1;
             
-            string ProfileName;
+            string profileName;
             if (profile == CodecProfile.MP3)
             {
-                ProfileName = "MP3";
+                profileName = "MP3";
             }
             else
             {
                 FDKAAC.AACModes mode = CodecProfileLookup.ProfileToFDKMode(profile);
-                ProfileName = mode.ToString();
+                profileName = mode.ToString();
             }
 
-            string encoderName = $"{Name}_{ProfileName}_{Bitrate}";
+            string encoderName = $"{Name}_{profileName}_{Bitrate}";
             
             Logger?.Info ("[HLSPackager] -[" + Name + "] -  adding encoder " + encoderName);
 

@@ -93,8 +93,8 @@ namespace HLS
             // 1 before and 4 after; a window of 3 gives 0 before and 2 after.
             int segmentsAfter = Math.Min(SegmentsAfterTarget, windowSize - 1);
             int segmentsBefore = windowSize - 1 - segmentsAfter;
-            int iTarget;
-            List<SegmentMetadata> realElements = archive.GetWindowAt(targetLookup, segmentsBefore, segmentsAfter, out iTarget);
+            int targetPos;
+            List<SegmentMetadata> realElements = archive.GetWindowAt(targetLookup, segmentsBefore, segmentsAfter, out targetPos);
 
             List<Item> items = new List<Item>();
 
