@@ -23,7 +23,7 @@ namespace FingerPrintIdentifier
 
         private InMemoryModelService modelService;
 
-        private BufferedWaveProvider bufferedSampleProvider;
+        private BufferedWaveProvider bufferedWaveProvider;
 
         private ISampleProvider resampler;
 
@@ -43,9 +43,8 @@ namespace FingerPrintIdentifier
         /// </summary>
         public int Read(float[] buffer, int offset, int count)
         {
-            int samplesRead = 0;
             float[] arr = new float[count];
-            samplesRead = Source.Read(arr, 0, count);
+            int samplesRead = Source.Read(arr, 0, count);
             System.Buffer.BlockCopy(arr, 0, buffer, offset * 4, samplesRead * 4);
             Array.Clear(buffer, offset + samplesRead, count - samplesRead);
 
@@ -54,7 +53,7 @@ namespace FingerPrintIdentifier
             var bufferToByte = new WaveBuffer(samplesRead * 4);
             System.Buffer.BlockCopy(arr, 0, bufferToByte.FloatBuffer, 0, samplesRead * 4);
 
-            bufferedSampleProvider.AddSamples(bufferToByte.ByteBuffer, 0, (samplesRead * 4));
+            bufferedWaveProvider.AddSamples(bufferToByte.ByteBuffer, 0, (samplesRead * 4));
 
             // Converts the samples read into the matching number of 5512 Hz mono samples, e.g.
             // 4410 stereo samples at 44100 Hz give 2205 frames, which is 275.625 samples.
@@ -82,8 +81,8 @@ namespace FingerPrintIdentifier
             {
                 arr = new float[samples];
             }
-            var blocked = resampler.Read(arr, offset, samples);
-            var totalLength = offset + blocked;
+            var resampledCount = resampler.Read(arr, offset, samples);
+            var totalLength = offset + resampledCount;
 
             // Trims to what the resampler actually produced, which can be less than requested.
             Array.Resize(ref arr, totalLength);
@@ -121,8 +120,8 @@ namespace FingerPrintIdentifier
         public void Init(ISampleProvider source)
         {
             Source = source;
-            bufferedSampleProvider = new BufferedWaveProvider(WaveFormat);
-            resampler = new NAudio.Wave.SampleProviders.WdlResamplingSampleProvider(bufferedSampleProvider.ToSampleProvider().ToMono(), _FPFormat.SampleRate);
+            bufferedWaveProvider = new BufferedWaveProvider(WaveFormat);
+            resampler = new NAudio.Wave.SampleProviders.WdlResamplingSampleProvider(bufferedWaveProvider.ToSampleProvider().ToMono(), _FPFormat.SampleRate);
 
             tokenSource = new CancellationTokenSource();
 
@@ -145,12 +144,12 @@ namespace FingerPrintIdentifier
                     {
                         // Reports every match, however short.
                         config.ResultEntryFilter = new TrackMatchLengthEntryFilter(1);
-                        config.SuccessCallback = ResultEntry =>
+                        config.SuccessCallback = resultEntry =>
                         {
                             FingerPrintMatched?.Invoke(this, new FingerPrintEventArgs()
                             {
-                                Guid = Guid.Parse(ResultEntry.Track.Id),
-                                ResultEntry = ResultEntry
+                                Guid = Guid.Parse(resultEntry.Track.Id),
+                                ResultEntry = resultEntry
                             });
                         };
                         config.ErrorCallback = RealtimeQueryError;
@@ -167,7 +166,7 @@ namespace FingerPrintIdentifier
             }
         }
 
-        private void RealtimeQueryError(Exception arg1, Hashes arg2)
+        private void RealtimeQueryError(Exception exception, Hashes hashes)
         {
         }
 
