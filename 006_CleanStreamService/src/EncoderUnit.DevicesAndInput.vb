@@ -136,10 +136,10 @@ Partial Public Class EncoderUnit
     End Sub
     Private Function CreateSampleAggregator() As Boolean
         Try
-            sampleA = New SampleAggregator With {
+            inputSampleAggregator = New SampleAggregator With {
                 .NotificationCount = 1200 * 4
             }
-            AddHandler sampleA.MaximumCalculated, AddressOf updateInputMeters
+            AddHandler inputSampleAggregator.MaximumCalculated, AddressOf updateInputMeters
         Catch ex As Exception
             logger.Debug("Player_" & playerid & ex.ToString)
             Return False
@@ -644,8 +644,8 @@ Partial Public Class EncoderUnit
                 If Math.Abs(sampleValueRight) > maxR Then maxR = Math.Abs(sampleValueRight)
 
                 ' The aggregator is created on the first metered sample, not up front.
-                If sampleA Is Nothing Then CreateSampleAggregator()
-                sampleA.Add(sampleValueLeft, sampleValueRight)
+                If inputSampleAggregator Is Nothing Then CreateSampleAggregator()
+                inputSampleAggregator.Add(sampleValueLeft, sampleValueRight)
             Next
 
         End If

@@ -120,8 +120,7 @@ Partial Public Class EncoderUnit
     ''' Releases the audio path in a fixed order: input first, so no more data arrives, then the
     ''' processor, output, encoders, meters and buffers. Any part may already be Nothing.
     ''' </summary>
-    Private Sub CleanupDevices(Optional ByVal cleanUpProcessoras As Boolean = False)
-        Dim encoder As Object = Nothing
+    Private Sub CleanupDevices(Optional ByVal cleanUpProcessor As Boolean = False)
 
 
         Try
@@ -185,7 +184,7 @@ Partial Public Class EncoderUnit
 
 
         ' The processor survives a plain cleanup. It is disposed only when a caller asks for it.
-        If cleanUpProcessoras Then
+        If cleanUpProcessor Then
             If StereoTool IsNot Nothing Then
                 StereoTool.Dispose()
                 StereoTool = Nothing
@@ -242,8 +241,8 @@ Partial Public Class EncoderUnit
         End If
 
 
-        If sampleA IsNot Nothing Then
-            sampleA = Nothing
+        If inputSampleAggregator IsNot Nothing Then
+            inputSampleAggregator = Nothing
         End If
 
         If sampleChannel IsNot Nothing Then
@@ -257,11 +256,6 @@ Partial Public Class EncoderUnit
         If HLSBuffer IsNot Nothing Then
             HLSBuffer.ClearBuffer()
             HLSBuffer = Nothing
-        End If
-
-        If encoder IsNot Nothing Then
-            encoder.Dispose()
-            encoder = Nothing
         End If
 
     End Sub
@@ -433,11 +427,11 @@ Partial Public Class EncoderUnit
 
         ' An unknown id does nothing. With duplicate ids, only the first match is disposed and
         ' removed.
-        Dim asset As RTMPBufferPackager = RTMPPackageManagers.Find(Function(x) x.id = id)
+        Dim packager As RTMPBufferPackager = RTMPPackageManagers.Find(Function(x) x.id = id)
 
-        If asset IsNot Nothing Then
-            asset.Dispose()
-            RTMPPackageManagers.Remove(asset)
+        If packager IsNot Nothing Then
+            packager.Dispose()
+            RTMPPackageManagers.Remove(packager)
         End If
 
 
@@ -445,10 +439,10 @@ Partial Public Class EncoderUnit
 
     Public Sub AddRtmpPackagerOutput(ByVal id As Integer, ByVal socket As RTMP.RTMPSocket)
 
-        Dim asset As RTMPBufferPackager = RTMPPackageManagers.Find(Function(x) x.id = id)
+        Dim packager As RTMPBufferPackager = RTMPPackageManagers.Find(Function(x) x.id = id)
 
-        If asset IsNot Nothing Then
-            asset.AddOutput(socket)
+        If packager IsNot Nothing Then
+            packager.AddOutput(socket)
 
         End If
 
@@ -456,14 +450,14 @@ Partial Public Class EncoderUnit
 
     Public Sub RemoveRtmpPackagerOutput(ByVal id As Integer, ByVal socketid As Integer)
 
-        Dim asset As RTMPBufferPackager = RTMPPackageManagers.Find(Function(x) x.id = id)
+        Dim packager As RTMPBufferPackager = RTMPPackageManagers.Find(Function(x) x.id = id)
 
-        If asset IsNot Nothing Then
+        If packager IsNot Nothing Then
 
             ' Ids are compared as text. The delete happens only when that socket exists on this
             ' packager.
-            If asset.rtmpPackager.RTMPSockets.ToList.Find(Function(x) x.Id.ToString = socketid.ToString) IsNot Nothing Then
-                asset.DeleteOutput(socketid)
+            If packager.rtmpPackager.RTMPSockets.ToList.Find(Function(x) x.Id.ToString = socketid.ToString) IsNot Nothing Then
+                packager.DeleteOutput(socketid)
             End If
 
         End If
@@ -540,11 +534,11 @@ Partial Public Class EncoderUnit
 
     Public Sub RemoveIcecastPackager(ByVal id As Integer)
 
-        Dim asset As IcecastBufferPackager = IcecastPackageManagers.Find(Function(x) x.id = id)
+        Dim packager As IcecastBufferPackager = IcecastPackageManagers.Find(Function(x) x.id = id)
 
-        If asset IsNot Nothing Then
-            asset.Dispose()
-            IcecastPackageManagers.Remove(asset)
+        If packager IsNot Nothing Then
+            packager.Dispose()
+            IcecastPackageManagers.Remove(packager)
         End If
 
 
@@ -552,10 +546,10 @@ Partial Public Class EncoderUnit
 
     Public Sub AddIcecastPackagerOutput(ByVal id As Integer, ByVal socket As Icecast.IcecastSocket)
 
-        Dim asset As IcecastBufferPackager = IcecastPackageManagers.Find(Function(x) x.id = id)
+        Dim packager As IcecastBufferPackager = IcecastPackageManagers.Find(Function(x) x.id = id)
 
-        If asset IsNot Nothing Then
-            asset.AddOutput(socket)
+        If packager IsNot Nothing Then
+            packager.AddOutput(socket)
 
         End If
 
@@ -563,13 +557,13 @@ Partial Public Class EncoderUnit
 
     Public Sub RemoveIcecastPackagerOutput(ByVal id As Integer, ByVal socketid As Integer)
 
-        Dim asset As IcecastBufferPackager = IcecastPackageManagers.Find(Function(x) x.id = id)
+        Dim packager As IcecastBufferPackager = IcecastPackageManagers.Find(Function(x) x.id = id)
 
-        If asset IsNot Nothing Then
+        If packager IsNot Nothing Then
 
             ' Ids are compared as text. An unknown socket id is ignored.
-            If asset.icecastPackager.IcecastSockets.ToList.Find(Function(x) x.Id.ToString = socketid.ToString) IsNot Nothing Then
-                asset.DeleteOutput(socketid)
+            If packager.icecastPackager.IcecastSockets.ToList.Find(Function(x) x.Id.ToString = socketid.ToString) IsNot Nothing Then
+                packager.DeleteOutput(socketid)
             End If
 
         End If
@@ -583,9 +577,9 @@ Partial Public Class EncoderUnit
         HLSPackageManager = New HLS.HLSPackager(name)
 
         ' The defaults give 10 segments of 5 seconds each.
-        Dim s3length As TimeSpan = TimeSpan.FromSeconds(segmentlength)
+        Dim segmentDuration As TimeSpan = TimeSpan.FromSeconds(segmentlength)
 
-        HLSPackageManager.MediaSegmentDuration = s3length
+        HLSPackageManager.MediaSegmentDuration = segmentDuration
         HLSPackageManager.MediaSegmentCount = segmentcount
         HLSPackageManager.Enabled = True
         ' Offset from the player id to form the HLS id. For example, player 7 gets 1007.

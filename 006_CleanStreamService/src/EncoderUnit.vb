@@ -36,7 +36,7 @@ Partial Public Class EncoderUnit
     Dim sampleChannel As NAudio.Wave.SampleProviders.SampleChannel
     Public AsioBuffer As memoryBufferProvider
     Private _postdelaymeter, _predelaymeter As NAudio.Wave.SampleProviders.SampleChannel
-    Dim sampleA As SampleAggregator
+    Dim inputSampleAggregator As SampleAggregator
     Public EncoderUnitGuid As Guid
     Public EncoderUnitName As String
     Public playerid As Integer
