@@ -33,14 +33,13 @@ Partial Public Class EncoderUnit
     ''' pin.
     ''' </summary>
     Private Sub SetStaticGpioPorts(obj As AxiaControl.ControlType, type As Integer)
-        Dim timerlist As New List(Of GPIOTimer)
         Dim letter(5) As Object
         For i = 0 To StatusPorts.Count - 1
             For p = 1 To 5
-                Dim y = CType(Helpers.GetPropertyValue(StatusPorts(i), "Pin" & p), AxiaStatus.Status)
-                Dim x = [Enum].GetName(GetType(AxiaStatus.Status), y)
-                Dim y2 = [Enum].GetName(GetType(AxiaControl.ControlType), obj)
-                If x.Equals(y2) Then
+                Dim status = CType(Helpers.GetPropertyValue(StatusPorts(i), "Pin" & p), AxiaStatus.Status)
+                Dim statusName = [Enum].GetName(GetType(AxiaStatus.Status), status)
+                Dim controlName = [Enum].GetName(GetType(AxiaControl.ControlType), obj)
+                If statusName.Equals(controlName) Then
                     letter(p - 1) = Chr(type)
                 Else
                     letter(p - 1) = "x"
@@ -66,13 +65,13 @@ Partial Public Class EncoderUnit
     ''' stay "x". With pins 2 and 4 bound and playback stopped, the line is "GPI &lt;port&gt;
     ''' xLxLx".
     ''' </summary>
-    Private Sub SetPlayBackStopped(ByVal [var] As AxiaStatus, ByVal [bool] As Boolean)
+    Private Sub SetPlayBackStopped(ByVal port As AxiaStatus, ByVal stopped As Boolean)
         Dim arr(5) As Object
         For p = 1 To 5
 
-            Select Case CType(Helpers.GetPropertyValue([var], "Pin" & p), AxiaStatus.Status)
+            Select Case CType(Helpers.GetPropertyValue(port, "Pin" & p), AxiaStatus.Status)
                 Case AxiaStatus.Status.playbackstopped
-                    If [bool] = True Then
+                    If stopped = True Then
                         arr(p - 1) = "L"
                     Else
                         arr(p - 1) = "H"
@@ -83,7 +82,7 @@ Partial Public Class EncoderUnit
             End Select
         Next
         If String.Join("", arr) <> "xxxxx" Then
-            RaiseEvent UpdateAxia("GPI " & [var]._port & " " & arr(0) & arr(1) & arr(2) & arr(3) & arr(4) & vbCrLf)
+            RaiseEvent UpdateAxia("GPI " & port._port & " " & arr(0) & arr(1) & arr(2) & arr(3) & arr(4) & vbCrLf)
         End If
     End Sub
 
@@ -91,11 +90,11 @@ Partial Public Class EncoderUnit
     ''' Returns the ports with at least one of the five pins set to ctl, in input order; an empty
     ''' input gives an empty list.
     ''' </summary>
-    Private Function GetStatusPorts(ByVal [var] As List(Of AxiaStatus), ctl As AxiaStatus.Status) As List(Of AxiaStatus)
+    Private Function GetStatusPorts(ByVal ports As List(Of AxiaStatus), ctl As AxiaStatus.Status) As List(Of AxiaStatus)
         Dim lst As New List(Of AxiaStatus)
-        For i As Integer = 0 To [var].Count - 1
-            If [var](i)._pin1 = ctl Or [var](i)._pin2 = ctl Or [var](i)._pin3 = ctl Or [var](i)._pin4 = ctl Or [var](i)._pin5 = ctl Then
-                lst.Add([var](i))
+        For i As Integer = 0 To ports.Count - 1
+            If ports(i)._pin1 = ctl Or ports(i)._pin2 = ctl Or ports(i)._pin3 = ctl Or ports(i)._pin4 = ctl Or ports(i)._pin5 = ctl Then
+                lst.Add(ports(i))
             End If
         Next
         Return lst
@@ -126,11 +125,11 @@ Partial Public Class EncoderUnit
     ''' <summary>
     ''' Only playbackstopped produces a message; any other status is ignored.
     ''' </summary>
-    Private Sub GetAxiaMessage(ByVal [var] As List(Of AxiaStatus), ctl As AxiaStatus.Status, Optional [bool] As Boolean = False)
-        For i As Integer = 0 To [var].Count - 1
+    Private Sub GetAxiaMessage(ByVal ports As List(Of AxiaStatus), ctl As AxiaStatus.Status, Optional stopped As Boolean = False)
+        For i As Integer = 0 To ports.Count - 1
             Select Case ctl
                 Case AxiaStatus.Status.playbackstopped
-                    SetPlayBackStopped([var](i), [bool])
+                    SetPlayBackStopped(ports(i), stopped)
             End Select
         Next
     End Sub
@@ -171,9 +170,9 @@ Partial Public Class EncoderUnit
     Public Function GetWaveInDevices()
         Dim lst As New List(Of WaveOutOptions)
         For i = 0 To WaveIn.DeviceCount - 1
-            Dim a As WaveInCapabilities = WaveIn.GetCapabilities(i)
+            Dim capabilities As WaveInCapabilities = WaveIn.GetCapabilities(i)
 
-            lst.Add(New WaveOutOptions With {.FriendlyName = a.ProductName, .ID = i})
+            lst.Add(New WaveOutOptions With {.FriendlyName = capabilities.ProductName, .ID = i})
         Next
         Return lst
     End Function
@@ -185,10 +184,10 @@ Partial Public Class EncoderUnit
         If _waveOutputMode = WaveOutputMode.WaveOut Then
             Dim lst As New List(Of WaveOutOptions)
             For i = 0 To WaveOut.DeviceCount - 1
-                Dim a As WaveOutCapabilities = WaveOut.GetCapabilities(i)
+                Dim capabilities As WaveOutCapabilities = WaveOut.GetCapabilities(i)
 
 
-                lst.Add(New WaveOutOptions With {.FriendlyName = a.ProductName, .ID = i})
+                lst.Add(New WaveOutOptions With {.FriendlyName = capabilities.ProductName, .ID = i})
             Next
             Return lst
         ElseIf _waveOutputMode = WaveOutputMode.WASAPI Then
@@ -428,17 +427,17 @@ Partial Public Class EncoderUnit
         If ProcessorEnabled = False Then
 
             'reformat stream for recording
-            Dim samplesRecorded As Integer
+            Dim pcm16Length As Integer
             ' Float samples take 4 bytes and PCM16 takes 2, so the 16-bit copy needs half the
             ' bytes. For other bit depths audioOutBytesRecorded stays 0 and the packagers below
             ' receive no data.
             If _globalWaveFormat.BitsPerSample = 32 Then ' reformat
-                samplesRecorded = e.BytesRecorded / 2
+                pcm16Length = e.BytesRecorded / 2
             Else
-                samplesRecorded = e.BytesRecorded
+                pcm16Length = e.BytesRecorded
             End If
 
-            Dim buffertmp(samplesRecorded - 1) As Byte
+            Dim buffertmp(pcm16Length - 1) As Byte
             If _globalWaveFormat.BitsPerSample = 32 Then
                 audioOutBytesRecorded = Convertors.FloattoWave16(e.Buffer, buffertmp, 0, e.BytesRecorded)
             End If
@@ -574,10 +573,10 @@ Partial Public Class EncoderUnit
             Array.Copy(e.Buffer, pcmInBackup, pcmInBackupBytes)
 
             ' convert from PCM16 to float for processing
-            Dim f32toI16 As Integer = e.BytesRecorded * 2
-            Dim i16buff(f32toI16 - 1) As Byte
-            Convertors.Wave16ToFloat(e.Buffer, i16buff, e.BytesRecorded)
-            inArgs = New WaveInEventArgs(i16buff, f32toI16)
+            Dim floatLength As Integer = e.BytesRecorded * 2
+            Dim floatBuffer(floatLength - 1) As Byte
+            Convertors.Wave16ToFloat(e.Buffer, floatBuffer, e.BytesRecorded)
+            inArgs = New WaveInEventArgs(floatBuffer, floatLength)
         End If
 
         ' Apply channel mix if enabled
@@ -595,14 +594,14 @@ Partial Public Class EncoderUnit
         If AsioBuffer IsNot Nothing Then AsioBuffer.AddSamples(inArgs.Buffer, 0, inArgs.BytesRecorded)
 
         'reformat stream for recording
-        Dim samplesRecorded As Integer
+        Dim pcm16Length As Integer
         ' In a 32-bit float stream this is the byte count after conversion to 16-bit, not a sample
         ' count: 3840 float bytes (480 stereo frames) become 1920 PCM16 bytes. It sizes buffertmp;
         ' sampleRateIn counts the bytes recorded, in the stream's own format.
         If _globalWaveFormat.BitsPerSample = 32 Then ' reformat
-            samplesRecorded = inArgs.BytesRecorded / 2
+            pcm16Length = inArgs.BytesRecorded / 2
         Else
-            samplesRecorded = inArgs.BytesRecorded
+            pcm16Length = inArgs.BytesRecorded
         End If
         sampleRateIn.addSamples(inArgs.BytesRecorded, 0)
 
@@ -614,7 +613,7 @@ Partial Public Class EncoderUnit
             buffertmp = pcmInBackup
             recorderOutBytes = pcmInBackupBytes
         Else
-            ReDim buffertmp(samplesRecorded - 1)
+            ReDim buffertmp(pcm16Length - 1)
             If _globalWaveFormat.BitsPerSample = 32 Then
                 recorderOutBytes = Convertors.FloattoWave16(inArgs.Buffer, buffertmp, 0, inArgs.BytesRecorded)
             End If

@@ -338,7 +338,7 @@ Partial Public Class EncoderUnit
     ''' Sends the processor status as a one-element JSON array holding an "audioprocessing" object
     ''' tagged with this encoder's GUID, raised as text through BroadcastMessage.
     ''' </summary>
-    Private Sub processor1_ProcessorStatusUpdate()
+    Private Sub BroadcastProcessorStatus()
         Dim processorUpdate As JArray = New JArray()
         processorUpdate.Add(New JObject(New JProperty("audioprocessing", New JObject(New JProperty("encoder", EncoderUnitGuid), New JProperty("bypass", StereoTool.ProcessorBypassed), New JProperty("licenceFeaturesValid", StereoTool.stereotool.LicenceFeaturesValid), New JProperty("licenceValid", StereoTool.stereotool.LicenceValid), New JProperty("registeredTo", StereoTool.stereotool.RegisteredTo), New JProperty("cpu", StereoTool.ProcessorCpuUsage)))))
         RaiseEvent BroadcastMessage(processorUpdate.ToString)

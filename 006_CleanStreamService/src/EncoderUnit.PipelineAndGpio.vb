@@ -127,16 +127,16 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         DiagWaveOutDataAvailableCalls += 1
         DiagPostStreamingBytes += e.BytesRecorded
         'Send data
-        Dim bufferLengthInSamples As Integer
+        Dim pcm16Length As Integer
         ' This counts bytes, not samples. Float input halves it: 3840 bytes of 32-bit stereo (480
         ' frames, 10 ms at 48 kHz) become 1920 bytes of 16-bit.
         If _globalWaveFormat.BitsPerSample = 32 Then
-            bufferLengthInSamples = e.BytesRecorded / 2
+            pcm16Length = e.BytesRecorded / 2
         Else
-            bufferLengthInSamples = e.BytesRecorded
+            pcm16Length = e.BytesRecorded
         End If
 
-        ReDim Buffer(bufferLengthInSamples - 1)
+        ReDim Buffer(pcm16Length - 1)
         DataLen = 0
 
         If _globalWaveFormat.BitsPerSample = 32 Then
@@ -356,7 +356,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
                 StereoTool.LoadStereoTool()
 
                 AddHandler StereoTool.OnStereoToolChanged, Sub()
-                                                               UpdateOptoionsTimers()
+                                                               ProcessorOptionsChanged()
                                                            End Sub
 
             Catch ex As Exception
@@ -419,10 +419,10 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         RaiseEvent UpdateWS("<SLIO:" & timer.obj.Port & "|LVL:0>" & vbCrLf, timer.obj.Server)
         timer.Dispose()
     End Sub
-    Private Sub GetWSMessage(ByVal var As List(Of WSStatus), ByVal ctl As AxiaStatus.Status, Optional ByVal bool As Boolean = False)
+    Private Sub GetWSMessage(ByVal ports As List(Of WSStatus), ByVal ctl As AxiaStatus.Status, Optional ByVal stopped As Boolean = False)
         Select Case ctl
             Case AxiaStatus.Status.playbackstopped
-                SetWSPlayBackStopped(var, bool)
+                SetWSPlayBackStopped(ports, stopped)
         End Select
 
     End Sub
@@ -437,12 +437,12 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     Private Sub SetPulseWSPorts(obj As WSControl)
         Dim GPITimers As List(Of WSGPIOTimer) = New List(Of WSGPIOTimer)
         For i As Integer = 0 To WSStatusPorts.Count - 1
-            Dim a = CType(Helpers.GetPropertyValue(WSStatusPorts(i), "StatusObj"), AxiaStatus.Status)
+            Dim status = CType(Helpers.GetPropertyValue(WSStatusPorts(i), "StatusObj"), AxiaStatus.Status)
 
-            Dim str = System.Enum.GetName(GetType(AxiaStatus.Status), a)
-            Dim str2 = System.Enum.GetName(GetType(AxiaControl.ControlType), obj.type)
+            Dim statusName = System.Enum.GetName(GetType(AxiaStatus.Status), status)
+            Dim controlName = System.Enum.GetName(GetType(AxiaControl.ControlType), obj.type)
 
-            If str.Equals(str2) AndAlso obj.Server = WSStatusPorts(i).Server Then
+            If statusName.Equals(controlName) AndAlso obj.Server = WSStatusPorts(i).Server Then
                 ' Simulate Pusing the pin 
                 Dim gpioTimer As New WSGPIOTimer(WSStatusPorts(i))
                 AddHandler gpioTimer.Elapsed, AddressOf WSTickHandler
@@ -464,11 +464,11 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     ''' </summary>
     Private Sub SetStaticWSPorts(obj As WSControl, type As Boolean)
         For i As Integer = 0 To WSStatusPorts.Count - 1
-            Dim a = CType(Helpers.GetPropertyValue(WSStatusPorts(i), "StatusObj"), AxiaStatus.Status)
-            Dim str = System.Enum.GetName(GetType(AxiaStatus.Status), a)
-            Dim str2 = System.Enum.GetName(GetType(AxiaControl.ControlType), obj.type)
+            Dim status = CType(Helpers.GetPropertyValue(WSStatusPorts(i), "StatusObj"), AxiaStatus.Status)
+            Dim statusName = System.Enum.GetName(GetType(AxiaStatus.Status), status)
+            Dim controlName = System.Enum.GetName(GetType(AxiaControl.ControlType), obj.type)
 
-            If str.Equals(str2) AndAlso WSStatusPorts(i).Server = obj.Server Then
+            If statusName.Equals(controlName) AndAlso WSStatusPorts(i).Server = obj.Server Then
                 ' Simulate Pusing the pin 
                 RaiseEvent UpdateWS("<SLIO:" & WSStatusPorts(i).Port & "|LVL:" & If(type = True, "1", "0") & ">" & vbCrLf, WSStatusPorts(i).Server)
             End If
@@ -495,15 +495,15 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     ''' Applies to every playbackstopped port on any server; unlike the pulse path, there is no
     ''' server filter.
     ''' </summary>
-    Private Sub SetWSPlayBackStopped(ByVal var As List(Of WSStatus), ByVal bool As Boolean)
+    Private Sub SetWSPlayBackStopped(ByVal ports As List(Of WSStatus), ByVal stopped As Boolean)
         Dim GPITimers As List(Of WSGPIOTimer) = New List(Of WSGPIOTimer)
 
-        For i As Integer = 0 To var.Count - 1
-            Dim a = var(i).StatusObj
+        For i As Integer = 0 To ports.Count - 1
+            Dim status = ports(i).StatusObj
 
-            Select Case a
+            Select Case status
                 Case AxiaStatus.Status.playbackstopped
-                    RaiseEvent UpdateWS("<SLIO:" & var(i)._port & "|LVL:" & If(bool = True, "1", "0") & ">" & vbCrLf, var(i).Server)
+                    RaiseEvent UpdateWS("<SLIO:" & ports(i)._port & "|LVL:" & If(stopped = True, "1", "0") & ">" & vbCrLf, ports(i).Server)
             End Select
         Next 'End Status Loop
 
@@ -534,14 +534,14 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     ''' (AutoReset False) sets it false 200 ms later.
     ''' </summary>
     Private Sub SetPulseEmberPorts(obj As AxiaControl.ControlType)
-        Dim pimstring As String = System.Enum.GetName(GetType(AxiaControl.ControlType), obj)
-        Dim pimstatus As AxiaStatus.Status = DirectCast([Enum].Parse(GetType(AxiaStatus.Status), pimstring), AxiaStatus.Status)
-        RaiseEvent UpdateEmber(playerid, pimstatus, True)
+        Dim controlName As String = System.Enum.GetName(GetType(AxiaControl.ControlType), obj)
+        Dim status As AxiaStatus.Status = DirectCast([Enum].Parse(GetType(AxiaStatus.Status), controlName), AxiaStatus.Status)
+        RaiseEvent UpdateEmber(playerid, status, True)
 
         Dim timer As New Timers.Timer
 
         AddHandler timer.Elapsed, Sub(sender As Object, e As System.Timers.ElapsedEventArgs)
-                                      RaiseEvent UpdateEmber(playerid, pimstatus, False)
+                                      RaiseEvent UpdateEmber(playerid, status, False)
                                   End Sub
         timer.Interval = 200
         timer.AutoReset = False
@@ -549,10 +549,10 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     End Sub
     Private Sub SetStaticEmberPorts(ByVal obj As AxiaControl.ControlType, ByVal type As Integer)
 
-        Dim pimstring As String = System.Enum.GetName(GetType(AxiaControl.ControlType), obj)
-        Dim pimstatus As AxiaStatus.Status = DirectCast([Enum].Parse(GetType(AxiaStatus.Status), pimstring), AxiaStatus.Status)
+        Dim controlName As String = System.Enum.GetName(GetType(AxiaControl.ControlType), obj)
+        Dim status As AxiaStatus.Status = DirectCast([Enum].Parse(GetType(AxiaStatus.Status), controlName), AxiaStatus.Status)
         ' Only a type of 76 turns the state on; every other value, zero included, sends false.
-        RaiseEvent UpdateEmber(playerid, pimstatus, If(type = 76, True, False))
+        RaiseEvent UpdateEmber(playerid, status, If(type = 76, True, False))
 
     End Sub
     Private Sub EmberPlusStaticGPIOTickHandler(sender As Object, e As EventArgs)
@@ -569,16 +569,16 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         SetPulseEmberPorts(Timer.obj)
         Timer.Dispose()
     End Sub
-    Private Sub GetEmberMessage(ByVal ctl As AxiaStatus.Status, Optional ByVal bool As Boolean = False)
+    Private Sub GetEmberMessage(ByVal ctl As AxiaStatus.Status, Optional ByVal stopped As Boolean = False)
         Select Case ctl
             Case AxiaStatus.Status.playbackstopped
-                SetEmberPlayBackStopped(bool)
+                SetEmberPlayBackStopped(stopped)
         End Select
 
     End Sub
 
-    Private Sub SetEmberPlayBackStopped(ByVal bool As Boolean)
-        RaiseEvent UpdateEmber(playerid, AxiaStatus.Status.playbackstopped, bool)
+    Private Sub SetEmberPlayBackStopped(ByVal stopped As Boolean)
+        RaiseEvent UpdateEmber(playerid, AxiaStatus.Status.playbackstopped, stopped)
         ' Simulate Pusing the pin 
     End Sub
 
@@ -607,9 +607,8 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     ''' property is ignored. The timer is kept in commandtimerList.
     ''' </summary>
     Private Sub DelayedCommand(ByVal control As Object, ByVal prop As Object, ByVal value As Object)
-        Dim a As Integer = 1
         Dim timer As New DelayedCommandTimer(control, prop, value) With {
-            .Interval = a
+            .Interval = 1
         }
         AddHandler timer.Elapsed, AddressOf DelayedCommandTickHandlerData
         timer.Start()
@@ -666,7 +665,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
 
     End Sub
 
-    Private Sub UpdateAxiaGPIOLamps2()
+    Private Sub StartAxiaGPIOTimer()
         Try
             If axiagpiotimer IsNot Nothing Then
                 axiagpiotimer.Start()
@@ -681,7 +680,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     Private Sub UpdateAxiaGPIOLamps()
         If axiagpiotimer IsNot Nothing Then
             axiagpiotimer.Stop()
-            Dim t As New Thread(New ThreadStart(AddressOf UpdateAxiaGPIOLamps2)) 'creating thread 
+            Dim t As New Thread(New ThreadStart(AddressOf StartAxiaGPIOTimer)) 'creating thread 
             t.Start()
         End If
     End Sub
@@ -699,12 +698,12 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         For i As Integer = 0 To StatusPorts.Count - 1
             For j As Integer = 1 To 5
 
-                Dim s = CType(Helpers.GetPropertyValue(StatusPorts(i), "Pin" & j), AxiaStatus.Status)
+                Dim status = CType(Helpers.GetPropertyValue(StatusPorts(i), "Pin" & j), AxiaStatus.Status)
 
-                Dim str = System.Enum.GetName(GetType(AxiaStatus.Status), s)
-                Dim str2 = System.Enum.GetName(GetType(AxiaControl.ControlType), obj)
+                Dim statusName = System.Enum.GetName(GetType(AxiaStatus.Status), status)
+                Dim controlName = System.Enum.GetName(GetType(AxiaControl.ControlType), obj)
 
-                If str.Equals(str2) Then
+                If statusName.Equals(controlName) Then
                     ' Simulate Pusing the pin 
                     val(j - 1) = "L"
                     Dim gpioTimer As New GPIOTimer(StatusPorts(i)._port, j) With {

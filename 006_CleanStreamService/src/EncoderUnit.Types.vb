@@ -30,8 +30,8 @@ Partial Public Class EncoderUnit
     ''' <summary>
     ''' The processor's settings changed: its status goes out to the web clients.
     ''' </summary>
-    Private Sub UpdateOptoionsTimers()
-        processor1_ProcessorStatusUpdate()
+    Private Sub ProcessorOptionsChanged()
+        BroadcastProcessorStatus()
     End Sub
 
 End Class
