@@ -38,7 +38,6 @@ Partial Public Class EncoderUnit
     ''' never end up Nothing.
     ''' </summary>
     Public Sub LoadASIODeviceChannels()
-        Dim asioMode As Object
         If _asioout IsNot Nothing Then
             ' Get input channels for the current driver
             If _asioout.inputs.ContainsKey(asioDriverName) Then
@@ -58,9 +57,9 @@ Partial Public Class EncoderUnit
                 asiooutputs = New List(Of WaveOutOptions)
             End If
 
-            WaveOutMode = CType(asioMode, WaveOutputMode)
+            WaveOutMode = WaveOutputMode.ASIO
         Else
-            WaveOutMode = CType(asioMode, WaveOutputMode)
+            WaveOutMode = WaveOutputMode.ASIO
         End If
     End Sub
 
@@ -458,12 +457,12 @@ Partial Public Class EncoderUnit
     Public Function Reconfigure(newMode As AudioInputInterface.WaveInputMode, newSettings As Dictionary(Of String, String), Optional newName As String = Nothing) As String
         ' Fail fast before any teardown so a bad payload can't wipe out a
         ' working source on an unknown/empty mode or an incomplete config.
-        Dim vErr As String = ValidateReconfigure(newMode, newSettings)
+        Dim validationError As String = ValidateReconfigure(newMode, newSettings)
         ' Validation runs before the mutex is taken, so a rejected payload leaves mode, settings
         ' and devices untouched.
-        If Not String.IsNullOrEmpty(vErr) Then
-            logger.Error("Player_" & playerid & " Reconfigure validation failed: " & vErr)
-            Return vErr
+        If Not String.IsNullOrEmpty(validationError) Then
+            logger.Error("Player_" & playerid & " Reconfigure validation failed: " & validationError)
+            Return validationError
         End If
 
         ' Hold the player's mutex so the tear-down window isn't observed
@@ -596,15 +595,15 @@ Partial Public Class EncoderUnit
                     ' Re-wire DataAvailable so the pump receives samples from the newly-created WaveInEvent.
                     AddAudioInHandler()
                 Case AudioInputInterface.WaveInputMode.WASAPI
-                    Dim wOutDevId2 As String = If(AudioInputSettings.ContainsKey("outputdeviceid"), AudioInputSettings("outputdeviceid"), "")
-                    Dim wOutName2 As String = If(AudioInputSettings.ContainsKey("outputdevice"), AudioInputSettings("outputdevice"), "")
-                    If Not String.IsNullOrEmpty(wOutDevId2) OrElse Not String.IsNullOrEmpty(wOutName2) Then
-                        _waveoutDeviceIndex = GetWasapiOutDeviceIndexById(wOutDevId2, wOutName2)
+                    Dim wasapiOutDeviceId As String = If(AudioInputSettings.ContainsKey("outputdeviceid"), AudioInputSettings("outputdeviceid"), "")
+                    Dim wasapiOutName As String = If(AudioInputSettings.ContainsKey("outputdevice"), AudioInputSettings("outputdevice"), "")
+                    If Not String.IsNullOrEmpty(wasapiOutDeviceId) OrElse Not String.IsNullOrEmpty(wasapiOutName) Then
+                        _waveoutDeviceIndex = GetWasapiOutDeviceIndexById(wasapiOutDeviceId, wasapiOutName)
                     End If
-                    Dim wInDevId2 As String = If(AudioInputSettings.ContainsKey("inputdeviceid"), AudioInputSettings("inputdeviceid"), "")
-                    Dim wInName2 As String = If(AudioInputSettings.ContainsKey("inputdevice"), AudioInputSettings("inputdevice"), If(AudioInputSettings.ContainsKey("inputname"), AudioInputSettings("inputname"), ""))
-                    If Not String.IsNullOrEmpty(wInDevId2) OrElse Not String.IsNullOrEmpty(wInName2) Then
-                        _waveinDeviceIndex = GetWasapiInDeviceIndexById(wInDevId2, wInName2)
+                    Dim wasapiInDeviceId As String = If(AudioInputSettings.ContainsKey("inputdeviceid"), AudioInputSettings("inputdeviceid"), "")
+                    Dim wasapiInName As String = If(AudioInputSettings.ContainsKey("inputdevice"), AudioInputSettings("inputdevice"), If(AudioInputSettings.ContainsKey("inputname"), AudioInputSettings("inputname"), ""))
+                    If Not String.IsNullOrEmpty(wasapiInDeviceId) OrElse Not String.IsNullOrEmpty(wasapiInName) Then
+                        _waveinDeviceIndex = GetWasapiInDeviceIndexById(wasapiInDeviceId, wasapiInName)
                     End If
                     OpenWasapiOutAudioDevices()
                     OpenWasapiInAudioDevices()
