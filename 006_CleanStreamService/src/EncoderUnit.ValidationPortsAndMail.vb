@@ -191,12 +191,12 @@ Partial Public Class EncoderUnit
 
                 ' This holds the key to read, not the device name. "inputdevice" wins when
                 ' both keys exist, and "" means neither is present.
-                Dim inputDeviceName As String = If(newSettings.ContainsKey("inputdevice"), "inputdevice", If(newSettings.ContainsKey("inputname"), "inputname", ""))
-                If inputDeviceName = "" Then
+                Dim inputDeviceKey As String = If(newSettings.ContainsKey("inputdevice"), "inputdevice", If(newSettings.ContainsKey("inputname"), "inputname", ""))
+                If inputDeviceKey = "" Then
                     Return "WAVEIN missing inputdevice"
                 End If
 
-                Dim inputDevice As String = newSettings(inputDeviceName)
+                Dim inputDevice As String = newSettings(inputDeviceKey)
                 If String.IsNullOrEmpty(inputDevice) Then
                     Return "WAVEIN inputdevice is empty"
                 End If
@@ -404,12 +404,12 @@ Partial Public Class EncoderUnit
         End If
     End Function
     Public Function DeleteTcpControlPort(port As Integer) As Boolean
-        Dim tcpData = tcpServer.all_servers.Find(Function(x) x.port = port)
+        Dim server = tcpServer.all_servers.Find(Function(x) x.port = port)
 
-        If tcpData IsNot Nothing Then
-            tcpData.stop_server = True
+        If server IsNot Nothing Then
+            server.stop_server = True
 
-            tcpData.StopListening()
+            server.StopListening()
             Return True
         End If
         Return False
@@ -450,9 +450,9 @@ Partial Public Class EncoderUnit
     End Sub
 
     Public Sub BeginTcpClientDataServer(ByVal args As Object())
-        Dim _tcpServerData = TryCast(args(0), tcpDataClientReceive)
+        Dim client = TryCast(args(0), tcpDataClientReceive)
 
-        _tcpServerData.ListenStart()
+        client.ListenStart()
     End Sub
     Public Sub CleanUpTcpServers()
         Try
@@ -469,8 +469,8 @@ Partial Public Class EncoderUnit
 
 
             Next
-            For i2 = 0 To dataPortList.Count - 1
-                dataPortList(i2).close()
+            For i = 0 To dataPortList.Count - 1
+                dataPortList(i).close()
 
             Next
         Catch ex As Exception
@@ -485,14 +485,14 @@ Partial Public Class EncoderUnit
         If EmailServerSettings Is Nothing Then
             Exit Sub
         End If
-        Dim YT As EmailGroup
-        YT = EmailServerSettings.emailGroups.Find(Function(x) x._guid = EmailGroup)
+        Dim mailGroup As EmailGroup
+        mailGroup = EmailServerSettings.emailGroups.Find(Function(x) x._guid = EmailGroup)
         ' When no group matches, no mail is sent and nothing is logged.
-        If YT IsNot Nothing Then
-            Dim test As EmailMessage = New EmailMessage(EmailServerSettings.Server.server, EmailServerSettings.Server.port, YT.address, EmailServerSettings.Server.mailfrom, msgbody, subject)
+        If mailGroup IsNot Nothing Then
+            Dim message As EmailMessage = New EmailMessage(EmailServerSettings.Server.server, EmailServerSettings.Server.port, mailGroup.address, EmailServerSettings.Server.mailfrom, msgbody, subject)
             ' Each mail is sent on its own thread; mailSend keeps only the latest one.
             mailSend = New Thread(New ParameterizedThreadStart(AddressOf SendEmailThread))
-            mailSend.Start(test)
+            mailSend.Start(message)
         End If
 
     End Sub
