@@ -182,19 +182,19 @@ Partial Public Class EncoderUnit
                 .DiscardOnBufferOverflow = True
             }
 
-            Dim x = TryCast(_waveOut, WaveOutEvent)
-            x.DesiredLatency = advancedwaveOutLatency
-            x.NumberOfBuffers = advancedwaveOutBuffers
+            Dim player = TryCast(_waveOut, WaveOutEvent)
+            player.DesiredLatency = advancedwaveOutLatency
+            player.NumberOfBuffers = advancedwaveOutBuffers
 
-            AddHandler x.PlaybackStopped, AddressOf ErrorPlayBackStopped
+            AddHandler player.PlaybackStopped, AddressOf ErrorPlayBackStopped
 
             Try
-                x.Init(_waveOutBuffered)
+                player.Init(_waveOutBuffered)
             Catch eInit As NAudio.MmException
                 ' Device "already initialised" can fire if a prior disposal was
                 ' incomplete. One retry after a short settle covers that race.
                 logger?.Warn("Player_" & playerid & " CreateWaveOut: Init failed (" & eInit.Message & "), disposing and retrying once")
-                Try : x.Dispose() : Catch : End Try
+                Try : player.Dispose() : Catch : End Try
                 _waveOut = Nothing
                 ' After the 150 ms settle there is a single retry. A second Init failure falls
                 ' through to the outer Catch, which disposes and returns False.
@@ -203,11 +203,11 @@ Partial Public Class EncoderUnit
                 _waveOut = New WaveOutEvent() With {
                     .DeviceNumber = device
                 }
-                x = TryCast(_waveOut, WaveOutEvent)
-                x.DesiredLatency = advancedwaveOutLatency
-                x.NumberOfBuffers = advancedwaveOutBuffers
-                AddHandler x.PlaybackStopped, AddressOf ErrorPlayBackStopped
-                x.Init(_waveOutBuffered)
+                player = TryCast(_waveOut, WaveOutEvent)
+                player.DesiredLatency = advancedwaveOutLatency
+                player.NumberOfBuffers = advancedwaveOutBuffers
+                AddHandler player.PlaybackStopped, AddressOf ErrorPlayBackStopped
+                player.Init(_waveOutBuffered)
             End Try
         Catch ex As Exception
             logger?.Error("Player_" & playerid & " CreateWaveOut failed for device " & device & ": " & ex.ToString)

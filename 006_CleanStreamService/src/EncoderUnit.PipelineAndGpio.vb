@@ -200,7 +200,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
 
     Public Function OpenAudioDevicesBase() As Boolean
         Try
-            Dim WaveOutPut As Boolean = False
+            Dim pipelineBuilt As Boolean = False
             ' Every output mode uses 48 kHz stereo float; a mode not listed keeps the previous
             ' format.
             If WaveOutMode = WaveOutputMode.ASIO Then
@@ -235,13 +235,13 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
                     If CreatePostStreamingProvider() AndAlso CreateFingerPrintProvider() Then
                         If CreatePostDelayMeter(If(FingerPrintProvider Is Nothing, PostStreamingProvider, FingerPrintProvider.ToWaveProvider())) Then
                             HLSPackageManager.Play()
-                            WaveOutPut = True
+                            pipelineBuilt = True
                         End If
                     End If
                 End If
             End If
 
-            If WaveOutPut = False Then
+            If pipelineBuilt = False Then
                 CleanupDevices(False)
                 Console.WriteLine("Opening Audio Device Failed")
                 Return False

@@ -311,9 +311,9 @@ Partial Public Class EncoderUnit
             ' CBool throws on text that is not a Boolean, so value must be "True", "False" or
             ' numeric. StereoTool must be set. The message goes out only when the bypass state
             ' changes, and its "bypass" field carries the text as given, not the parsed Boolean.
-            Dim active As Boolean = CBool(value)
-            If StereoTool.ProcessorBypassed <> active Then
-                StereoTool.ProcessorBypassed = CBool(value)
+            Dim bypass As Boolean = CBool(value)
+            If StereoTool.ProcessorBypassed <> bypass Then
+                StereoTool.ProcessorBypassed = bypass
                 Dim cmd As JArray = New JArray()
                 Dim item = New JObject(
                         New JProperty("audioprocessing", New JObject(
