@@ -636,9 +636,8 @@ Partial Public Class EncoderUnit
 
     Private Sub updateInputMeters(ByVal sender As Object, ByVal e As ccsAsio.MaxSampleEventArgs)
 
-        ' CInt rounds the meter value to a whole number, using banker's rounding at .5.
-        inLeftDB = CInt(Helpers.GetMeterValue(e.MaxSampleLeft, CInt(MinDb), CInt(MaxDb)))
-        inRightDB = CInt(Helpers.GetMeterValue(e.MaxSampleRight, CInt(MinDb), CInt(MaxDb)))
+        inLeftDB = Helpers.GetMeterValue(e.MaxSampleLeft, CInt(MinDb), CInt(MaxDb))
+        inRightDB = Helpers.GetMeterValue(e.MaxSampleRight, CInt(MinDb), CInt(MaxDb))
 
     End Sub
 

@@ -422,8 +422,8 @@ Partial Public Class EncoderUnit
             ElseIf WaveOutMode = WaveOutputMode.ASIO Then
                 Dim thisoutput = asioinputs.Find(Function(w) w.outputName = value)
                 If thisoutput IsNot Nothing Then
-                    AudioInput.Index = CInt(thisoutput.ID)
-                    _waveinDeviceIndex = CInt(thisoutput.ID)
+                    AudioInput.Index = thisoutput.ID
+                    _waveinDeviceIndex = thisoutput.ID
                 End If
             End If
             _waveinDeviceID = value
@@ -462,8 +462,8 @@ Partial Public Class EncoderUnit
                 ' keeps both the offset and the index as they were.
                 Dim thisoutput = asiooutputs.Find(Function(w) w.outputName = value)
                 If thisoutput IsNot Nothing Then
-                    asiooutputoffset = CInt(thisoutput.ID)
-                    _waveoutDeviceIndex = CInt(thisoutput.ID)
+                    asiooutputoffset = thisoutput.ID
+                    _waveoutDeviceIndex = thisoutput.ID
                 End If
             End If
             _waveoutDeviceID = value
