@@ -125,7 +125,7 @@ Partial Public Class EncoderUnit
     ''' <summary>
     ''' Only playbackstopped produces a message; any other status is ignored.
     ''' </summary>
-    Private Sub GetAxiaMessage(ByVal ports As List(Of AxiaStatus), ctl As AxiaStatus.Status, Optional stopped As Boolean = False)
+    Private Sub SendAxiaStatus(ByVal ports As List(Of AxiaStatus), ctl As AxiaStatus.Status, Optional stopped As Boolean = False)
         For i As Integer = 0 To ports.Count - 1
             Select Case ctl
                 Case AxiaStatus.Status.playbackstopped
@@ -382,9 +382,9 @@ Partial Public Class EncoderUnit
 
             'relay playback stopped to Axia
             SendMail("Player - " & EncoderUnitName & " PlayBackStopped:", Helpers.BuildNotificationBody("Playback Stopped", EncoderUnitName))
-            GetAxiaMessage(StatusPorts, AxiaStatus.Status.playbackstopped, True)
-            GetWSMessage(WSStatusPorts, AxiaStatus.Status.playbackstopped, True)
-            GetEmberMessage(AxiaStatus.Status.playbackstopped, True)
+            SendAxiaStatus(StatusPorts, AxiaStatus.Status.playbackstopped, True)
+            SendWSStatus(WSStatusPorts, AxiaStatus.Status.playbackstopped, True)
+            SendEmberStatus(AxiaStatus.Status.playbackstopped, True)
 
         Catch ex As Exception
             logger.Error("Player_" & playerid & " " & ex.ToString)

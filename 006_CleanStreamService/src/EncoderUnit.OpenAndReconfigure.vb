@@ -254,15 +254,15 @@ Partial Public Class EncoderUnit
     End Sub
 
     ''' <summary>
-    ''' On creation failure, playbackstopped is reported through GetAxiaMessage, GetWSMessage and
-    ''' GetEmberMessage before returning False.
+    ''' On creation failure, playbackstopped is reported through SendAxiaStatus, SendWSStatus and
+    ''' SendEmberStatus before returning False.
     ''' </summary>
     Public Function OpenWaveOutAudioDevices() As Boolean
 
         If CreateWaveOut(_waveoutDeviceIndex) = False Then
-            Me.GetAxiaMessage(StatusPorts, AxiaStatus.Status.playbackstopped, False)
-            Me.GetWSMessage(WSStatusPorts, AxiaStatus.Status.playbackstopped, False)
-            GetEmberMessage(AxiaStatus.Status.playbackstopped, False)
+            Me.SendAxiaStatus(StatusPorts, AxiaStatus.Status.playbackstopped, False)
+            Me.SendWSStatus(WSStatusPorts, AxiaStatus.Status.playbackstopped, False)
+            SendEmberStatus(AxiaStatus.Status.playbackstopped, False)
             Return False
         End If
 
@@ -322,9 +322,9 @@ Partial Public Class EncoderUnit
 
     Public Function OpenWasapiOutAudioDevices() As Boolean
         If CreateWasapiOut(_waveoutDeviceIndex) = False Then
-            Me.GetAxiaMessage(StatusPorts, AxiaStatus.Status.playbackstopped, False)
-            Me.GetWSMessage(WSStatusPorts, AxiaStatus.Status.playbackstopped, False)
-            GetEmberMessage(AxiaStatus.Status.playbackstopped, False)
+            Me.SendAxiaStatus(StatusPorts, AxiaStatus.Status.playbackstopped, False)
+            Me.SendWSStatus(WSStatusPorts, AxiaStatus.Status.playbackstopped, False)
+            SendEmberStatus(AxiaStatus.Status.playbackstopped, False)
             Return False
         End If
 

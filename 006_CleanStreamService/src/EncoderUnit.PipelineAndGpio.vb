@@ -419,7 +419,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         RaiseEvent UpdateWS("<SLIO:" & timer.obj.Port & "|LVL:0>" & vbCrLf, timer.obj.Server)
         timer.Dispose()
     End Sub
-    Private Sub GetWSMessage(ByVal ports As List(Of WSStatus), ByVal ctl As AxiaStatus.Status, Optional ByVal stopped As Boolean = False)
+    Private Sub SendWSStatus(ByVal ports As List(Of WSStatus), ByVal ctl As AxiaStatus.Status, Optional ByVal stopped As Boolean = False)
         Select Case ctl
             Case AxiaStatus.Status.playbackstopped
                 SetWSPlayBackStopped(ports, stopped)
@@ -569,7 +569,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         SetPulseEmberPorts(Timer.obj)
         Timer.Dispose()
     End Sub
-    Private Sub GetEmberMessage(ByVal ctl As AxiaStatus.Status, Optional ByVal stopped As Boolean = False)
+    Private Sub SendEmberStatus(ByVal ctl As AxiaStatus.Status, Optional ByVal stopped As Boolean = False)
         Select Case ctl
             Case AxiaStatus.Status.playbackstopped
                 SetEmberPlayBackStopped(stopped)
