@@ -86,12 +86,12 @@ Public Class tcpControl
     Public log As ILog
     Dim engine As Engine
     Public Sub New(ByVal client As TcpClient,
-                   ByVal form As List(Of EncoderUnit),
+                   ByVal units As List(Of EncoderUnit),
                    ByVal port As Integer,
                    ByVal log As ILog,
                    ByVal engine As Engine)
         Me.port = port
-        Me.EncoderUnits = form
+        Me.EncoderUnits = units
         Me.log = log
         Me._client = client
         Me.engine = engine
@@ -153,18 +153,18 @@ Public Class tcpControl
                 End If
                 log.Info("[TCP CONTROL RX]:" & System.Text.Encoding.UTF8.GetString(data, 0, rx))
                 'process the sentences
-                Dim myArr As String = System.Text.Encoding.UTF8.GetString(data, 0, rx)
-                Dim myArr2 As String() = Split(myArr, vbCrLf)
-                For Each InnerArr As String In myArr2
-                    InnerArr = InnerArr.Replace(vbCr, "") 'strip carrage returns would have preferred to use the vb method but doesnt seem to end line \r\n
-                    InnerArr = InnerArr.Replace(vbLf, "") 'strip line feeds would have preferred to use the vb method but doesnt seem to end line \r\n
-                    If InnerArr <> "" Then
+                Dim receivedText As String = System.Text.Encoding.UTF8.GetString(data, 0, rx)
+                Dim lines As String() = Split(receivedText, vbCrLf)
+                For Each line As String In lines
+                    line = line.Replace(vbCr, "") 'strip carrage returns would have preferred to use the vb method but doesnt seem to end line \r\n
+                    line = line.Replace(vbLf, "") 'strip line feeds would have preferred to use the vb method but doesnt seem to end line \r\n
+                    If line <> "" Then
                         Me.is_crlf = True
                     End If
-                    Dim theIP_ As IPAddress
+                    Dim localIP As IPAddress
                     Try
-                        theIP_ = IPAddress.Parse(CType(Me._client.Client.LocalEndPoint, IPEndPoint).Address.ToString)
-                        ProcessMessage(InnerArr, Me._clientIP, theIP_.ToString)
+                        localIP = IPAddress.Parse(CType(Me._client.Client.LocalEndPoint, IPEndPoint).Address.ToString)
+                        ProcessMessage(line, Me._clientIP, localIP.ToString)
                     Catch ex As Exception
 
                     End Try
@@ -200,7 +200,7 @@ Public Class tcpControl
         End Try
 
     End Sub
-    Public Sub purgeConnected4010Client()
+    Public Sub purgeConnectedClients()
         SyncLock AllConnectedClientList
             For i = 0 To AllConnectedClientList.Count - 1
                 Dim myClient = AllConnectedClientList(i)
@@ -216,7 +216,7 @@ Public Class tcpControl
             AllConnectedClientList.Clear()
         End SyncLock
     End Sub
-    Public Sub disconnectConnected4010Client(ByVal ip As String, ByVal port As String)
+    Public Sub disconnectConnectedClient(ByVal ip As String, ByVal port As String)
         SyncLock AllConnectedClientList
             For i = 0 To AllConnectedClientList.Count - 1
                 Dim myClient = AllConnectedClientList(i)
@@ -254,21 +254,21 @@ Public Class tcpControl
                     If myClient.GetType().GetProperty([subclass]).GetValue(myClient) Then
                         Dim myClientClient As TcpClient
                         myClientClient = myClient._client
-                        Dim colln As Object = Nothing
+                        Dim subscribedUnits As Object = Nothing
                         Dim myid As String = msg.Replace("SUB ENCODER_", "")
                         myid = Left(myid, 1)
                         Select Case [subclass]
                             Case "subtoDelayTime"
-                                colln = myClient.subtoDelayTimeList
+                                subscribedUnits = myClient.subtoDelayTimeList
                             Case "subtoBuild"
-                                colln = myClient.subtoBuildList
+                                subscribedUnits = myClient.subtoBuildList
                             Case "subtoExit"
-                                colln = myClient.subtoExitList
+                                subscribedUnits = myClient.subtoExitList
                         End Select
-                        If Not colln Is Nothing Then
+                        If Not subscribedUnits Is Nothing Then
 
 
-                            If colln.contains(myid) Then
+                            If subscribedUnits.contains(myid) Then
                                 Dim stream = myClientClient.GetStream
                                 Dim data = Encoding.ASCII.GetBytes(msg)
                                 myClient.log.Info("[TCP CONTROL TX] - " & myClient._client.Client.RemoteEndPoint.ToString & " - " & System.Text.Encoding.UTF8.GetString(data, 0, data.Length))
@@ -297,7 +297,7 @@ Public Class tcpControl
     Public Sub ProcessMessage(ByVal str As String, ByVal theIP As String, ByVal ip As String)
         Try
             Dim strArray As String() = Split(str, " ")
-            SyncLock wait_aSec
+            SyncLock messageLock
                 If strArray(0) <> "" Then
                     If strArray(0) = "LOGIN" Then
                         ' LOGIN admin <password>: the built-in administrator with the global password
@@ -397,7 +397,7 @@ Public Class tcpControl
         AllConnectedClients.Remove(Me._clientIP)
     End Sub
 
-    Public Shared wait_aSec As String = ""
+    Public Shared messageLock As String = ""
     Private Function GetEncoderUnit(str As String) As EncoderUnit
         Dim theUnit As EncoderUnit
         Dim pnumber = Mid(str, str.IndexOf("ENCODER_") + 9, str.IndexOf(".") - (str.IndexOf("ENCODER_") + 8))
@@ -530,9 +530,9 @@ Public Class tcpControl
                     ' SET ENCODER_3.METADATA=KEY=VALUE=Some random Text PACKAGER=5
                     ' SET ENCODER_3.METADATA=KEY=VALUE=someother Text PACKAGER=2
 
-                    Dim ra As String = ""
-                    Dim rb As String = ""
-                    Dim rc As String = ""
+                    Dim metadataKey As String = ""
+                    Dim metadataValue As String = ""
+                    Dim packagerId As String = ""
                     ctlstr = ctlstr.Replace("METADATA=", "")
 
                     ' Split the command by spaces and process individual key-value pairs
@@ -540,20 +540,20 @@ Public Class tcpControl
 
                     For Each part As String In parts
                         If part.StartsWith("KEY=") Then
-                            ra = part.Substring(4)
+                            metadataKey = part.Substring(4)
                         ElseIf part.StartsWith("VALUE=") Then
-                            rb = part.Substring(6)
+                            metadataValue = part.Substring(6)
                         ElseIf part.StartsWith("PACKAGER=") Then
-                            rc = part.Substring(9)
-                        ElseIf rb <> "" AndAlso rc = "" Then
-                            rb &= " " & part
+                            packagerId = part.Substring(9)
+                        ElseIf metadataValue <> "" AndAlso packagerId = "" Then
+                            metadataValue &= " " & part
                         End If
                     Next
 
                     ' Apply the key-value pair to the packager
-                    Dim thePackager As IPackager = engine.GetPackagers.Find(Function(x) x.Id = CInt(rc))
-                    If Not thePackager Is Nothing AndAlso Not String.IsNullOrEmpty(ra) AndAlso Not String.IsNullOrEmpty(rb) Then
-                        thePackager.SetMetadata(ra, rb)
+                    Dim thePackager As IPackager = engine.GetPackagers.Find(Function(x) x.Id = CInt(packagerId))
+                    If Not thePackager Is Nothing AndAlso Not String.IsNullOrEmpty(metadataKey) AndAlso Not String.IsNullOrEmpty(metadataValue) Then
+                        thePackager.SetMetadata(metadataKey, metadataValue)
                         OKtoPerform = True
                     Else
                         OKtoPerform = False

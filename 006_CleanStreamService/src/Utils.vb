@@ -59,7 +59,7 @@ Public Class tcpClientServer
     End Sub
 
 
-    Public Shared wait_aSec As String = ""
+    Public Shared messageLock As String = ""
 
     'Handler to handle incoming messages asynchronously
     Public Sub ReceiveMessage(ByVal ar As IAsyncResult)
@@ -316,7 +316,7 @@ Public Class UDPSeverData
     Public Event SendWebsocketUpdate(ByVal str As String)
 
     Public Sub New(ByVal rxport As Integer, ByVal txport As Integer,
-                   ByVal txaddress As String, ByVal form As EncoderUnit,
+                   ByVal txaddress As String, ByVal unit As EncoderUnit,
                    ByVal controlid As Integer, ByVal enabled As Boolean,
                    Optional id As String = Nothing)
 
@@ -330,7 +330,7 @@ Public Class UDPSeverData
         _TXPORT = txport
         _SendAddress = txaddress
 
-        Me.EncoderUnit = form
+        Me.EncoderUnit = unit
         ControlID = controlid
 
 

@@ -22,7 +22,7 @@ Public Class tcpControlData
     Public whologgedin_dst As Boolean
     Public whologgedin_src As Boolean
     Public is_crlf As Boolean
-    Public Shared wait_aSec As String = ""
+    Public Shared messageLock As String = ""
 
     Private _subtoBuild As Boolean = False
     Public Property subtoBuild() As Boolean
@@ -52,9 +52,9 @@ Public Class tcpControlData
     Public datalogger As log4net.ILog
     Public log As log4net.ILog
 
-    Public Sub New(ByVal client As TcpClient, ByVal form As EncoderUnit, ByVal port As Integer, ByVal log As log4net.ILog)
+    Public Sub New(ByVal client As TcpClient, ByVal unit As EncoderUnit, ByVal port As Integer, ByVal log As log4net.ILog)
         Me.log = log
-        Me.EncoderUnit = form
+        Me.EncoderUnit = unit
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString()
         Me.port = port
@@ -153,7 +153,7 @@ Public Class tcpControlData
         End Try
     End Sub
 
-    Public Sub purgeConnected4010Client()
+    Public Sub purgeConnectedClients()
 
         SyncLock AllConnectedClientList
             For i = 0 To AllConnectedClientList.Count - 1 Step 1
@@ -173,7 +173,7 @@ Public Class tcpControlData
 
     End Sub
 
-    Public Sub disconnectConnected4010Client(ip As String, port As String)
+    Public Sub disconnectConnectedClient(ip As String, port As String)
 
         SyncLock AllConnectedClientList
             For i = 0 To AllConnectedClientList.Count - 1 Step 1
@@ -193,7 +193,7 @@ Public Class tcpControlData
     End Sub
 
     Public Sub ProcessMessage(ByVal str As Byte(), ByVal theIP As String, ByVal ip As String)
-        SyncLock wait_aSec
+        SyncLock messageLock
             broadcastmessage(str, theIP)
         End SyncLock
     End Sub
@@ -241,9 +241,9 @@ Public Class tcpControlData
     End Sub
 
     Private Sub InsertTickHandlerData(sender As Object, e As EventArgs)
-        Dim cast As InsertTimerData = CType(sender, InsertTimerData)
-        broadcastmessage(cast.msg, cast.theip)
-        cast.Dispose()
+        Dim timer As InsertTimerData = CType(sender, InsertTimerData)
+        broadcastmessage(timer.msg, timer.theip)
+        timer.Dispose()
     End Sub
 
 End Class

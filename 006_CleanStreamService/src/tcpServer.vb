@@ -20,10 +20,10 @@ Public Class tcpServer
     Public listenbool As Boolean = False
     Dim engine As LuaEngine.Engine
 
-    Public Sub New(ByVal port As Integer, form As List(Of EncoderUnit), engine As LuaEngine.Engine)
+    Public Sub New(ByVal port As Integer, units As List(Of EncoderUnit), engine As LuaEngine.Engine)
         Me.engine = engine
         Me.port = port
-        DelayUnits = form
+        DelayUnits = units
 
         log = log4net.LogManager.GetLogger("TCPControlAppender" + Me.id)
         log4net.Config.BasicConfigurator.Configure()

@@ -273,7 +273,7 @@ Public Class TcpControlTests
             Dim gone As New List(Of String)
             Dim handler As tcpControl.whodisconEventHandler = Sub(who) gone.Add(who)
             AddHandler tcpControl.whodiscon, handler
-            tcpControl.AllConnectedClientList(0).purgeConnected4010Client()
+            tcpControl.AllConnectedClientList(0).purgeConnectedClients()
             RemoveHandler tcpControl.whodiscon, handler
             Assert.Empty(tcpControl.AllConnectedClientList)
             Assert.False(eps.Any(Function(ep) tcpControl.AllConnectedClients.ContainsKey(ep)))
