@@ -88,29 +88,29 @@ Public Class sampleRateOutCounter
 
         If globalcounter >= interval * multipler Then
             Dim span As Double = thistime.Subtract(start).TotalMilliseconds
-            Dim localboyd As sampleRateRecord = Nothing
+            Dim record As sampleRateRecord = Nothing
             If samples Then
-                localboyd = New sampleRateRecord(globalcounter / span * 1000, CLng(globalcounter / span * 1000))
+                record = New sampleRateRecord(globalcounter / span * 1000, CLng(globalcounter / span * 1000))
             ElseIf _waveformat.BitsPerSample = 16 Then
                 ' Bytes are divided by two channels and two bytes per sample, so the computed rate
                 ' assumes stereo.
-                localboyd = New sampleRateRecord(((globalcounter / 2) / 2) / span * 1000, CLng(((globalcounter / 2) / 2) / span * 1000))
+                record = New sampleRateRecord(((globalcounter / 2) / 2) / span * 1000, CLng(((globalcounter / 2) / 2) / span * 1000))
             ElseIf _waveformat.BitsPerSample = 32 Then
-                localboyd = New sampleRateRecord(((globalcounter / 2) / 4) / span * 1000, CLng(((globalcounter / 2) / 4) / span * 1000))
+                record = New sampleRateRecord(((globalcounter / 2) / 4) / span * 1000, CLng(((globalcounter / 2) / 4) / span * 1000))
             Else
-                localboyd = New sampleRateRecord(globalcounter / _waveformat.BlockAlign / span * 1000, CLng(globalcounter / _waveformat.BlockAlign / span * 1000))
+                record = New sampleRateRecord(globalcounter / _waveformat.BlockAlign / span * 1000, CLng(globalcounter / _waveformat.BlockAlign / span * 1000))
             End If
 
-            sampleRateRecordQueue.Enqueue(localboyd)
+            sampleRateRecordQueue.Enqueue(record)
 
-            lastSamplerate = CInt(localboyd.sampleRate)
+            lastSamplerate = CInt(record.sampleRate)
 
             globalcounter = 0
 
             ' Serializing and logging run on their own thread so Read returns without waiting on
             ' them.
             Dim thread As New Thread(Sub()
-                                         CleanStream.logger.Debug("SamplesOut" & JsonConvert.SerializeObject(localboyd).ToString)
+                                         CleanStream.logger.Debug("SamplesOut" & JsonConvert.SerializeObject(record).ToString)
                                      End Sub)
             thread.Start()
         End If
@@ -126,15 +126,15 @@ Public Class sampleRateRecord
     Public recordedTimeUTC As DateTime
     Public sampleRateInterval As Int64 = 0
 
-    Public Sub New(sameplerate As Double, _sampleRateInterval As Int64)
+    Public Sub New(rate As Double, _sampleRateInterval As Int64)
         sampleRateInterval = _sampleRateInterval
-        Me.sampleRate = sameplerate
+        Me.sampleRate = rate
         recordedTime = DateTime.Now
         recordedTimeUTC = recordedTime.ToUniversalTime
     End Sub
-    Public Sub New(sameplerate As Double, _sampleRateInterval As Int64, _date As DateTime)
+    Public Sub New(rate As Double, _sampleRateInterval As Int64, _date As DateTime)
         sampleRateInterval = _sampleRateInterval
-        Me.sampleRate = sameplerate
+        Me.sampleRate = rate
         Me.recordedTime = _date
         ' ToUniversalTime treats a date of Unspecified kind as local time and leaves a Utc date
         ' unchanged.
