@@ -43,7 +43,6 @@ Public Class IcecastBufferPackager
         ' PreVolumeMeter reports peaks as the samples leave the delay buffer. The levels only
         ' change while the packager is reading from icecastMeter.
         AddHandler icecastMeter.PreVolumeMeter, AddressOf PostDelayMeter
-        icecastPackager = icecastPackager
     End Sub
 
     Private Sub PostDelayMeter(sender As Object, e As StreamVolumeEventArgs)

@@ -90,7 +90,6 @@ Public Class RtmpBufferPackager
         sampleOutCounter = New sampleRateOutCounter(rtmpMeter, False)
         ' The meter sits after the delay buffer, so the levels reflect delayed output.
         AddHandler rtmpMeter.PreVolumeMeter, AddressOf PostDelayMeter
-        Me.rtmpPackager = rtmpPackager
 
 
     End Sub

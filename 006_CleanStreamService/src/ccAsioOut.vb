@@ -30,11 +30,8 @@ Public Class ccAsioOut
         Me.AsioClear = AsioClear
         Me.log = log
         log.Info("Load Asio Driver")
-        Me.AsioClear = AsioClear
         _encoderunits = encoderunits
-        Dim c As New ccsAsioOutDriver
         asioDrivers = ccsAsioOutDriver.GetDriverNames()
-        c.Dispose()
 
         For i As Integer = 0 To asioDrivers.Count - 1
 
@@ -101,8 +98,8 @@ Public Class ccAsioOut
     Public Sub UpdateAsioPlayBackState(state As PlaybackState)
         SyncLock _encoderunits
             If _encoderunits IsNot Nothing Then
-                For encoderunit As Integer = 0 To _encoderunits.Count - 1
-                    _encoderunits(encoderunit).asioplaystate = state
+                For i As Integer = 0 To _encoderunits.Count - 1
+                    _encoderunits(i).asioplaystate = state
                 Next
             End If
         End SyncLock

@@ -143,7 +143,6 @@ Public Class webencoder
 		_lame.SetPreset(quality)
 		_lame.BitRate = bitrate
 		_lame.InitParams()
-        lamelist = lamelist
 		InitTimerStream()
 		' The timer starts in the constructor, so reading from audiobuffer begins as soon as the
 		' object exists.
@@ -240,14 +239,14 @@ Public Class webencoder
 				End If
 			End If
 			If len > 0 Then
-				Dim foo As Object = Nothing
+				Dim output As Object = Nothing
 				For i As Integer = 0 To encodelist.Count - 1
 					Try
 						' A client whose write throws is dropped from encodelist.
-						foo = encodelist(i)
-						foo.Write(outBuffer, 0, len)
+						output = encodelist(i)
+						output.Write(outBuffer, 0, len)
 					Catch ex As Exception
-						encodelist.Remove(foo)
+						encodelist.Remove(output)
 					End Try
 				Next
 				_outputByteCount += len
@@ -323,13 +322,13 @@ Public Class webencoder
 
 		Dim len As Integer = _lame.Flush(outBuffer, outBuffer.Length)
 		If len > 0 Then
-			Dim foo As Object = Nothing
+			Dim output As Object = Nothing
 			For i As Integer = 0 To encodelist.Count - 1
 				Try
-					foo = encodelist(i)
-					foo.Write(outBuffer, 0, len)
+					output = encodelist(i)
+					output.Write(outBuffer, 0, len)
 				Catch ex As Exception
-					encodelist.Remove(foo)
+					encodelist.Remove(output)
 				End Try
 			Next
 			_outputByteCount += len
