@@ -313,7 +313,7 @@ Public Class tcpDataClientSend
 		End Set
 	End Property
 
-	Private Property name2 As String Implements dChannelSend.name
+	Private Property dChannelSend_name As String Implements dChannelSend.name
 		Get
 			Return name
 		End Get
@@ -324,7 +324,7 @@ Public Class tcpDataClientSend
 	''' <summary>
 	''' Setting initMsg through the interface does nothing; use the field or initMsgString.
 	''' </summary>
-	Private Property initMsg2 As Byte() Implements dChannelSend.initMsg
+	Private Property dChannelSend_initMsg As Byte() Implements dChannelSend.initMsg
 		Get
 			Return initMsg
 		End Get
@@ -476,7 +476,7 @@ Public Class dataChannel
 		End If
 	End Sub
 
-	Public Sub renmoveSend(ByVal send As dChannelSend)
+	Public Sub removeSend(ByVal send As dChannelSend)
 		If senders.Contains(send) Then
 			SyncLock senders
 				send.disconnect()

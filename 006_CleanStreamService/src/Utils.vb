@@ -340,11 +340,11 @@ Public Class UDPSeverData
         log4net.Config.BasicConfigurator.Configure()
         Logger4net.SetLevel("UDPAppender" & id, "INFO")
 
-        Dim tcpAppender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("UDPAppender_" & id, AppDomain.CurrentDomain.BaseDirectory &
+        Dim udpAppender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("UDPAppender_" & id, AppDomain.CurrentDomain.BaseDirectory &
                                                               "\logs\udp\udpdataserver_" & rxport &
                                                               "_" & txaddress.Replace(":", "_") &
                                                               "_" & txport & ".log")
-        Logger4net.AddAppender2(log, tcpAppender)
+        Logger4net.AddAppender2(log, udpAppender)
 
         If id IsNot Nothing Then
             Me.id = id
@@ -371,12 +371,12 @@ Public Class UDPSeverData
                 tcpControl.broadcastmessage(str, "")
 
 
-                Dim z As New JArray
+                Dim message As New JArray
                 ' The wsudp value is a JSON string, not a nested object, and enabled is sent
                 ' as "True" or "False".
-                z.Add(New JObject(New JProperty("wsudp", "{""guid"":""" & id & """, ""enabled"":""" & Enable & """}")))
+                message.Add(New JObject(New JProperty("wsudp", "{""guid"":""" & id & """, ""enabled"":""" & Enable & """}")))
 
-                RaiseEvent SendWebsocketUpdate(z.ToString)
+                RaiseEvent SendWebsocketUpdate(message.ToString)
             End If
         End Set
     End Property
@@ -636,7 +636,7 @@ Public Class sampleRateInCounter
 
     End Sub
 
-    Public Function addSamples(inter As Integer, write As Long) As Boolean
+    Public Function addSamples(count As Integer, write As Long) As Boolean
 
         Dim utcnow As Date = Date.UtcNow
         ' Start is only reset when a new interval begins, so actualTime covers every call
@@ -644,7 +644,7 @@ Public Class sampleRateInCounter
         If globalcounter = 0 Then
             start = utcnow
         End If
-        globalcounter += inter
+        globalcounter += count
         ' Fires once ten minutes of audio at 48 kHz has arrived. With 16-bit input the
         ' threshold is 600000 ms × 192 bytes/ms = 115,200,000 bytes, which is 48000 frames/s ×
         ' 2 channels × 2 bytes. It returns True only when a record was closed.
