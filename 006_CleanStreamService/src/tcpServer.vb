@@ -114,16 +114,12 @@ Public Class Logger4net
 
     Public Shared Sub AddAppender2(ByVal log As log4net.ILog, ByVal appender As log4net.Appender.IAppender)
 
-        Dim l = log
-        Dim f = CType(l.Logger, log4net.Repository.Hierarchy.Logger)
-        f.AddAppender(appender)
+        CType(log.Logger, log4net.Repository.Hierarchy.Logger).AddAppender(appender)
     End Sub
 
     Public Shared Sub RemoveAppender2(ByVal log As log4net.ILog, ByVal appender As log4net.Appender.IAppender)
 
-        Dim l = log
-        Dim f = CType(l.Logger, log4net.Repository.Hierarchy.Logger)
-        f.RemoveAppender(appender)
+        CType(log.Logger, log4net.Repository.Hierarchy.Logger).RemoveAppender(appender)
     End Sub
 
     Public Shared Sub SetLevel(ByVal loggerName As String, ByVal levelName As String)
