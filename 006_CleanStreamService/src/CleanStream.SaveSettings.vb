@@ -405,7 +405,6 @@ Partial Public Class CleanStream
         ' icecastPackageManagers, fingerPrintAssets, axiaControlPorts, axiaStatusPorts,
         ' wsControlPorts, wsStatusPorts.
         For i = 0 To EncoderUnits.Count - 1
-            Dim doc As New XmlDocument
             Dim myEncoderUnit As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "EncoderUnit", "")
 
             Dim myEncoderUnitSettings As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "Settings", "")

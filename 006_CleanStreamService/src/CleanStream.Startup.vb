@@ -884,21 +884,21 @@ Partial Public Class CleanStream
 
 	''' <summary>
 	''' A GPO pin of an Axia port drives the units' control ports bound to it: a pulse type fires on
-	''' the pin going low, a static type follows the pin (k is Asc of "L" or "H"), and reload
+	''' the pin going low, a static type follows the pin (level is Asc of "L" or "H"), and reload
 	''' reloads the unit on the pin going low. When initialState is True the pin levels come from
 	''' the node's state list at connect time, and pulses and reloads are not fired.
 	''' </summary>
-	Public Sub ProcessDelayControl(ByVal eu As EncoderUnit, ByVal ctrllist As List(Of AxiaControl), ByVal k As Integer, ByVal pin As Integer, ByVal initialState As Boolean)
+	Public Sub ProcessDelayControl(ByVal eu As EncoderUnit, ByVal ctrllist As List(Of AxiaControl), ByVal level As Integer, ByVal pin As Integer, ByVal initialState As Boolean)
 		For Each ctrl As AxiaControl In ctrllist
 			Dim ctltype As AxiaControl.ControlType = CType(Helpers.GetPropertyValue(ctrl, "Pin" & pin), AxiaControl.ControlType)
 			If ctltype = AxiaControl.ControlType.none Then Continue For
-			logger.Info("Player_" & eu.playerid & " GPIO port " & ctrl.Port & " pin " & pin & " " & Chr(k) & " - " & [Enum].GetName(GetType(AxiaControl.ControlType), ctltype))
+			logger.Info("Player_" & eu.playerid & " GPIO port " & ctrl.Port & " pin " & pin & " " & Chr(level) & " - " & [Enum].GetName(GetType(AxiaControl.ControlType), ctltype))
 			If ctltype = AxiaControl.ControlType.reload Then
-				If k = 76 AndAlso Not initialState Then eu.Reload()
+				If level = 76 AndAlso Not initialState Then eu.Reload()
 			ElseIf ctltype >= AxiaControl.ControlType.static1 Then
-				eu.setStaticGPIO(ctltype, k)
-				If useEmberPlus Then eu.setStaticGPIOEmberPlus(ctltype, k)
-			ElseIf k = 76 AndAlso Not initialState Then
+				eu.setStaticGPIO(ctltype, level)
+				If useEmberPlus Then eu.setStaticGPIOEmberPlus(ctltype, level)
+			ElseIf level = 76 AndAlso Not initialState Then
 				eu.setPulseGPIO(ctltype)
 				If useEmberPlus Then eu.setPulseGPIOEmberPlus(ctltype)
 			End If

@@ -81,18 +81,18 @@ Partial Public Class CleanStream
 		axialogger.Info("AXIA Receieve - " + Data)
 		' Splitting on CR and LF separately leaves an empty item between them. SendAxiaWebSocket
 		' skips empty strings, and none of the checks below match them.
-		Dim tmp() As String = Data.Split({Chr(13), Chr(13), Chr(10)})
-		For i As Integer = 0 To tmp.Count - 1
+		Dim lines() As String = Data.Split({Chr(13), Chr(13), Chr(10)})
+		For i As Integer = 0 To lines.Count - 1
 			Try
-			SendAxiaWebSocket(tmp(i))
-			If tmp(i).Contains("VER LWRP") Then
-				AxiaGpioObj.ngpo = get_lwrpval(tmp(i), "NGPO")
-				AxiaGpioObj.ngpi = get_lwrpval(tmp(i), "NGPI")
-				AxiaGpioObj.nsrc = get_lwrpval(tmp(i), "NSRC")
-				AxiaGpioObj.ndst = get_lwrpval(tmp(i), "NDST")
-				AxiaGpioObj.lwrp = get_lwrpval(tmp(i), "LWRP")
-				AxiaGpioObj.devn = get_lwrpval(tmp(i), "DEVN")
-				AxiaGpioObj.sysv = get_lwrpval(tmp(i), "SYSV")
+			SendAxiaWebSocket(lines(i))
+			If lines(i).Contains("VER LWRP") Then
+				AxiaGpioObj.ngpo = get_lwrpval(lines(i), "NGPO")
+				AxiaGpioObj.ngpi = get_lwrpval(lines(i), "NGPI")
+				AxiaGpioObj.nsrc = get_lwrpval(lines(i), "NSRC")
+				AxiaGpioObj.ndst = get_lwrpval(lines(i), "NDST")
+				AxiaGpioObj.lwrp = get_lwrpval(lines(i), "LWRP")
+				AxiaGpioObj.devn = get_lwrpval(lines(i), "DEVN")
+				AxiaGpioObj.sysv = get_lwrpval(lines(i), "SYSV")
 
 				Dim args() As String = {AxiaGpioObj.ngpo, AxiaGpioObj.ngpi, AxiaGpioObj.nsrc, AxiaGpioObj.ndst, AxiaGpioObj.lwrp, AxiaGpioObj.devn, AxiaGpioObj.sysv}
 				Dim root As New JArray
@@ -102,24 +102,24 @@ Partial Public Class CleanStream
 				If http IsNot Nothing Then
 					http.BroadcastAxiaMessage(root.ToString())
 				End If
-			ElseIf tmp(i).Contains("CFG GPO") Then	'GPO1  2  CFG GPO 146  240  ENAD SRCA "153" 
-				ProcessCFGGPO(tmp(i))
+			ElseIf lines(i).Contains("CFG GPO") Then	'GPO1  2  CFG GPO 146  240  ENAD SRCA "153" 
+				ProcessCFGGPO(lines(i))
 				Dim root As New JArray
 				Dim messages As New JArray
-				Dim message As New JObject(New JProperty("axiamsg", tmp(i)))
+				Dim message As New JObject(New JProperty("axiamsg", lines(i)))
 				messages.Add(message)
 				root.Add(New JObject(New JProperty("axiamsg", messages)))
 				If http IsNot Nothing Then
 					http.BroadcastMessage(root.ToString())
 				End If
 				saveSettingsNeeded = True
-			ElseIf tmp(i).Contains("GPI") Then	'Updates global variable
-				UpdateGlobalGPI(tmp(i))
-			ElseIf tmp(i).Contains("GPO") Then	'Updates global variable
-				ProcessGPOMessage(tmp(i))
+			ElseIf lines(i).Contains("GPI") Then	'Updates global variable
+				UpdateGlobalGPI(lines(i))
+			ElseIf lines(i).Contains("GPO") Then	'Updates global variable
+				ProcessGPOMessage(lines(i))
 			End If
 			Catch ex As Exception
-				axialogger.Error("AXIA Receive - " & tmp(i) & " - " & ex.Message)
+				axialogger.Error("AXIA Receive - " & lines(i) & " - " & ex.Message)
 			End Try
 		Next
 		' Settings are saved once after all lines are handled, and only if a CFG GPO line was
@@ -195,7 +195,7 @@ Partial Public Class CleanStream
 	End Sub
 
 	Public Sub ProcessGPOMessage(ByVal msg As String)
-		Dim k As Integer
+		Dim level As Integer
 		Try
 			msg = msg.Replace("GPO ", "")
 			Dim pingroup As String = Left(msg, msg.IndexOf(" "))
@@ -213,11 +213,11 @@ Partial Public Class CleanStream
 				' GetChar is 1-based, so pins 1 to 5 are passed to ProcessDelayControl. Only
 				' uppercase 'L' (76) and 'H' (72) act; any other character is skipped.
 				For ichars As Integer = 1 To 5
-					k = Asc(GetChar(chars, ichars))
-					If (k = 76) Or (k = 72) Then
+					level = Asc(GetChar(chars, ichars))
+					If (level = 76) Or (level = 72) Then
 						Dim ctrllist As List(Of AxiaControl) = EncoderUnitList(i).ControlPorts.FindAll(Function(x) x.enabled = True And VB.LCase(x.pingroup) = VB.LCase(pingroup))
 						If ctrllist IsNot Nothing Then
-							ProcessDelayControl(EncoderUnitList(i), ctrllist, k, ichars, False)
+							ProcessDelayControl(EncoderUnitList(i), ctrllist, level, ichars, False)
 						End If
 					End If
 				Next
@@ -516,8 +516,8 @@ Partial Public Class CleanStream
 
 				' ApplyMostRecent returns True if a pending schedule landed on
 				' the manifest; SaveSettings at the end of the tick persists it.
-				Dim snapshot2() As HLS.TimeShiftedManifestConfig = eu.HLSPackageManager.TimeShiftedManifests.ToArray()
-				For Each tsMan As HLS.TimeShiftedManifestConfig In snapshot2
+				Dim manifests() As HLS.TimeShiftedManifestConfig = eu.HLSPackageManager.TimeShiftedManifests.ToArray()
+				For Each tsMan As HLS.TimeShiftedManifestConfig In manifests
 					Dim applied As String = Nothing
 					Dim fired As Boolean = HLS.ManifestOffsetSchedule.ApplyMostRecent(tsMan, applied)
 					If fired Then
