@@ -94,7 +94,6 @@ Partial Public Class CleanStream
 				AxiaGpioObj.devn = get_lwrpval(lines(i), "DEVN")
 				AxiaGpioObj.sysv = get_lwrpval(lines(i), "SYSV")
 
-				Dim args() As String = {AxiaGpioObj.ngpo, AxiaGpioObj.ngpi, AxiaGpioObj.nsrc, AxiaGpioObj.ndst, AxiaGpioObj.lwrp, AxiaGpioObj.devn, AxiaGpioObj.sysv}
 				Dim root As New JArray
 				Dim message As JObject
 				message = New JObject(New JProperty("axiagpio", JsonConvert.SerializeObject(AxiaGpioObj)))
@@ -180,7 +179,6 @@ Partial Public Class CleanStream
 			Dim pingroup As String = Left(msg, msg.IndexOf(" "))
 			Dim snakemode As String = get_lwrpval(msg, "SRCA")
 			snakemode = snakemode.Replace("""", "")
-			Dim EncoderUnitList As New List(Of EncoderUnit)
 			For i As Integer = 0 To EncoderUnits.Count - 1
 				Dim ctrllist As List(Of AxiaControl) = EncoderUnits(i).ControlPorts.FindAll(Function(x) x.enabled = True And VB.LCase(x.pingroup) = VB.LCase(pingroup))
 				If ctrllist IsNot Nothing Then

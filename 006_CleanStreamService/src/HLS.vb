@@ -27,8 +27,8 @@ Public Class HLSBufferPackager
     Private Sub PostDelayMeter(sender As Object, e As NAudio.Wave.SampleProviders.StreamVolumeEventArgs)
         ' A NaN left-channel peak skips the update, which leaves the previous levels in place.
         If e.MaxSampleValues IsNot Nothing AndAlso Not Double.IsNaN(e.MaxSampleValues(0)) Then
-            outLeftDB = CInt(Helpers.GetMeterValue(e.MaxSampleValues(0), CInt(MinDb), CInt(MaxDb)))
-            outRightDB = CInt(Helpers.GetMeterValue(e.MaxSampleValues(e.MaxSampleValues.Length - 1), CInt(MinDb), CInt(MaxDb)))
+            outLeftDB = Helpers.GetMeterValue(e.MaxSampleValues(0), CInt(MinDb), CInt(MaxDb))
+            outRightDB = Helpers.GetMeterValue(e.MaxSampleValues(e.MaxSampleValues.Length - 1), CInt(MinDb), CInt(MaxDb))
         End If
     End Sub
     Public HLSPackageManager As HLS.HLSPackager

@@ -458,7 +458,6 @@ Public Class tcpControl
     Private Function process_add_messages(ByVal str As String) As Boolean
 
         Dim OKtoPerform As Boolean = False
-        Dim playerindex As Integer = 0
         Dim theUnit As EncoderUnit = GetEncoderUnit(str)
         If theUnit Is Nothing Then Return False ' do nothing in case encoderunit not exist
         Dim ctlstr = str.Replace("ADD ENCODER_" & theUnit.playerid & ".", "").Trim
@@ -495,7 +494,6 @@ Public Class tcpControl
 
 
         Dim OKtoPerform As Boolean = False
-        Dim playerindex As Integer = 0
         Dim theUnit As EncoderUnit = GetEncoderUnit(str)
         If theUnit Is Nothing Then Return False
         Dim ctlstr = str.Replace("SET ENCODER_" & theUnit.playerid & ".", "").Trim
@@ -652,7 +650,6 @@ Public Class tcpControl
     End Sub
     Private Function process_get_messages(ByVal str As String) As Boolean
         Dim OKtoPerform As Boolean = False
-        Dim playerindex As Integer = 0
         Dim theUnit As EncoderUnit = GetEncoderUnit(str)
         If theUnit Is Nothing Then Return False
         Dim ctlstr = str.Replace("GET ENCODER" & "_" & theUnit.playerid & ".", "").Trim
@@ -770,7 +767,6 @@ Public Class tcpControl
 
     Private Function process_sub_messages(ByVal str As String) As Boolean
         Dim OKtoPerform As Boolean = False
-        Dim playerindex As Integer = 0
         Dim theUnit As EncoderUnit = GetEncoderUnit(str)
         If theUnit Is Nothing Then Return False
         Dim ctlstr = str.Replace("SUB ENCODER_" & theUnit.playerid & ".", "").Trim
@@ -804,7 +800,6 @@ Public Class tcpControl
     Private Function process_unsub_messages(ByVal str As String) As Boolean
         Dim OKtoPerform As Boolean = False
 
-        Dim playerindex As Integer = 0
         Dim theUnit As EncoderUnit = GetEncoderUnit(str)
         If theUnit Is Nothing Then Return False
         Dim ctlstr = str.Replace("UNSUB ENCODER_" & theUnit.playerid & ".", "").Trim
