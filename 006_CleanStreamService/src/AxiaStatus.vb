@@ -153,11 +153,11 @@ End Class
 ''' </summary>
 Public Class StaticGPIOTimer
     Inherits Timers.Timer
-    Public obj As AxiaControl.ControlType
-    Public type As Integer
-    Public Sub New(obj As AxiaControl.ControlType, type As Integer)
-        Me.obj = obj
-        Me.type = type
+    Public control As AxiaControl.ControlType
+    Public level As Integer
+    Public Sub New(control As AxiaControl.ControlType, level As Integer)
+        Me.control = control
+        Me.level = level
         AutoReset = False
     End Sub
 End Class
@@ -167,9 +167,9 @@ End Class
 ''' </summary>
 Public Class PulseGPIOTimer
     Inherits Timers.Timer
-    Public obj As AxiaControl.ControlType
-    Public Sub New(obj As AxiaControl.ControlType)
-        Me.obj = obj
+    Public control As AxiaControl.ControlType
+    Public Sub New(control As AxiaControl.ControlType)
+        Me.control = control
         AutoReset = False
     End Sub
 End Class
@@ -179,11 +179,11 @@ End Class
 ''' </summary>
 Public Class StaticWSTimer
     Inherits Timers.Timer
-    Public obj As WSControl
-    Public type As Boolean
-    Public Sub New(obj As WSControl, type As Boolean)
-        Me.obj = obj
-        Me.type = type
+    Public control As WSControl
+    Public level As Boolean
+    Public Sub New(control As WSControl, level As Boolean)
+        Me.control = control
+        Me.level = level
         AutoReset = False
     End Sub
 End Class
@@ -193,9 +193,9 @@ End Class
 ''' </summary>
 Public Class PulseWSTimer
     Inherits Timers.Timer
-    Public obj As WSControl
-    Public Sub New(obj As WSControl)
-        Me.obj = obj
+    Public control As WSControl
+    Public Sub New(control As WSControl)
+        Me.control = control
         AutoReset = False
     End Sub
 End Class
@@ -205,23 +205,23 @@ End Class
 ''' </summary>
 Public Class WSGPIOTimer
     Inherits Timers.Timer
-    Public obj As WSStatus
-    Public Sub New(obj As WSStatus)
-        Me.obj = obj
+    Public statusPort As WSStatus
+    Public Sub New(statusPort As WSStatus)
+        Me.statusPort = statusPort
         AutoReset = False
     End Sub
 End Class
 
 ''' <summary>
-''' Sets the property named prop of obj to val when it elapses (once).
+''' Sets the property named prop of target to val when it elapses (once).
 ''' </summary>
 Public Class DelayedCommandTimer
     Inherits Timers.Timer
-    Public obj As Object
+    Public target As Object
     Public prop As String
     Public val As Object
-    Public Sub New(obj As Object, prop As Object, val As Object)
-        Me.obj = obj
+    Public Sub New(target As Object, prop As Object, val As Object)
+        Me.target = target
         Me.prop = CStr(prop)
         Me.val = val
         AutoReset = False

@@ -398,7 +398,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         Dim Timer As PulseWSTimer = DirectCast(sender, PulseWSTimer)
         Timer.Stop()
 
-        SetPulseWSPorts(Timer.obj)
+        SetPulseWSPorts(Timer.control)
         If (Timer IsNot Nothing) Then
             Timer.Dispose()
         End If
@@ -406,7 +406,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     Private Sub StaticWSTickHandler(sender As Object, e As EventArgs)
         Dim Timer As StaticWSTimer = DirectCast(sender, StaticWSTimer)
         Timer.Stop()
-        SetStaticWSPorts(Timer.obj, Timer.type)
+        SetStaticWSPorts(Timer.control, Timer.level)
         Timer.Dispose()
     End Sub
 
@@ -416,7 +416,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     ''' </summary>
     Private Sub WSTickHandler(sender As Object, e As EventArgs)
         Dim timer As WSGPIOTimer = DirectCast(sender, WSGPIOTimer)
-        RaiseEvent UpdateWS("<SLIO:" & timer.obj.Port & "|LVL:0>" & vbCrLf, timer.obj.Server)
+        RaiseEvent UpdateWS("<SLIO:" & timer.statusPort.Port & "|LVL:0>" & vbCrLf, timer.statusPort.Server)
         timer.Dispose()
     End Sub
     Private Sub SendWSStatus(ByVal ports As List(Of WSStatus), ByVal ctl As AxiaStatus.Status, Optional ByVal stopped As Boolean = False)
@@ -453,7 +453,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         ' Every matching port is raised to level 1 before any release timer starts, so the 200 ms
         ' pulses begin together.
         For i As Integer = 0 To GPITimers.Count - 1
-            RaiseEvent UpdateWS("<SLIO:" & GPITimers.Item(i).obj.Port & "|LVL:1>" & vbCrLf, GPITimers.Item(i).obj.Server)
+            RaiseEvent UpdateWS("<SLIO:" & GPITimers.Item(i).statusPort.Port & "|LVL:1>" & vbCrLf, GPITimers.Item(i).statusPort.Server)
             GPITimers.Item(i).Start()
         Next
     End Sub
@@ -508,7 +508,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         Next 'End Status Loop
 
         For i As Integer = 0 To GPITimers.Count - 1
-            RaiseEvent UpdateWS("<SLIO:" & GPITimers.Item(i).obj.Port & "|LVL:1>" & vbCrLf, GPITimers.Item(i).obj.Server)
+            RaiseEvent UpdateWS("<SLIO:" & GPITimers.Item(i).statusPort.Port & "|LVL:1>" & vbCrLf, GPITimers.Item(i).statusPort.Server)
             GPITimers.Item(i).Start()
         Next
     End Sub
@@ -558,7 +558,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     Private Sub EmberPlusStaticGPIOTickHandler(sender As Object, e As EventArgs)
         Dim timer As StaticGPIOTimer = DirectCast(sender, StaticGPIOTimer)
         timer.Stop()
-        SetStaticEmberPorts(timer.obj, timer.type)
+        SetStaticEmberPorts(timer.control, timer.level)
         timer.Dispose()
     End Sub
 
@@ -566,7 +566,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         Dim Timer As PulseGPIOTimer = DirectCast(sender, PulseGPIOTimer)
         Timer.Stop()
 
-        SetPulseEmberPorts(Timer.obj)
+        SetPulseEmberPorts(Timer.control)
         Timer.Dispose()
     End Sub
     Private Sub SendEmberStatus(ByVal ctl As AxiaStatus.Status, Optional ByVal stopped As Boolean = False)
@@ -618,9 +618,9 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
 
     Private Sub DelayedCommandTickHandlerData(ByVal sender As Object, ByVal e As EventArgs)
         Dim timer As DelayedCommandTimer = DirectCast(sender, DelayedCommandTimer)
-        Dim propinfo As PropertyInfo = timer.obj.GetType().GetProperty(timer.prop)
+        Dim propinfo As PropertyInfo = timer.target.GetType().GetProperty(timer.prop)
         If (propinfo IsNot Nothing) Then
-            propinfo.SetValue(timer.obj, timer.val)
+            propinfo.SetValue(timer.target, timer.val)
         End If
         timer.Dispose()
     End Sub
@@ -628,15 +628,15 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     Private Sub PulseGPIOTickHandler(sender As Object, e As EventArgs)
         Dim timer As PulseGPIOTimer = DirectCast(sender, PulseGPIOTimer)
         timer.Stop()
-        logger.Debug([DateTime].Now.ToLocalTime & " Pulse Gpio Timer Expired - " & [Enum].GetName(GetType(AxiaControl.ControlType), timer.obj) & " Delay Time: " & timer.Interval.ToString)
+        logger.Debug([DateTime].Now.ToLocalTime & " Pulse Gpio Timer Expired - " & [Enum].GetName(GetType(AxiaControl.ControlType), timer.control) & " Delay Time: " & timer.Interval.ToString)
 
-        SetPulseGpioPorts(timer.obj)
+        SetPulseGpioPorts(timer.control)
     End Sub
     Private Sub StaticGPIOTickHandler(sender As Object, e As EventArgs)
         Dim timer As StaticGPIOTimer = DirectCast(sender, StaticGPIOTimer)
         timer.Stop()
-        SetStaticGpioPorts(timer.obj, timer.type)
-        logger.Debug([DateTime].Now.ToLocalTime & " Static Gpio Timer Expired - " & [Enum].GetName(GetType(AxiaControl.ControlType), timer.obj) & " Delay Time: " & timer.Interval.ToString)
+        SetStaticGpioPorts(timer.control, timer.level)
+        logger.Debug([DateTime].Now.ToLocalTime & " Static Gpio Timer Expired - " & [Enum].GetName(GetType(AxiaControl.ControlType), timer.control) & " Delay Time: " & timer.Interval.ToString)
 
         timer.Dispose()
     End Sub
