@@ -140,9 +140,9 @@ Public Class DordaTroCircularBuffer
         End SyncLock
     End Function
 
-    Public Sub DelayBy(ByVal millisecond As TimeSpan, ByVal wf As WaveFormat)
+    Public Sub DelayBy(ByVal delay As TimeSpan, ByVal wf As WaveFormat)
         ' Always uses 48000, not the sample rate in wf.
-        Dim delayBytes As Integer = CInt(TimeSpanToBytes(millisecond, wf, 48000))
+        Dim delayBytes As Integer = CInt(TimeSpanToBytes(delay, wf, 48000))
         DelayAmount = delayBytes
     End Sub
 
