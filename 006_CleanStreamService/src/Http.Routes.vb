@@ -458,7 +458,7 @@ Partial Public Class Http
             Case "/deleteemailgroup"
                 If EmailServerSettings.emailGroups.RemoveAll(Function(x) x._guid = PostValue(data, "guid") OrElse x.groupname = PostValue(data, "guid")) = 0 Then Return "Group not found"
             Case "/addluascript", "/updateluascript", "/deleteluascript"
-                ' Kept in the database too (Http.10.vb).
+                ' Kept in the database too (Http.LuaAndTimeShift.vb).
                 Return ProcessLuaScriptPost(path, data)
             Case "/addluareceiver"
                 Dim rx As LuaEngine.IDataChannelReceive
