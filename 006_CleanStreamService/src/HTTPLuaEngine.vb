@@ -10,9 +10,9 @@ Public Class HTTPLuaEngine
     Public Event AddNewPlayer()
     Public Event DeletePlayer(guid As String)
 
-    Public Sub New(EncoderUnit As List(Of EncoderUnit), logger As log4net.ILog, port As Integer, ByRef lamelist As List(Of PlayerLameClass), ByRef email As EmailSettings, ByRef sorting As CleanStream, ByRef axiagpio As AxiaGPIO, useSSL As Boolean, db As LiteDB.LiteDatabase, EPLicence As Licence, cssTheme As Http.bootstrapTheme, Optional cert As System.Security.Cryptography.X509Certificates.X509Certificate2 = Nothing)
+    Public Sub New(EncoderUnit As List(Of EncoderUnit), logger As log4net.ILog, port As Integer, ByRef lamelist As List(Of PlayerLameClass), ByRef email As EmailSettings, ByRef service As CleanStream, ByRef axiagpio As AxiaGPIO, useSSL As Boolean, db As LiteDB.LiteDatabase, EPLicence As Licence, cssTheme As Http.bootstrapTheme, Optional cert As System.Security.Cryptography.X509Certificates.X509Certificate2 = Nothing)
         Me.logger = logger
-        httphandler = New Http(EncoderUnit, logger, port, lamelist, email, sorting, axiagpio, useSSL, cert) With {.db = db, .EPLicence = EPLicence, .cssTheme = cssTheme}
+        httphandler = New Http(EncoderUnit, logger, port, lamelist, email, service, axiagpio, useSSL, cert) With {.db = db, .EPLicence = EPLicence, .cssTheme = cssTheme}
         AddHandler httphandler.SaveSettings, Sub() RaiseEvent SaveSettings()
         AddHandler httphandler.AddNewPlayer, Sub() RaiseEvent AddNewPlayer()
         AddHandler httphandler.DeletePlayer, Sub(guid As String) RaiseEvent DeletePlayer(guid)

@@ -95,7 +95,7 @@ Partial Public Class Http
 
                 ' Id is a number, so the posted id text is converted to a number to compare it.
                 ' The first matching packager wins.
-                Dim packager = sortingoptions.luaEngine.GetPackagers().Find(Function(x) x.Id = postbdy("id"))
+                Dim packager = service.luaEngine.GetPackagers().Find(Function(x) x.Id = postbdy("id"))
 
                 If Not packager Is Nothing Then
                     ' With Option Strict Off the text is converted to Boolean at run time: "true",
@@ -132,7 +132,7 @@ Partial Public Class Http
             End If
 
             If (Not postx Is Nothing) AndAlso (Not postbdy("id") = "") AndAlso (Not postbdy("key") Is Nothing) AndAlso (Not postbdy("value") Is Nothing) Then
-                Dim packager = sortingoptions.luaEngine.GetPackagers().Find(Function(x) x.Id = postbdy("id"))
+                Dim packager = service.luaEngine.GetPackagers().Find(Function(x) x.Id = postbdy("id"))
                 If Not packager Is Nothing Then
                     packager.SetMetadata(postbdy("key"), postbdy("value"))
                     res.StatusCode = 200
@@ -401,21 +401,21 @@ Partial Public Class Http
             ' output is loaded.
             Dim asioObj As New JObject()
             Try
-                ' A Nothing sortingoptions throws here and is reported as asio.error. The drivers,
+                ' A Nothing service throws here and is reported as asio.error. The drivers,
                 ' inputs and outputs fields appear only when the ASIO output is loaded.
-                asioObj("loaded") = (sortingoptions._asioout IsNot Nothing)
-                If sortingoptions._asioout IsNot Nothing Then
+                asioObj("loaded") = (service._asioout IsNot Nothing)
+                If service._asioout IsNot Nothing Then
                     Dim driversArr As New JArray()
-                    If sortingoptions._asioout.asioDrivers IsNot Nothing Then
-                        For Each d As String In sortingoptions._asioout.asioDrivers
+                    If service._asioout.asioDrivers IsNot Nothing Then
+                        For Each d As String In service._asioout.asioDrivers
                             driversArr.Add(d)
                         Next
                     End If
                     asioObj("drivers") = driversArr
 
                     Dim inputsObj As New JObject()
-                    If sortingoptions._asioout.inputs IsNot Nothing Then
-                        For Each kv As KeyValuePair(Of String, List(Of WaveOutOptions)) In sortingoptions._asioout.inputs
+                    If service._asioout.inputs IsNot Nothing Then
+                        For Each kv As KeyValuePair(Of String, List(Of WaveOutOptions)) In service._asioout.inputs
                             Dim arr As New JArray()
                             For Each o As WaveOutOptions In kv.Value
                                 arr.Add(New JObject(
@@ -429,8 +429,8 @@ Partial Public Class Http
                     asioObj("inputs") = inputsObj
 
                     Dim outputsObj As New JObject()
-                    If sortingoptions._asioout.outputs IsNot Nothing Then
-                        For Each kv As KeyValuePair(Of String, List(Of WaveOutOptions)) In sortingoptions._asioout.outputs
+                    If service._asioout.outputs IsNot Nothing Then
+                        For Each kv As KeyValuePair(Of String, List(Of WaveOutOptions)) In service._asioout.outputs
                             Dim arr As New JArray()
                             For Each o As WaveOutOptions In kv.Value
                                 arr.Add(New JObject(

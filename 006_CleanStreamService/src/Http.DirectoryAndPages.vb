@@ -237,10 +237,10 @@ Partial Public Class Http
         Dim files As String() = IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory & "\fpfiles")
         Dim subfilearr As New JArray
         ' The result has the shape [{"FpFiles":[{"ID":...,"Name":...}]}], a single-element array.
-        For i = 0 To sortingoptions.fingerprint.Count - 1
+        For i = 0 To service.fingerprint.Count - 1
             subfilearr.Add(New JObject(
-                            New JProperty("ID", sortingoptions.fingerprint(i).id),
-                            New JProperty("Name", sortingoptions.fingerprint(i).fileinfo.Name)
+                            New JProperty("ID", service.fingerprint(i).id),
+                            New JProperty("Name", service.fingerprint(i).fileinfo.Name)
                        ))
 
         Next

@@ -27,18 +27,18 @@ Partial Public Class Http
             ' ASIO
             Try
                 ' Without an ASIO object neither a device list nor an error key is written.
-                If sortingoptions._asioout IsNot Nothing Then
+                If service._asioout IsNot Nothing Then
                     Dim asioHosts As New Newtonsoft.Json.Linq.JArray()
-                    For Each driver As String In sortingoptions._asioout.asioDrivers
+                    For Each driver As String In service._asioout.asioDrivers
                         Dim host As New Newtonsoft.Json.Linq.JObject()
                         host.Add("driverName", driver)
                         ' A driver with no input entry gets no "inputs" key at all, rather than an
                         ' empty array.
-                        If sortingoptions._asioout.inputs.ContainsKey(driver) Then
-                            host.Add("inputs", Newtonsoft.Json.Linq.JArray.FromObject(sortingoptions._asioout.inputs(driver)))
+                        If service._asioout.inputs.ContainsKey(driver) Then
+                            host.Add("inputs", Newtonsoft.Json.Linq.JArray.FromObject(service._asioout.inputs(driver)))
                         End If
-                        If sortingoptions._asioout.outputs.ContainsKey(driver) Then
-                            host.Add("outputs", Newtonsoft.Json.Linq.JArray.FromObject(sortingoptions._asioout.outputs(driver)))
+                        If service._asioout.outputs.ContainsKey(driver) Then
+                            host.Add("outputs", Newtonsoft.Json.Linq.JArray.FromObject(service._asioout.outputs(driver)))
                         End If
                         asioHosts.Add(host)
                     Next

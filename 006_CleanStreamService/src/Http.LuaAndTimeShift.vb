@@ -42,7 +42,7 @@ Partial Public Class Http
     ''' </summary>
     Private Function ProcessLuaScriptPost(ByVal path As String, ByVal data As JObject) As String
         Dim scripts As LiteDB.ILiteCollection(Of LuaEngine.ScriptState) = db.GetCollection(Of LuaEngine.ScriptState)("luascripts")
-        Dim engine As LuaEngine.Engine = sortingoptions.luaEngine
+        Dim engine As LuaEngine.Engine = service.luaEngine
         Select Case path.ToLower
             Case "/addluascript", "/updateluascript"
                 Dim old As LuaEngine.ScriptState = Nothing

@@ -81,7 +81,7 @@ Partial Public Class Http
             Case "/logout"
                 Logout(req, res, ccextend)
             Case "/add"
-                If sortingoptions.GetNextID(EncoderUnit) = -1 Then
+                If service.GetNextID(EncoderUnit) = -1 Then
                     SendText(res, HttpStatusCode.BadRequest, "Licence count exceeded")
                 Else
                     RaiseEvent AddNewPlayer()
@@ -112,7 +112,7 @@ Partial Public Class Http
                 SendText(res, HttpStatusCode.OK, BuildAudioDeviceCatalog(req.QueryString("refresh") = "1"), "application/json")
             Case "/getasiochannels"
                 Dim asio As JToken = BuildLegacyDeviceListsJson(False)("availableAsioDevices")
-                SendText(res, HttpStatusCode.OK, New JObject(New JProperty("asioLoaded", sortingoptions._asioout IsNot Nothing), New JProperty("availableAsioDevices", If(asio, New JArray))).ToString, "application/json")
+                SendText(res, HttpStatusCode.OK, New JObject(New JProperty("asioLoaded", service._asioout IsNot Nothing), New JProperty("availableAsioDevices", If(asio, New JArray))).ToString, "application/json")
             Case "/debug/encoder"
                 Dim id As String = req.QueryString("id")
                 Dim diagnostics As New JArray
@@ -282,7 +282,7 @@ Partial Public Class Http
             Case "/addhlsoutputinstance"
                 If eu.HLSPackageManager Is Nothing Then
                     eu.LoadPackageManager(eu.EncoderUnitName.Replace(" ", "_"))
-                    sortingoptions.luaEngine.AddPackager(eu.HLSPackageManager)
+                    service.luaEngine.AddPackager(eu.HLSPackageManager)
                 End If
                 Dim enabled As Boolean = PostBoolean(data, "enabled", True)
                 Dim name As String = PostValue(data, "name")
@@ -345,12 +345,12 @@ Partial Public Class Http
                     If isRtmp Then
                         Dim rtmp As New RtmpBufferPackager(New rtmpSettings With {.Name = name, .Profile = profile, .Bitrate = PostInteger(data, "bitrate", 32000), .Id = newId, .AudioDelay = PostInteger(data, "delay", 0)}, New WaveFormat(48000, 16, 2))
                         eu.AddRTMPPackager(rtmp)
-                        sortingoptions.luaEngine.AddPackager(rtmp.rtmpPackager)
+                        service.luaEngine.AddPackager(rtmp.rtmpPackager)
                         rtmp.StartPackager()
                     Else
                         Dim ice As New IcecastBufferPackager(New icecastSettings With {.Name = name, .Profile = profile, .Bitrate = PostInteger(data, "bitrate", 32000), .Id = newId, .AudioDelay = PostInteger(data, "delay", 0)}, New WaveFormat(48000, 16, 2))
                         eu.AddIcecastPackager(ice)
-                        sortingoptions.luaEngine.AddPackager(ice.icecastPackager)
+                        service.luaEngine.AddPackager(ice.icecastPackager)
                         ice.StartPackager()
                     End If
                     Return "OK " & newId
@@ -388,11 +388,11 @@ Partial Public Class Http
                 Dim outputId As Integer = PostInteger(data, "outputId", -1)
                 If path = "/deletertmpinstance" Then
                     If eu.RTMPPackageManagers.Find(Function(x) x.Id = id) Is Nothing Then Return "Packager not found"
-                    If outputId = -1 Then sortingoptions.luaEngine.RemovePackager(eu.RTMPPackageManagers.Find(Function(x) x.Id = id).rtmpPackager)
+                    If outputId = -1 Then service.luaEngine.RemovePackager(eu.RTMPPackageManagers.Find(Function(x) x.Id = id).rtmpPackager)
                     If outputId <> -1 Then eu.RemoveRtmpPackagerOutput(id, outputId) Else eu.RemoveRTMPPackager(id)
                 Else
                     If eu.IcecastPackageManagers.Find(Function(x) x.Id = id) Is Nothing Then Return "Packager not found"
-                    If outputId = -1 Then sortingoptions.luaEngine.RemovePackager(eu.IcecastPackageManagers.Find(Function(x) x.Id = id).icecastPackager)
+                    If outputId = -1 Then service.luaEngine.RemovePackager(eu.IcecastPackageManagers.Find(Function(x) x.Id = id).icecastPackager)
                     If outputId <> -1 Then eu.RemoveIcecastPackagerOutput(id, outputId) Else eu.RemoveIcecastPackager(id)
                 End If
                 Return "OK Deleted"
@@ -424,18 +424,18 @@ Partial Public Class Http
     Private Function ProcessSettingsPost(ByVal path As String, ByVal data As JObject) As String
         Select Case path
             Case "/saveglobalsettings"
-                If PostValue(data, "defaultEncodingRate") <> "" Then sortingoptions.defaultEncodingRate = PostInteger(data, "defaultEncodingRate", sortingoptions.defaultEncodingRate)
+                If PostValue(data, "defaultEncodingRate") <> "" Then service.defaultEncodingRate = PostInteger(data, "defaultEncodingRate", service.defaultEncodingRate)
                 If PostValue(data, "keepsLogsForDays") <> "" Then
-                    sortingoptions.keepsLogsForDays = PostInteger(data, "keepsLogsForDays", sortingoptions.keepsLogsForDays)
-                    If sortingoptions.ScheduleEngine IsNot Nothing Then sortingoptions.ScheduleEngine.ScheduleLogPurge(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "logs"), sortingoptions.keepsLogsForDays)
+                    service.keepsLogsForDays = PostInteger(data, "keepsLogsForDays", service.keepsLogsForDays)
+                    If service.ScheduleEngine IsNot Nothing Then service.ScheduleEngine.ScheduleLogPurge(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "logs"), service.keepsLogsForDays)
                 End If
-                If PostValue(data, "luaEngineStartUpDelay") <> "" Then sortingoptions.startLuaScriptDelay = PostInteger(data, "luaEngineStartUpDelay", sortingoptions.startLuaScriptDelay)
-                If PostValue(data, "sortingMode") <> "" Then sortingoptions.sortingoptions = CType(PostInteger(data, "sortingMode", 0), CleanStream.Sorting)
+                If PostValue(data, "luaEngineStartUpDelay") <> "" Then service.startLuaScriptDelay = PostInteger(data, "luaEngineStartUpDelay", service.startLuaScriptDelay)
+                If PostValue(data, "sortingMode") <> "" Then service.sortingoptions = CType(PostInteger(data, "sortingMode", 0), CleanStream.Sorting)
                 If PostValue(data, "webTheme") <> "" Then cssTheme = CType(PostInteger(data, "webTheme", 0), bootstrapTheme)
-                If PostValue(data, "webApiLogging") <> "" Then sortingoptions.http.LoggingEnabled = PostBoolean(data, "webApiLogging", False)
-                If PostValue(data, "syslogEnabled") <> "" Then sortingoptions.syslogEnabled = PostBoolean(data, "syslogEnabled", False)
-                If PostValue(data, "syslogRemoteAddress") <> "" Then sortingoptions.syslogServer = PostValue(data, "syslogRemoteAddress")
-                If PostValue(data, "syslogRemotePort") <> "" Then sortingoptions.syslogPort = PostInteger(data, "syslogRemotePort", sortingoptions.syslogPort)
+                If PostValue(data, "webApiLogging") <> "" Then service.http.LoggingEnabled = PostBoolean(data, "webApiLogging", False)
+                If PostValue(data, "syslogEnabled") <> "" Then service.syslogEnabled = PostBoolean(data, "syslogEnabled", False)
+                If PostValue(data, "syslogRemoteAddress") <> "" Then service.syslogServer = PostValue(data, "syslogRemoteAddress")
+                If PostValue(data, "syslogRemotePort") <> "" Then service.syslogPort = PostInteger(data, "syslogRemotePort", service.syslogPort)
                 If PostValue(data, "password") <> "" Then EPLicence.loginpassword = PostValue(data, "password")
             Case "/saveemailsettings"
                 If PostValue(data, "server") <> "" Then EmailServerSettings.Server.server = PostValue(data, "server")
@@ -446,7 +446,7 @@ Partial Public Class Http
                 If PostValue(data, "mailfrom") <> "" Then EmailServerSettings.Server.mailfrom = PostValue(data, "mailfrom")
                 If PostValue(data, "sendAudio") <> "" Then
                     EmailServerSettings.Server.sendAudio = PostBoolean(data, "sendAudio", False)
-                    sortingoptions.mailsendaudio = EmailServerSettings.Server.sendAudio
+                    service.mailsendaudio = EmailServerSettings.Server.sendAudio
                 End If
             Case "/addemailgroup"
                 If PostValue(data, "name") = "" Then Return "A group needs a name"
@@ -485,16 +485,16 @@ Partial Public Class Http
                 ' A timer took its name ("EventTimer: name") in the constructor, as LoadSettings makes it.
                 If PostValue(data, "name") <> "" AndAlso rx.Type <> "eventTimer" Then rx.Name = PostValue(data, "name")
                 Try
-                    sortingoptions.luaEngine.AddReceiver(rx)
+                    service.luaEngine.AddReceiver(rx)
                     rx.Connect()
                 Catch ex As Exception
                     Return ex.Message
                 End Try
             Case "/deleteluareceiver"
-                Dim rx As LuaEngine.IDataChannelReceive = sortingoptions.luaEngine.GetReceivers().Find(Function(x) x.Id = PostInteger(data, "id", -1))
-                If rx Is Nothing OrElse rx Is sortingoptions.http Then Return "Receiver not found"
+                Dim rx As LuaEngine.IDataChannelReceive = service.luaEngine.GetReceivers().Find(Function(x) x.Id = PostInteger(data, "id", -1))
+                If rx Is Nothing OrElse rx Is service.http Then Return "Receiver not found"
                 rx.Disconnect()
-                sortingoptions.luaEngine.RemoveReceiver(rx)
+                service.luaEngine.RemoveReceiver(rx)
         End Select
         Return ""
     End Function

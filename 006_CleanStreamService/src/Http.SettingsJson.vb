@@ -72,7 +72,7 @@ Partial Public Class Http
             Next
 
 
-            For Each blade In sortingoptions.wheatstoneblades
+            For Each blade In service.wheatstoneblades
                 Dim bladeObj As New JObject
                 bladeObj.Add(New JProperty("guid", blade.Key._guid))
                 bladeObj.Add(New JProperty("name", blade.Key.name))
@@ -125,12 +125,12 @@ Partial Public Class Http
                 '--------------------------------------------------------------------
                 '        Build Input and output devices
                 '--------------------------------------------------------------------
-                If sortingoptions.waveMode = CleanStreamService.EncoderUnit.WaveOutputMode.ASIO Then
-                    If Not sortingoptions._asioout Is Nothing Then
-                        ASIOInputDevices = sortingoptions._asioout.GetInputs(EncoderUnit(i).asioDriverName)
-                        ASIOOutputDevices = sortingoptions._asioout.GetOutputs(EncoderUnit(i).asioDriverName)
+                If service.waveMode = CleanStreamService.EncoderUnit.WaveOutputMode.ASIO Then
+                    If Not service._asioout Is Nothing Then
+                        ASIOInputDevices = service._asioout.GetInputs(EncoderUnit(i).asioDriverName)
+                        ASIOOutputDevices = service._asioout.GetOutputs(EncoderUnit(i).asioDriverName)
                     End If
-                ElseIf sortingoptions.waveMode = CleanStreamService.EncoderUnit.WaveOutputMode.WaveOut Then
+                ElseIf service.waveMode = CleanStreamService.EncoderUnit.WaveOutputMode.WaveOut Then
                     ASIOInputDevices = Helpers.GetWaveInDevices()
                     ASIOOutputDevices = Helpers.GetWaveOutDevices()
                 Else
@@ -288,42 +288,42 @@ Partial Public Class Http
 
             Next
 
-            settingsArray.Add(New JObject(New JProperty("asioDrivers", If(sortingoptions._asioout IsNot Nothing, sortingoptions._asioout.asioDrivers, Nothing))))
+            settingsArray.Add(New JObject(New JProperty("asioDrivers", If(service._asioout IsNot Nothing, service._asioout.asioDrivers, Nothing))))
             settingsArray.Add(New JObject(New JProperty("selectedAsioDriver", CleanStream.asioDriver)))
 
             settingsArray.Add(New JObject(New JProperty("emailGroups", emailGroupsArray)))
             settingsArray.Add(New JObject(New JProperty("clientKeys", GetClientKeys(ccextend))))
             settingsArray.Add(New JObject(New JProperty("WSblades", bladesArray)))
             settingsArray.Add(New JObject(New JProperty("emailSettings", emailSettingsArray)))
-            settingsArray.Add(New JObject(New JProperty("audioMode", sortingoptions.waveMode)))
-            settingsArray.Add(New JObject(New JProperty("engineonstartdelay", sortingoptions.startLuaScriptDelay)))
+            settingsArray.Add(New JObject(New JProperty("audioMode", service.waveMode)))
+            settingsArray.Add(New JObject(New JProperty("engineonstartdelay", service.startLuaScriptDelay)))
             settingsArray.Add(New JObject(New JProperty("presets", JsonConvert.SerializeObject(presetsArray).ToString())))
             settingsArray.Add(New JObject(New JProperty("webSocketPort", port)))
-            settingsArray.Add(New JObject(New JProperty("webApiLogging", sortingoptions.http.LoggingEnabled)))
-            settingsArray.Add(New JObject(New JProperty("luaScripts", JsonConvert.SerializeObject(sortingoptions.luaEngine.GetScripts()))))
-            settingsArray.Add(New JObject(New JProperty("luaDataReceivers", Http.GetJSONObjectParseErrors(sortingoptions.luaEngine.GetReceivers()))))
+            settingsArray.Add(New JObject(New JProperty("webApiLogging", service.http.LoggingEnabled)))
+            settingsArray.Add(New JObject(New JProperty("luaScripts", JsonConvert.SerializeObject(service.luaEngine.GetScripts()))))
+            settingsArray.Add(New JObject(New JProperty("luaDataReceivers", Http.GetJSONObjectParseErrors(service.luaEngine.GetReceivers()))))
             settingsArray.Add(New JObject(New JProperty("licence", JsonConvert.SerializeObject(EPLicence.tlli.MyLicense).ToString)))
             settingsArray.Add(New JObject(New JProperty("delayedManifestCount", EPLicence.DelayedManifestCount)))
             settingsArray.Add(New JObject(New JProperty("encodingProfiles", JsonConvert.SerializeObject([Enum].GetNames(GetType(CleanStreamPrototypes.CodecProfile))).ToString)))
             settingsArray.Add(New JObject(New JProperty("ControlTypes", JsonConvert.SerializeObject([Enum].GetNames(GetType(AxiaControl.ControlType))).ToString)))
             settingsArray.Add(New JObject(New JProperty("StatusTypes", JsonConvert.SerializeObject([Enum].GetNames(GetType(AxiaStatus.Status))).ToString)))
             settingsArray.Add(New JObject(New JProperty("WebsocketPort", "{""port"":""" & port & """,""useSSL"":""" & useSsl & """}")))
-            settingsArray.Add(New JObject(New JProperty("syslog", "{""port"":""" & sortingoptions.syslogPort & """,""syslogEnabled"":""" & sortingoptions.syslogEnabled & """,""server"":""" & sortingoptions.syslogServer & """}")))
+            settingsArray.Add(New JObject(New JProperty("syslog", "{""port"":""" & service.syslogPort & """,""syslogEnabled"":""" & service.syslogEnabled & """,""server"":""" & service.syslogServer & """}")))
             settingsArray.Add(New JObject(New JProperty("fileVersion", System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString())))
-            settingsArray.Add(New JObject(New JProperty("sortingOptions", sortingoptions.sortingoptions)))
-            settingsArray.Add(New JObject(New JProperty("logPurge", sortingoptions.keepsLogsForDays)))
-            settingsArray.Add(New JObject(New JProperty("defaultEncodingRate", sortingoptions.defaultEncodingRate)))
+            settingsArray.Add(New JObject(New JProperty("sortingOptions", service.sortingoptions)))
+            settingsArray.Add(New JObject(New JProperty("logPurge", service.keepsLogsForDays)))
+            settingsArray.Add(New JObject(New JProperty("defaultEncodingRate", service.defaultEncodingRate)))
 
-            settingsArray.Add(New JObject(New JProperty("csControl", "{""port"":""" & sortingoptions.new_server.port & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":" & sortingoptions.new_server.ListenerCount & "}")))
+            settingsArray.Add(New JObject(New JProperty("csControl", "{""port"":""" & service.new_server.port & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":" & service.new_server.ListenerCount & "}")))
 
             settingsArray.Add(New JObject(New JProperty("cssTheme", cssTheme)))
-            settingsArray.Add(New JObject(New JProperty("axiagpio", JsonConvert.SerializeObject(sortingoptions.AxiaGpioObj))))
-            settingsArray.Add(New JObject(New JProperty("EventTriggers", sortingoptions.ScheduleEngine.GetTriggers().Result)))
+            settingsArray.Add(New JObject(New JProperty("axiagpio", JsonConvert.SerializeObject(service.AxiaGpioObj))))
+            settingsArray.Add(New JObject(New JProperty("EventTriggers", service.ScheduleEngine.GetTriggers().Result)))
 
-            If Not sortingoptions.emberplus Is Nothing Then
-                settingsArray.Add(New JObject(New JProperty("emberplus", "{""enabled"":""" & sortingoptions.useEmberPlus & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":" & sortingoptions.emberplus.ClientList.Count & "}")))
+            If Not service.emberplus Is Nothing Then
+                settingsArray.Add(New JObject(New JProperty("emberplus", "{""enabled"":""" & service.useEmberPlus & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":" & service.emberplus.ClientList.Count & "}")))
             Else
-                settingsArray.Add(New JObject(New JProperty("emberplus", "{""enabled"":""" & sortingoptions.useEmberPlus & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":""0""}")))
+                settingsArray.Add(New JObject(New JProperty("emberplus", "{""enabled"":""" & service.useEmberPlus & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":""0""}")))
             End If
 
             Return settingsArray.ToString()

@@ -46,7 +46,7 @@ Partial Public Class Http
     Public Event SaveSettings As SaveSettingsEventHandler
     Public EmailServerSettings As EmailSettings
     Public EPLicence As Licence
-    Public sortingoptions As CleanStream
+    Public service As CleanStream
     Public axiagpio As AxiaGPIO
     Public Event AxiaUpdate As AxiaUpdateEventHandler
     Public useSsl As Boolean = False
@@ -60,14 +60,14 @@ Partial Public Class Http
     Private _legacyDeviceListsCache As JObject = Nothing
     Private _legacyDeviceListsCacheUtc As DateTime = DateTime.MinValue
     Public Sub New(ByVal EncoderUnit As List(Of EncoderUnit), ByVal logger As log4net.ILog, port As Integer, ByRef lamelist As List(Of PlayerLameClass), ByRef email As EmailSettings,
-                   ByRef sorting As CleanStream, ByRef axiagpio As AxiaGPIO, useSSL As Boolean, Optional cert As X509Certificate2 = Nothing)
+                   ByRef service As CleanStream, ByRef axiagpio As AxiaGPIO, useSSL As Boolean, Optional cert As X509Certificate2 = Nothing)
         Me.EncoderUnit = EncoderUnit
         isLicenced = True
         Me.port = port
         Me.logger = logger
         Me.EmailServerSettings = email
         Me.LameList = lamelist
-        Me.sortingoptions = sorting
+        Me.service = service
         Me.axiagpio = axiagpio
         Me.useSsl = useSSL
         ' The certificate field is Shared, so each new instance replaces it for all instances.
@@ -214,7 +214,7 @@ Partial Public Class Http
             ' id returns every encoder.
             If data IsNot Nothing AndAlso requestParams("id") <> "" Then
                 'Return only the requested encoder (its EncoderUnitGuid or playerid)
-                Dim encoder As EncoderUnit = sortingoptions.EncoderUnits.Find(Function(findid) findid.EncoderUnitGuid.ToString() = requestParams("id") OrElse findid.playerid.ToString() = requestParams("id"))
+                Dim encoder As EncoderUnit = service.EncoderUnits.Find(Function(findid) findid.EncoderUnitGuid.ToString() = requestParams("id") OrElse findid.playerid.ToString() = requestParams("id"))
 
                 Dim json = JsonConvert.SerializeObject(encoder, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
                                                        .ContractResolver = New IgnoreGuidsResolver(),
@@ -228,7 +228,7 @@ Partial Public Class Http
                 EncoderUnit = json
             Else
                 'Return whole object
-                Dim json = JsonConvert.SerializeObject(sortingoptions.EncoderUnits, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
+                Dim json = JsonConvert.SerializeObject(service.EncoderUnits, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
                                                        .ContractResolver = New IgnoreGuidsResolver(),
                     .Error = Function(serializer As Object, err As Serialization.ErrorEventArgs)
                                  err.ErrorContext.Handled = True
@@ -252,13 +252,13 @@ Partial Public Class Http
 
             If data IsNot Nothing AndAlso requestParams("id") <> "" Then
                 'Return only the requested packager
-                Dim packager As IPackager = sortingoptions.luaEngine.GetPackagers().Find(Function(findid) findid.Id.ToString() = requestParams("id"))
+                Dim packager As IPackager = service.luaEngine.GetPackagers().Find(Function(findid) findid.Id.ToString() = requestParams("id"))
                 ' An unknown id adds Nothing, so the response is a one-element array holding null.
                 packagerList.Add(packager)
 
             Else
                 'Return whole object
-                sortingoptions.luaEngine.GetPackagers.ForEach(Sub(p) packagerList.Add(p))
+                service.luaEngine.GetPackagers.ForEach(Sub(p) packagerList.Add(p))
 
             End If
             Packagers = JsonConvert.SerializeObject(packagerList, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
@@ -283,7 +283,7 @@ Partial Public Class Http
 
             Dim packagers As New JArray()
 
-            For Each packager In sortingoptions.luaEngine.GetPackagers()
+            For Each packager In service.luaEngine.GetPackagers()
                 If Not String.IsNullOrEmpty(packagerId) Then
                     ' This "<>" is case-insensitive under Option Compare Text.
                     If packager.Id.ToString() <> packagerId Then
