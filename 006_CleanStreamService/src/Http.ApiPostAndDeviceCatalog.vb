@@ -228,12 +228,12 @@ Partial Public Class Http
             Dim entry As New ManifestOffsetSchedule()
             ' A missing key reads as 0 rather than throwing, so IsValid decides whether 0 is
             ' accepted. A value that cannot convert to Integer throws.
-            entry.Month = CType(obj.Value(Of Integer)("month"), Integer)
-            entry.Week = CType(obj.Value(Of Integer)("week"), Integer)
-            entry.DayOfWeek = CType(obj.Value(Of Integer)("dayofweek"), Integer)
-            entry.Hour = CType(obj.Value(Of Integer)("hour"), Integer)
-            entry.Minute = CType(obj.Value(Of Integer)("minute"), Integer)
-            entry.OffsetSeconds = CType(obj.Value(Of Integer)("offsetseconds"), Integer)
+            entry.Month = obj.Value(Of Integer)("month")
+            entry.Week = obj.Value(Of Integer)("week")
+            entry.DayOfWeek = obj.Value(Of Integer)("dayofweek")
+            entry.Hour = obj.Value(Of Integer)("hour")
+            entry.Minute = obj.Value(Of Integer)("minute")
+            entry.OffsetSeconds = obj.Value(Of Integer)("offsetseconds")
 
             Dim message As String = Nothing
             If Not entry.IsValid(message) Then
@@ -244,7 +244,7 @@ Partial Public Class Http
             ' The key leaves out OffsetSeconds, so two rules at the same month, week, day and time
             ' are rejected even when their offsets differ. Minutes are not zero-padded: month 3,
             ' week 2, day 0 at 2:30 gives "3|2|0|2:30".
-            Dim dtkey As String = entry.Month & "|" & entry.Week & "|" & CInt(entry.DayOfWeek) & "|" & entry.Hour & ":" & entry.Minute
+            Dim dtkey As String = entry.Month & "|" & entry.Week & "|" & entry.DayOfWeek & "|" & entry.Hour & ":" & entry.Minute
             If Not dateTimeKeys.Add(dtkey) Then
                 Throw New Exception("Schedule rule " & CStr(i + 1) & " duplicates another rule's date and time")
             End If

@@ -38,7 +38,7 @@ Partial Public Class Http
             ' returned.
             Return ""
         Catch ex As Exception
-            Return ex.Message.ToString()
+            Return ex.Message
         End Try
     End Function
 
@@ -93,8 +93,8 @@ Partial Public Class Http
                 adGroupsearch.Error = "Successful Login"
             End If
         Catch ex As Exception
-            logger.Error("Ad Authentication Fail - " & ex.Message.ToString)
-            adGroupsearch.Error = ex.Message.ToString()
+            logger.Error("Ad Authentication Fail - " & ex.Message)
+            adGroupsearch.Error = ex.Message
         End Try
         Return adGroupsearch
     End Function
@@ -161,8 +161,7 @@ Partial Public Class Http
 
     Public Shared Function GetEmbeddedResource(ByVal file As String) As Stream
         Try
-            Dim embeddedResource = Assembly.Load("ccsWebserverResources").GetManifestResourceStream("ccsWebserverResources.www" & file)
-            Return embeddedResource
+            Return Assembly.Load("ccsWebserverResources").GetManifestResourceStream("ccsWebserverResources.www" & file)
         Catch ex As Exception
         End Try
         Return Nothing

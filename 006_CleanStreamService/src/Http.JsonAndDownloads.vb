@@ -45,8 +45,7 @@ Partial Public Class Http
         Return array.ToString
     End Function
 
-    Overloads Shared Function GetJSONObjectParseErrors(ob As Object) As String
-        Dim obj = ob
+    Overloads Shared Function GetJSONObjectParseErrors(obj As Object) As String
         Return JsonConvert.SerializeObject(obj, Formatting.Indented, New Newtonsoft.Json.JsonSerializerSettings With
                                                 {.ContractResolver = New IgnoreGuidsResolver(),
                                                     .Error = Sub(serializer As Object, err As Newtonsoft.Json.Serialization.ErrorEventArgs)
