@@ -90,9 +90,9 @@ Partial Public Class Http
             ' Get all presets
             '----------------------------------
             Dim directory As String = My.Application.Info.DirectoryPath & "\presets"
-            Dim EncoderUnitFiles As String() = System.IO.Directory.GetFiles(directory, "*.sts")
-            For i = 0 To EncoderUnitFiles.Count - 1
-                Dim file As FileInfo = My.Computer.FileSystem.GetFileInfo(EncoderUnitFiles(i))
+            Dim presetFiles As String() = System.IO.Directory.GetFiles(directory, "*.sts")
+            For i = 0 To presetFiles.Count - 1
+                Dim file As FileInfo = My.Computer.FileSystem.GetFileInfo(presetFiles(i))
                 Dim fileName As String = file.Name
                 Dim presetObj As New JObject(New JProperty("File", fileName.Replace(".sts", "")))
                 presetsArray.Add(presetObj)
@@ -115,8 +115,8 @@ Partial Public Class Http
                 Dim WSStatusPorts As New JArray
 
 
-                Dim ASIOInputDevices = Nothing
-                Dim ASIOOutputDevices = Nothing
+                Dim inputDevices = Nothing
+                Dim outputDevices = Nothing
                 Dim StereoToolObj = Nothing
                 Dim RTMPPackagerString As String
                 Dim IcePackagerString As String
@@ -127,36 +127,36 @@ Partial Public Class Http
                 '--------------------------------------------------------------------
                 If service.waveMode = CleanStreamService.EncoderUnit.WaveOutputMode.ASIO Then
                     If Not service._asioout Is Nothing Then
-                        ASIOInputDevices = service._asioout.GetInputs(EncoderUnit(i).asioDriverName)
-                        ASIOOutputDevices = service._asioout.GetOutputs(EncoderUnit(i).asioDriverName)
+                        inputDevices = service._asioout.GetInputs(EncoderUnit(i).asioDriverName)
+                        outputDevices = service._asioout.GetOutputs(EncoderUnit(i).asioDriverName)
                     End If
                 ElseIf service.waveMode = CleanStreamService.EncoderUnit.WaveOutputMode.WaveOut Then
-                    ASIOInputDevices = Helpers.GetWaveInDevices()
-                    ASIOOutputDevices = Helpers.GetWaveOutDevices()
+                    inputDevices = Helpers.GetWaveInDevices()
+                    outputDevices = Helpers.GetWaveOutDevices()
                 Else
-                    ASIOInputDevices = New List(Of WaveOutOptions)
-                    ASIOOutputDevices = New List(Of WaveOutOptions)
+                    inputDevices = New List(Of WaveOutOptions)
+                    outputDevices = New List(Of WaveOutOptions)
                 End If
 
 
-                If Not ASIOInputDevices Is Nothing Then
-                    For y = 0 To ASIOInputDevices.Count - 1
+                If Not inputDevices Is Nothing Then
+                    For y = 0 To inputDevices.Count - 1
                         Dim WaveInObj As New JObject
                         WaveInObj.Add(New JProperty("ID", y))
-                        WaveInObj.Add(New JProperty("Name", ASIOInputDevices(y).FriendlyName))
-                        WaveInObj.Add(New JProperty("GUID", ASIOInputDevices(y).ID))
+                        WaveInObj.Add(New JProperty("Name", inputDevices(y).FriendlyName))
+                        WaveInObj.Add(New JProperty("GUID", inputDevices(y).ID))
 
                         waveInArray.Add(WaveInObj)
                     Next
                 End If
 
 
-                If Not ASIOOutputDevices Is Nothing Then
-                    For y = 0 To ASIOOutputDevices.Count - 1
+                If Not outputDevices Is Nothing Then
+                    For y = 0 To outputDevices.Count - 1
                         Dim waveOutDeviceObj As New JObject
                         waveOutDeviceObj.Add(New JProperty("ID", y))
-                        waveOutDeviceObj.Add(New JProperty("Name", ASIOOutputDevices(y).FriendlyName))
-                        waveOutDeviceObj.Add(New JProperty("GUID", ASIOOutputDevices(y).ID))
+                        waveOutDeviceObj.Add(New JProperty("Name", outputDevices(y).FriendlyName))
+                        waveOutDeviceObj.Add(New JProperty("GUID", outputDevices(y).ID))
 
                         waveOutArray.Add(waveOutDeviceObj)
                     Next
@@ -165,9 +165,9 @@ Partial Public Class Http
                 '-----------------------------------------------------------------------
                 ' TCP Data Ports
                 '-----------------------------------------------------------------------
-                Dim controlports = EncoderUnit(i).GetTcpDataPorts()
-                For z = 0 To controlports.Count - 1
-                    Dim dataobj As New JObject(New JProperty("port", controlports(z).port))
+                Dim dataPorts = EncoderUnit(i).GetTcpDataPorts()
+                For z = 0 To dataPorts.Count - 1
+                    Dim dataobj As New JObject(New JProperty("port", dataPorts(z).port))
 
 
                     tcpDataPorts.Add(dataobj)
@@ -226,35 +226,35 @@ Partial Public Class Http
                 ' Packagers
                 '-----------------------------------------------------------------------
 
-                Dim JsonRTMPstSerializerSettings = New JsonSerializerSettings()
-                JsonRTMPstSerializerSettings.ContractResolver = New IgnoreGuidsResolver
-                JsonRTMPstSerializerSettings.Error = Function(serializer As Object, err As Newtonsoft.Json.Serialization.ErrorEventArgs)
+                Dim rtmpSerializerSettings = New JsonSerializerSettings()
+                rtmpSerializerSettings.ContractResolver = New IgnoreGuidsResolver
+                rtmpSerializerSettings.Error = Function(serializer As Object, err As Newtonsoft.Json.Serialization.ErrorEventArgs)
                                                          err.ErrorContext.Handled = True
                                                          Return Nothing
                                                      End Function
 
-                RTMPPackagerString = JsonConvert.SerializeObject(EncoderUnit(i).RTMPPackageManagers, Newtonsoft.Json.Formatting.Indented, JsonRTMPstSerializerSettings)
+                RTMPPackagerString = JsonConvert.SerializeObject(EncoderUnit(i).RTMPPackageManagers, Newtonsoft.Json.Formatting.Indented, rtmpSerializerSettings)
 
 
-                Dim JsonIcestSerializerSettings = New JsonSerializerSettings()
-                JsonIcestSerializerSettings.ContractResolver = New IgnoreGuidsResolver
-                JsonIcestSerializerSettings.Error = Function(serializer As Object, err As Newtonsoft.Json.Serialization.ErrorEventArgs)
+                Dim icecastSerializerSettings = New JsonSerializerSettings()
+                icecastSerializerSettings.ContractResolver = New IgnoreGuidsResolver
+                icecastSerializerSettings.Error = Function(serializer As Object, err As Newtonsoft.Json.Serialization.ErrorEventArgs)
                                                         err.ErrorContext.Handled = True
                                                         Return Nothing
                                                     End Function
 
-                IcePackagerString = JsonConvert.SerializeObject(EncoderUnit(i).IcecastPackageManagers, Newtonsoft.Json.Formatting.Indented, JsonIcestSerializerSettings)
+                IcePackagerString = JsonConvert.SerializeObject(EncoderUnit(i).IcecastPackageManagers, Newtonsoft.Json.Formatting.Indented, icecastSerializerSettings)
 
                 If EncoderUnit(i).ProcessorEnabled Then
-                    Dim jstStoneToolJsonSerializerSettings = New JsonSerializerSettings()
-                    jstStoneToolJsonSerializerSettings.ContractResolver = New IgnoreGuidsResolver
-                    jstStoneToolJsonSerializerSettings.Error = Function(serializer As Object, err As Newtonsoft.Json.Serialization.ErrorEventArgs)
+                    Dim stereoToolSerializerSettings = New JsonSerializerSettings()
+                    stereoToolSerializerSettings.ContractResolver = New IgnoreGuidsResolver
+                    stereoToolSerializerSettings.Error = Function(serializer As Object, err As Newtonsoft.Json.Serialization.ErrorEventArgs)
                                                                    err.ErrorContext.Handled = True
                                                                    Return Nothing
                                                                End Function
 
 
-                    StereoToolObj = JsonConvert.SerializeObject(EncoderUnit(i).StereoTool, Newtonsoft.Json.Formatting.Indented, jstStoneToolJsonSerializerSettings)
+                    StereoToolObj = JsonConvert.SerializeObject(EncoderUnit(i).StereoTool, Newtonsoft.Json.Formatting.Indented, stereoToolSerializerSettings)
                 End If
                 Dim EncoderUnitObj As New JObject(
                   New JProperty("waveinselected", EncoderUnit(i).AudioInput.InputName),

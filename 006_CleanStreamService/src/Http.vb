@@ -118,18 +118,18 @@ Partial Public Class Http
         ' but since the files are small, this should ensure the input stream
         ' pointer is in a good position.
 
-        Dim s As Integer = 4096
+        Dim chunkSize As Integer = 4096
         Dim bytes_to_read As Integer = 0
         ' A null length gives 0 and an empty stream, a negative one skips the loop, and
         ' non-numeric text throws before anything is read.
         bytes_to_read = Convert.ToInt32(length)
-        Dim buffer As Byte() = New [Byte](s - 1) {}
+        Dim buffer As Byte() = New [Byte](chunkSize - 1) {}
         Dim num_left As Integer = bytes_to_read
         ' This reads exactly the declared byte count in chunks of up to 4096; for example, length
         ' "10000" reads 4096, 4096 and then 1808.
         While num_left > 0
             Console.WriteLine("starting Read, to_read={0}", num_left)
-            Dim num_read As Integer = inputStream.Read(buffer, 0, Math.Min(s, num_left))
+            Dim num_read As Integer = inputStream.Read(buffer, 0, Math.Min(chunkSize, num_left))
             Console.WriteLine("read finished, numread={0}", num_read)
             ' A read of 0 while bytes are still expected means the client closed early, so a
             ' partial upload is never returned.
@@ -209,7 +209,7 @@ Partial Public Class Http
             If data IsNot Nothing Then
                 requestParams = HttpUtility.ParseQueryString(data)
             End If
-            Dim EncoderUnit = Nothing
+            Dim encodersJson = Nothing
             ' Under Option Compare Text, a missing id compares equal to "", so a query without an
             ' id returns every encoder.
             If data IsNot Nothing AndAlso requestParams("id") <> "" Then
@@ -225,7 +225,7 @@ Partial Public Class Http
                                  Return Nothing
                              End Function
                 })
-                EncoderUnit = json
+                encodersJson = json
             Else
                 'Return whole object
                 Dim json = JsonConvert.SerializeObject(service.EncoderUnits, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
@@ -235,11 +235,11 @@ Partial Public Class Http
                                  Return Nothing
                              End Function
                 })
-                EncoderUnit = json
+                encodersJson = json
             End If
 
             res.StatusCode = HttpStatusCode.OK
-            buffer = System.Text.Encoding.UTF8.GetBytes(EncoderUnit)
+            buffer = System.Text.Encoding.UTF8.GetBytes(encodersJson)
         ElseIf url.Equals("/packagers") Then
             Dim packagerList As New List(Of IPackager)
             Dim data As String = req.Url.Query
