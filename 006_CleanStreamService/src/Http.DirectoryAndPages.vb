@@ -42,7 +42,7 @@ Partial Public Class Http
         End Try
     End Function
 
-    Function GetFQDN(ByVal dm As String) As String
+    Function GetFQDN(ByVal domain As String) As String
         ' Determine the computer domain
         Dim query As New ManagementObjectSearcher("SELECT ServiceName,DNSDomainSuffixSearchOrder FROM Win32_NetworkAdapterConfiguration")
         Dim col As ManagementObjectCollection = query.Get()
@@ -53,9 +53,9 @@ Partial Public Class Http
                 If pd.Value IsNot Nothing Then
                     Console.WriteLine(wmi("ServiceName"))
                     For Each s As String In TryCast(pd.Value, String())
-                        ' The first DNS suffix containing dm is returned. An empty string comes
+                        ' The first DNS suffix containing domain is returned. An empty string comes
                         ' back when no adapter lists one.
-                        If s.Contains(dm) Then
+                        If s.Contains(domain) Then
                             Return s
                         End If
                     Next
@@ -114,11 +114,11 @@ Partial Public Class Http
 
             ' Create a searcher to look for a group with the same SID
 
-            Dim up As New DirectorySearcher With {.SearchRoot = samSearcher.SearchRoot}
-            up.Filter = "(objectSid=" + sid.Value + ")"
-            up.PropertiesToLoad.Add("name")
+            Dim groupSearcher As New DirectorySearcher With {.SearchRoot = samSearcher.SearchRoot}
+            groupSearcher.Filter = "(objectSid=" + sid.Value + ")"
+            groupSearcher.PropertiesToLoad.Add("name")
 
-            Dim result As SearchResult = up.FindOne
+            Dim result As SearchResult = groupSearcher.FindOne
 
             ' SIDs that match no group under the search root are skipped.
             If result IsNot Nothing Then
@@ -130,26 +130,26 @@ Partial Public Class Http
         Return memberOf
     End Function
 
-    Public Shared Function getUserFromSessionID(db As LiteDatabase, user As ExtendedCookie) As csuser
+    Public Shared Function getUserFromSessionID(db As LiteDatabase, ccextend As ExtendedCookie) As csuser
         ' Nothing is returned when the cookie is absent, no session row matches, or the session's
         ' username has no user record.
-        If user.cookie("JSESSIONID") IsNot Nothing Then
+        If ccextend.cookie("JSESSIONID") IsNot Nothing Then
             Dim cookieCollection As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
             cookieCollection.EnsureIndex(Function(x) x.SessionID)
             ' LiteDB 5 turns the lambda into a query and cannot call into captured objects, so the
             ' values are read into locals first.
-            Dim sessionId As String = user.cookie("JSESSIONID").Value
-            Dim sessionCookie As IEnumerable(Of RPCookie) = cookieCollection.Find(Function(x) x.SessionID.Equals(sessionId), 0, Int32.MaxValue)
+            Dim sessionId As String = ccextend.cookie("JSESSIONID").Value
+            Dim sessions As IEnumerable(Of RPCookie) = cookieCollection.Find(Function(x) x.SessionID.Equals(sessionId), 0, Int32.MaxValue)
 
-            If sessionCookie IsNot Nothing And sessionCookie.Count > 0 Then
+            If sessions IsNot Nothing And sessions.Count > 0 Then
                 Dim usercollection As LiteCollection(Of csuser) = db.GetCollection(Of csuser)("users")
                 usercollection.EnsureIndex(Function(x) x.Username)
                 ' The first stored session with this ID decides the username, and the first user
                 ' with that name is returned.
-                Dim sessionUser As String = sessionCookie(0).Username
-                Dim user1 As IEnumerable(Of csuser) = usercollection.Find(Function(x) x.Username.Equals(sessionUser), 0, Int32.MaxValue)
-                If user1 IsNot Nothing And user1.Count > 0 Then
-                    Return user1(0)
+                Dim sessionUser As String = sessions(0).Username
+                Dim matchingUsers As IEnumerable(Of csuser) = usercollection.Find(Function(x) x.Username.Equals(sessionUser), 0, Int32.MaxValue)
+                If matchingUsers IsNot Nothing And matchingUsers.Count > 0 Then
+                    Return matchingUsers(0)
                 End If
             End If
         End If
@@ -167,10 +167,10 @@ Partial Public Class Http
         Return Nothing
     End Function
 
-    Public Function GetFileType(filepath As String) As String
-        If filepath = "js" Then
+    Public Function GetFileType(extension As String) As String
+        If extension = "js" Then
             Return "text/javascript; charset=UTF-8"
-        ElseIf filepath = "css" Then
+        ElseIf extension = "css" Then
             Return "text/css"
         Else
             Return "text"
@@ -184,27 +184,27 @@ Partial Public Class Http
         ' i below refers to the sorted position.
         EncoderUnit.Sort(Function(x, y) x.EncoderUnitName.CompareTo(y.EncoderUnitName))
         For i = 0 To EncoderUnit.Count - 1
-            Dim doc1 As New HtmlDocument
+            Dim cardDoc As New HtmlDocument
             ' The template is reloaded for every unit so each card starts from an unmodified copy.
-            doc1.Load(GetEmbeddedResource(".views.encoderunit.html"))
-            Dim collapse As HtmlNodeCollection = doc1.DocumentNode.SelectNodes("//div[contains(@id, ""cardcollapse"")]")
+            cardDoc.Load(GetEmbeddedResource(".views.encoderunit.html"))
+            Dim collapse As HtmlNodeCollection = cardDoc.DocumentNode.SelectNodes("//div[contains(@id, ""cardcollapse"")]")
             For c = 0 To collapse.Count - 1
-                Dim guid As String = collapse.Item(c).SelectSingleNode(".//*[@data-toggle]").GetAttributeValue("href", "")
+                Dim href As String = collapse.Item(c).SelectSingleNode(".//*[@data-toggle]").GetAttributeValue("href", "")
                 ' Both values are read before either attribute is rewritten, because the lookup
                 ' below matches the element by its original id.
-                Dim guid1 As String = collapse.Item(c).SelectSingleNode(".//*[@id='" & guid.Replace("#", "") & "']").GetAttributeValue("id", "")
+                Dim targetId As String = collapse.Item(c).SelectSingleNode(".//*[@id='" & href.Replace("#", "") & "']").GetAttributeValue("id", "")
 
 
                 ' The "_" & i suffix keeps each collapse link paired with its own target across
                 ' cards. For the third unit, href "#cardA" becomes "#cardA_2" and id "cardA"
                 ' becomes "cardA_2".
-                collapse.Item(c).SelectSingleNode(".//*[@data-toggle]").SetAttributeValue("href", guid & "_" & i)
-                collapse.Item(c).SelectSingleNode(".//*[@id='" & guid.Replace("#", "") & "']").SetAttributeValue("id", guid1 & "_" & i)
-                guid = Nothing
-                guid1 = Nothing
+                collapse.Item(c).SelectSingleNode(".//*[@data-toggle]").SetAttributeValue("href", href & "_" & i)
+                collapse.Item(c).SelectSingleNode(".//*[@id='" & href.Replace("#", "") & "']").SetAttributeValue("id", targetId & "_" & i)
+                href = Nothing
+                targetId = Nothing
 
             Next
-            Dim playerstringDOM As HtmlNode = doc1.GetElementbyId("EncoderUnit")
+            Dim playerstringDOM As HtmlNode = cardDoc.GetElementbyId("EncoderUnit")
             playerstringDOM.Attributes.Append("data-guid")
             playerstringDOM.SetAttributeValue("data-guid", EncoderUnit(i).EncoderUnitGuid.ToString)
             playerstringDOM.Attributes.Append("data-playerid")
