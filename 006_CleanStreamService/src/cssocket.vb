@@ -63,17 +63,17 @@ Public Class cssocket
 
                 Dim componentheader() As Byte = {0, 0, EncoderUnits(i).playerid, If(EncoderUnits(i).outLeftDB < 0, Math.Min((EncoderUnits(i).outLeftDB * -1) + 128, 255), EncoderUnits(i).outLeftDB), If(EncoderUnits(i).outRightDB < 0, Math.Min((EncoderUnits(i).outRightDB * -1) + 128, 255), EncoderUnits(i).outRightDB), If(EncoderUnits(i).inLeftDB < 0, Math.Min((EncoderUnits(i).inLeftDB * -1) + 128, 255), EncoderUnits(i).inLeftDB), If(EncoderUnits(i).inRightDB < 0, Math.Min((EncoderUnits(i).inRightDB * -1) + 128, 255), EncoderUnits(i).inRightDB), Math.Min(Math.Max(EncoderUnits(i).InternalDelayOffsetMS, 0), 255), EncoderUnits(i).OutputConnected, EncoderUnits(i).OutputTotal, If(EncoderUnits(i).ProcessorEnabled, "1", "0"), EncoderUnits(i).RTMPPackageManagers.Count, EncoderUnits(i).IcecastOutputConnected, EncoderUnits(i).IcecastOutputTotal, EncoderUnits(i).IcecastPackageManagers.Count, rtppackets >> 8 And &HFF, rtppackets And &HFF, rtpbytesreceived >> 24 And &HFF, rtpbytesreceived >> 16 And &HFF, rtpbytesreceived >> 8 And &HFF, rtpbytesreceived And &HFF, sourceIP(0), sourceIP(1), sourceIP(2), sourceIP(3)}
                 componentPackages.Add(componentheader)
-                For Each rtmimanager In EncoderUnits(i).RTMPPackageManagers
+                For Each rtmpmanager In EncoderUnits(i).RTMPPackageManagers
                     Dim rtmppackage() As Byte
                     ' Each output adds 5 bytes: id, left and right level, then buffered
                     ' milliseconds, high byte first.
-                    rtmppackage = {rtmimanager.Id, If(rtmimanager.outLeftDB < 0, (rtmimanager.outLeftDB * -1) + 128, rtmimanager.outLeftDB), If(rtmimanager.outRightDB < 0, (rtmimanager.outRightDB * -1) + 128, rtmimanager.outRightDB), rtmimanager.rtmpBuffer.BufferedDurationMilliseconds >> 8, rtmimanager.rtmpBuffer.BufferedDurationMilliseconds And &HFF}
+                    rtmppackage = {rtmpmanager.Id, If(rtmpmanager.outLeftDB < 0, (rtmpmanager.outLeftDB * -1) + 128, rtmpmanager.outLeftDB), If(rtmpmanager.outRightDB < 0, (rtmpmanager.outRightDB * -1) + 128, rtmpmanager.outRightDB), rtmpmanager.rtmpBuffer.BufferedDurationMilliseconds >> 8, rtmpmanager.rtmpBuffer.BufferedDurationMilliseconds And &HFF}
                     componentPackages.Add(rtmppackage)
                 Next
-                For Each icecastpackage In EncoderUnits(i).IcecastPackageManagers
-                    Dim temppackage() As Byte
-                    temppackage = {icecastpackage.Id, If(icecastpackage.outLeftDB < 0, (icecastpackage.outLeftDB * -1) + 128, icecastpackage.outLeftDB), If(icecastpackage.outRightDB < 0, (icecastpackage.outRightDB * -1) + 128, icecastpackage.outRightDB), icecastpackage.icecastBuffer.BufferedDurationMilliseconds >> 8, icecastpackage.icecastBuffer.BufferedDurationMilliseconds And &HFF}
-                    componentPackages.Add(temppackage)
+                For Each icecastmanager In EncoderUnits(i).IcecastPackageManagers
+                    Dim icecastpackage() As Byte
+                    icecastpackage = {icecastmanager.Id, If(icecastmanager.outLeftDB < 0, (icecastmanager.outLeftDB * -1) + 128, icecastmanager.outLeftDB), If(icecastmanager.outRightDB < 0, (icecastmanager.outRightDB * -1) + 128, icecastmanager.outRightDB), icecastmanager.icecastBuffer.BufferedDurationMilliseconds >> 8, icecastmanager.icecastBuffer.BufferedDurationMilliseconds And &HFF}
+                    componentPackages.Add(icecastpackage)
                 Next
                 ' The total includes the 25-byte header, e.g. header plus two RTMP and one Icecast
                 ' output = 25 + 3*5 = 40, sent as 0, 40.
