@@ -22,7 +22,7 @@ Partial Public Class Http
     '-----------------------------------------------API command processing!---------------------------------------------------------------
 
     Public Function ProcessApiPost(req As HttpListenerRequest, res As HttpListenerResponse)
-        Dim op As Byte() = Nothing
+        Dim buffer As Byte() = Nothing
 
         ' Every "/api" is removed, not only a leading one. Equals is an exact, case-sensitive
         ' comparison, so "/api/setmetadata" matches but the same path with a query string or
@@ -36,13 +36,13 @@ Partial Public Class Http
             Dim client As apiuser = db.GetCollection(Of apiuser)("apiusers").FindOne(Function(x) x.ClientID.Equals(clientid))
             If client Is Nothing OrElse Not client.Secret.Equals(postbdy("secret")) Then
                 res.StatusCode = 401
-                op = System.Text.Encoding.UTF8.GetBytes("Invalid client or secret")
+                buffer = System.Text.Encoding.UTF8.GetBytes("Invalid client or secret")
             Else
                 Dim token As New RPCookie With {.Username = client.ClientID, .SessionID = GetAccessToken(), .Expirey = DateTime.UtcNow.AddHours(1).ToString("o"), .Read = client.Read, .Write = client.Write}
                 db.GetCollection(Of RPCookie)("apitokens").Insert(token)
                 res.StatusCode = 200
                 res.ContentType = "application/json"
-                op = System.Text.Encoding.UTF8.GetBytes(New JObject(New JProperty("access_token", token.SessionID), New JProperty("token_type", "Bearer"),
+                buffer = System.Text.Encoding.UTF8.GetBytes(New JObject(New JProperty("access_token", token.SessionID), New JProperty("token_type", "Bearer"),
                                                                     New JProperty("expiry", 3600), New JProperty("expire_on", token.Expirey)).ToString)
             End If
 
@@ -53,17 +53,17 @@ Partial Public Class Http
             Dim apiusers = db.GetCollection(Of apiuser)("apiusers")
             If Not checkIsLoggedInandAdmin(GetExtendedCookie(req)) Then
                 res.StatusCode = 401
-                op = System.Text.Encoding.UTF8.GetBytes("Not logged in as administrator")
+                buffer = System.Text.Encoding.UTF8.GetBytes("Not logged in as administrator")
             ElseIf String.IsNullOrEmpty(clientid) Then
                 res.StatusCode = 400
-                op = System.Text.Encoding.UTF8.GetBytes("Missing clientid")
+                buffer = System.Text.Encoding.UTF8.GetBytes("Missing clientid")
             ElseIf cmd.Equals("/deleteclientkey") Then
                 apiusers.DeleteMany(Function(x) x.ClientID.Equals(clientid))
                 res.StatusCode = 200
-                op = System.Text.Encoding.UTF8.GetBytes("Client Key Deleted")
+                buffer = System.Text.Encoding.UTF8.GetBytes("Client Key Deleted")
             ElseIf apiusers.Exists(Function(x) x.ClientID.Equals(clientid)) Then
                 res.StatusCode = 400
-                op = System.Text.Encoding.UTF8.GetBytes("Client ID exists")
+                buffer = System.Text.Encoding.UTF8.GetBytes("Client ID exists")
             Else
                 ' A right is granted by "true" or "on" (a ticked checkbox).
                 Dim client As New apiuser With {.ClientID = clientid, .Secret = GetApiSecret(),
@@ -71,26 +71,26 @@ Partial Public Class Http
                 apiusers.Insert(client)
                 res.StatusCode = 200
                 res.ContentType = "application/json"
-                op = System.Text.Encoding.UTF8.GetBytes(New JObject(New JProperty("ClientID", client.ClientID), New JProperty("Secret", client.Secret),
+                buffer = System.Text.Encoding.UTF8.GetBytes(New JObject(New JProperty("ClientID", client.ClientID), New JProperty("Secret", client.Secret),
                                                                     New JProperty("Read", client.Read), New JProperty("Write", client.Write)).ToString)
             End If
 
         ElseIf Not CheckApiToken(req, True) Then
             res.StatusCode = 401
-            op = System.Text.Encoding.UTF8.GetBytes("Bearer token missing, expired or lacks Write")
+            buffer = System.Text.Encoding.UTF8.GetBytes("Bearer token missing, expired or lacks Write")
 
         ElseIf cmd.Equals("/packagercontrol") Then
 
-            Dim postx = GetRequestPostData(req)
+            Dim postData = GetRequestPostData(req)
 
             Dim postbdy As NameValueCollection = Nothing
-            If Not postx Is Nothing Then
-                postbdy = HttpUtility.ParseQueryString(postx)
+            If Not postData Is Nothing Then
+                postbdy = HttpUtility.ParseQueryString(postData)
             End If
 
             ' In VB, Nothing = "" is True, so a missing id fails this test the same way an empty
             ' one does. AndAlso also keeps postbdy from being indexed when there was no body.
-            If (Not postx Is Nothing) AndAlso (Not postbdy("id") = "") AndAlso (Not postbdy("enabled") Is Nothing) Then
+            If (Not postData Is Nothing) AndAlso (Not postbdy("id") = "") AndAlso (Not postbdy("enabled") Is Nothing) Then
 
 
                 ' Id is a number, so the posted id text is converted to a number to compare it.
@@ -109,52 +109,52 @@ Partial Public Class Http
 
 
                     res.StatusCode = 200
-                    op = System.Text.Encoding.UTF8.GetBytes("Packager Control Update")
+                    buffer = System.Text.Encoding.UTF8.GetBytes("Packager Control Update")
 
                 Else
 
                     res.StatusCode = 400
-                    op = System.Text.Encoding.UTF8.GetBytes("Packager Not Found")
+                    buffer = System.Text.Encoding.UTF8.GetBytes("Packager Not Found")
 
                 End If
 
             Else
                 res.StatusCode = 400
-                op = System.Text.Encoding.UTF8.GetBytes("Bad PackagerControl Parameters")
+                buffer = System.Text.Encoding.UTF8.GetBytes("Bad PackagerControl Parameters")
             End If
 
         ElseIf cmd.Equals("/setmetadata") Then
 
-            Dim postx = GetRequestPostData(req)
+            Dim postData = GetRequestPostData(req)
             Dim postbdy As NameValueCollection = Nothing
-            If Not postx Is Nothing Then
-                postbdy = HttpUtility.ParseQueryString(postx)
+            If Not postData Is Nothing Then
+                postbdy = HttpUtility.ParseQueryString(postData)
             End If
 
-            If (Not postx Is Nothing) AndAlso (Not postbdy("id") = "") AndAlso (Not postbdy("key") Is Nothing) AndAlso (Not postbdy("value") Is Nothing) Then
+            If (Not postData Is Nothing) AndAlso (Not postbdy("id") = "") AndAlso (Not postbdy("key") Is Nothing) AndAlso (Not postbdy("value") Is Nothing) Then
                 Dim packager = service.luaEngine.GetPackagers().Find(Function(x) x.Id = postbdy("id"))
                 If Not packager Is Nothing Then
                     packager.SetMetadata(postbdy("key"), postbdy("value"))
                     res.StatusCode = 200
-                    op = System.Text.Encoding.UTF8.GetBytes("Meta Data Set Succesfully")
+                    buffer = System.Text.Encoding.UTF8.GetBytes("Meta Data Set Succesfully")
                 Else
                     res.StatusCode = 400
-                    op = System.Text.Encoding.UTF8.GetBytes("Packager Not Found")
+                    buffer = System.Text.Encoding.UTF8.GetBytes("Packager Not Found")
                 End If
             Else
                 res.StatusCode = 400
-                op = System.Text.Encoding.UTF8.GetBytes("Bad SetMetaData Parameters")
+                buffer = System.Text.Encoding.UTF8.GetBytes("Bad SetMetaData Parameters")
             End If
 
         End If
 
-        ' When the command is unknown, op stays Nothing. The response then closes with an empty
+        ' When the command is unknown, buffer stays Nothing. The response then closes with an empty
         ' body and whatever status was already set.
-        If Not op Is Nothing Then
-            res.ContentLength64 = op.Length
+        If Not buffer Is Nothing Then
+            res.ContentLength64 = buffer.Length
             ' ContentLength64 is set before the body is written, and the True argument makes the
             ' write block until it completes.
-            res.Close(op, True)
+            res.Close(buffer, True)
 
         Else
             res.ContentLength64 = 0

@@ -58,11 +58,11 @@ Partial Public Class Http
         Try
             ' Any failure to open or read the file returns length zero and the sample-rate text
             ' below instead of throwing.
-            Dim getwav As New NAudio.Wave.AudioFileReader(fileName)
-            wavFileDuration.length = getwav.TotalTime
-            wavFileDuration.samplerate = getwav.WaveFormat.SampleRate.ToString
-            getwav.Dispose()
-            getwav = Nothing
+            Dim reader As New NAudio.Wave.AudioFileReader(fileName)
+            wavFileDuration.length = reader.TotalTime
+            wavFileDuration.samplerate = reader.WaveFormat.SampleRate.ToString
+            reader.Dispose()
+            reader = Nothing
         Catch ex As Exception
             wavFileDuration.length = New TimeSpan(0)
             wavFileDuration.samplerate = "Error no Chunk Data"
