@@ -27,7 +27,7 @@ Partial Public Class Http
                                                 {.ContractResolver = New IgnoreGuidsResolver(),
                                                     .Error = Sub(serializer As Object, err As Newtonsoft.Json.Serialization.ErrorEventArgs)
                                                                  err.ErrorContext.Handled = True
-                                                             End Sub}).ToString
+                                                             End Sub})
         End If
         Return Nothing
     End Function

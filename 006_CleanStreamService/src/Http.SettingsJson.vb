@@ -109,11 +109,6 @@ Partial Public Class Http
                 Dim tcpDataPorts As New JArray
                 Dim tcpClientDataPorts As New JArray
 
-                Dim AxiaControlPorts As New JArray
-                Dim AxiaStatusPorts As New JArray
-                Dim WSControlPorts As New JArray
-                Dim WSStatusPorts As New JArray
-
 
                 Dim inputDevices = Nothing
                 Dim outputDevices = Nothing
@@ -274,12 +269,12 @@ Partial Public Class Http
                   New JProperty("ProcessingEnabled", EncoderUnit(i).ProcessorEnabled),
                   New JProperty("rtmpPackagers", RTMPPackagerString),
                   New JProperty("icecastPackagers", IcePackagerString),
-                  New JProperty("fingerPrintAssets", JsonConvert.SerializeObject(EncoderUnit(i).fingerprintlist).ToString()),
-                  New JProperty("packageManager", JsonConvert.SerializeObject(EncoderUnit(i).HLSPackageManager).ToString()),
-                  New JProperty("axiaControlPorts", JsonConvert.SerializeObject(EncoderUnit(i).ControlPorts).ToString()),
-                  New JProperty("axiaStatusPorts", JsonConvert.SerializeObject(EncoderUnit(i).StatusPorts).ToString()),
-                  New JProperty("wsControlPorts", JsonConvert.SerializeObject(EncoderUnit(i).WSControlPorts).ToString()),
-                  New JProperty("wsStatusPorts", JsonConvert.SerializeObject(EncoderUnit(i).WSStatusPorts).ToString())
+                  New JProperty("fingerPrintAssets", JsonConvert.SerializeObject(EncoderUnit(i).fingerprintlist)),
+                  New JProperty("packageManager", JsonConvert.SerializeObject(EncoderUnit(i).HLSPackageManager)),
+                  New JProperty("axiaControlPorts", JsonConvert.SerializeObject(EncoderUnit(i).ControlPorts)),
+                  New JProperty("axiaStatusPorts", JsonConvert.SerializeObject(EncoderUnit(i).StatusPorts)),
+                  New JProperty("wsControlPorts", JsonConvert.SerializeObject(EncoderUnit(i).WSControlPorts)),
+                  New JProperty("wsStatusPorts", JsonConvert.SerializeObject(EncoderUnit(i).WSStatusPorts))
                   )
 
                 encoderUnitArray.Add(EncoderUnitObj)
@@ -297,16 +292,16 @@ Partial Public Class Http
             settingsArray.Add(New JObject(New JProperty("emailSettings", emailSettingsArray)))
             settingsArray.Add(New JObject(New JProperty("audioMode", service.waveMode)))
             settingsArray.Add(New JObject(New JProperty("engineonstartdelay", service.startLuaScriptDelay)))
-            settingsArray.Add(New JObject(New JProperty("presets", JsonConvert.SerializeObject(presetsArray).ToString())))
+            settingsArray.Add(New JObject(New JProperty("presets", JsonConvert.SerializeObject(presetsArray))))
             settingsArray.Add(New JObject(New JProperty("webSocketPort", port)))
             settingsArray.Add(New JObject(New JProperty("webApiLogging", service.http.LoggingEnabled)))
             settingsArray.Add(New JObject(New JProperty("luaScripts", JsonConvert.SerializeObject(service.luaEngine.GetScripts()))))
             settingsArray.Add(New JObject(New JProperty("luaDataReceivers", Http.GetJSONObjectParseErrors(service.luaEngine.GetReceivers()))))
             settingsArray.Add(New JObject(New JProperty("licence", JsonConvert.SerializeObject(EPLicence.tlli.MyLicense).ToString)))
             settingsArray.Add(New JObject(New JProperty("delayedManifestCount", EPLicence.DelayedManifestCount)))
-            settingsArray.Add(New JObject(New JProperty("encodingProfiles", JsonConvert.SerializeObject([Enum].GetNames(GetType(CleanStreamPrototypes.CodecProfile))).ToString)))
-            settingsArray.Add(New JObject(New JProperty("ControlTypes", JsonConvert.SerializeObject([Enum].GetNames(GetType(AxiaControl.ControlType))).ToString)))
-            settingsArray.Add(New JObject(New JProperty("StatusTypes", JsonConvert.SerializeObject([Enum].GetNames(GetType(AxiaStatus.Status))).ToString)))
+            settingsArray.Add(New JObject(New JProperty("encodingProfiles", JsonConvert.SerializeObject([Enum].GetNames(GetType(CleanStreamPrototypes.CodecProfile))))))
+            settingsArray.Add(New JObject(New JProperty("ControlTypes", JsonConvert.SerializeObject([Enum].GetNames(GetType(AxiaControl.ControlType))))))
+            settingsArray.Add(New JObject(New JProperty("StatusTypes", JsonConvert.SerializeObject([Enum].GetNames(GetType(AxiaStatus.Status))))))
             settingsArray.Add(New JObject(New JProperty("WebsocketPort", "{""port"":""" & port & """,""useSSL"":""" & useSsl & """}")))
             settingsArray.Add(New JObject(New JProperty("syslog", "{""port"":""" & service.syslogPort & """,""syslogEnabled"":""" & service.syslogEnabled & """,""server"":""" & service.syslogServer & """}")))
             settingsArray.Add(New JObject(New JProperty("fileVersion", System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString())))
