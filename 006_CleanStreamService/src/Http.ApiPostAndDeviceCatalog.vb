@@ -35,12 +35,12 @@ Partial Public Class Http
             Dim clientid As String = If(postbdy("clientid"), "")
             Dim client As apiuser = db.GetCollection(Of apiuser)("apiusers").FindOne(Function(x) x.ClientID.Equals(clientid))
             If client Is Nothing OrElse Not client.Secret.Equals(postbdy("secret")) Then
-                res.StatusCode = 401
+                res.StatusCode = HttpStatusCode.Unauthorized
                 buffer = System.Text.Encoding.UTF8.GetBytes("Invalid client or secret")
             Else
                 Dim token As New RPCookie With {.Username = client.ClientID, .SessionID = GetAccessToken(), .Expirey = DateTime.UtcNow.AddHours(1).ToString("o"), .Read = client.Read, .Write = client.Write}
                 db.GetCollection(Of RPCookie)("apitokens").Insert(token)
-                res.StatusCode = 200
+                res.StatusCode = HttpStatusCode.OK
                 res.ContentType = "application/json"
                 buffer = System.Text.Encoding.UTF8.GetBytes(New JObject(New JProperty("access_token", token.SessionID), New JProperty("token_type", "Bearer"),
                                                                     New JProperty("expiry", 3600), New JProperty("expire_on", token.Expirey)).ToString)
@@ -52,31 +52,31 @@ Partial Public Class Http
             Dim clientid As String = postbdy("clientid")
             Dim apiusers = db.GetCollection(Of apiuser)("apiusers")
             If Not checkIsLoggedInandAdmin(GetExtendedCookie(req)) Then
-                res.StatusCode = 401
+                res.StatusCode = HttpStatusCode.Unauthorized
                 buffer = System.Text.Encoding.UTF8.GetBytes("Not logged in as administrator")
             ElseIf String.IsNullOrEmpty(clientid) Then
-                res.StatusCode = 400
+                res.StatusCode = HttpStatusCode.BadRequest
                 buffer = System.Text.Encoding.UTF8.GetBytes("Missing clientid")
             ElseIf cmd.Equals("/deleteclientkey") Then
                 apiusers.DeleteMany(Function(x) x.ClientID.Equals(clientid))
-                res.StatusCode = 200
+                res.StatusCode = HttpStatusCode.OK
                 buffer = System.Text.Encoding.UTF8.GetBytes("Client Key Deleted")
             ElseIf apiusers.Exists(Function(x) x.ClientID.Equals(clientid)) Then
-                res.StatusCode = 400
+                res.StatusCode = HttpStatusCode.BadRequest
                 buffer = System.Text.Encoding.UTF8.GetBytes("Client ID exists")
             Else
                 ' A right is granted by "true" or "on" (a ticked checkbox).
                 Dim client As New apiuser With {.ClientID = clientid, .Secret = GetApiSecret(),
                     .Read = postbdy("read") = "true" OrElse postbdy("read") = "on", .Write = postbdy("write") = "true" OrElse postbdy("write") = "on"}
                 apiusers.Insert(client)
-                res.StatusCode = 200
+                res.StatusCode = HttpStatusCode.OK
                 res.ContentType = "application/json"
                 buffer = System.Text.Encoding.UTF8.GetBytes(New JObject(New JProperty("ClientID", client.ClientID), New JProperty("Secret", client.Secret),
                                                                     New JProperty("Read", client.Read), New JProperty("Write", client.Write)).ToString)
             End If
 
         ElseIf Not CheckApiToken(req, True) Then
-            res.StatusCode = 401
+            res.StatusCode = HttpStatusCode.Unauthorized
             buffer = System.Text.Encoding.UTF8.GetBytes("Bearer token missing, expired or lacks Write")
 
         ElseIf cmd.Equals("/packagercontrol") Then
@@ -108,18 +108,18 @@ Partial Public Class Http
                     End If
 
 
-                    res.StatusCode = 200
+                    res.StatusCode = HttpStatusCode.OK
                     buffer = System.Text.Encoding.UTF8.GetBytes("Packager Control Update")
 
                 Else
 
-                    res.StatusCode = 400
+                    res.StatusCode = HttpStatusCode.BadRequest
                     buffer = System.Text.Encoding.UTF8.GetBytes("Packager Not Found")
 
                 End If
 
             Else
-                res.StatusCode = 400
+                res.StatusCode = HttpStatusCode.BadRequest
                 buffer = System.Text.Encoding.UTF8.GetBytes("Bad PackagerControl Parameters")
             End If
 
@@ -135,14 +135,14 @@ Partial Public Class Http
                 Dim packager = service.luaEngine.GetPackagers().Find(Function(x) x.Id = postbdy("id"))
                 If Not packager Is Nothing Then
                     packager.SetMetadata(postbdy("key"), postbdy("value"))
-                    res.StatusCode = 200
+                    res.StatusCode = HttpStatusCode.OK
                     buffer = System.Text.Encoding.UTF8.GetBytes("Meta Data Set Succesfully")
                 Else
-                    res.StatusCode = 400
+                    res.StatusCode = HttpStatusCode.BadRequest
                     buffer = System.Text.Encoding.UTF8.GetBytes("Packager Not Found")
                 End If
             Else
-                res.StatusCode = 400
+                res.StatusCode = HttpStatusCode.BadRequest
                 buffer = System.Text.Encoding.UTF8.GetBytes("Bad SetMetaData Parameters")
             End If
 
@@ -244,8 +244,8 @@ Partial Public Class Http
             ' The key leaves out OffsetSeconds, so two rules at the same month, week, day and time
             ' are rejected even when their offsets differ. Minutes are not zero-padded: month 3,
             ' week 2, day 0 at 2:30 gives "3|2|0|2:30".
-            Dim dtkey As String = entry.Month & "|" & entry.Week & "|" & entry.DayOfWeek & "|" & entry.Hour & ":" & entry.Minute
-            If Not dateTimeKeys.Add(dtkey) Then
+            Dim dateTimeKey As String = entry.Month & "|" & entry.Week & "|" & entry.DayOfWeek & "|" & entry.Hour & ":" & entry.Minute
+            If Not dateTimeKeys.Add(dateTimeKey) Then
                 Throw New Exception("Schedule rule " & CStr(i + 1) & " duplicates another rule's date and time")
             End If
 
@@ -378,14 +378,14 @@ Partial Public Class Http
             Dim wasapiIn As New JArray()
             Dim wasapiOut As New JArray()
             Try
-                Dim de As New MMDeviceEnumerator()
-                For Each d In de.EnumerateAudioEndPoints(DataFlow.Capture, DeviceState.Active)
+                Dim enumerator As New MMDeviceEnumerator()
+                For Each d In enumerator.EnumerateAudioEndPoints(DataFlow.Capture, DeviceState.Active)
                     wasapiIn.Add(New JObject(
                         New JProperty("friendlyName", d.FriendlyName),
                         New JProperty("id", d.ID)
                     ))
                 Next
-                For Each d In de.EnumerateAudioEndPoints(DataFlow.Render, DeviceState.Active)
+                For Each d In enumerator.EnumerateAudioEndPoints(DataFlow.Render, DeviceState.Active)
                     wasapiOut.Add(New JObject(
                         New JProperty("friendlyName", d.FriendlyName),
                         New JProperty("id", d.ID)

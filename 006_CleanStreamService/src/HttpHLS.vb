@@ -70,12 +70,12 @@ Public Class HttpHLS
             response.AddHeader("Access-Control-Allow-Origin", "*")
             Dim method = context.Request.HttpMethod
             If method <> "GET" AndAlso method <> "HEAD" Then
-                response.StatusCode = 405
+                response.StatusCode = HttpStatusCode.MethodNotAllowed
                 Return
             End If
             Dim file = FindFile(Uri.UnescapeDataString(context.Request.Url.AbsolutePath))
             If file Is Nothing Then
-                response.StatusCode = 404
+                response.StatusCode = HttpStatusCode.NotFound
                 Return
             End If
             Dim data = IO.File.ReadAllBytes(file)
@@ -86,7 +86,7 @@ Public Class HttpHLS
         Catch ex As Exception
             _logger.Debug("HLS web server request " & context.Request.Url.AbsolutePath & ": " & ex.Message)
             Try
-                response.StatusCode = 500
+                response.StatusCode = HttpStatusCode.InternalServerError
             Catch
             End Try
         Finally
