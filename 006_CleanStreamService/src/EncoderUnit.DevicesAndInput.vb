@@ -28,19 +28,19 @@ Partial Public Class EncoderUnit
 
     ''' <summary>
     ''' For every status port, pins whose configured status has the same enum name as the control
-    ''' type get Chr(type), e.g. 76 gives "L" and 72 gives "H"; all other pins get "x". The two
+    ''' type get Chr(level), e.g. 76 gives "L" and 72 gives "H"; all other pins get "x". The two
     ''' enums are matched by name only, so a control type with no same-named status never sets a
     ''' pin.
     ''' </summary>
-    Private Sub SetStaticGpioPorts(obj As AxiaControl.ControlType, type As Integer)
+    Private Sub SetStaticGpioPorts(control As AxiaControl.ControlType, level As Integer)
         Dim letter(5) As Object
         For i = 0 To StatusPorts.Count - 1
             For p = 1 To 5
                 Dim status = CType(Helpers.GetPropertyValue(StatusPorts(i), "Pin" & p), AxiaStatus.Status)
                 Dim statusName = [Enum].GetName(GetType(AxiaStatus.Status), status)
-                Dim controlName = [Enum].GetName(GetType(AxiaControl.ControlType), obj)
+                Dim controlName = [Enum].GetName(GetType(AxiaControl.ControlType), control)
                 If statusName.Equals(controlName) Then
-                    letter(p - 1) = Chr(type)
+                    letter(p - 1) = Chr(level)
                 Else
                     letter(p - 1) = "x"
                 End If
@@ -101,16 +101,16 @@ Partial Public Class EncoderUnit
 
     End Function
 
-    Public Sub setStaticGPIO(obj As AxiaControl.ControlType, type As Integer)
-        Dim t As New StaticGPIOTimer(obj, type)
+    Public Sub setStaticGPIO(control As AxiaControl.ControlType, level As Integer)
+        Dim t As New StaticGPIOTimer(control, level)
         AddHandler t.Elapsed, New ElapsedEventHandler(AddressOf StaticGPIOTickHandler)
         ' The handler runs once straight away so the first state goes out now; later calls come
         ' from the timer's Elapsed event.
         StaticGPIOTickHandler(t, New EventArgs)
     End Sub
 
-    Public Sub setPulseGPIO(obj As AxiaControl.ControlType)
-        Dim t As New PulseGPIOTimer(obj)
+    Public Sub setPulseGPIO(control As AxiaControl.ControlType)
+        Dim t As New PulseGPIOTimer(control)
         AddHandler t.Elapsed, New ElapsedEventHandler(AddressOf PulseGPIOTickHandler)
         ' As with the static timer, the first pulse state is sent immediately rather than on the
         ' first Elapsed event.

@@ -434,15 +434,15 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     ''' either one stops the pulse. String.Equals is ordinal and case-sensitive here, and Option
     ''' Compare Text does not apply to it.
     ''' </summary>
-    Private Sub SetPulseWSPorts(obj As WSControl)
+    Private Sub SetPulseWSPorts(control As WSControl)
         Dim GPITimers As List(Of WSGPIOTimer) = New List(Of WSGPIOTimer)
         For i As Integer = 0 To WSStatusPorts.Count - 1
             Dim status = CType(Helpers.GetPropertyValue(WSStatusPorts(i), "StatusObj"), AxiaStatus.Status)
 
             Dim statusName = System.Enum.GetName(GetType(AxiaStatus.Status), status)
-            Dim controlName = System.Enum.GetName(GetType(AxiaControl.ControlType), obj.type)
+            Dim controlName = System.Enum.GetName(GetType(AxiaControl.ControlType), control.type)
 
-            If statusName.Equals(controlName) AndAlso obj.Server = WSStatusPorts(i).Server Then
+            If statusName.Equals(controlName) AndAlso control.Server = WSStatusPorts(i).Server Then
                 ' Simulate Pusing the pin 
                 Dim gpioTimer As New WSGPIOTimer(WSStatusPorts(i))
                 AddHandler gpioTimer.Elapsed, AddressOf WSTickHandler
@@ -462,15 +462,15 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     ''' There is no release timer, so the level stays until the next static call: True sends level 1
     ''' and False sends level 0.
     ''' </summary>
-    Private Sub SetStaticWSPorts(obj As WSControl, type As Boolean)
+    Private Sub SetStaticWSPorts(control As WSControl, level As Boolean)
         For i As Integer = 0 To WSStatusPorts.Count - 1
             Dim status = CType(Helpers.GetPropertyValue(WSStatusPorts(i), "StatusObj"), AxiaStatus.Status)
             Dim statusName = System.Enum.GetName(GetType(AxiaStatus.Status), status)
-            Dim controlName = System.Enum.GetName(GetType(AxiaControl.ControlType), obj.type)
+            Dim controlName = System.Enum.GetName(GetType(AxiaControl.ControlType), control.type)
 
-            If statusName.Equals(controlName) AndAlso WSStatusPorts(i).Server = obj.Server Then
+            If statusName.Equals(controlName) AndAlso WSStatusPorts(i).Server = control.Server Then
                 ' Simulate Pusing the pin 
-                RaiseEvent UpdateWS("<SLIO:" & WSStatusPorts(i).Port & "|LVL:" & If(type = True, "1", "0") & ">" & vbCrLf, WSStatusPorts(i).Server)
+                RaiseEvent UpdateWS("<SLIO:" & WSStatusPorts(i).Port & "|LVL:" & If(level = True, "1", "0") & ">" & vbCrLf, WSStatusPorts(i).Server)
             End If
         Next 'End Status Loop
     End Sub
@@ -513,15 +513,15 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         Next
     End Sub
 
-    Public Sub setWSStaticGPIO(obj As WSControl, type As Boolean)
-        Dim timer As New StaticWSTimer(obj, type)
+    Public Sub setWSStaticGPIO(control As WSControl, level As Boolean)
+        Dim timer As New StaticWSTimer(control, level)
         AddHandler timer.Elapsed, AddressOf StaticWSTickHandler
         ' Runs the handler directly, so the level is set at once and the timer is never started.
         StaticWSTickHandler(timer, New EventArgs)
     End Sub
 
-    Public Sub setPulseWS(obj As WSControl)
-        Dim timer As New PulseWSTimer(obj)
+    Public Sub setPulseWS(control As WSControl)
+        Dim timer As New PulseWSTimer(control)
         AddHandler timer.Elapsed, AddressOf PulseWSTickHandler
         ' Runs the handler directly, so the pulse is sent at once; the timer only carries the
         ' control and is never started.
@@ -533,8 +533,8 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     ''' and throws ArgumentException otherwise. The state is set true at once, and a one-shot timer
     ''' (AutoReset False) sets it false 200 ms later.
     ''' </summary>
-    Private Sub SetPulseEmberPorts(obj As AxiaControl.ControlType)
-        Dim controlName As String = System.Enum.GetName(GetType(AxiaControl.ControlType), obj)
+    Private Sub SetPulseEmberPorts(control As AxiaControl.ControlType)
+        Dim controlName As String = System.Enum.GetName(GetType(AxiaControl.ControlType), control)
         Dim status As AxiaStatus.Status = DirectCast([Enum].Parse(GetType(AxiaStatus.Status), controlName), AxiaStatus.Status)
         RaiseEvent UpdateEmber(playerid, status, True)
 
@@ -547,12 +547,12 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         timer.AutoReset = False
         timer.Start()
     End Sub
-    Private Sub SetStaticEmberPorts(ByVal obj As AxiaControl.ControlType, ByVal type As Integer)
+    Private Sub SetStaticEmberPorts(ByVal control As AxiaControl.ControlType, ByVal level As Integer)
 
-        Dim controlName As String = System.Enum.GetName(GetType(AxiaControl.ControlType), obj)
+        Dim controlName As String = System.Enum.GetName(GetType(AxiaControl.ControlType), control)
         Dim status As AxiaStatus.Status = DirectCast([Enum].Parse(GetType(AxiaStatus.Status), controlName), AxiaStatus.Status)
-        ' Only a type of 76 turns the state on; every other value, zero included, sends false.
-        RaiseEvent UpdateEmber(playerid, status, If(type = 76, True, False))
+        ' Only a level of 76 turns the state on; every other value, zero included, sends false.
+        RaiseEvent UpdateEmber(playerid, status, If(level = 76, True, False))
 
     End Sub
     Private Sub EmberPlusStaticGPIOTickHandler(sender As Object, e As EventArgs)
@@ -582,13 +582,13 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
         ' Simulate Pusing the pin 
     End Sub
 
-    Public Sub setStaticGPIOEmberPlus(obj As AxiaControl.ControlType, ByVal type As Integer)
-        Dim timer As New StaticGPIOTimer(obj, type)
+    Public Sub setStaticGPIOEmberPlus(control As AxiaControl.ControlType, ByVal level As Integer)
+        Dim timer As New StaticGPIOTimer(control, level)
         AddHandler timer.Elapsed, AddressOf EmberPlusStaticGPIOTickHandler
         EmberPlusStaticGPIOTickHandler(timer, New EventArgs)
     End Sub
-    Public Sub setPulseGPIOEmberPlus(obj As AxiaControl.ControlType)
-        Dim timer As New PulseGPIOTimer(obj)
+    Public Sub setPulseGPIOEmberPlus(control As AxiaControl.ControlType)
+        Dim timer As New PulseGPIOTimer(control)
         AddHandler timer.Elapsed, AddressOf EmberPlusPulseGPIOTickHandler
         EmberPlusPulseGPIOTickHandler(timer, New EventArgs)
 
@@ -689,7 +689,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     ''' the control type. Matching pins are sent as L and the rest as x, so a match on Pin2 alone
     ''' gives "GPI &lt;port&gt; xLxxx". A port with no match sends nothing.
     ''' </summary>
-    Private Sub SetPulseGpioPorts(obj As AxiaControl.ControlType)
+    Private Sub SetPulseGpioPorts(control As AxiaControl.ControlType)
         Dim GPITimers As List(Of GPIOTimer) = New List(Of GPIOTimer)
         ' The array has six slots, but only 0 to 4 are written, and all five are rewritten for
         ' each port, so no pin state carries over. The sixth slot stays Nothing and joins as an
@@ -701,7 +701,7 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
                 Dim status = CType(Helpers.GetPropertyValue(StatusPorts(i), "Pin" & j), AxiaStatus.Status)
 
                 Dim statusName = System.Enum.GetName(GetType(AxiaStatus.Status), status)
-                Dim controlName = System.Enum.GetName(GetType(AxiaControl.ControlType), obj)
+                Dim controlName = System.Enum.GetName(GetType(AxiaControl.ControlType), control)
 
                 If statusName.Equals(controlName) Then
                     ' Simulate Pusing the pin 
