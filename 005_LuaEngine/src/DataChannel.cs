@@ -54,6 +54,6 @@ namespace LuaEngine
     {
         public string Subject { get; set; }
         public string MessageBody { get; set; }
-        public string ToAddess { get; set; }
+        public string ToAddress { get; set; }
     }
 }

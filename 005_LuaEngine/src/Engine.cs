@@ -1293,7 +1293,7 @@ namespace LuaEngine
         public void Email(string Subject, string MessageBody, string ToAddress)
         {
             // The engine does not send mail itself. It only raises the event for a subscriber.
-            EmailEvent?.Invoke(this, new EmailEventArgs { Subject = Subject, MessageBody = MessageBody, ToAddess = ToAddress });
+            EmailEvent?.Invoke(this, new EmailEventArgs { Subject = Subject, MessageBody = MessageBody, ToAddress = ToAddress });
         }
         public int GetProcessorLatency(string name)
         {

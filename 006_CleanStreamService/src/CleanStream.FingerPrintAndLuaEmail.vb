@@ -35,15 +35,15 @@ Partial Public Class CleanStream
 	''' </summary>
 	Private Sub LuaEmail(ByVal sender As Object, ByVal e As LuaEngine.EmailEventArgs)
 		Try
-			Dim group As EmailGroup = mailsettings.emailGroups.Find(Function(x) x.groupname = e.ToAddess OrElse x._guid = e.ToAddess)
-			Dim addresses As List(Of String) = If(group IsNot Nothing, group.address, New List(Of String) From {e.ToAddess})
+			Dim group As EmailGroup = mailsettings.emailGroups.Find(Function(x) x.groupname = e.ToAddress OrElse x._guid = e.ToAddress)
+			Dim addresses As List(Of String) = If(group IsNot Nothing, group.address, New List(Of String) From {e.ToAddress})
 			Dim msg As New EmailMessage(mailsettings.Server.server, mailsettings.Server.port, addresses, mailsettings.Server.mailfrom, e.MessageBody, e.Subject)
 			Dim server As EmailServer = mailsettings.Server
 			Dim mailthread As New Thread(Sub() EncoderUnit.SendEmail(msg, server, logger, "Lua"))
 			mailthread.IsBackground = True
 			mailthread.Start()
 		Catch ex As Exception
-			logger.Error("Lua Email to " & e.ToAddess & " failed: " & ex.Message)
+			logger.Error("Lua Email to " & e.ToAddress & " failed: " & ex.Message)
 		End Try
 	End Sub
 

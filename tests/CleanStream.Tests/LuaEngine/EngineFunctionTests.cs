@@ -91,7 +91,7 @@ namespace CleanStream.Tests.LuaEngineTests
                 h.Add("misc", "function misc() Email('Subject', 'Body', 'ops@example.org') Log('latency:' .. GetProcessorLatency('unit1') .. ':' .. GetProcessorLatencyMs('unit1') .. ':' .. GetProcessorLatency('none')) end");
                 Assert.True(h.Engine.RunScript("misc"));
                 Assert.Equal("latency:96:2:0", h.Next("latency:"));
-                Assert.Equal("Subject|Body|ops@example.org", mail.Subject + "|" + mail.MessageBody + "|" + mail.ToAddess);
+                Assert.Equal("Subject|Body|ops@example.org", mail.Subject + "|" + mail.MessageBody + "|" + mail.ToAddress);
             }
         }
     }
