@@ -622,7 +622,7 @@ Partial Public Class CleanStream
                     packagemanagernode.AppendChild(CreateSetting("DaysToKeep", EncoderUnits(i).RTMPPackageManagers(j).rtmpPackager.MetadataHistory.DaysToKeep, myDoc))
                     packagemanagernode.AppendChild(CreateSetting("InternallyTriggered", EncoderUnits(i).RTMPPackageManagers(j).rtmpPackager.InternallyTriggered, myDoc))
 
-                    Dim outputparent1 As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "Outputs", "")
+                    Dim socketparent As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "Outputs", "")
                     ' The count comes from a ToList copy, but each socket is read by index from
                     ' RTMPSockets itself.
                     For k = 0 To EncoderUnits(i).RTMPPackageManagers(j).rtmpPackager.RTMPSockets.ToList.Count - 1
@@ -635,9 +635,9 @@ Partial Public Class CleanStream
                         rtmpsocketnode.AppendChild(CreateSetting("Password", EncoderUnits(i).RTMPPackageManagers(j).rtmpPackager.RTMPSockets(k).Password, myDoc))
                         rtmpsocketnode.AppendChild(CreateSetting("Port", EncoderUnits(i).RTMPPackageManagers(j).rtmpPackager.RTMPSockets(k).Port, myDoc))
                         rtmpsocketnode.AppendChild(CreateSetting("Username", EncoderUnits(i).RTMPPackageManagers(j).rtmpPackager.RTMPSockets(k).Username, myDoc))
-                        outputparent1.AppendChild(rtmpsocketnode)
+                        socketparent.AppendChild(rtmpsocketnode)
                     Next
-                    packagemanagernode.AppendChild(outputparent1)
+                    packagemanagernode.AppendChild(socketparent)
                     RTMPManagerParent.AppendChild(packagemanagernode)
                 Next
 
@@ -654,7 +654,7 @@ Partial Public Class CleanStream
                     ' DaysToKeep is read from the packager's MetadataHistory.
                     packagemanagernode.AppendChild(CreateSetting("DaysToKeep", EncoderUnits(i).IcecastPackageManagers(j).icecastPackager.MetadataHistory.DaysToKeep, myDoc))
                     packagemanagernode.AppendChild(CreateSetting("InternallyTriggered", EncoderUnits(i).IcecastPackageManagers(j).icecastPackager.InternallyTriggered, myDoc))
-                    Dim outputparent1 As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "Outputs", "")
+                    Dim socketparent As XmlNode = myDoc.CreateNode(XmlNodeType.Element, "Outputs", "")
                     ' The count comes from a ToList copy, but each socket is read by index from
                     ' IcecastSockets itself.
                     For k = 0 To EncoderUnits(i).IcecastPackageManagers(j).icecastPackager.IcecastSockets.ToList.Count - 1
@@ -672,9 +672,9 @@ Partial Public Class CleanStream
                         icecastsocketnode.AppendChild(CreateSetting("Genre", EncoderUnits(i).IcecastPackageManagers(j).icecastPackager.IcecastSockets(k).Genre, myDoc))
                         icecastsocketnode.AppendChild(CreateSetting("Description", EncoderUnits(i).IcecastPackageManagers(j).icecastPackager.IcecastSockets(k).Description, myDoc))
 
-                        outputparent1.AppendChild(icecastsocketnode)
+                        socketparent.AppendChild(icecastsocketnode)
                     Next
-                    packagemanagernode.AppendChild(outputparent1)
+                    packagemanagernode.AppendChild(socketparent)
                     IcecastManagerParent.AppendChild(packagemanagernode)
                 Next
 
