@@ -62,17 +62,17 @@ Partial Public Class CleanStream
 
 	Public axiagpio As TCPConnection
 	Public AxiaGpioObj As AxiaGPIO
-	Public Sub AxiaGpioSocketError(ByVal sender As String, ByVal sen As TCPConnection)
+	Public Sub AxiaGpioSocketError(ByVal message As String, ByVal sender As TCPConnection)
 		' Assigning adds to the counter: past connectMax errors AxiaGPIO turns useAxia off.
 		AxiaGpioObj.connectCounter = 1
 		AxiaGpioObj.AxiaConnected = False
-		axialogger.Error("Axia Socket Error - " + sender)
+		axialogger.Error("Axia Socket Error - " + message)
 		' The cached pin states are cleared so that nothing from the lost connection is kept while
 		' StartAxiaGPIO is handed to Execute with 5000, unless OnStop ended Axia GPIO meanwhile.
 		gpilist.Clear()
 		gpolist.Clear()
 		Execute(Sub()
-					If AxiaGPIOThread IsNot Nothing AndAlso sen Is axiagpio Then StartAxiaGPIO()
+					If AxiaGPIOThread IsNot Nothing AndAlso sender Is axiagpio Then StartAxiaGPIO()
 				End Sub, 5000)
 	End Sub
 

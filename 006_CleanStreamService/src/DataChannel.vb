@@ -233,7 +233,7 @@ Public Class tcpDataClientSend
 		End If
 	End Sub
 
-	Public Sub SocketError(ByVal sender As String, sen As TCPConnection)
+	Public Sub SocketError(ByVal message As String, sender As TCPConnection)
 		isConnected = False
 		If Not closeDown Then
 			Execute(AddressOf StartConnect, 15000)
