@@ -59,7 +59,7 @@ Public Class HLSBufferPackager
             End If
         End Set
     End Property
-    Public Event SocketStateChanged(packagerid As Integer, socketid As RTMP.RTMPSocket, State As EventArgs)
+    Public Event SocketStateChanged(packagerid As Integer, socket As RTMP.RTMPSocket, e As EventArgs)
     Public Sub AddSamples(buffer() As Byte, offset As Integer, count As Integer)
         Dim target As Object = Nothing
         If target IsNot Nothing Then

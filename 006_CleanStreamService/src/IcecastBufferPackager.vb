@@ -5,7 +5,7 @@ Imports Icecast
 Public Class IcecastBufferPackager
     Implements IDisposable
 
-    Public Delegate Sub SocketStateChangedEventHandler(packagerid As Integer, socketid As IcecastSocket, State As EventArgs)
+    Public Delegate Sub SocketStateChangedEventHandler(packagerid As Integer, socket As IcecastSocket, e As EventArgs)
 
     Public MinDb As Double = (-50)
     Public MaxDb As Double = 0

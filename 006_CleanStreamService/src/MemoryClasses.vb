@@ -171,7 +171,7 @@ Public Class RtmpBufferPackager
     Public Sub ClearBuffer()
         rtmpBuffer.ClearBuffer()
     End Sub
-    Public Event SocketStateChanged(ByVal packagerid As Integer, ByVal socketid As RTMP.RTMPSocket, ByVal State As EventArgs)
+    Public Event SocketStateChanged(ByVal packagerid As Integer, ByVal socket As RTMP.RTMPSocket, ByVal e As EventArgs)
     ''' <summary>
     ''' The handler reports this packager's current Id with each state change. An Id of -1 means no
     ''' id is assigned yet.
