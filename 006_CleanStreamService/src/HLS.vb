@@ -61,10 +61,6 @@ Public Class HLSBufferPackager
     End Property
     Public Event SocketStateChanged(packagerid As Integer, socket As RTMP.RTMPSocket, e As EventArgs)
     Public Sub AddSamples(buffer() As Byte, offset As Integer, count As Integer)
-        Dim target As Object = Nothing
-        If target IsNot Nothing Then
-            target.AddSamples(buffer, offset, count)
-        End If
     End Sub
     Public Sub Dispose() Implements IDisposable.Dispose
         Me.HLSPackageManager.Dispose()
