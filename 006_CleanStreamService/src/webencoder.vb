@@ -95,9 +95,6 @@ Public Class webencoder
 	Public disposeOutput As Boolean = False
 	Public guid As String
     Public lamelist As List(Of PlayerLameClass)
-	Private Shared Sub LameMP3FileWriter()
-
-	End Sub
 
 	Private ReadOnly myExitEvent As New ManualResetEvent(False)
 	Public exitevent
@@ -172,9 +169,9 @@ Public Class webencoder
 		Try
 			If m_IsTimerStreamRunning Then
 				' One tick reads 10 ms of the input format, e.g. 1920 bytes of 48 kHz stereo 16-bit audio.
-				Dim llength = inputFormat.AverageBytesPerSecond \ 100
-				Dim bytes() As Byte = New [Byte](llength - 1) {}
-				Dim samplesread = audiobuffer.Read(bytes, 0, llength)
+				Dim bytesPerTick = inputFormat.AverageBytesPerSecond \ 100
+				Dim bytes() As Byte = New [Byte](bytesPerTick - 1) {}
+				Dim samplesread = audiobuffer.Read(bytes, 0, bytesPerTick)
 				Write(bytes, 0, samplesread)
 			End If
 		Catch e As Exception
@@ -197,8 +194,8 @@ Public Class webencoder
 		_lame.SetPreset(quality)
     End Sub
 
-    Public Sub UpdateEncoderBitrate(ByVal quality As Integer)
-        _lame.BitRate = quality
+    Public Sub UpdateEncoderBitrate(ByVal bitrate As Integer)
+        _lame.BitRate = bitrate
         _lame.InitParams()
     End Sub
 
