@@ -104,9 +104,9 @@ Public Class tcpClientServer
                     ' next BeginRead.
                     Array.Copy(data, tempByte, bytesRead)
 
-                    Dim _xAddress As System.Net.IPAddress
+                    Dim localIP As System.Net.IPAddress
 
-                    _xAddress = IPAddress.Parse(CType(_client.Client.LocalEndPoint, System.Net.IPEndPoint).Address.ToString())
+                    localIP = IPAddress.Parse(CType(_client.Client.LocalEndPoint, System.Net.IPEndPoint).Address.ToString())
 
                     If log IsNot Nothing Then
                         log.Info("[TCP RX]:" &

@@ -192,9 +192,9 @@ Public Class tcpControlData
 
     End Sub
 
-    Public Sub ProcessMessage(ByVal str As Byte(), ByVal theIP As String, ByVal ip As String)
+    Public Sub ProcessMessage(ByVal message As Byte(), ByVal theIP As String, ByVal ip As String)
         SyncLock messageLock
-            broadcastmessage(str, theIP)
+            broadcastmessage(message, theIP)
         End SyncLock
     End Sub
 
