@@ -22,8 +22,8 @@ namespace HLS
 		private bool disposed = false;
 
 		private DateTime Start;
-		private byte[] middleBuffer;
-        private int middleBufferPosition = 0;
+		private byte[] segmentBuffer;
+        private int segmentBufferPosition = 0;
         // Per-segment totals, used to tell a segment with real content from one that holds
         // no completed codec frame.
         private int segmentInputBytes = 0;          // input bytes consumed since last Package()
@@ -378,12 +378,12 @@ namespace HLS
             // Sized in source PCM bytes for two segment durations, not in encoded bytes. For
             // example, 5 s at 176400 B/s gives 1,764,000 bytes per buffer. A BlockCopy past the
             // end throws and is caught in EncodeBytes, which ends that call.
-            int middleBufferSize = (int)(2 * MediaSegmentDuration.TotalSeconds * waveProvider.WaveFormat.AverageBytesPerSecond);
-            middleBuffer = new byte[middleBufferSize];
+            int segmentBufferSize = (int)(2 * MediaSegmentDuration.TotalSeconds * waveProvider.WaveFormat.AverageBytesPerSecond);
+            segmentBuffer = new byte[segmentBufferSize];
             Start = DateTime.Now;
             Runtime = TimeSpan.Zero;
             // The new buffer starts empty, so output buffered before the restart is dropped.
-            middleBufferPosition = 0;
+            segmentBufferPosition = 0;
             segmentInputBytes = 0;
             segmentFrameCount = 0;
             // Reset the mapping so a restart gets a fresh epoch instead of a stale one
@@ -525,8 +525,8 @@ namespace HLS
                     if (bytesProduced > 0)
                         segmentFrameCount++;
 
-                    Buffer.BlockCopy(outBuffer, 0, middleBuffer, middleBufferPosition, bytesProduced);
-                    middleBufferPosition += bytesProduced;
+                    Buffer.BlockCopy(outBuffer, 0, segmentBuffer, segmentBufferPosition, bytesProduced);
+                    segmentBufferPosition += bytesProduced;
                 }
                 catch (Exception ex)
                 {
@@ -755,7 +755,7 @@ namespace HLS
 
             // A segment with no encoded payload or no completed codec frame is not produced;
             // its buffered input carries into the next segment.
-            if (middleBufferPosition == 0 || segmentFrameCount == 0)
+            if (segmentBufferPosition == 0 || segmentFrameCount == 0)
             {
                 HLSPackager.Logger?.Info($"[HLSEncoder] - {Name} - skipping empty segment at marking boundary " +
                     $"({segmentInputBytes} input bytes buffered, no codec frame completed); carried into next segment");
@@ -765,10 +765,10 @@ namespace HLS
             HLSSegment segment = new HLSSegment();
             // The segment gets its own copy, so the listed segments keep their audio while the
             // buffer is written again.
-            segment.AudioPayload = new byte[middleBufferPosition];
-            Buffer.BlockCopy(this.middleBuffer, 0, segment.AudioPayload, 0, middleBufferPosition);
-            segment.PayloadSize = middleBufferPosition;
-            middleBufferPosition = 0;
+            segment.AudioPayload = new byte[segmentBufferPosition];
+            Buffer.BlockCopy(this.segmentBuffer, 0, segment.AudioPayload, 0, segmentBufferPosition);
+            segment.PayloadSize = segmentBufferPosition;
+            segmentBufferPosition = 0;
 
             // Segment duration from the number of complete codec frames and the source rate;
             // falls back to consumed input bytes, then to payload size and bitrate.
