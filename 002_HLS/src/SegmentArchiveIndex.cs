@@ -217,22 +217,22 @@ namespace HLS
                 List<SegmentMetadata> result = new List<SegmentMetadata>(count);
 
                 // Copy to list for binary search
-                List<SegmentMetadata> arr = new List<SegmentMetadata>(_segments);
-                if (arr.Count == 0)
+                List<SegmentMetadata> segments = new List<SegmentMetadata>(_segments);
+                if (segments.Count == 0)
                 {
                     return result;
                 }
 
                 // Binary search for insertion position
-                int insertPos = BinarySearchByTime(arr, targetTime);
+                int insertPos = BinarySearchByTime(segments, targetTime);
 
-                if (insertPos >= arr.Count)
+                if (insertPos >= segments.Count)
                 {
                     return result; // No segments for this time
                 }
 
                 // Calculate sub-segment offset
-                DateTime segStart = arr[insertPos].LookupUtc;
+                DateTime segStart = segments[insertPos].LookupUtc;
                 subSegmentOffset = (targetTime - segStart).TotalSeconds;
                 // The target falls before the first segment, or in a gap before this segment
                 // starts, so playback starts at the segment's beginning.
@@ -243,16 +243,16 @@ namespace HLS
 
                 // The search already guarantees targetTime < start + length, so this branch only
                 // catches rounding edges.
-                if (subSegmentOffset > arr[insertPos].SegmentLength)
+                if (subSegmentOffset > segments[insertPos].SegmentLength)
                 {
                     // Target falls in a segment gap - start at the beginning of the segment
                     subSegmentOffset = 0;
                 }
 
                 // Collect forward from insertion position
-                for (int i = insertPos; i < arr.Count && result.Count < count; i++)
+                for (int i = insertPos; i < segments.Count && result.Count < count; i++)
                 {
-                    result.Add(arr[i]);
+                    result.Add(segments[i]);
                 }
 
                 return result;
@@ -298,20 +298,20 @@ namespace HLS
             _lock.EnterReadLock();
             try
             {
-                List<SegmentMetadata> arr = new List<SegmentMetadata>(_segments);
+                List<SegmentMetadata> segments = new List<SegmentMetadata>(_segments);
                 List<SegmentMetadata> result = new List<SegmentMetadata>();
-                if (arr.Count == 0) return result;
+                if (segments.Count == 0) return result;
 
-                int insertPos = BinarySearchByTime(arr, targetUtc);
-                if (insertPos >= arr.Count) return result;
+                int insertPos = BinarySearchByTime(segments, targetUtc);
+                if (insertPos >= segments.Count) return result;
 
                 // For example, insertPos 2 with before 5 and after 1 gives indexes 0 through 3,
                 // with targetPos 2.
                 int windowStart = Math.Max(0, insertPos - Math.Max(0, before));
-                int windowEnd = Math.Min(arr.Count - 1, insertPos + Math.Max(0, after));
+                int windowEnd = Math.Min(segments.Count - 1, insertPos + Math.Max(0, after));
 
                 for (int i = windowStart; i <= windowEnd; i++)
-                    result.Add(arr[i]);
+                    result.Add(segments[i]);
 
                 targetPos = insertPos - windowStart;
                 return result;
@@ -327,15 +327,15 @@ namespace HLS
         /// Returns first index where LookupEndUtc (= LookupUtc + segDuration) > targetTime,
         /// i.e. the segment that contains or is immediately after the target time.
         /// </summary>
-        private int BinarySearchByTime(List<SegmentMetadata> arr, DateTime targetTime)
+        private int BinarySearchByTime(List<SegmentMetadata> segments, DateTime targetTime)
         {
-            int left = 0, right = arr.Count;
+            int left = 0, right = segments.Count;
             while (left < right)
             {
                 int mid = left + (right - left) / 2;
                 // The end is exclusive, so a target exactly at a segment's end moves on to the
                 // next segment.
-                if (arr[mid].LookupEndUtc <= targetTime)
+                if (segments[mid].LookupEndUtc <= targetTime)
                     left = mid + 1;
                 else
                     right = mid;
