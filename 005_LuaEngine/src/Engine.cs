@@ -268,7 +268,7 @@ namespace LuaEngine
             // one they find.
             if (rx.GetType() == typeof(AxiaRxDataChannel))
             {
-                if (dataChannelReceives.Values.Any(arx => arx.GetType() == typeof(AxiaRxDataChannel)))
+                if (dataChannelReceives.Values.Any(receiver => receiver.GetType() == typeof(AxiaRxDataChannel)))
                 {
                     throw new ArgumentException("Lua Engine currently only supports 1 Axia device");
                 }
@@ -1252,7 +1252,7 @@ namespace LuaEngine
         /// </summary>
         public bool[] GetGPI(int port)
         {
-            var arx = dataChannelReceives.Values.FirstOrDefault(arx => arx.GetType() == typeof(AxiaRxDataChannel)) as AxiaRxDataChannel;
+            var arx = dataChannelReceives.Values.FirstOrDefault(receiver => receiver.GetType() == typeof(AxiaRxDataChannel)) as AxiaRxDataChannel;
             if (arx != null && arx.GPIs.ContainsKey(port))
             {
                 return arx.GPIs[port].Pins;
@@ -1262,7 +1262,7 @@ namespace LuaEngine
 
         public bool[] GetGPO(int port)
         {
-            var arx = dataChannelReceives.Values.FirstOrDefault(arx => arx.GetType() == typeof(AxiaRxDataChannel)) as AxiaRxDataChannel;
+            var arx = dataChannelReceives.Values.FirstOrDefault(receiver => receiver.GetType() == typeof(AxiaRxDataChannel)) as AxiaRxDataChannel;
             if (arx != null && arx.GPOs.ContainsKey(port))
             {
                 return arx.GPOs[port].Pins;
@@ -1272,7 +1272,7 @@ namespace LuaEngine
 
         public string GetCFGGPO(int port)
         {
-            var arx = dataChannelReceives.Values.FirstOrDefault(arx => arx.GetType() == typeof(AxiaRxDataChannel)) as AxiaRxDataChannel;
+            var arx = dataChannelReceives.Values.FirstOrDefault(receiver => receiver.GetType() == typeof(AxiaRxDataChannel)) as AxiaRxDataChannel;
             if (arx != null && arx.GPOSubscriptions.ContainsKey(port))
             {
                 return arx.GPOSubscriptions[port].address;
