@@ -28,18 +28,18 @@ namespace LuaEngine
         public static ResponseObject Parse(string line)
         {
             string[] parts = line.Trim().Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
-            int at = parts.Length > 1 && parts[0].Equals("CFG", StringComparison.OrdinalIgnoreCase) ? 1 : 0;
-            if (parts.Length < at + 2 || !int.TryParse(parts[at + 1], out int port))
+            int commandIndex = parts.Length > 1 && parts[0].Equals("CFG", StringComparison.OrdinalIgnoreCase) ? 1 : 0;
+            if (parts.Length < commandIndex + 2 || !int.TryParse(parts[commandIndex + 1], out int port))
             {
                 return null;
             }
-            string command = parts[at].ToUpperInvariant();
+            string command = parts[commandIndex].ToUpperInvariant();
             if (command != "GPI" && command != "GPO")
             {
                 return null;
             }
-            var response = new ResponseObject { Command = (at == 1 ? "CFG " : "") + command, Port = port, Raw = line.Trim() };
-            if (at == 1)
+            var response = new ResponseObject { Command = (commandIndex == 1 ? "CFG " : "") + command, Port = port, Raw = line.Trim() };
+            if (commandIndex == 1)
             {
                 Match m = srca.Match(line);
                 response.address = m.Success ? m.Groups[1].Value : "";
