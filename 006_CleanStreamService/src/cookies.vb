@@ -16,7 +16,7 @@ Public Class ExtendedCookie
 End Class
 
 Public Class DordaTroHttpListnerResponse
-    Public httplisenter As WebSocketSharp.Net.HttpListenerResponse
+    Public response As WebSocketSharp.Net.HttpListenerResponse
     Public rpuser As CookieUser = Nothing
     Public user As csuser = Nothing
     Public isLoggedin As Boolean = False
@@ -24,8 +24,8 @@ Public Class DordaTroHttpListnerResponse
     Public remoteEndPoint As String = ""
     Public sessionid As String = ""
 
-    Public Sub New(httplistener As WebSocketSharp.Net.HttpListenerResponse)
-        httplisenter = httplistener
+    Public Sub New(response As WebSocketSharp.Net.HttpListenerResponse)
+        Me.response = response
     End Sub
 End Class
 

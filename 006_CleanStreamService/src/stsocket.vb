@@ -3,19 +3,19 @@ Imports WebSocketSharp.Server
 Public Class stsocket
     Inherits WebSocketBehavior
     Public stws As WebSocket
-    Public remotestport As Integer = 0
+    Public stereoToolPort As Integer = 0
     Public isConnected As Boolean = False
     Public stConnected As Boolean = False
     Public Sub New()
     End Sub
     Protected Overrides Sub OnOpen()
         Me.isConnected = True
-        remotestport = CInt(Context.QueryString("port"))
+        stereoToolPort = CInt(Context.QueryString("port"))
         ConnectToStereoToolWS()
     End Sub
     Public Sub ConnectToStereoToolWS()
 
-        stws = New WebSocket("ws://127.0.0.1:" & remotestport)
+        stws = New WebSocket("ws://127.0.0.1:" & stereoToolPort)
         AddHandler stws.OnOpen, AddressOf stws_OnOpen
         AddHandler stws.OnClose, AddressOf stws_OnClose
         AddHandler stws.OnError, AddressOf stws_OnError
