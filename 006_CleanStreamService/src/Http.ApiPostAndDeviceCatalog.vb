@@ -31,10 +31,10 @@ Partial Public Class Http
         If cmd.Equals("/token") Then
             ' An API client of the "apiusers" collection exchanges its id and secret for a token
             ' valid for one hour.
-            Dim postbdy As NameValueCollection = HttpUtility.ParseQueryString(If(GetRequestPostData(req), ""))
-            Dim clientid As String = If(postbdy("clientid"), "")
+            Dim form As NameValueCollection = HttpUtility.ParseQueryString(If(GetRequestPostData(req), ""))
+            Dim clientid As String = If(form("clientid"), "")
             Dim client As apiuser = db.GetCollection(Of apiuser)("apiusers").FindOne(Function(x) x.ClientID.Equals(clientid))
-            If client Is Nothing OrElse Not client.Secret.Equals(postbdy("secret")) Then
+            If client Is Nothing OrElse Not client.Secret.Equals(form("secret")) Then
                 res.StatusCode = HttpStatusCode.Unauthorized
                 buffer = System.Text.Encoding.UTF8.GetBytes("Invalid client or secret")
             Else
@@ -48,8 +48,8 @@ Partial Public Class Http
 
         ElseIf cmd.Equals("/addclientkey") OrElse cmd.Equals("/deleteclientkey") Then
             ' The client keys of the settings page: an administrator's session cookie, not a token.
-            Dim postbdy As NameValueCollection = HttpUtility.ParseQueryString(If(GetRequestPostData(req), ""))
-            Dim clientid As String = postbdy("clientid")
+            Dim form As NameValueCollection = HttpUtility.ParseQueryString(If(GetRequestPostData(req), ""))
+            Dim clientid As String = form("clientid")
             Dim apiusers = db.GetCollection(Of apiuser)("apiusers")
             If Not checkIsLoggedInandAdmin(GetExtendedCookie(req)) Then
                 res.StatusCode = HttpStatusCode.Unauthorized
@@ -67,7 +67,7 @@ Partial Public Class Http
             Else
                 ' A right is granted by "true" or "on" (a ticked checkbox).
                 Dim client As New apiuser With {.ClientID = clientid, .Secret = GetApiSecret(),
-                    .Read = postbdy("read") = "true" OrElse postbdy("read") = "on", .Write = postbdy("write") = "true" OrElse postbdy("write") = "on"}
+                    .Read = form("read") = "true" OrElse form("read") = "on", .Write = form("write") = "true" OrElse form("write") = "on"}
                 apiusers.Insert(client)
                 res.StatusCode = HttpStatusCode.OK
                 res.ContentType = "application/json"
@@ -83,25 +83,25 @@ Partial Public Class Http
 
             Dim postData = GetRequestPostData(req)
 
-            Dim postbdy As NameValueCollection = Nothing
+            Dim form As NameValueCollection = Nothing
             If Not postData Is Nothing Then
-                postbdy = HttpUtility.ParseQueryString(postData)
+                form = HttpUtility.ParseQueryString(postData)
             End If
 
             ' In VB, Nothing = "" is True, so a missing id fails this test the same way an empty
-            ' one does. AndAlso also keeps postbdy from being indexed when there was no body.
-            If (Not postData Is Nothing) AndAlso (Not postbdy("id") = "") AndAlso (Not postbdy("enabled") Is Nothing) Then
+            ' one does. AndAlso also keeps form from being indexed when there was no body.
+            If (Not postData Is Nothing) AndAlso (Not form("id") = "") AndAlso (Not form("enabled") Is Nothing) Then
 
 
                 ' Id is a number, so the posted id text is converted to a number to compare it.
                 ' The first matching packager wins.
-                Dim packager = service.luaEngine.GetPackagers().Find(Function(x) x.Id = postbdy("id"))
+                Dim packager = service.luaEngine.GetPackagers().Find(Function(x) x.Id = form("id"))
 
                 If Not packager Is Nothing Then
                     ' With Option Strict Off the text is converted to Boolean at run time: "true",
                     ' "false" and numeric text convert, and anything else throws
                     ' InvalidCastException.
-                    If postbdy("enabled") Then
+                    If form("enabled") Then
                         packager.Play()
                     Else
                         packager.Stop()
@@ -126,15 +126,15 @@ Partial Public Class Http
         ElseIf cmd.Equals("/setmetadata") Then
 
             Dim postData = GetRequestPostData(req)
-            Dim postbdy As NameValueCollection = Nothing
+            Dim form As NameValueCollection = Nothing
             If Not postData Is Nothing Then
-                postbdy = HttpUtility.ParseQueryString(postData)
+                form = HttpUtility.ParseQueryString(postData)
             End If
 
-            If (Not postData Is Nothing) AndAlso (Not postbdy("id") = "") AndAlso (Not postbdy("key") Is Nothing) AndAlso (Not postbdy("value") Is Nothing) Then
-                Dim packager = service.luaEngine.GetPackagers().Find(Function(x) x.Id = postbdy("id"))
+            If (Not postData Is Nothing) AndAlso (Not form("id") = "") AndAlso (Not form("key") Is Nothing) AndAlso (Not form("value") Is Nothing) Then
+                Dim packager = service.luaEngine.GetPackagers().Find(Function(x) x.Id = form("id"))
                 If Not packager Is Nothing Then
-                    packager.SetMetadata(postbdy("key"), postbdy("value"))
+                    packager.SetMetadata(form("key"), form("value"))
                     res.StatusCode = HttpStatusCode.OK
                     buffer = System.Text.Encoding.UTF8.GetBytes("Meta Data Set Succesfully")
                 Else
@@ -165,16 +165,16 @@ Partial Public Class Http
 
     End Function
 
-    Private Function ParseEncoderCorrections(jsonobject As JArray, valueIndex As Integer) As Dictionary(Of String, Double)
+    Private Function ParseEncoderCorrections(args As JArray, valueIndex As Integer) As Dictionary(Of String, Double)
 
         Dim values = New Dictionary(Of String, Double)()
 
         ' Never returns Nothing: a missing index or a non-object value gives an empty dictionary.
-        If jsonobject Is Nothing OrElse jsonobject.Count <= valueIndex Then
+        If args Is Nothing OrElse args.Count <= valueIndex Then
             Return values
         End If
 
-        Dim obj = TryCast(jsonobject(valueIndex), JObject)
+        Dim obj = TryCast(args(valueIndex), JObject)
         If obj Is Nothing Then
             Return values
         End If
@@ -192,18 +192,18 @@ Partial Public Class Http
 
     End Function
 
-    ' ParseSchedules reads a JSON array of schedule rule objects from jsonobject(valueIndex).
+    ' ParseSchedules reads a JSON array of schedule rule objects from args(valueIndex).
     ' Each element is converted into a ManifestOffsetSchedule and validated. The function
     ' returns Nothing when the array is missing, and throws on malformed or invalid input so
     ' the caller can reject the whole save with a clear message rather than silently dropping
     ' rules.
-    Private Function ParseSchedules(jsonobject As JArray, valueIndex As Integer) As List(Of ManifestOffsetSchedule)
+    Private Function ParseSchedules(args As JArray, valueIndex As Integer) As List(Of ManifestOffsetSchedule)
 
-        If jsonobject Is Nothing OrElse jsonobject.Count <= valueIndex Then
+        If args Is Nothing OrElse args.Count <= valueIndex Then
             Return Nothing
         End If
 
-        Dim arr = TryCast(jsonobject(valueIndex), JArray)
+        Dim arr = TryCast(args(valueIndex), JArray)
         ' An empty array gives an empty list. Only a missing index or a non-array value gives
         ' Nothing.
         If arr Is Nothing Then
@@ -260,15 +260,15 @@ Partial Public Class Http
     ' "Eastern Standard Time"). An empty value is returned as "".
     ' Any non-empty value is validated against Windows' time zone catalogue so a typo surfaces
     ' as an error at save time.
-    Private Function ParseScheduleTimeZone(jsonobject As JArray, valueIndex As Integer) As String
+    Private Function ParseScheduleTimeZone(args As JArray, valueIndex As Integer) As String
 
         ' A missing index gives Nothing, while a null, non-scalar or blank value gives "". The two
         ' results are distinct.
-        If jsonobject Is Nothing OrElse jsonobject.Count <= valueIndex Then
+        If args Is Nothing OrElse args.Count <= valueIndex Then
             Return Nothing
         End If
 
-        Dim val = TryCast(jsonobject(valueIndex), JValue)
+        Dim val = TryCast(args(valueIndex), JValue)
         If val Is Nothing OrElse val.Value Is Nothing Then
             Return ""
         End If
