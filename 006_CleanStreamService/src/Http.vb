@@ -214,9 +214,9 @@ Partial Public Class Http
             ' id returns every encoder.
             If data IsNot Nothing AndAlso requestParams("id") <> "" Then
                 'Return only the requested encoder (its EncoderUnitGuid or playerid)
-                Dim encoder As EncoderUnit = service.EncoderUnits.Find(Function(findid) findid.EncoderUnitGuid.ToString() = requestParams("id") OrElse findid.playerid.ToString() = requestParams("id"))
+                Dim encoder As EncoderUnit = service.EncoderUnits.Find(Function(x) x.EncoderUnitGuid.ToString() = requestParams("id") OrElse x.playerid.ToString() = requestParams("id"))
 
-                Dim json = JsonConvert.SerializeObject(encoder, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
+                encodersJson = JsonConvert.SerializeObject(encoder, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
                                                        .ContractResolver = New IgnoreGuidsResolver(),
                     .Error = Function(serializer As Object, err As Serialization.ErrorEventArgs)
                                  ' Marking the error handled skips a member that fails to
@@ -225,17 +225,15 @@ Partial Public Class Http
                                  Return Nothing
                              End Function
                 })
-                encodersJson = json
             Else
                 'Return whole object
-                Dim json = JsonConvert.SerializeObject(service.EncoderUnits, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
+                encodersJson = JsonConvert.SerializeObject(service.EncoderUnits, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {
                                                        .ContractResolver = New IgnoreGuidsResolver(),
                     .Error = Function(serializer As Object, err As Serialization.ErrorEventArgs)
                                  err.ErrorContext.Handled = True
                                  Return Nothing
                              End Function
                 })
-                encodersJson = json
             End If
 
             res.StatusCode = HttpStatusCode.OK
@@ -252,7 +250,7 @@ Partial Public Class Http
 
             If data IsNot Nothing AndAlso requestParams("id") <> "" Then
                 'Return only the requested packager
-                Dim packager As IPackager = service.luaEngine.GetPackagers().Find(Function(findid) findid.Id.ToString() = requestParams("id"))
+                Dim packager As IPackager = service.luaEngine.GetPackagers().Find(Function(x) x.Id.ToString() = requestParams("id"))
                 ' An unknown id adds Nothing, so the response is a one-element array holding null.
                 packagerList.Add(packager)
 
