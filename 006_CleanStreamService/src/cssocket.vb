@@ -119,11 +119,6 @@ Public Class cssocket
             ' dropped by the empty Catch.
             If command.Trim.StartsWith("{") Then
                 Dim msg = Newtonsoft.Json.Linq.JObject.Parse(command)
-                Dim hasdelayunit As Newtonsoft.Json.Linq.JToken = Nothing
-                Dim delayunit As String = Nothing
-                If msg.TryGetValue("delayunit", hasdelayunit) Then
-                    delayunit = msg.GetValue("delayunit").ToString
-                End If
                 Dim control = msg.GetValue("control").ToString
                 If control = "axiamsgon" Then
                     SendAxiaMessage = True
