@@ -437,17 +437,17 @@ Partial Public Class EncoderUnit
                 pcm16Length = e.BytesRecorded
             End If
 
-            Dim buffertmp(pcm16Length - 1) As Byte
+            Dim pcm16Buffer(pcm16Length - 1) As Byte
             If _globalWaveFormat.BitsPerSample = 32 Then
-                audioOutBytesRecorded = Convertors.FloattoWave16(e.Buffer, buffertmp, 0, e.BytesRecorded)
+                audioOutBytesRecorded = Convertors.FloattoWave16(e.Buffer, pcm16Buffer, 0, e.BytesRecorded)
             End If
 
-            RTMPPackageManagers.ForEach(Sub(m) m.AddSamples(buffertmp, 0, audioOutBytesRecorded))
+            RTMPPackageManagers.ForEach(Sub(m) m.AddSamples(pcm16Buffer, 0, audioOutBytesRecorded))
 
-            IcecastPackageManagers.ForEach(Sub(m) m.AddSamples(buffertmp, 0, audioOutBytesRecorded))
+            IcecastPackageManagers.ForEach(Sub(m) m.AddSamples(pcm16Buffer, 0, audioOutBytesRecorded))
 
             'feed the HLS packager with samples
-            If HLSBuffer IsNot Nothing Then HLSBuffer.AddSamples(buffertmp, 0, audioOutBytesRecorded)
+            If HLSBuffer IsNot Nothing Then HLSBuffer.AddSamples(pcm16Buffer, 0, audioOutBytesRecorded)
 
         End If
 
@@ -596,7 +596,7 @@ Partial Public Class EncoderUnit
         'reformat stream for recording
         Dim pcm16Length As Integer
         ' In a 32-bit float stream this is the byte count after conversion to 16-bit, not a sample
-        ' count: 3840 float bytes (480 stereo frames) become 1920 PCM16 bytes. It sizes buffertmp;
+        ' count: 3840 float bytes (480 stereo frames) become 1920 PCM16 bytes. It sizes pcm16Buffer;
         ' sampleRateIn counts the bytes recorded, in the stream's own format.
         If _globalWaveFormat.BitsPerSample = 32 Then ' reformat
             pcm16Length = inArgs.BytesRecorded / 2
@@ -606,23 +606,23 @@ Partial Public Class EncoderUnit
         sampleRateIn.addSamples(inArgs.BytesRecorded, 0)
 
         Dim recorderOutBytes As Integer = 0
-        Dim buffertmp() As Byte
+        Dim pcm16Buffer() As Byte
         ' Without the PCM16 copy, 16-bit data exists only when the stream is 32-bit float; for any
         ' other bit depth recorderOutBytes stays 0 and downstream consumers get empty writes.
         If pcmInBackup IsNot Nothing Then
-            buffertmp = pcmInBackup
+            pcm16Buffer = pcmInBackup
             recorderOutBytes = pcmInBackupBytes
         Else
-            ReDim buffertmp(pcm16Length - 1)
+            ReDim pcm16Buffer(pcm16Length - 1)
             If _globalWaveFormat.BitsPerSample = 32 Then
-                recorderOutBytes = Convertors.FloattoWave16(inArgs.Buffer, buffertmp, 0, inArgs.BytesRecorded)
+                recorderOutBytes = Convertors.FloattoWave16(inArgs.Buffer, pcm16Buffer, 0, inArgs.BytesRecorded)
             End If
 
         End If
 
         If predelayencoder IsNot Nothing Then
 
-            predelayencoder.AddSamples(sender, New WaveInEventArgs(buffertmp, recorderOutBytes))
+            predelayencoder.AddSamples(sender, New WaveInEventArgs(pcm16Buffer, recorderOutBytes))
 
         End If
 
@@ -654,12 +654,12 @@ Partial Public Class EncoderUnit
         If WaveOutMode = WaveOutputMode.WASAPI OrElse WaveOutMode = WaveOutputMode.WaveOut Then
             If ProcessorEnabled = False Then
 
-                RTMPPackageManagers.ForEach(Sub(m) m.AddSamples(buffertmp, 0, recorderOutBytes))
+                RTMPPackageManagers.ForEach(Sub(m) m.AddSamples(pcm16Buffer, 0, recorderOutBytes))
 
-                IcecastPackageManagers.ForEach(Sub(m) m.AddSamples(buffertmp, 0, recorderOutBytes))
+                IcecastPackageManagers.ForEach(Sub(m) m.AddSamples(pcm16Buffer, 0, recorderOutBytes))
 
                 If HLSBuffer IsNot Nothing Then
-                    HLSBuffer.AddSamples(buffertmp, 0, recorderOutBytes)
+                    HLSBuffer.AddSamples(pcm16Buffer, 0, recorderOutBytes)
                     DiagHlsBufferAddCalls += 1
                     DiagHlsBufferBytesAdded += recorderOutBytes
                     DiagHlsBufferLastAddUtc = DateTime.UtcNow

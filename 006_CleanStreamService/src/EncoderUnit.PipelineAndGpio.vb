@@ -122,8 +122,8 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
     ''' when the processor is on.
     ''' </summary>
     Private Sub waveout_DataAvailable(ByVal sender As Object, ByVal e As WaveInEventArgs)
-        Dim Buffer As Byte()
-        Dim DataLen As Integer
+        Dim pcm16Buffer As Byte()
+        Dim pcm16Bytes As Integer
         DiagWaveOutDataAvailableCalls += 1
         DiagPostStreamingBytes += e.BytesRecorded
         'Send data
@@ -136,36 +136,36 @@ Partial Public Class EncoderUnit : Implements IAudioDevice
             pcm16Length = e.BytesRecorded
         End If
 
-        ReDim Buffer(pcm16Length - 1)
-        DataLen = 0
+        ReDim pcm16Buffer(pcm16Length - 1)
+        pcm16Bytes = 0
 
         If _globalWaveFormat.BitsPerSample = 32 Then
-            Convertors.FloattoWave16(e.Buffer, Buffer, 0, e.BytesRecorded)
-            DataLen = e.BytesRecorded / 2
+            Convertors.FloattoWave16(e.Buffer, pcm16Buffer, 0, e.BytesRecorded)
+            pcm16Bytes = e.BytesRecorded / 2
         ElseIf _globalWaveFormat.BitsPerSample = 16 Then
-            Array.Copy(e.Buffer, Buffer, e.BytesRecorded)
-            DataLen = e.BytesRecorded
+            Array.Copy(e.Buffer, pcm16Buffer, e.BytesRecorded)
+            pcm16Bytes = e.BytesRecorded
         End If
 
-        ' For a bit depth other than 16 or 32, DataLen stays 0 and an empty block is passed on.
-        If postdelayencoder IsNot Nothing Then postdelayencoder.AddSamples(New Object, New WaveInEventArgs(Buffer, DataLen))
+        ' For a bit depth other than 16 or 32, pcm16Bytes stays 0 and an empty block is passed on.
+        If postdelayencoder IsNot Nothing Then postdelayencoder.AddSamples(New Object, New WaveInEventArgs(pcm16Buffer, pcm16Bytes))
 
         If _processorEnabled Then
             If HLSBuffer IsNot Nothing Then
-                HLSBuffer.AddSamples(Buffer, 0, DataLen)
+                HLSBuffer.AddSamples(pcm16Buffer, 0, pcm16Bytes)
                 DiagHlsBufferAddCalls += 1
-                DiagHlsBufferBytesAdded += DataLen
+                DiagHlsBufferBytesAdded += pcm16Bytes
                 DiagHlsBufferLastAddUtc = DateTime.UtcNow
             End If
             RTMPPackageManagers.ForEach(
                     Sub(this)
-                        this.AddSamples(Buffer, 0, DataLen)
+                        this.AddSamples(pcm16Buffer, 0, pcm16Bytes)
                     End Sub
                 )
 
             IcecastPackageManagers.ForEach(
                 Sub(this)
-                    this.AddSamples(Buffer, 0, DataLen)
+                    this.AddSamples(pcm16Buffer, 0, pcm16Bytes)
                 End Sub
             )
         End If
