@@ -338,12 +338,12 @@ Partial Public Class EncoderUnit
     Public ReadOnly Property RtmpOutputConnected As Integer
         Get
 
-            Dim tempcounter As Integer = 0
+            Dim connected As Integer = 0
 
             For i As Integer = 0 To RTMPPackageManagers.Count - 1
                 For j As Integer = 0 To RTMPPackageManagers(i).rtmpPackager.RTMPSockets.Length - 1
                     If RTMPPackageManagers(i).rtmpPackager.RTMPSockets(j).State = RTMP.RTMPSocket.ClientState.AckReceived Then
-                        tempcounter = tempcounter + 1
+                        connected = connected + 1
 
                     End If
 
@@ -351,7 +351,7 @@ Partial Public Class EncoderUnit
 
             Next
 
-            Return tempcounter
+            Return connected
 
         End Get
     End Property
@@ -369,15 +369,15 @@ Partial Public Class EncoderUnit
     Public ReadOnly Property RtmpOutputTotal As Integer
         Get
 
-            Dim tempcounter As Integer = 0
+            Dim total As Integer = 0
 
             For i As Integer = 0 To RTMPPackageManagers.Count - 1
 
-                tempcounter = tempcounter + RTMPPackageManagers(i).rtmpPackager.RTMPSockets.Length
+                total = total + RTMPPackageManagers(i).rtmpPackager.RTMPSockets.Length
 
             Next
 
-            Return tempcounter
+            Return total
 
         End Get
     End Property
@@ -388,21 +388,21 @@ Partial Public Class EncoderUnit
     Public ReadOnly Property OutputTotal As Integer
         Get
 
-            Dim tempcounter As Integer = 0
+            Dim total As Integer = 0
 
             For i As Integer = 0 To RTMPPackageManagers.Count - 1
 
-                tempcounter = tempcounter + RTMPPackageManagers(i).rtmpPackager.RTMPSockets.Length
+                total = total + RTMPPackageManagers(i).rtmpPackager.RTMPSockets.Length
 
             Next
 
             For i As Integer = 0 To IcecastPackageManagers.Count - 1
 
-                tempcounter = tempcounter + IcecastPackageManagers(i).icecastPackager.IcecastSockets.Length
+                total = total + IcecastPackageManagers(i).icecastPackager.IcecastSockets.Length
 
             Next
 
-            Return tempcounter
+            Return total
 
         End Get
     End Property
@@ -467,7 +467,7 @@ Partial Public Class EncoderUnit
     Public ReadOnly Property IcecastOutputConnected As Integer
         Get
 
-            Dim tempcounter As Integer = 0
+            Dim connected As Integer = 0
 
             For i As Integer = 0 To IcecastPackageManagers.Count - 1
                 For j As Integer = 0 To IcecastPackageManagers(i).icecastPackager.IcecastSockets.Length - 1
@@ -475,7 +475,7 @@ Partial Public Class EncoderUnit
                     ' Same rule as RTMP: only acknowledged sockets count as connected.
                     If IcecastPackageManagers(i).icecastPackager.IcecastSockets(j).State = Icecast.IcecastSocket.ClientState.AckReceived Then
 
-                        tempcounter += 1
+                        connected += 1
 
                     End If
 
@@ -483,7 +483,7 @@ Partial Public Class EncoderUnit
 
             Next
 
-            Return tempcounter
+            Return connected
 
         End Get
     End Property
@@ -491,15 +491,15 @@ Partial Public Class EncoderUnit
     Public ReadOnly Property IcecastOutputTotal As Integer
         Get
 
-            Dim tempcounter As Integer = 0
+            Dim total As Integer = 0
 
             For i As Integer = 0 To IcecastPackageManagers.Count - 1
 
-                tempcounter = tempcounter + IcecastPackageManagers(i).icecastPackager.IcecastSockets.Length
+                total = total + IcecastPackageManagers(i).icecastPackager.IcecastSockets.Length
 
             Next
 
-            Return tempcounter
+            Return total
 
         End Get
     End Property
