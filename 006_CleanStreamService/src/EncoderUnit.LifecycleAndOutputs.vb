@@ -645,14 +645,14 @@ Partial Public Class EncoderUnit
     ''' Returns -1 for a null or empty name or when nothing matches. Names are trimmed and, under
     ''' Option Compare Text, compared without regard to case.
     ''' </summary>
-    Public Function GetWaveInDeviceIndex(ByVal str As String) As Integer
+    Public Function GetWaveInDeviceIndex(ByVal deviceName As String) As Integer
 
 
         GetWaveInDeviceIndex = -1
 
-        If String.IsNullOrEmpty(str) Then Exit Function
+        If String.IsNullOrEmpty(deviceName) Then Exit Function
 
-        str = str.Trim()
+        deviceName = deviceName.Trim()
 
         ' WinMM product names are limited to 31 characters, so a longer name given here cannot
         ' match exactly.
@@ -660,7 +660,7 @@ Partial Public Class EncoderUnit
             ' A device that fails to report its capabilities is skipped, not treated as an error.
             Try
                 Dim devName As String = If(NAudio.Wave.WaveIn.GetCapabilities(i).ProductName, "").Trim()
-                If devName = str Then
+                If devName = deviceName Then
                     Return i
                 End If
             Catch
@@ -674,9 +674,9 @@ Partial Public Class EncoderUnit
     ''' Returns an index into the active WASAPI capture devices, matched by friendly name.
     ''' Returns -1 if no match is found.
     ''' </summary>
-    Public Function GetWasapiInDeviceIndex(ByVal str As String) As Integer
+    Public Function GetWasapiInDeviceIndex(ByVal deviceName As String) As Integer
 
-        Return FindWasapiDeviceIndex(NAudio.CoreAudioApi.DataFlow.Capture, str, Nothing)
+        Return FindWasapiDeviceIndex(NAudio.CoreAudioApi.DataFlow.Capture, deviceName, Nothing)
 
     End Function
 
@@ -689,23 +689,23 @@ Partial Public Class EncoderUnit
 
     End Function
 
-    Public Function GetWaveOutDeviceIndex(ByVal str As String) As Integer
+    Public Function GetWaveOutDeviceIndex(ByVal deviceName As String) As Integer
 
 
         GetWaveOutDeviceIndex = -1
 
-        If String.IsNullOrEmpty(str) Then Exit Function
+        If String.IsNullOrEmpty(deviceName) Then Exit Function
 
         ' Only WaveOut mode searches by name. ASIO and any other mode always return -1.
         Select Case _waveOutputMode
             Case waveoutputmode.WaveOut
 
-                str = str.Trim()
+                deviceName = deviceName.Trim()
 
                 For i As Integer = 0 To NAudio.Wave.WaveOut.DeviceCount - 1
                     Try
                         Dim devName As String = If(NAudio.Wave.WaveOut.GetCapabilities(i).ProductName, "").Trim()
-                        If devName = str Then
+                        If devName = deviceName Then
                             Return i
                         End If
                     Catch
@@ -728,9 +728,9 @@ Partial Public Class EncoderUnit
     ''' Playback (render) counterpart to GetWasapiInDeviceIndex. Returns an index
     ''' into the active WASAPI render devices.
     ''' </summary>
-    Public Function GetWasapiOutDeviceIndex(ByVal str As String) As Integer
+    Public Function GetWasapiOutDeviceIndex(ByVal deviceName As String) As Integer
 
-        Return FindWasapiDeviceIndex(NAudio.CoreAudioApi.DataFlow.Render, str, Nothing)
+        Return FindWasapiDeviceIndex(NAudio.CoreAudioApi.DataFlow.Render, deviceName, Nothing)
 
     End Function
 

@@ -420,10 +420,10 @@ Partial Public Class EncoderUnit
             ElseIf WaveOutMode = WaveOutputMode.WASAPI Then
                 _waveinDeviceIndex = GetWasapiInDeviceIndex(value)
             ElseIf WaveOutMode = WaveOutputMode.ASIO Then
-                Dim thisoutput = asioinputs.Find(Function(w) w.outputName = value)
-                If thisoutput IsNot Nothing Then
-                    AudioInput.Index = thisoutput.ID
-                    _waveinDeviceIndex = thisoutput.ID
+                Dim thisinput = asioinputs.Find(Function(w) w.outputName = value)
+                If thisinput IsNot Nothing Then
+                    AudioInput.Index = thisinput.ID
+                    _waveinDeviceIndex = thisinput.ID
                 End If
             End If
             _waveinDeviceID = value
