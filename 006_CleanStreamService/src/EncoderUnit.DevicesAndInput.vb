@@ -66,23 +66,23 @@ Partial Public Class EncoderUnit
     ''' xLxLx".
     ''' </summary>
     Private Sub SetPlayBackStopped(ByVal port As AxiaStatus, ByVal stopped As Boolean)
-        Dim arr(5) As Object
+        Dim letter(5) As Object
         For p = 1 To 5
 
             Select Case CType(Helpers.GetPropertyValue(port, "Pin" & p), AxiaStatus.Status)
                 Case AxiaStatus.Status.playbackstopped
                     If stopped = True Then
-                        arr(p - 1) = "L"
+                        letter(p - 1) = "L"
                     Else
-                        arr(p - 1) = "H"
+                        letter(p - 1) = "H"
                     End If
 
                 Case Else
-                    arr(p - 1) = "x"
+                    letter(p - 1) = "x"
             End Select
         Next
-        If String.Join("", arr) <> "xxxxx" Then
-            RaiseEvent UpdateAxia("GPI " & port._port & " " & arr(0) & arr(1) & arr(2) & arr(3) & arr(4) & vbCrLf)
+        If String.Join("", letter) <> "xxxxx" Then
+            RaiseEvent UpdateAxia("GPI " & port._port & " " & letter(0) & letter(1) & letter(2) & letter(3) & letter(4) & vbCrLf)
         End If
     End Sub
 

@@ -520,7 +520,7 @@ Partial Public Class EncoderUnit
             EnsurePipelineBuilt()
 
             ' Reset meters to -80dB (no signal) before switching the source.
-            ' doPostDelayData will overwrite as soon as the new source produces audio.
+            ' The meter handlers overwrite these as soon as the new source produces audio.
             inLeftDB = -80
             inRightDB = -80
             outLeftDB = -80

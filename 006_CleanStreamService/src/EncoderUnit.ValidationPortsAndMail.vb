@@ -390,8 +390,8 @@ Partial Public Class EncoderUnit
     Public Function AddTcpDataPort(Port As Integer, Optional guid As String = Nothing) As Object
         ' A server is added to _tcpServerDataList only by BeginTcpDataServer, after its Listen
         ' succeeds on the new thread; True is returned once it is listed, False when it could not listen.
-        Dim tcpSettingsData = _tcpServerDataList.Find(Function(x) x.port = Port)
-        If tcpSettingsData Is Nothing Then
+        Dim existing = _tcpServerDataList.Find(Function(x) x.port = Port)
+        If existing Is Nothing Then
             Dim serverThread = New Thread(New ParameterizedThreadStart(AddressOf BeginTcpDataServer))
             BeginTCPDataServerThread = serverThread
             ' guid is passed as given and may be Nothing, unlike in LoadTcpDataPorts, which
