@@ -173,9 +173,11 @@ namespace PortAudioProvider
                 // buffer, as Float32.
                 outputStream = new Stream(null, outputParameters: outputParams, sampleRate: OutputWaveFormat.SampleRate, framesPerBuffer: 960, StreamFlags.ClipOff, outputCB, userData: data);
                 streamHandle = GCHandle.Alloc(outputStream);
-                // When the stream finishes by itself, Stop aborts it and releases its handle.
+                // When the stream finishes by itself, Stop aborts it and releases its handle, under
+                // the lock that Start holds: PortAudio may not abort a stream that is still starting.
                 outputStream.SetFinishedCallback(StopPlaying);
-                outputStream.Start();
+                lock (waveOutLock)
+                    outputStream.Start();
 
 
 
@@ -187,10 +189,11 @@ namespace PortAudioProvider
             try
             {
                 // Runs on PortAudio's thread, which cannot abort its own stream: after Stop there is
-                // nothing left to do; when the source ended, Stop runs on another thread.
+                // nothing left to do; when the source ended, Stop runs on another thread once Play
+                // has started the stream.
                 Stream ended = outputStream;
                 if (playbackState != PlaybackState.Stopped)
-                    ThreadPool.QueueUserWorkItem(_ => { if (outputStream == ended) Stop(); });
+                    ThreadPool.QueueUserWorkItem(_ => { lock (waveOutLock) if (outputStream == ended) Stop(); });
 
             }
             catch (Exception ex)
@@ -231,12 +234,15 @@ namespace PortAudioProvider
 
         public void Stop()
         {
-            if (playbackState != PlaybackState.Stopped)
+            lock (waveOutLock)
             {
-                playbackState = PlaybackState.Stopped;
-                callbackEvent.Set();
-                StopPlaying();
-                RaisePlaybackStoppedEvent(null);
+                if (playbackState != PlaybackState.Stopped)
+                {
+                    playbackState = PlaybackState.Stopped;
+                    callbackEvent.Set();
+                    StopPlaying();
+                    RaisePlaybackStoppedEvent(null);
+                }
             }
         }
 

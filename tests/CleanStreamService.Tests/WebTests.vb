@@ -163,7 +163,14 @@ Public Class WebTests
                 Dim groupForm = "document.querySelector('form[action=""/deleteemailgroup""]')"
                 Assert.True(WaitFor(Function() page.Eval(groupForm & ".guid.selectedOptions[0].textContent") = "ops"), "the group form lists the group")
                 page.Eval(groupForm & ".submit()")
-                Assert.True(WaitFor(Function() Not groupSaved()), "the group is deleted")
+                ' The service may still be writing the file after the post: one not whole yet is read again.
+                Assert.True(WaitFor(Function()
+                                        Try
+                                            Return Not groupSaved()
+                                        Catch ex As XmlException
+                                            Return False
+                                        End Try
+                                    End Function), "the group is deleted")
 
                 page.Open("/")
                 Dim shiftForm = "document.querySelector('form[action=""/addtimeshiftedmanifest""]')"

@@ -90,18 +90,25 @@ namespace CleanStream.Tests.PortAudio
             player.Dispose();
         }
 
+        // Played to its end again and again in one process: the Stop that follows each end must not
+        // abort a stream that Play is still starting.
         [Fact]
         public void PlaybackStopsWhenTheSourceEnds()
         {
             var player = new PortAudioWaveOutProvider { DeviceNumber = DefaultDevice(PortAudioWaveOutProvider.GetAvailableOutputDevices()) };
-            var stopped = new ManualResetEvent(false);
-            player.PlaybackStopped += (s, e) => stopped.Set();
+            var stopped = new AutoResetEvent(false);
+            int raised = 0;
+            player.PlaybackStopped += (s, e) => { Interlocked.Increment(ref raised); stopped.Set(); };
 
-            player.Init(new SignalGenerator(48000, 2).Take(TimeSpan.FromSeconds(0.5)).ToWaveProvider());
-            player.Play();
+            for (int play = 1; play <= 50; play++)
+            {
+                player.Init(new SignalGenerator(48000, 2).Take(TimeSpan.FromSeconds(0.02)).ToWaveProvider());
+                player.Play();
 
-            Assert.True(stopped.WaitOne(5000));
-            Assert.Equal(PlaybackState.Stopped, player.PlaybackState);
+                Assert.True(stopped.WaitOne(5000));
+                Assert.Equal(PlaybackState.Stopped, player.PlaybackState);
+                Assert.Equal(play, raised);
+            }
             player.Dispose();
         }
 
